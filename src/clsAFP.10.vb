@@ -9,7 +9,6 @@ Partial Friend Class clsAFP
     'triplet IDs (single byte values)
     '=========================
     Public Const MODCA_TRIP_ATV As Integer = &H36
-    Public Const MODCA_TRIP_FCI As Integer = &H20
 
     '=========================
     'GOCA order codes
@@ -18,8 +17,6 @@ Partial Friend Class clsAFP
     '=========================
     'PTOCA Control Sequence codes
     '=========================
-    Public Const PTOCA_CS_TRN As Integer = &HDA
-    Public Const PTOCA_CS_SCFL As Integer = &HF0
 
     Public Sub AFP_GetIPSinfo_Bytes(ByRef fieldData() As Byte, ByRef psegName As String, ByRef psegXoffset As Integer, ByRef psegYoffset As Integer)
         Dim offset As Integer

@@ -33,7 +33,6 @@ Partial Friend Class clsAFP
     Public Const PTOCA_CS_RMI As Integer = 200  'xC8; Relative Move In-Line
     Public Const PTOCA_CS_RMB As Integer = 212  'xD4; Relative Move Base-Line
     Public Const PTOCA_CS_TRN As Integer = 218  'xDA; Transparent Data
-    Public Const PTOCA_CS_NOP As Integer = 248  '&HF8; No-Op
     Public Const PTOCA_CS_SCFL As Integer = 240 '&HF0; Set Coded Font Local
     Public Const PTOCA_CS_SBI As Integer = 208  '&HD0; Set BaseLine Increment
     Public Const PTOCA_CS_BLN As Integer = 216  '&HD8, Begin a text line
@@ -41,10 +40,8 @@ Partial Friend Class clsAFP
     Public Const PTOCA_CS_DIR As Integer = 228  '&HE4; Draw InLine Rule
     Public Const PTOCA_CS_USC As Integer = 118  'x76; UnderScore
     Public Const PTOCA_CS_OVS As Integer = 114  'x72; OverStrike
-    Public Const PTOCA_CS_SVI As Integer = 196  'xC4; Set Variable Space Character Increment
     Public Const PTOCA_CS_RPS As Integer = 238  '&HEE; RepeatString
     Public Const PTOCA_CS_BSU As Integer = 242  '&HF2; BeginSupression
-    Public Const PTOCA_CS_ESU As Integer = 244  '&HF4; EndSupression
 
     '00---:---10---:---20---:---30---:---40---:---50---:---60---:---70---:---80---:---90---:--|
     '========================================================

@@ -4,15 +4,7 @@ Partial Friend Class clsAFP
 
 
     Public Const AFP_NOP As Integer = &HD3EEEE
-    Public Const MODCA_TRIP_FDS As Integer = 31
-    Public Const MODCA_TRIP_OOF As Integer = 90
-    Public Const MODCA_TRIP_OOI As Integer = 100
-    Public Const MODCA_TRIP_TOR As Integer = 29
-    Public Const MODCA_OT_CF As Integer = 66 'X'42'
-    Public Const MODCA_OT_PD As Integer = 253
-    Public Const MODCA_OT_FD As Integer = 254
     Public Const GOCA_ORD_FLT As Integer = 197
-    Public Const IOCA_FIELD_SFS As Integer = 247
 
     Public Function PTOCA_BuildCmdString_SetRotation(ByVal ilRotation As Integer) As String
 

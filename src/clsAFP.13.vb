@@ -3,14 +3,11 @@ Imports System.Text
 
 Partial Friend Class clsAFP
 
-    Public Const MODCA_TRIP_FCI As Integer = &H20
-    Public Const MODCA_OT_CP As Integer = 65
     ''' <summary>
     ''' In the readers below, a first command byte equal to this value selects the long header: a
     ''' two-byte length at cmdPos+2 and parameters from cmdPos+4. Any other value means a one-byte
     ''' length at cmdPos+1 and parameters from cmdPos+2.
     ''' </summary>
-    Public Const MODCA_OT_FD As Integer = 254
 
     '***************************** General Functions **********************************
 

@@ -3,7 +3,6 @@ Partial Friend Class clsAFP
     Public Const AFP_BR As Integer = &HD3A8CE 'i.e. 13871310
     'indicates a resource has ended
     Public Const AFP_ER As Integer = &HD3A9CE 'i.e. 13871566
-    Public Const MODCA_TRIP_FCI As Integer = &H20
 
     Public Sub GOCA_GetSCHinfo_Bytes(ByRef afpFieldData() As Byte, ByVal cmdPos As Integer, ByVal cmdLength As Integer, ByRef schDividend As Integer, ByRef schDivisor As Integer)
         schDividend = AFP_4BytesToLONG(0, 0, afpFieldData(cmdPos + 2), afpFieldData(cmdPos + 3), 16, False) 'e.g. 7200

@@ -14,7 +14,6 @@ Partial Friend Class clsAFP
     Public Const AFP_EPS As Integer = &HD3A95F
 
     'TRIP5 constants
-    Public Const MODCA_TRIP_OOI As Integer = 100
     'PTX constants
 
     '----------------------------------------------------------------------------------

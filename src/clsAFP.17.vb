@@ -9,35 +9,26 @@ Partial Friend Class clsAFP
 
     'Structured field identifiers (Begin/End Coded Font)
     '-----------------------------------------------------
-    Public Const AFP_BCF As Int32 = 13871242
     ''' <summary>
     ''' Identifiers are three-byte values written in decimal; for example 13871242 is hex D3A88A.
     ''' Each End identifier equals its Begin identifier plus 256, so only the middle byte changes.
     ''' </summary>
-    Public Const AFP_ECF As Int32 = 13871498
 
     'Structured field identifiers (Coded Font Control / Index)
     '-----------------------------------------------------
     Public Const AFP_CFC As Int32 = 13870986
-    Public Const AFP_CFI As Int32 = 13864074
 
     'Structured field identifiers (Begin/End Font)
     '-----------------------------------------------------
-    Public Const AFP_BFN As Int32 = 13871241
     Public Const AFP_EFN As Int32 = 13871497
 
     'Structured field identifiers (Begin/End Code Page)
     '-----------------------------------------------------
-    Public Const AFP_BCP As Int32 = 13871239
-    Public Const AFP_ECP As Int32 = 13871495
 
     'Structured field identifiers (within a code page):
     '   AFP_CPC  Code Page Control
     '   AFP_CPI  Code Page Index (character names and code points)
     '   AFP_CPD  Code Page Descriptor
-    Public Const AFP_CPC As Int32 = 13870983
-    Public Const AFP_CPI As Int32 = 13864071
-    Public Const AFP_CPD As Int32 = 13870727
 
     'Length of the name field in the code page descriptor
 

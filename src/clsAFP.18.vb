@@ -3,10 +3,8 @@ Option Explicit On
 
 Partial Friend Class clsAFP
 
-    Public Const AFP_NOP As Integer = &HD4EEEE
     Public Const AFP_BPT As Integer = &HD3A89B
     Public Const AFP_EPT As Integer = &HD3A99B
-    Public Const AFP_IMM As Integer = &HD3ABAC
     Public Const AFP_FND As Integer = &HD3A689
 
     ''' <summary>

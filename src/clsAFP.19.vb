@@ -3,17 +3,9 @@ Partial Friend Class clsAFP
 
 #Region "Header resources..."
 
-	Public Const AFP_BR As Integer = 13871310
-	Public Const AFP_ER As Integer = 13871566
 	Public Const AFP_BDT As Integer = 13871272
-	Public Const AFP_BPG As Integer = 13871279
 	Public Const AFP_EDT As Integer = 13871528
 	Public Const AFP_BFM As Integer = 13871309
-	Public Const AFP_BIM As Integer = 13871355
-	Public Const AFP_OBP As Integer = 13872235
-	Public Const AFP_BPM As Integer = 13871307
-	Public Const MODCA_TRIP_OOF As Integer = 90
-	Public Const MODCA_OT_PD As Integer = 253
 
 	''' <summary>
 	''' Parses a BR field held in fieldData. On a blank name or a field shorter than 20 bytes it

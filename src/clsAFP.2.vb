@@ -7,7 +7,6 @@ Partial Friend Class clsAFP
 
     '=== AFP Constants ======='
     Public Const MODCA_TRIP_ESI As Integer = &H50                    ' 1 Byte + Parmlist (Obsoleted in Table-Ref-3)
-    Public Const MODCA_TRIP_FCI As Integer = &H20                    ' 1 Byte + N Bytes
     Public Const MODCA_OT_CP As Integer = &H41                       ' 1 Byte
     Public Const MODCA_OT_CF As Integer = &H42                       ' 1 Byte
     Public Const GOCA_ORD_CCHST As Integer = &H83                    ' 1 Byte + N Bytes
@@ -704,7 +703,6 @@ Partial Friend Class clsAFP
     Public Sub AFP_GetFNIinfo_All(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef fniGCGIDarray() As String, ByRef fniGCGIDcount As Integer, ByRef fniIncrements() As Integer, ByRef fniAscenders() As Integer, ByRef fniDescenders() As Integer, ByRef fniFNMindexes() As Integer, ByRef fniASpaces() As Integer, ByRef fniBSpaces() As Integer, ByRef fniCSpaces() As Integer, ByRef fniBaselineOffsets() As Integer)
         Dim strGCGID As String
         Dim FNI_DataRepeatLen As Integer = 28
-        Const FNI_GCGID_fieldLen As Integer = 8    'in bytes
         Dim parmIndex As Integer
         If fieldData(3) = &HD3 Then
             parmIndex = 9

@@ -6,23 +6,11 @@ Imports System.io
 
 Partial Friend Class clsAFP
 
-    Public Const MODCA_TRIP_FDS As Integer = 31
-    Public Const MODCA_TRIP_NOP As Integer = 101
     Public Const MODCA_TRIP_OMU As Integer = 75
     Public Const MODCA_TRIP_OAS As Integer = 76
-    Public Const MODCA_TRIP_ODT As Integer = 98
     Public Const MODCA_TRIP_PPM As Integer = 39
-    Public Const MODCA_TRIP_RLI As Integer = 36
-    Public Const MODCA_OT_CP As Integer = 65
-    Public Const MODCA_OT_OL As Integer = 252
-    Public Const GOCA_ORD_SFLW As Integer = 17
-    Public Const GOCA_ORD_SLW As Integer = 25
     Public Const GOCA_ORD_CRLINE As Integer = 161
-    Public Const GOCA_ORD_BIMG As Integer = 209
-    Public Const GOCA_ORD_RLINE As Integer = 225
     Public Const IOCA_FIELD_TIP As Integer = 181
-    Public Const PTOCA_CS_NOP As Integer = 248
-    Public Const PTOCA_CS_ESU As Integer = 244
 
     Public Function AFP_BuildICPstring(ByVal icpCellXpos As Integer, ByVal icpCellYpos As Integer, ByVal icpCellWidth As Integer, ByVal icpCellHeight As Integer, ByVal icpCellFillWidth As Integer, ByVal icpCellFillHeight As Integer) As String
 

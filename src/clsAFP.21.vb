@@ -8,11 +8,8 @@ Partial Friend Class clsAFP
     '// Structured field identifiers from 1st and 2nd byte
 
     'PAGE PPO's
-    Public Const AFP_PGP1 = &HD3ACAF ' non RG
     '------------------------------------------------------------------------------
     'DOCUMENT PPO's
-    Public Const AFP_EMM = &HD3A9CC
-    Public Const AFP_MMO = &HD3B1DF
     'PAGE GROUP PPO's
     Public Const AFP_MPS = &HD3B15F
     Public Const AFP_MPO = &HD3ABD8
@@ -20,10 +17,6 @@ Partial Friend Class clsAFP
     '=======================================================================
     ' AFP constants for known Triplet IDs
     '=======================================================================
-    Public Const MODCA_TRIP_ESI = &H50
-    Public Const MODCA_TRIP_FCI = &H20
-    Public Const MODCA_TRIP_OMU = &H4B
-    Public Const MODCA_TRIP_OAS = &H4C
     Public Const MODCA_TRIP_ROI = &H6C
     '=======================================================================
     '----- AFP GOCA Orders ------------

@@ -3,7 +3,6 @@ Partial Friend Class clsAFP
     Dim afpTable_ASC2EBC() As Byte
     Dim afpTable_EBC2ASC() As Byte
 
-    Public Const GOCA_ORD_FLT = &HC5
 
     Public Function AFP_BuildPTXstring_Text_RGB(ByVal fontNum As Integer, _
                                             ByVal txt As String, _
@@ -315,7 +314,6 @@ Partial Friend Class clsAFP
         ' UNDERLINE     X3  77  01
         If (textULine) Then BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H3) & Chr(&H77) & Chr(&H1)
         ' PAGINATE TEXT STRINGS TO 253 BYTES MAX PER LINE
-        Const maxTBL As Integer = 253
 
         ' print the text
         For idx = 1 To Len(txt) Step maxTBL

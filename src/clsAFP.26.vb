@@ -14,8 +14,6 @@ Partial Friend Class clsAFP
         Dim resType As Integer
     End Structure
 
-    Public Const MODCA_TRIP_ESI As Integer = CByte(&H50) '0x50
-    Public Const MODCA_OT_FD As Integer = CByte(&HFE) ' 0xFE
 
     Private Function AFP_GetBITfromBYTEasBOOL(ByVal theNumber As Byte, ByRef theBitNumber As Integer) As Boolean
         'bitnumber = 0 to 7 for normal bits 0 to 7

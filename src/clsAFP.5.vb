@@ -11,8 +11,6 @@ Partial Friend Class clsAFP
     ''' field only reaches its Select Case branch when the value here equals that returned value
     ''' exactly.
     ''' </summary>
-    Public Const AFP_BPG As Integer = 13871279
-    Public Const AFP_PGD As Integer = 13870767
     Public Const AFP_BII As Integer = 13871227
     Public Const AFP_IOC As Integer = 13870971
     Public Const AFP_IID As Integer = 13870715
@@ -20,20 +18,9 @@ Partial Friend Class clsAFP
     Public Const AFP_EII As Integer = 13871483
     Public Const AFP_BMM As Integer = 13871308
     Public Const AFP_PGP1 As Integer = 13872303
-    Public Const AFP_PGP As Integer = 13873583
-    Public Const AFP_MDD As Integer = 13870728
-    Public Const AFP_MMC As Integer = 13870984
     Public Const AFP_EMM As Integer = 13871564
-    Public Const AFP_IMM As Integer = 13872076
-    Public Const AFP_BIM As Integer = 13871355
-    Public Const AFP_BGR As Integer = 13871291
-    Public Const AFP_BMO As Integer = 13871327
-    Public Const AFP_EMO As Integer = 13871583
     Public Const AFP_BBC As Integer = 13871339
     Public Const AFP_IEL As Integer = 13873831
-    Public Const AFP_TLE As Integer = 13869200
-    Public Const AFP_BPS As Integer = 13871199
-    Public Const AFP_EPS As Integer = 13871455
     Public Const AFP_MMO As Integer = 13873631
 
 

@@ -14,10 +14,7 @@ Partial Friend Class clsAFP
     '=======================================================================
     '   AFP/MO:DCA structured fields
     '=======================================================================
-    Public Const MODCA_TRIP_FRM As Integer = 132
-    Public Const GOCA_ORD_FARC As Integer = 199
     Public Const IOCA_FIELD_ISS As Integer = 206
-    Public Const PTOCA_CS_NOP As Integer = 248
 
 #End Region
 

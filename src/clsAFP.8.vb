@@ -30,7 +30,6 @@ Partial Friend Class clsAFP
 
     ' ----- GOCA / IOCA Constants -----
 
-    Public Const GOCA_ORD_CFARC As Integer = &H87
 
     ''' <summary>
     ''' AFP_BuildMCFstring also writes this value as the name-type byte of the coded font name

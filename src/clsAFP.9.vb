@@ -8,11 +8,8 @@ Partial Friend Class clsAFP
     ''' The MODCA_TRIP_ values are triplet ids, compared against the id returned by
     ''' AFPfield_ReadTriplet_Bytes.
     ''' </summary>
-    Public Const MODCA_TRIP_MMP As Integer = &H56
-    Public Const MODCA_TRIP_OBE As Integer = &H57
     Public Const MODCA_TRIP_ODT As Integer = &H62
     Public Const GOCA_ORD_SLW As Integer = &H19
-    Public Const IOCA_FIELD_ETL As Integer = &H8D
 
     ''' <summary>
     ''' Reads only the fixed 8-byte name. Any triplets after it are not examined.

@@ -10,12 +10,9 @@ Partial Friend Class clsAFP
     Public Const AFP_MIO As Integer = &HD3ABFB   '13872123
     Public Const AFP_IDD As Integer = &HD3A6FB   '13870843
 
-    Public Const MODCA_TRIP_ESI As Integer = 80   ' X'50'
-    Public Const MODCA_TRIP_FCI As Integer = 32   ' X'20'
     Public Const MODCA_OT_OL As Integer = &HFC
     Public Const GOCA_ORD_SFLW As Integer = &H11
     Public Const GOCA_ORD_EAR As Integer = &H60
-    Public Const GOCA_ORD_FARC As Integer = &HC7
     Public Const GOCA_ORD_BIMG As Integer = &HD1
     Public Const GOCA_ORD_RLINE As Integer = &HE1
 

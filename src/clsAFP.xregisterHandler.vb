@@ -1,23 +1,10 @@
 Partial Friend Class clsAFP
 
-    Public Const AFP_BDT As Integer = &HD3A8A8
-    Public Const AFP_BII As Integer = &HD3A87B
-    Public Const AFP_BFM As Integer = &HD3A8CD
-    Public Const AFP_BMM As Integer = &HD3A8CC
     Public Const AFP_BCF As Integer = &HD3A88A
     Public Const AFP_ECF As Integer = &HD3A98A
     Public Const AFP_CFI As Integer = &HD38C8A
     Public Const AFP_BFN As Integer = &HD3A889
     Public Const AFP_BCP As Integer = &HD3A887
-    Public Const AFP_BMO As Integer = &HD3A8DF
-    Public Const AFP_BBC As Integer = &HD3A8EB
-    Public Const AFP_BPS As Integer = &HD3A85F
-    Public Const MODCA_OT_CP As Integer = 65
-    Public Const MODCA_OT_CF As Integer = 66
-    Public Const MODCA_OT_DT As Integer = 168
-    Public Const MODCA_OT_OL As Integer = 252
-    Public Const MODCA_OT_PD As Integer = 253
-    Public Const MODCA_OT_FD As Integer = 254
 
 #Region "Reading"
 

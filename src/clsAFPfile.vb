@@ -5,17 +5,10 @@ Imports System.IO
 
 Partial Friend Class clsAFP
 
-    Public Const AFP_BPG As Integer = 13871279
-    Public Const AFP_PGD As Integer = 13870767
-    Public Const AFP_PTX As Integer = 13889179
-    Public Const AFP_EPG As Integer = 13871535
     Public Const AFP_ECP As Integer = 13871495
     Public Const AFP_CPC As Integer = 13870983
     Public Const AFP_CPI As Integer = 13864071
     Public Const AFP_CPD As Integer = 13870727
-    Public Const AFP_TLE As Integer = 13869200
-    Public Const AFP_BNG As Integer = 13871277
-    Public Const MODCA_TRIP_OOI As Integer = 100
 
     'load array of resource objects for the afp file
     Function AFPread_GetFileResourceArray(ByVal afpFileName As String, ByRef afpResourceNameArray() As String, ByRef afpResourceCount As Integer, Optional ByVal afpResourceType As Integer = -1) As Boolean

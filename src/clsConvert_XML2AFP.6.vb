@@ -13,7 +13,6 @@ Partial Public Class clsConvert_XML2AFP
 
     '---->  Output File Objects
 
-    Private XMLtoAFP_FileMediumMapCount As Integer        'Medium Maps
     '------------------------------------------------------------------------
 
     Private Sub JDXobj_ToAFPstream_AddPage_Header(ByRef x2aPage As VELVODOR_Page)

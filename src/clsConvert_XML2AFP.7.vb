@@ -9,7 +9,6 @@ Partial Public Class clsConvert_XML2AFP
 
 #Region "Structure - related to this library only."
 
-    Private XMLtoAFP_FileImageCount As Integer
 
 
 #End Region

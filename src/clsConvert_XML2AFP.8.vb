@@ -18,7 +18,6 @@ Partial Public Class clsConvert_XML2AFP
     ''' Each array has a count; loops read only the first Count entries, and the array may be
     ''' longer.
     ''' </summary>
-    Private XMLtoAFP_FileFontCount As Integer
 
 
     '=======================================================

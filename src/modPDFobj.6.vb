@@ -493,7 +493,6 @@ Partial Public Module modPDFobj
         ' These propnames are cleared when no action is required: the default value "Identify" in cfObjects fields; nothing acceptable for /V, /StmF or /Str. 
 
         ' Typically only one item in this array, but PDF supports a dictionary
-        Public ReadOnly docCryptFilters() As CryptFilter = {}
         Public ReadOnly docCryptFilterCount As Integer = 0
         Public ReadOnly docCryptFilterIdx_StmF As Integer = -1
         Public ReadOnly docCryptFilterIdx_StrF As Integer = -1

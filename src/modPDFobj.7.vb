@@ -483,17 +483,13 @@ Partial Public Module modPDFobj
 
         Private docDiskFileNumber As Int64 = 0
         Private docDiskFileName As String = ""
-        Private docDiskFileSize As Int64 = 0
 
         Private tempDiskFileNumber As Int64 = 0
         Private tempDiskFileName As String = ""
-        Private tempDiskFileSize As Int64 = 0
 
         ''' <summary>
         ''' Target of 500,000,000 bytes.
         ''' </summary>
-        Private Mem_TargetBytes As Int64 = 500000000  '500 Meg
-        Private Mem_ConsumedByStreams As Int64 = 0
         Private Mem_ConsumedByObjects As Int64 = 0
 
         Protected Friend numEditedObjectsInRAM As Integer = 0

@@ -4,20 +4,15 @@ Partial Public Module modPDFobj
     Partial Public Class PDFobj_Document
         Implements IDisposable
 
-        Protected Friend outputEncryptionInfo As DocEncryptionInfo = New DocEncryptionInfo(PDFencryptionType.None)
 
-        Private objCatalog_Gen As UShort = 0
 
-        Private docDiskFileNumber As Long = 0
         Private docDiskFileSize As Long = 0 'initial size of doc file on disk (if opened from disk)
 
-        Private tempDiskFileNumber As Long = 0
         Private tempDiskFileSize As Long = 0 'size in bytes of temp file on disk
 
         Private Mem_TargetBytes As Long = 500000000 '500mb
 
         Private Mem_ConsumedByStreams As Long = 0 'updated when stream is loaded/unloaded
-        Private Mem_ConsumedByObjects As Long = 0
 
 
         Public Sub New(ByVal pdfFileToOpen As String, Optional ByVal openPassword As String = "")

@@ -1,0 +1,3 @@
+Friend Class clsPDF
+
+End Class
