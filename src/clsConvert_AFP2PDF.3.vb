@@ -283,8 +283,10 @@ Partial Friend Class clsConvert_AFP2PDF
                             'DRAW BITMAP IMAGE TO VIRTUAL DEVICE
                             jpeMap.AFP2DC_DrawBIM(AFP2PDF_CurrFileState.afpFileNumber, CInt(bimFieldOffset), AFP2PDF_CurrFileState.afpFileSize, byDev, imgObWidth, imgObHeight, imgObXpos, imgObYpos, 0, 0, imgObImageFormat, 0, -1)
 
-                            itmp1 = hDC_GetHBitMap(byDev)
-                            jpgBitmap = System.Drawing.Image.FromHbitmap(New IntPtr(itmp1))
+                            ' the drawn image is taken from the memory DC through a stream
+                            jpgFileStream = New System.IO.MemoryStream
+                            hDC_SaveToStream(byDev, jpgFileStream, System.Drawing.Imaging.ImageFormat.Png)
+                            jpgBitmap = New System.Drawing.Bitmap(System.Drawing.Image.FromStream(jpgFileStream))
 
                             jpgBitmap.SetResolution(ieOBDxUnits, ieOBDyUnits)
 

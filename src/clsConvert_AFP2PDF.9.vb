@@ -905,7 +905,7 @@ LabelExitFont:
     Private Function ArrayS_GetUBound(ByRef stringArray() As String) As Integer
         Dim retUBound As Integer
         Dim tmpStrA As String
-        Dim tmpUbound As Integer
+        Dim tmpUbound As Integer = -1
         retUBound = -1
         tmpStrA = ""
         On Error Resume Next
