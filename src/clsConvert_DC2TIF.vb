@@ -10,11 +10,6 @@ Imports System.IO
 Friend Class clsConvert_DC2TIF
 
     ''' <summary>
-    ''' Reads one COLORREF per call, so every pixel of every row in the DC variants costs one call.
-    ''' </summary>
-    Private Declare Function GetPixel Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32) As Int32
-
-    ''' <summary>
     ''' Keeps the source's pixel grid without rescaling; pixels are reduced to black or white by
     ''' Color_Long_2_1bit with 120.
     ''' </summary>
@@ -80,12 +75,11 @@ Friend Class clsConvert_DC2TIF
         FileNum_SetCurrentOffset(tifFileNum, FileNum_GetFileSize(tifFileNum) + 1)
 
         ' Start processing Pixel
-        byteCount = 0
+        ' TIFwrite_AddHeader_Group3 puts the page's first EOL (2 bytes) before the rows
+        byteCount = 2
         ' A Color from GetPixel never equals the named Color.AliceBlue, because Color equality
-        ' also compares known-color identity, so the first pixel of the image is always
-        ' classified. lastPixelColor is set only here, before the first row, and then carries over
-        ' from row to row.
-        lastPixelColor = System.Drawing.Color.AliceBlue
+        ' also compares known-color identity, so the first pixel of each row is always
+        ' classified, as the row's state starts white again.
 
         For rowNo = 0 To imgHeight - 1
 
@@ -94,6 +88,7 @@ Friend Class clsConvert_DC2TIF
             ' run.
             isBlackPixel = False
             runLength = 0
+            lastPixelColor = System.Drawing.Color.AliceBlue
 
             huffCodeString = ""
             ' Get next pixeldata
@@ -203,8 +198,8 @@ Friend Class clsConvert_DC2TIF
         Dim pixelValue As Int32
 
         ' Check DC
-        If dcWidth < 1 Then modDC.hDC_GetDimensions(imageDC, dcWidth)
-        If dcHeight < 1 Then modDC.hDC_GetDimensions(imageDC, , dcHeight)
+        If dcWidth < 1 Then modDC.hDC_GetDimensions(imageDC, dcWidth, Nothing)
+        If dcHeight < 1 Then modDC.hDC_GetDimensions(imageDC, Nothing, dcHeight)
 
         ' Start processing Pixel (only one pixel per call)
         Dim lastPixelValue As Int32 = -1
@@ -215,6 +210,7 @@ Friend Class clsConvert_DC2TIF
 
             isBlackPixel = False
             runLength = 0
+            lastPixelValue = -1
             huffCodeString = "" 'memorize huffman-encoded data here
             totalbytecount = 0
 
@@ -222,8 +218,8 @@ Friend Class clsConvert_DC2TIF
                 ' Read Pixel data (only one pixel per call)
                 pixelValue = GetPixel(imageDC, colNo, rowNo)
 
-                ' Reclassifies only when the COLORREF changes. lastPixelValue starts at -1, which
-                ' no pixel inside the DC returns, and is set only once, before the first row.
+                ' Reclassifies only when the COLORREF changes. lastPixelValue starts each row at -1,
+                ' which no pixel inside the DC returns.
                 If Not pixelValue = lastPixelValue Then
                     ' return 1 for black-pixel, 0 for white-pixel
                     writeBlackPixel = CBool(Color_Long_2_1bit(pixelValue, 120))
@@ -305,8 +301,8 @@ Friend Class clsConvert_DC2TIF
         Dim pixelValue As Int32
 
         ' Check DC
-        If dcWidth < 1 Then modDC.hDC_GetDimensions(imageDC, dcWidth)
-        If dcHeight < 1 Then modDC.hDC_GetDimensions(imageDC, , dcHeight)
+        If dcWidth < 1 Then modDC.hDC_GetDimensions(imageDC, dcWidth, Nothing)
+        If dcHeight < 1 Then modDC.hDC_GetDimensions(imageDC, Nothing, dcHeight)
 
         'Create TIF-File with header and all needed infos
         'Imagebytecount will be added at the End of Conversion
@@ -318,12 +314,14 @@ Friend Class clsConvert_DC2TIF
         ' Start processing Pixel (only one pixel per call)
         Dim lastPixelValue As Int32 = -1
 
-        byteCount = 0
+        ' TIFwrite_AddHeader_Group3 puts the page's first EOL (2 bytes) before the rows
+        byteCount = 2
 
         For rowNo = 0 To dcHeight - 1
 
             isBlackPixel = False
             runLength = 0
+            lastPixelValue = -1
             huffCodeString = ""     'memorize huffman-encoded data here
             totalbytecount = 0
 
@@ -331,8 +329,8 @@ Friend Class clsConvert_DC2TIF
                 ' Read Pixel data (only one pixel per call)
                 pixelValue = GetPixel(imageDC, colNo, rowNo)
 
-                ' Reclassifies only when the COLORREF changes. lastPixelValue starts at -1, which
-                ' no pixel inside the DC returns, and is set only once, before the first row.
+                ' Reclassifies only when the COLORREF changes. lastPixelValue starts each row at -1,
+                ' which no pixel inside the DC returns.
                 If Not pixelValue = lastPixelValue Then
                     ' return 1 for black-pixel, 0 for white-pixel
                     writeBlackPixel = CBool(Color_Long_2_1bit(pixelValue, 120))
@@ -458,10 +456,10 @@ Friend Class clsConvert_DC2TIF
 
         ' Now: First determine New X/Y-percent values (transform to 204x196,then to 100%)
         If dcWidth < 1 Then
-            modDC.hDC_GetDimensions(imageDC, dcWidth)
+            modDC.hDC_GetDimensions(imageDC, dcWidth, Nothing)
         End If
         If dcHeight < 1 Then
-            modDC.hDC_GetDimensions(imageDC, , dcHeight)
+            modDC.hDC_GetDimensions(imageDC, Nothing, dcHeight)
         End If
         '
         '
@@ -525,7 +523,8 @@ Friend Class clsConvert_DC2TIF
         modFileAPI.FileNum_SetCurrentOffset(tifFileNum, modFileAPI.FileNum_GetFileSize(tifFileNum) + 1)
         ' Start processing Pixel (only one pixel per call)
 
-        byteCount = 0
+        ' TIFwrite_AddHeader_Group3 puts the page's first EOL (2 bytes) before the rows
+        byteCount = 2
 
         For rowNo = 0 To intImageDCheight - 1
 
@@ -733,7 +732,8 @@ Friend Class clsConvert_DC2TIF
         modFileAPI.FileNum_OpenBINARY(tifFileName, tifFileNum)
         modFileAPI.FileNum_SetCurrentOffset(tifFileNum, modFileAPI.FileNum_GetFileSize(tifFileNum) + 1)
 
-        byteCount = 0
+        ' TIFwrite_AddHeader_Group3 puts the page's first EOL (2 bytes) before the rows
+        byteCount = 2
         ' Start processing Pixel
 
         For rowNo = 0 To intinpImageUnmodifiedHeight - 1
