@@ -28,10 +28,10 @@ Partial Friend Class clsAFP
         psegXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 0, False)
         psegYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 0, False)
         If psegXoffset <> &HFFFFFF Then
-            psegXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 16, False)
+            psegXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 24, False)
         End If
         If psegYoffset <> &HFFFFFF Then
-            psegYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 16, False)
+            psegYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 24, False)
         End If
     End Sub
 
@@ -46,10 +46,10 @@ Partial Friend Class clsAFP
         ovlyXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 0, False)
         ovlyYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 0, False)
         If ovlyXoffset <> &HFFFFFF Then
-            ovlyXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 16, False)
+            ovlyXoffset = AFP_4BytesToLONG(0, fieldData(offset + 8), fieldData(offset + 9), fieldData(offset + 10), 24, False)
         End If
         If ovlyYoffset <> &HFFFFFF Then
-            ovlyYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 16, False)
+            ovlyYoffset = AFP_4BytesToLONG(0, fieldData(offset + 11), fieldData(offset + 12), fieldData(offset + 13), 24, False)
         End If
         If fieldLength > offset + 14 Then
             rotationCode = fieldData(offset + 14)
@@ -485,12 +485,12 @@ Partial Friend Class clsAFP
         Dim u As Integer = fieldData(offset + 0)
         Dim v As Integer = fieldData(offset + 1)
         newValue = AFP_4BytesToLONG(0, 0, fieldData(offset + 2), fieldData(offset + 3), 0, False)
-        If u = 1 Then newValue = AFP_Cm2In(newValue)
+        If u = 1 Then newValue = newValue * 2.54   'per 10 centimetres: times 2.54 gives per 10 inches
         newValue = newValue / 10
         ptd1DPIx = CInt(newValue)
 
         newValue = AFP_4BytesToLONG(0, 0, fieldData(offset + 4), fieldData(offset + 5), 0, False)
-        If v = 1 Then newValue = AFP_Cm2In(newValue)
+        If v = 1 Then newValue = newValue * 2.54
         newValue = newValue / 10
         ptd1DPIy = CInt(newValue)
 
@@ -507,12 +507,12 @@ Partial Friend Class clsAFP
         Dim u As Integer = fieldData(offset + 0)
         Dim v As Integer = fieldData(offset + 1)
         newValue = AFP_4BytesToLONG(0, 0, fieldData(offset + 2), fieldData(offset + 3), 0, False)
-        If u = 1 Then newValue = AFP_Cm2In(newValue)
+        If u = 1 Then newValue = newValue * 2.54   'per 10 centimetres: times 2.54 gives per 10 inches
         newValue = newValue / 10
         ptdDPIx = CInt(newValue)
 
         newValue = AFP_4BytesToLONG(0, 0, fieldData(offset + 4), fieldData(offset + 5), 0, False)
-        If v = 1 Then newValue = AFP_Cm2In(newValue)
+        If v = 1 Then newValue = newValue * 2.54
         newValue = newValue / 10
         ptdDPIy = CInt(newValue)
 

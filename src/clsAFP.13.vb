@@ -76,17 +76,17 @@ Partial Friend Class clsAFP
 
         Dim unitType As Byte
         unitType = afpFieldData(parmsPos)
-        ' Resolution is stored in tenths. Example: 3000 gives 300. Unit type 1 is additionally
-        ' passed through AFP_Cm2In.
+        ' Resolution is stored in tenths. Example: 3000 gives 300. Unit type 1 gives units per 10
+        ' centimetres, which times 2.54 gives units per 10 inches.
         tempRes = AFP_4BytesToLONG(0, 0, afpFieldData(parmsPos + 1), afpFieldData(parmsPos + 2), 0, False)
         If unitType = 1 Then                 'Centimeters
-            ispDPIx = CInt(Me.AFP_Cm2In(tempRes / 10))
+            ispDPIx = CInt(tempRes / 10 * 2.54)
         Else
             ispDPIx = CInt(tempRes / 10)
         End If
         tempRes = AFP_4BytesToLONG(0, 0, afpFieldData(parmsPos + 3), afpFieldData(parmsPos + 4), 0, False)
         If unitType = 1 Then                 'Centimeters
-            ispDPIy = CInt(Me.AFP_Cm2In(tempRes / 10))
+            ispDPIy = CInt(tempRes / 10 * 2.54)
         Else
             ispDPIy = CInt(tempRes / 10)
         End If
@@ -542,6 +542,57 @@ Partial Friend Class clsAFP
         imageFromData.Dispose()
 
     End Sub
+
+    Public Function AFP_BuildIPDstring_Group4(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, ByVal imgBPP As Integer, ByRef imgData() As Byte, ByVal imgDataLen As Integer) As String
+        'Image data already encoded as CCITT Group 4 (MMR), compression X'82'
+        AFP_BuildIPDstring_Group4 = AFP_BuildIPDstring_Segment(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP, &H82, imgData, imgDataLen)
+    End Function
+
+    Public Function AFP_BuildIPDstring_BMP(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, ByVal imgBPP As Integer, ByRef imgData() As Byte, ByVal imgDataLen As Integer) As String
+        'Uncompressed rows (1 bit or 8 bit gray per pixel), compression X'03'
+        AFP_BuildIPDstring_BMP = AFP_BuildIPDstring_Segment(imgWidth, imgHeight, imgDPIx, imgDPIy, imgBPP, &H3, imgData, imgDataLen)
+    End Function
+
+    Public Function AFP_BuildIPDstring_JPEG(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, ByVal imgBPP As Integer, ByRef imgData() As Byte, ByVal imgDataLen As Integer) As String
+        'JPEG file data (24 bit YCbCr), compression X'83'
+        AFP_BuildIPDstring_JPEG = AFP_BuildIPDstring_Segment(imgWidth, imgHeight, imgDPIx, imgDPIy, 24, &H83, imgData, imgDataLen)
+    End Function
+
+    Private Function AFP_BuildIPDstring_Segment(ByVal imgWidth As Integer, ByVal imgHeight As Integer, ByVal imgDPIx As Integer, ByVal imgDPIy As Integer, ByVal imgBPP As Integer, ByVal iocaCompression As Integer, ByRef imgData() As Byte, ByVal imgDataLen As Integer) As String
+        'One IOCA image segment as IPD fields: Begin Segment, Begin Image Content, Image Size
+        '(resolution per 10 inches), Image Encoding (compression, RIDIC), IDE Size (and for color
+        'the IDE Structure), the image data in pieces that fit a field, then End Image Content and
+        'End Segment in a last IPD.
+        Const maxDataChunk As Integer = 8192
+        Dim b1, b2, b3, b4 As Byte
+        Dim segStr As String
+        Dim outStr As String = ""
+        Dim dataPos As Integer = 0
+        Dim chunkLen As Integer
+
+        segStr = Chr(&H70) & Chr(0) & Chr(&H91) & Chr(1) & Chr(&HFF)
+        segStr &= Chr(IOCA_FIELD_ISP) & Chr(9) & Chr(0)
+        AFP_4BytesFromLONG(imgDPIx * 10, b1, b2, b3, b4) : segStr &= Chr(b3) & Chr(b4)
+        AFP_4BytesFromLONG(imgDPIy * 10, b1, b2, b3, b4) : segStr &= Chr(b3) & Chr(b4)
+        AFP_4BytesFromLONG(imgWidth, b1, b2, b3, b4) : segStr &= Chr(b3) & Chr(b4)
+        AFP_4BytesFromLONG(imgHeight, b1, b2, b3, b4) : segStr &= Chr(b3) & Chr(b4)
+        segStr &= Chr(IOCA_FIELD_IEP) & Chr(2) & Chr(iocaCompression) & Chr(1)
+        segStr &= Chr(IOCA_FIELD_IBD) & Chr(1) & Chr(imgBPP)
+        If imgBPP = 24 Then segStr &= Chr(IOCA_FIELD_PXD) & Chr(8) & Chr(0) & Chr(&H12) & New String(Chr(0), 3) & Chr(8) & Chr(8) & Chr(8)
+
+        Do
+            chunkLen = imgDataLen - dataPos
+            If chunkLen > maxDataChunk Then chunkLen = maxDataChunk
+            AFP_4BytesFromLONG(chunkLen, b1, b2, b3, b4)
+            segStr &= Chr(&HFE) & Chr(&H92) & Chr(b3) & Chr(b4) & ArrayB_GetString(imgData, dataPos, chunkLen)
+            outStr &= AFP_CreateFieldPrefix(AFP_IPD, segStr) & segStr
+            segStr = ""
+            dataPos += chunkLen
+        Loop While dataPos < imgDataLen
+
+        segStr = Chr(&H93) & Chr(0) & Chr(&H71) & Chr(0)
+        AFP_BuildIPDstring_Segment = outStr & AFP_CreateFieldPrefix(AFP_IPD, segStr) & segStr
+    End Function
 
     Public Sub IOCA_GetBANDIMAGEDATAinfo_Bytes(ByRef afpFieldData() As Byte, cmdPos As Integer, ByRef bandNumber As Integer, ByRef bandImageData() As Byte, ByRef bandImageDataLen As Integer, ByRef bandImageDataBytesRetrieved As Integer)
         'Reassemble the AFP Band Image data

@@ -561,7 +561,7 @@ out:
     ' PURPOSE: Access components of AFP Triplets
     '
     Private Sub AFPtrip_GetMMPinfo_Bytes(ByRef afpFieldData() As Byte, ByVal mmpTripletPos As Integer, ByRef mmpPageNumber As Integer)
-        mmpPageNumber = AFP_4BytesToLONG(afpFieldData(mmpTripletPos + 3), afpFieldData(mmpTripletPos + 4), afpFieldData(mmpTripletPos + 5), afpFieldData(mmpTripletPos + 6), 0, False)
+        mmpPageNumber = AFP_4BytesToLONG(afpFieldData(mmpTripletPos + 2), afpFieldData(mmpTripletPos + 3), afpFieldData(mmpTripletPos + 4), afpFieldData(mmpTripletPos + 5), 0, False)
     End Sub
     Private Sub AFPtrip_GetPPIinfo_Bytes(ByRef afpFieldData() As Byte, ByVal ppiTripletPos As Integer, ByRef ppiPGPrgIndex As Integer)
         ppiPGPrgIndex = AFP_4BytesToLONG(0, 0, 0, afpFieldData(ppiTripletPos + 2), 0, False)

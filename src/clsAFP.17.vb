@@ -646,6 +646,193 @@ Partial Friend Class clsAFP
 
     End Function
 
+    Public Function AFP_BuildBPTstring(Optional ByVal bptName As String = "") As String
+
+        'This string marks the begin of a presentation text object
+        AFP_BuildBPTstring = AFP_CreateBasicField(AFP_BPT, bptName, True)
+
+    End Function
+
+    Public Function AFP_BuildEPTstring(Optional ByVal eptName As String = "") As String
+
+        'This string marks the end of a presentation text object
+        AFP_BuildEPTstring = AFP_CreateBasicField(AFP_EPT, eptName, True)
+
+    End Function
+
+    Public Function AFP_BuildEPGstring(Optional ByVal epgName As String = "") As String
+
+        'This string marks the end of a page
+        AFP_BuildEPGstring = AFP_CreateBasicField(AFP_EPG, epgName, True)
+
+    End Function
+
+    Public Function AFP_BuildBAGstring(Optional ByVal bagName As String = "") As String
+
+        'This string marks the begin of an active environment group
+        AFP_BuildBAGstring = AFP_CreateBasicField(AFP_BAG, bagName, True)
+
+    End Function
+
+    Public Function AFP_BuildEAGstring(Optional ByVal eagName As String = "") As String
+
+        'This string marks the end of an active environment group
+        AFP_BuildEAGstring = AFP_CreateBasicField(AFP_EAG, eagName, True)
+
+    End Function
+
+    Public Function AFP_BuildBRGstring(Optional ByVal brgName As String = "") As String
+
+        'This string marks the begin of a resource group
+        AFP_BuildBRGstring = AFP_CreateBasicField(AFP_BRG, brgName, True)
+
+    End Function
+
+    Public Function AFP_BuildERGstring(Optional ByVal ergName As String = "") As String
+
+        'This string marks the end of a resource group
+        AFP_BuildERGstring = AFP_CreateBasicField(AFP_ERG, ergName, True)
+
+    End Function
+
+    Public Function AFP_BuildBOGstring(Optional ByVal bogName As String = "") As String
+
+        'This string marks the begin of an object environment group
+        AFP_BuildBOGstring = AFP_CreateBasicField(AFP_BOG, bogName, True)
+
+    End Function
+
+    Public Function AFP_BuildEOGstring(Optional ByVal eogName As String = "") As String
+
+        'This string marks the end of an object environment group
+        AFP_BuildEOGstring = AFP_CreateBasicField(AFP_EOG, eogName, True)
+
+    End Function
+
+    Public Function AFP_BuildBIMstring(Optional ByVal bimName As String = "") As String
+
+        'This string marks the begin of an image object
+        AFP_BuildBIMstring = AFP_CreateBasicField(AFP_BIM, bimName, True)
+
+    End Function
+
+    Public Function AFP_BuildEIMstring(Optional ByVal eimName As String = "") As String
+
+        'This string marks the end of an image object
+        AFP_BuildEIMstring = AFP_CreateBasicField(AFP_EIM, eimName, True)
+
+    End Function
+
+    Public Function AFP_BuildBPSstring(Optional ByVal bpsName As String = "") As String
+
+        'This string marks the begin of a page segment
+        AFP_BuildBPSstring = AFP_CreateBasicField(AFP_BPS, bpsName, True)
+
+    End Function
+
+    Public Function AFP_BuildEPSstring(Optional ByVal epsName As String = "") As String
+
+        'This string marks the end of a page segment
+        AFP_BuildEPSstring = AFP_CreateBasicField(AFP_EPS, epsName, True)
+
+    End Function
+
+    Public Function AFP_BuildBNGstring(Optional ByVal bngName As String = "") As String
+
+        'This string marks the begin of a named page group
+        AFP_BuildBNGstring = AFP_CreateBasicField(AFP_BNG, bngName, True)
+
+    End Function
+
+    Public Function AFP_BuildENGstring(Optional ByVal engName As String = "") As String
+
+        'This string marks the end of a named page group
+        AFP_BuildENGstring = AFP_CreateBasicField(AFP_ENG, engName, True)
+
+    End Function
+
+    Public Function AFP_BuildBFMstring(Optional ByVal bfmName As String = "") As String
+
+        'This string marks the begin of a form map
+        AFP_BuildBFMstring = AFP_CreateBasicField(AFP_BFM, bfmName, True)
+
+    End Function
+
+    Public Function AFP_BuildEFMstring(Optional ByVal efmName As String = "") As String
+
+        'This string marks the end of a form map
+        AFP_BuildEFMstring = AFP_CreateBasicField(AFP_EFM, efmName, True)
+
+    End Function
+
+    Public Function AFP_BuildBMMstring(Optional ByVal bmmName As String = "") As String
+
+        'This string marks the begin of a medium map
+        AFP_BuildBMMstring = AFP_CreateBasicField(AFP_BMM, bmmName, True)
+
+    End Function
+
+    Public Function AFP_BuildEMMstring(Optional ByVal emmName As String = "") As String
+
+        'This string marks the end of a medium map
+        AFP_BuildEMMstring = AFP_CreateBasicField(AFP_EMM, emmName, True)
+
+    End Function
+
+    Public Function AFP_BuildBFGstring(Optional ByVal bfgName As String = "") As String
+
+        'This string marks the begin of a form environment group
+        AFP_BuildBFGstring = AFP_CreateBasicField(AFP_BFG, bfgName, True)
+
+    End Function
+
+    Public Function AFP_BuildEFGstring(Optional ByVal efgName As String = "") As String
+
+        'This string marks the end of a form environment group
+        AFP_BuildEFGstring = AFP_CreateBasicField(AFP_EFG, efgName, True)
+
+    End Function
+
+    Public Function AFP_BuildIMMstring(ByVal immName As String) As String
+
+        'This string invokes the named medium map
+        AFP_BuildIMMstring = AFP_CreateBasicField(AFP_IMM, immName, True)
+
+    End Function
+
+    Public Function AFP_BuildNOPstring(ByVal nopText As String, Optional ByVal toEBCDIC As Boolean = True) As String
+
+        'This string holds a comment: the text keeps its own length
+        AFP_BuildNOPstring = AFP_CreateBasicField(AFP_NOP, nopText, toEBCDIC)
+
+    End Function
+
+    ''' <summary>
+    ''' The 8-character page name in EBCDIC, then an FQN triplet (type &amp;H8D) naming the medium map
+    ''' when bpgMediumMapName is given, an MMP triplet when bpgMediumMapPageNum is not -1 and a
+    ''' PPI triplet when bpgPGPrgIndex is not -1: the triplets AFP_GetBPGinfo_Bytes reads back.
+    ''' </summary>
+    Public Function AFP_BuildBPGstring(ByVal bpgName As String, ByVal bpgMediumMapName As String, ByVal bpgMediumMapPageNum As Integer, ByVal bpgPGPrgIndex As Integer) As String
+
+        Dim dataStr As String
+        Dim b1, b2, b3, b4 As Byte
+
+        dataStr = AFP_ascii2ebcdic_String(AFP_FixStrLen(bpgName, 8))
+        If bpgMediumMapName <> "" Then
+            dataStr &= Chr(Len(bpgMediumMapName) + 4) & Chr(2) & Chr(&H8D) & Chr(0) & AFP_ascii2ebcdic_String(bpgMediumMapName)
+        End If
+        If bpgMediumMapPageNum <> -1 Then
+            AFP_4BytesFromLONG(bpgMediumMapPageNum, b1, b2, b3, b4)
+            dataStr &= Chr(6) & Chr(MODCA_TRIP_MMP) & Chr(b1) & Chr(b2) & Chr(b3) & Chr(b4)
+        End If
+        If bpgPGPrgIndex <> -1 Then
+            dataStr &= Chr(3) & Chr(&H81) & Chr(bpgPGPrgIndex)
+        End If
+
+        AFP_BuildBPGstring = AFP_CreateFieldPrefix(AFP_BPG, dataStr) & dataStr
+
+    End Function
+
     ''' <summary>
     ''' cfiRepLen must equal the size of each group written by AFP_BuildCFIstring: 8 + 8 + 2 + 2 + 4
     ''' + 1 = 25 bytes, which is the default.

@@ -516,9 +516,9 @@ Partial Friend Class clsAFP
                     retLeft = AFP_4BytesToLONG(0, 0, fieldData(parmIndex + 10), fieldData(parmIndex + 11), 0, False)
                     ' Example: Scale used is "Out of Cm" or "degrees OF 36.576" ("Out of" meaning the value divided by that number)
                     If byteMeasurementUnits = 1 Then
-                        ' A units byte of 1 passes the value through AFP_Cm2In before the
-                        ' division; other unit codes are used as they are.
-                        retLeft = AFP_Cm2In(retLeft)
+                        ' A units byte of 1 means per 10 centimetres: times 2.54 gives per 10
+                        ' inches before the division; other unit codes are used as they are.
+                        retLeft = retLeft * 2.54
                     End If
                     ' Example: a stored 2400 gives 240 DPI. CInt rounds halves to even, so 2405
                     ' gives 240, not 241.
@@ -529,14 +529,14 @@ Partial Friend Class clsAFP
                     retLeft = AFP_4BytesToLONG(0, 0, fieldData(parmIndex + 6), fieldData(parmIndex + 7), 0, False)
                     ' Example: Scale used is "Out of Cm" or "degrees OF 36.576" ("Out of" meaning the value divided by that number)
                     If byteMeasurementUnits = 1 Then
-                        retLeft = AFP_Cm2In(retLeft)
+                        retLeft = retLeft * 2.54
                     End If
                     retLeft = retLeft / 10                                   ' Divide by 10 because of "Out of" value
                     gddWinDPIx = CInt(retLeft)                               ' Assign retLeft value to ret DPIx
                     retLeft = AFP_4BytesToLONG(0, 0, fieldData(parmIndex + 8), fieldData(parmIndex + 9), 0, False)
                     ' Example: Scale used is "Out of Cm" or "degrees OF 36.576" ("Out of" meaning the value divided by that number)
                     If byteMeasurementUnits = 1 Then
-                        retLeft = AFP_Cm2In(retLeft)
+                        retLeft = retLeft * 2.54
                     End If
                     retLeft = retLeft / 10                                   ' Divide by 10 because of "Out of" value
                     gddWinDPIy = CInt(retLeft)                               ' Assign retLeft value to ret DPIy
@@ -703,6 +703,7 @@ Partial Friend Class clsAFP
     Public Sub AFP_GetFNIinfo_All(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef fniGCGIDarray() As String, ByRef fniGCGIDcount As Integer, ByRef fniIncrements() As Integer, ByRef fniAscenders() As Integer, ByRef fniDescenders() As Integer, ByRef fniFNMindexes() As Integer, ByRef fniASpaces() As Integer, ByRef fniBSpaces() As Integer, ByRef fniCSpaces() As Integer, ByRef fniBaselineOffsets() As Integer)
         Dim strGCGID As String
         Dim FNI_DataRepeatLen As Integer = 28
+        Const FNI_GCGID_fieldLen As Integer = 8    'in bytes
         Dim parmIndex As Integer
         If fieldData(3) = &HD3 Then
             parmIndex = 9

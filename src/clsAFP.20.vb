@@ -634,11 +634,11 @@ Partial Friend Class clsAFP
         DPIxbase = fieldData(fieldDataOffset + 0)
         DPIybase = fieldData(fieldDataOffset + 1)
         DPIx = AFP_4BytesToLONG(0, 0, fieldData(fieldDataOffset + 2), fieldData(fieldDataOffset + 3))
-        If DPIxbase = 1 Then DPIx = AFP_Cm2In(DPIx) 'Centimeters, convert to inches
+        If DPIxbase = 1 Then DPIx = DPIx * 2.54 'per 10 centimetres, times 2.54 gives per 10 inches
         DPIx = DPIx / 10
         areaDPIx = DPIx
         DPIy = AFP_4BytesToLONG(0, 0, fieldData(fieldDataOffset + 4), fieldData(fieldDataOffset + 5))
-        If DPIybase = 1 Then DPIy = AFP_Cm2In(DPIy) 'Centimeters, convert to inches
+        If DPIybase = 1 Then DPIy = DPIy * 2.54 'per 10 centimetres, times 2.54 gives per 10 inches
         DPIy = DPIy / 10
         areaDPIy = DPIy
 
@@ -685,11 +685,11 @@ Partial Friend Class clsAFP
         DPIxbase = fieldData(fieldDataOffset + 0)
         DPIybase = fieldData(fieldDataOffset + 1)
         DPIx = AFP_4BytesToLONG(0, 0, fieldData(fieldDataOffset + 2), fieldData(fieldDataOffset + 3))
-        If DPIxbase = 1 Then DPIx = AFP_Cm2In(DPIx) 'Centimeters, convert to inches
+        If DPIxbase = 1 Then DPIx = DPIx * 2.54 'per 10 centimetres, times 2.54 gives per 10 inches
         DPIx = DPIx / 10
         areaDPIx = DPIx
         DPIy = AFP_4BytesToLONG(0, 0, fieldData(fieldDataOffset + 4), fieldData(fieldDataOffset + 5))
-        If DPIybase = 1 Then DPIy = AFP_Cm2In(DPIy) 'Centimeters, convert to inches
+        If DPIybase = 1 Then DPIy = DPIy * 2.54 'per 10 centimetres, times 2.54 gives per 10 inches
         DPIy = DPIy / 10
         areaDPIy = DPIy
 

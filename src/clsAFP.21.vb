@@ -47,7 +47,7 @@ Partial Friend Class clsAFP
         Else
             O1 = 8
         End If
-        obpAreaPosID = fieldData(O1 + 1)
+        obpAreaPosID = fieldData(O1 + 0)
         obpAreaXoffset = AFP_4BytesToLONG(0, fieldData(O1 + 2), fieldData(O1 + 3), fieldData(O1 + 4), 24, False)
         obpAreaYoffset = AFP_4BytesToLONG(0, fieldData(O1 + 5), fieldData(O1 + 6), fieldData(O1 + 7), 24, False)
         tmpValue = AFP_4BytesToLONG(0, 0, fieldData(O1 + 8), fieldData(O1 + 9), 0, False)

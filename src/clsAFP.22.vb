@@ -2,7 +2,30 @@ Partial Friend Class clsAFP
 
     Dim afpTable_ASC2EBC() As Byte
     Dim afpTable_EBC2ASC() As Byte
+    Dim AFP_InitComplete As Boolean
 
+
+    Public Function AFP_BuildPTXstring_Text(ByVal fontNum As Integer, _
+                                            ByVal txt As String, _
+                                            ByVal textX As Integer, _
+                                            ByVal textY As Integer, _
+                                            ByVal textRotation As Integer, _
+                                            ByVal ToEbcdic As Boolean, _
+                                            ByVal textULine As Boolean, _
+                                            ByVal textStrike As Boolean, _
+                                            Optional ByVal textMODCAcolorCode As Integer = 8, _
+                                            Optional ByVal varSpaceCharInc As Integer = -1 _
+                                                ) As String
+
+        ' The same text line as AFP_BuildPTXstring_Text_RGB, its colour given as a MO:DCA colour
+        ' code (8 = black) that is turned into its RGB value first.
+        Dim textColorR, textColorG, textColorB As Integer
+
+        AFP_ColorCode2ColorRGB(textMODCAcolorCode, textColorR, textColorG, textColorB)
+        AFP_BuildPTXstring_Text = AFP_BuildPTXstring_Text_RGB(fontNum, txt, textX, textY, textRotation, ToEbcdic, textULine, textStrike, _
+                                            varSpaceCharInc, textColorR, textColorG, textColorB)
+
+    End Function
 
     Public Function AFP_BuildPTXstring_Text_RGB(ByVal fontNum As Integer, _
                                             ByVal txt As String, _
@@ -130,7 +153,8 @@ Partial Friend Class clsAFP
         BuildPTXstring_Text = BuildPTXstring_Text & _
                                     Chr(&H10) & Chr(&H81) & Chr(&H0) & Chr(&H1) & Chr(&H0) & Chr(&H0) & Chr(&H0) & Chr(&H0)
 
-        BuildPTXstring_Text = BuildPTXstring_Text & ""
+        ' bits per component (8, 8, 8), then the components: 16 bytes as the length byte says
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(8) & Chr(8) & Chr(8) & Chr(0)
         BuildPTXstring_Text = BuildPTXstring_Text & _
                                     Chr(textColorR) & Chr(textColorG) & Chr(textColorB) & Chr(&H0)
 
@@ -302,7 +326,8 @@ Partial Friend Class clsAFP
         BuildPTXstring_Text = BuildPTXstring_Text & _
                                     Chr(&H10) & Chr(&H81) & Chr(&H0) & Chr(&H4) & Chr(&H0) & Chr(&H0) & Chr(&H0) & Chr(&H0)
 
-        BuildPTXstring_Text = BuildPTXstring_Text & ""
+        ' bits per component (8, 8, 8, 8), then the components: 16 bytes as the length byte says
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(8) & Chr(8) & Chr(8) & Chr(8)
         BuildPTXstring_Text = BuildPTXstring_Text & _
                                     Chr(textColorC) & Chr(textColorM) & Chr(textColorY) & Chr(textColorK)
 
@@ -314,6 +339,7 @@ Partial Friend Class clsAFP
         ' UNDERLINE     X3  77  01
         If (textULine) Then BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H3) & Chr(&H77) & Chr(&H1)
         ' PAGINATE TEXT STRINGS TO 253 BYTES MAX PER LINE
+        Const maxTBL As Integer = 253
 
         ' print the text
         For idx = 1 To Len(txt) Step maxTBL
@@ -396,6 +422,38 @@ Partial Friend Class clsAFP
         Next
 
     End Sub
+
+    Public Function AFP_ebcdic2ascii_String(ByVal ebcdicStr As String) As String
+
+        ' PURPOSE: Convert a ebcdic string (one character per byte) to ascii
+
+        ' Initialise the ibmcp500 array if necessary
+        AFP_InitConstants()
+
+        Dim strChars() As Char = (ebcdicStr & "").ToCharArray()
+        Dim strPtr As Integer
+        For strPtr = 0 To strChars.Length - 1
+            strChars(strPtr) = Chr(afpTable_EBC2ASC(Asc(strChars(strPtr))))
+        Next
+        AFP_ebcdic2ascii_String = New String(strChars)
+
+    End Function
+
+    Public Function AFP_ascii2ebcdic_String(ByVal asciiStr As String) As String
+
+        ' PURPOSE: Convert a ascii string (one character per byte) to ebcdic
+
+        ' Initialise the ibmcp500 array if necessary
+        AFP_InitConstants()
+
+        Dim strChars() As Char = (asciiStr & "").ToCharArray()
+        Dim strPtr As Integer
+        For strPtr = 0 To strChars.Length - 1
+            strChars(strPtr) = Chr(afpTable_ASC2EBC(Asc(strChars(strPtr))))
+        Next
+        AFP_ascii2ebcdic_String = New String(strChars)
+
+    End Function
 
     Public Sub AFP_ascii2ebcdic_Bytes(ByRef strBytes() As Byte)
 

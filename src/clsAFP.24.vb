@@ -18,9 +18,10 @@ Partial Friend Class clsAFP
         Dim u1 As Integer = fieldData(0 + fo)
         Dim u2 As Integer = fieldData(1 + fo)
         val = AFP_4BytesToLONG(0, 0, fieldData(2 + fo), fieldData(3 + fo), 0, False)
-        ' A unit byte of 1 sends the value through AFP_Cm2In before the division by 10.
+        ' A unit byte of 1 means per 10 centimetres: times 2.54 gives per 10 inches before the
+        ' division by 10.
         If u1 = 1 Then
-            val = AFP_Cm2In(val)
+            val = val * 2.54
         End If
         ' The raw value is in tenths, so 3000 becomes 300. Assigning the Double to an Integer
         ' rounds it, with halves going to the even number.
@@ -29,7 +30,7 @@ Partial Friend Class clsAFP
 
         val = AFP_4BytesToLONG(0, 0, fieldData(4 + fo), fieldData(5 + fo), 0, False)
         If u2 = 1 Then
-            val = AFP_Cm2In(val)
+            val = val * 2.54
         End If
         val = val / 10
         pgdDPIy = val
@@ -76,14 +77,14 @@ Partial Friend Class clsAFP
         Dim x As Double = AFP_4BytesToLONG(0, 0, fieldData(1 + fo), fieldData(2 + fo), 0, False)
         ' The single unit byte applies to both axes.
         If u = 1 Then
-            x = AFP_Cm2In(x)
+            x = x * 2.54
         End If
         x = x / 10
         iddDPIx = x
 
         x = AFP_4BytesToLONG(0, 0, fieldData(3 + fo), fieldData(4 + fo), 0, False)
         If u = 1 Then
-            x = AFP_Cm2In(x)
+            x = x * 2.54
         End If
         x = x / 10
         iddDPIy = x
@@ -122,9 +123,13 @@ Partial Friend Class clsAFP
 
         iidAFPColorCode = 0
 
-        ' No unit byte is checked here, so the raw value is divided by 10 directly.
-        iidDPIx = AFP_4BytesToLONG(0, 0, fieldData(14 + fo), fieldData(15 + fo), 0, False) / 10
-        iidDPIy = AFP_4BytesToLONG(0, 0, fieldData(16 + fo), fieldData(17 + fo), 0, False) / 10
+        ' The unit bytes (12 for X, 13 for Y) give units per 10 inches (0) or per 10 centimetres
+        ' (1); times 2.54 turns the latter into units per 10 inches before the division by 10.
+        Dim ux As Double = 1, uy As Double = 1
+        If fieldData(12 + fo) = 1 Then ux = 2.54
+        If fieldData(13 + fo) = 1 Then uy = 2.54
+        iidDPIx = AFP_4BytesToLONG(0, 0, fieldData(14 + fo), fieldData(15 + fo), 0, False) * ux / 10
+        iidDPIy = AFP_4BytesToLONG(0, 0, fieldData(16 + fo), fieldData(17 + fo), 0, False) * uy / 10
 
         iidWidth = AFP_4BytesToLONG(0, 0, fieldData(18 + fo), fieldData(19 + fo), 0, False)
         iidHeight = AFP_4BytesToLONG(0, 0, fieldData(20 + fo), fieldData(21 + fo), 0, False)

@@ -258,7 +258,9 @@ Partial Friend Class clsAFP
             Exit Function
         End If
 
-        gotString = System.Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
+        ' One character per byte, in the same ANSI code page that Chr and Asc use (Encoding.Default
+        ' is UTF-8 under Mono and would merge the bytes above 127).
+        gotString = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(byteArray, strStartPos, strLength)
         ArrayB_GetString = gotString
     End Function
 

@@ -241,7 +241,7 @@ Partial Friend Class clsAFP
 
     Private Function AFP_4BytesToLONG(ByRef ByteHigh As Byte, ByRef ByteMidH As Byte, _
                                      ByRef ByteMidL As Byte, ByRef ByteLow As Byte, _
-                                     ByVal NumBitsForSIGN As Integer, ByVal reverseBytes As Boolean) As Integer
+                                     Optional ByVal NumBitsForSIGN As Integer = 0, Optional ByVal reverseBytes As Boolean = False) As Integer
         Dim sLNG As Integer = 0
         Dim tmpBytes(3) As Byte
         ' Without reverseBytes the arguments run most significant first; e.g. 0, 0, &H01, &H2C
@@ -567,6 +567,26 @@ Partial Friend Class clsAFP
         Dim cX As Double = valA / 500.0# + cY
         Dim cZ As Double = (0 - valB) / 200.0# + cY
 
+        ' back from the cube-root values to XYZ (D65 white point), linear near black
+        If cX ^ 3 > 0.008856 Then cX = cX ^ 3 Else cX = (cX - 16 / 116.0#) / 7.787
+        If cY ^ 3 > 0.008856 Then cY = cY ^ 3 Else cY = (cY - 16 / 116.0#) / 7.787
+        If cZ ^ 3 > 0.008856 Then cZ = cZ ^ 3 Else cZ = (cZ - 16 / 116.0#) / 7.787
+        cX = cX * 0.95047
+        cZ = cZ * 1.08883
+
+        ' XYZ to linear sRGB, then the sRGB gamma
+        Dim lR As Double = cX * 3.2406 - cY * 1.5372 - cZ * 0.4986
+        Dim lG As Double = -cX * 0.9689 + cY * 1.8758 + cZ * 0.0415
+        Dim lB As Double = cX * 0.0557 - cY * 0.204 + cZ * 1.057
+        If lR > 0.0031308 Then lR = 1.055 * lR ^ (1 / 2.4) - 0.055 Else lR = 12.92 * lR
+        If lG > 0.0031308 Then lG = 1.055 * lG ^ (1 / 2.4) - 0.055 Else lG = 12.92 * lG
+        If lB > 0.0031308 Then lB = 1.055 * lB ^ (1 / 2.4) - 0.055 Else lB = 12.92 * lB
+
+        cRed = CInt(Math.Max(0, Math.Min(255, lR * 255)))
+        cGreen = CInt(Math.Max(0, Math.Min(255, lG * 255)))
+        cBlue = CInt(Math.Max(0, Math.Min(255, lB * 255)))
+
+        AFP_ColorCIELAB2ColorRGB = RGB(cRed, cGreen, cBlue)
 
     End Function
 

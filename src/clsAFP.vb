@@ -10,6 +10,63 @@ Partial Friend Class clsAFP
     Public Const AFP_MIO As Integer = &HD3ABFB   '13872123
     Public Const AFP_IDD As Integer = &HD3A6FB   '13870843
 
+    'structured field codes (MO:DCA) of the other fields that AFP_GetFieldExplanation names
+    Public Const AFP_BAG As Integer = &HD3A8C9   '13871305; Begin Active Environment Group
+    Public Const AFP_EAG As Integer = &HD3A9C9   '13871561; End Active Environment Group
+    Public Const AFP_BRG As Integer = &HD3A8C6   '13871302; Begin Resource Group
+    Public Const AFP_BOG As Integer = &HD3A8C7   '13871303; Begin Object Environment Group
+    Public Const AFP_EOG As Integer = &HD3A9C7   '13871559; End Object Environment Group
+    Public Const AFP_BFG As Integer = &HD3A8C5   '13871301; Begin Form Environment Group
+    Public Const AFP_EFG As Integer = &HD3A9C5   '13871557; End Form Environment Group
+    Public Const AFP_FGD As Integer = &HD3A6C5   '13870789; Form Environment Group Descriptor
+    Public Const AFP_EFM As Integer = &HD3A9CD   '13871565; End Form Map
+    Public Const AFP_GAD As Integer = &HD3EEBB   '13889211; Graphics Data
+    Public Const AFP_IRD As Integer = &HD3EE7B   '13889147; Image Raster Data
+    Public Const AFP_FNC As Integer = &HD3A789   '13870985; Font Control
+    Public Const AFP_FNI As Integer = &HD38C89   '13864073; Font Index
+    Public Const AFP_FNG As Integer = &HD3EE89   '13889161; Font Patterns
+    Public Const AFP_FNM As Integer = &HD3A289   '13869705; Font Patterns Map
+    Public Const AFP_FNN As Integer = &HD3AB89   '13872009; Font Names
+    Public Const AFP_FNO As Integer = &HD3AE89   '13872777; Font Orientation
+    Public Const AFP_FNP As Integer = &HD3AC89   '13872265; Font Position
+    Public Const AFP_MFC As Integer = &HD3A088   '13869192; Medium Finishing Control
+    Public Const AFP_PMC As Integer = &HD3A7AF   '13871023; Page Modification Control
+    Public Const AFP_PTD1 As Integer = &HD3A69B   '13870747; Presentation Text Descriptor Format-1
+    Public Const AFP_PFC As Integer = &HD3B288   '13873800; Presentation Fidelity Control
+    Public Const AFP_CTC As Integer = &HD3A79B   '13871003; Composed Text Control
+    Public Const AFP_BCA As Integer = &HD3A877   '13871223; Begin Color Attribute Table
+    Public Const AFP_ECA As Integer = &HD3A977   '13871479; End Color Attribute Table
+    Public Const AFP_CAT As Integer = &HD3B077   '13873271; Color Attribute Table
+    Public Const AFP_MCA As Integer = &HD3AB77   '13871991; Map Color Attribute Table
+    Public Const AFP_BDA As Integer = &HD3EEEB   '13889259; Bar Code Data
+    Public Const AFP_MBC As Integer = &HD3ABEB   '13872107; Map Bar Code Object
+    Public Const AFP_BDG As Integer = &HD3A8C4   '13871300; Begin Document Environment Group
+    Public Const AFP_EDG As Integer = &HD3A9C4   '13871556; End Document Environment Group
+    Public Const AFP_BDI As Integer = &HD3A8A7   '13871271; Begin Document Index
+    Public Const AFP_EDI As Integer = &HD3A9A7   '13871527; End Document Index
+    Public Const AFP_LLE As Integer = &HD3B490   '13874320; Link Logical Element
+    Public Const AFP_BSG As Integer = &HD3A8D9   '13871321; Begin Resource Environment Group
+    Public Const AFP_ESG As Integer = &HD3A9D9   '13871577; End Resource Environment Group
+    Public Const AFP_BOC As Integer = &HD3A892   '13871250; Begin Object Container
+    Public Const AFP_EOC As Integer = &HD3A992   '13871506; End Object Container
+    Public Const AFP_CDD As Integer = &HD3A692   '13870738; Container Data Descriptor
+    Public Const AFP_OCD As Integer = &HD3EE92   '13889170; Object Container Data
+    Public Const AFP_IOB As Integer = &HD3AFC3   '13873091; Include Object
+    Public Const AFP_IPG As Integer = &HD3AFAF   '13873071; Include Page
+    Public Const AFP_MCD As Integer = &HD3AB92   '13872018; Map Container Data
+    Public Const AFP_MDR As Integer = &HD3ABC3   '13872067; Map Data Resource
+    Public Const AFP_MPG As Integer = &HD3ABAF   '13872047; Map Page
+    Public Const AFP_MSU As Integer = &HD3ABEA   '13872106; Map Suppression
+    Public Const AFP_MMT As Integer = &HD3AB88   '13872008; Map Media Type
+    Public Const AFP_MMD As Integer = &HD3ABCD   '13872077; Map Media Destination
+    Public Const AFP_EPM As Integer = &HD3A9CB   '13871563; End Page Map
+    Public Const AFP_BDM As Integer = &HD3A8CA   '13871306; Begin Data Map
+    Public Const AFP_EDM As Integer = &HD3A9CA   '13871562; End Data Map
+    Public Const AFP_BDX As Integer = &HD3A8E3   '13871331; Begin Data Map Transmission Subcase
+    Public Const AFP_EDX As Integer = &HD3A9E3   '13871587; End Data Map Transmission Subcase
+    Public Const AFP_DXD As Integer = &HD3A6E3   '13870819; Data Map Transmission Subcase Descriptor
+    Public Const AFP_IDM As Integer = &HD3ABCA   '13872074; Invoke Data Map
+
     Public Const MODCA_OT_OL As Integer = &HFC
     Public Const GOCA_ORD_SFLW As Integer = &H11
     Public Const GOCA_ORD_EAR As Integer = &H60
@@ -412,11 +469,11 @@ Partial Friend Class clsAFP
 
         'X Resolution (2 bytes)- IO medias, dots per 10 inches
         unitsMultiplier = AFP_4BytesToLONG(0, 0, fieldData(absPointer + 2), fieldData(absPointer + 3), 0, False)
-        ' A units flag of 1 marks the value as per 10 centimetres, so it is converted to inches
-        ' before dividing by 10.
+        ' A units flag of 1 marks the value as per 10 centimetres, so it is converted to per 10
+        ' inches before dividing by 10.
         If unitsFlags = 1 Then
-            'convert to inches (1 inch = 2.54 cm)
-            unitsMultiplier = AFP_Cm2In(unitsMultiplier)
+            'convert to per 10 inches (1 inch = 2.54 cm, so 2.54 times as many units)
+            unitsMultiplier = unitsMultiplier * 2.54
         End If
         'resolution in dots per 10 inches - 1440 = 144dpi
         unitsMultiplier = unitsMultiplier / 10
@@ -426,8 +483,8 @@ Partial Friend Class clsAFP
         'Y Resolution (2 bytes)
         unitsMultiplier = AFP_4BytesToLONG(0, 0, fieldData(absPointer + 4), fieldData(absPointer + 5), 0, False)
         If unitsFlags = 1 Then
-            'convert to inches (1 inch = 2.54 cm)
-            unitsMultiplier = AFP_Cm2In(unitsMultiplier)
+            'convert to per 10 inches (1 inch = 2.54 cm, so 2.54 times as many units)
+            unitsMultiplier = unitsMultiplier * 2.54
         End If
         'resolution in dots per 10 inches - 1440 = 144dpi
         unitsMultiplier = unitsMultiplier / 10

@@ -45,7 +45,7 @@ Partial Friend Class clsAFP
         chrRotation = chrRotation * 2   ' value stored as +xx.xx/180
     End Sub
 
-    Private Sub AFPtrip_GetFQNinfo_Bytes(ByRef afpFieldData() As Byte, ByVal fqnTripletPos As Integer, ByRef fqnName As String, ByRef fqnUsage As Integer, ByRef fqnFormat As Integer)
+    Private Sub AFPtrip_GetFQNinfo_Bytes(ByRef afpFieldData() As Byte, ByVal fqnTripletPos As Integer, ByRef fqnName As String, ByRef fqnUsage As Integer, Optional ByRef fqnFormat As Integer = 0)
         Dim a As Integer
         Dim i As Integer
 
@@ -235,13 +235,13 @@ Partial Friend Class clsAFP
         yBase = afpFieldData(omuTripletPos + 3)
         xx = AFP_4BytesToLONG(0, 0, afpFieldData(omuTripletPos + 4), afpFieldData(omuTripletPos + 5), 0, False)
         If xBase = 1 Then
-            xx = AFP_Cm2In(xx)
+            xx = xx * 2.54
         End If
         xx = xx / 10
         omuDPIx = xx
         xx = AFP_4BytesToLONG(0, 0, afpFieldData(omuTripletPos + 6), afpFieldData(omuTripletPos + 7), 0, False)
         If yBase = 1 Then
-            xx = AFP_Cm2In(xx)
+            xx = xx * 2.54
         End If
         xx = xx / 10
         omuDPIy = xx

@@ -594,7 +594,7 @@ AFPgetPgOffsets_FileHandlingError:
     End Function
 
 
-    Function AFPfile_GetPageOffsetArray(ByVal afpFileName As String, ByRef pgOffsetArray() As Long, ByRef afpPageCount As Integer, Optional ByVal MAXpageCount As Integer = 0, Optional ByVal afpStartOffset As Long = 1) As Boolean
+    Function AFPfile_GetPageOffsetArray(ByVal afpFileName As String, ByRef pgOffsetArray() As Long, ByRef afpPageCount As Integer, Optional ByVal MAXpageCount As Integer = 0, Optional ByVal afpStartOffset As Long = 1, Optional ByVal openFileNumber As Integer = -1) As Boolean
         'identify the start offset and page count of the afp file
         'the afp file must be 'AFP_Optimised_SET' called prior to calling this function
         'return an array of page offsets and the number of fields .
@@ -627,7 +627,11 @@ AFPgetPgOffsets_FileHandlingError:
         theModcaPos = -1
 
         On Error GoTo AFPgetPgOffsets_FileHandlingError
-        Call FileNum_OpenBINARY_ReadOnly(afpFileName, fh)
+        If openFileNumber < 1 Then
+            Call FileNum_OpenBINARY_ReadOnly(afpFileName, fh)
+        Else
+            fh = openFileNumber
+        End If
         fLen = FileNum_GetFileSize(fh)
         On Error GoTo 0
 
@@ -713,13 +717,13 @@ AFPgetPgOffsets_FileHandlingError:
             ReDim pgOffsetArray(0)
         End If
 
-        Call FileNum_Close(fh)
+        If openFileNumber < 1 Then Call FileNum_Close(fh)
         afpPageCount = pgCount
         AFPfile_GetPageOffsetArray = True
         Exit Function
 
 AFPgetPgOffsets_FileHandlingError:
-        Call FileNum_Close(fh)
+        If openFileNumber < 1 Then Call FileNum_Close(fh)
         On Error Resume Next
         ReDim pgOffsetArray(0)
         afpPageCount = -1
@@ -792,6 +796,38 @@ AFPgetPgOffsetsAndNOPs_FileHandlingError:
 
     End Function
 
+    Function AFPfile_GetAllNOPsOnAFPpage(ByVal afpFileName As String, ByVal pgOffset As Long, ByVal afpFileLen As Long, ByVal openFileNumber As Integer) As String
+        'return the text of every NOP field of the page that starts at pgOffset, one per line.
+        'the page ends at the next EPG field.
+        Dim fieldType As Integer
+        Dim fieldLen As Integer
+        Dim fieldPos As Long
+        Dim nopBytes() As Byte
+        Dim nopText As String = ""
+        Dim allNOPs As String = ""
+
+        fieldPos = pgOffset
+        While fieldPos < afpFileLen
+            Call AFPfile_ReadField(afpFileName, fieldPos, fieldType, fieldLen, openFileNumber)
+            If fieldLen < 1 Then
+                Exit While
+            End If
+            If fieldType = AFP_EPG Then
+                Exit While
+            ElseIf fieldType = AFP_NOP Then
+                ReDim nopBytes(fieldLen - 1)
+                Call FileNum_Binary_GetBytes(openFileNumber, fieldPos, -1, nopBytes)
+                Call AFP_GetNOPinfo_Bytes(nopBytes, fieldLen, nopText)
+                nopText = Trim(nopText)
+                If Len(nopText) > 0 Then allNOPs = allNOPs & nopText & vbNewLine
+            End If
+            fieldPos = fieldPos + fieldLen
+        End While
+
+        AFPfile_GetAllNOPsOnAFPpage = allNOPs
+
+    End Function
+
     Function AFPread_GetPageNumBytes(ByVal afpFileName As String, ByRef pgOffset As Long) As Integer
         'assume that the correct offset has been identified as the start of the afp page
         'the page ends at the next EPG field.
@@ -838,7 +874,7 @@ AFPfileReadText_FileHandlingError:
 
     End Function
 
-    Function AFPread_GetPageTextArray(ByVal afpFileName As String, ByVal pgOffset As Long, ByRef txtArray() As String, ByRef txtCount As Integer, Optional ByVal openFileNumber As Integer = -1) As Boolean
+    Function AFPread_GetPageTextArray(ByVal afpFileName As String, ByVal pgOffset As Long, ByRef txtArray() As String, ByRef txtCount As Integer, Optional ByVal openFileNumber As Integer = -1, Optional ByVal MAXtxtCount As Integer = -1, Optional ByVal numPagesToRead As Integer = 1) As Boolean
 
         Dim fh As Integer
         Dim afpFileLen As Long
@@ -876,7 +912,9 @@ AFPfileReadText_FileHandlingError:
             'don't need to read the entire page, just to the NEXT 'EPG' field. no nead to carry on past that just to get the next PGOFFSET.
             Call AFPfile_ReadField("", fieldPos, fieldType, fieldLen, fh)
             If fieldType = AFP_EPG Then
-                Exit While
+                'stop at the EPG of the last page to read
+                numPagesToRead = numPagesToRead - 1
+                If numPagesToRead < 1 Then Exit While
             ElseIf fieldType = AFP_PTX Then
                 ReDim iData(fieldLen - 1)
 
@@ -891,6 +929,7 @@ AFPfileReadText_FileHandlingError:
                 End If
                 txtArray(txtCount) = txtLine
                 txtCount = txtCount + 1
+                If MAXtxtCount > 0 And txtCount >= MAXtxtCount Then Exit While
 
             End If
             If fieldLen < 1 Then
