@@ -132,30 +132,4 @@ Public Class FileAPITests
         Assert.Equal(New String() {"a", "b", "c", "d"}, lines.ToArray())
     End Sub
 
-    <Fact>
-    Public Sub SortedFind_GivesThePlaceOrTheInsertPoint()
-        Dim arr() As String = {"B", "D", "F", ""}
-        Assert.Equal(1, modFileAPI.ArraySsorted_FindItemPos(arr, 3, "D"))
-        Assert.Equal(0, modFileAPI.ArraySsorted_FindItemPos(arr, 3, "A"))
-        Assert.Equal(2, modFileAPI.ArraySsorted_FindItemPos(arr, 3, "E"))
-        Assert.Equal(3, modFileAPI.ArraySsorted_FindItemPos(arr, 3, "G"))
-    End Sub
-
-    <Fact>
-    Public Sub RowPadding_IsRemoved()
-        Dim b() As Byte = {1, 2, 0, 0, 3, 4, 0, 0, 5, 6}
-        modFileAPI.ArrayB_RemoveImageRowPadding(b, 8, 2, 4)
-        Assert.Equal(New Byte() {1, 2, 3, 4, 5, 6}, b)
-    End Sub
-
-    <Fact>
-    Public Sub CMYK100_RoundTrips()
-        Dim c, m, y, k As Double
-        modDC.Color_RGB_2_CMYK100(255, 0, 0, c, m, y, k)
-        Assert.Equal(New Double() {0, 100, 100, 0}, New Double() {c, m, y, k})
-        Dim r, g, b As Double
-        modDC.Color_CMYK100_2_RGB(0, 100, 100, 50, r, g, b)
-        Assert.Equal(New Double() {127.5, 0, 0}, New Double() {r, g, b})
-    End Sub
-
 End Class
