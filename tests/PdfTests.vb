@@ -1,0 +1,135 @@
+' Extract Pages to PDF: a two-page file built with clsAFP's builders (text on both pages, an image
+' on the first) goes through clsConvert_AFP2PDF, and the PDF that clsPDF writes is read back: its
+' cross-reference table, page count, text and image.
+Public Class PdfTests
+
+    Private Shared Function BuildPage(ByVal afp As clsAFP, ByVal pageName As String, ByVal pageText As String, ByVal withImage As Boolean) As String
+        Dim s As String = afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
+            afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") &
+            afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
+            afp.AFP_BuildEPTstring("")
+        If withImage Then
+            ' 16 x 2 pixels, 1 bit each
+            Dim img() As Byte = {&HFF, &H0, &HF0, &HF}
+            s &= afp.AFP_BuildBIMstring("IMG1") & afp.AFP_BuildBOGstring("") &
+                afp.AFP_BuildOBDstring(16, 2, 300, 300, 1) & afp.AFP_BuildOBPstring(600, 900, 0, 0, 0, 0, 1, False) &
+                afp.AFP_BuildMIOstring(True, False, False, False, False) &
+                afp.AFP_BuildIDDstring(16, 2, 300, 300, 10, 8) & afp.AFP_BuildEOGstring("") &
+                afp.AFP_BuildIPDstring_BMP(16, 2, 300, 300, 1, img, img.Length) & afp.AFP_BuildEIMstring("IMG1")
+        End If
+        Return s & afp.AFP_BuildEPGstring(pageName)
+    End Function
+
+    ' Writes the AFP file and returns its name and page offsets.
+    Private Shared Function BuildTwoPageFile(ByRef pageOffsets() As Long) As String
+        Dim afp As New clsAFP
+        Dim fn As String = Path.Combine(Path.GetTempPath(), "pdftest_" & Guid.NewGuid().ToString("N") & ".afp")
+        Dim s As String = afp.AFP_BuildBDTstring("PDFTEST") &
+            BuildPage(afp, "PAGE0001", "Hello first page", True) &
+            BuildPage(afp, "PAGE0002", "Zebra second page", False) &
+            afp.AFP_BuildEDTstring("PDFTEST")
+        File.WriteAllBytes(fn, s.Select(Function(c) CByte(Asc(c))).ToArray())
+        Dim pgCount As Integer
+        Assert.True(afp.AFPfile_GetPageOffsetArray(fn, pageOffsets, pgCount))
+        Assert.Equal(2, pgCount)
+        Return fn
+    End Function
+
+    ' Converts with the arguments Extract Pages passes when no font is mapped.
+    Private Shared Function Convert(ByVal afpFile As String, ByVal pdfFile As String, ByVal pageOffset As Long, ByVal numPages As Integer, ByVal append As Boolean) As Boolean
+        Dim fonts() As String = {""}, pdfFonts() As String = {""}, sizes() As Double = {0}
+        Dim psegs() As String = {""}, overlays() As String = {""}, cropX() As Integer = {0}, cropY() As Integer = {0}
+        Return New clsConvert_AFP2PDF().Convert_AFPtoPDF(afpFile, pdfFile, pageOffset, numPages, "", fonts, "", pdfFonts, sizes, "", psegs, overlays, cropX, cropY, append)
+    End Function
+
+    ' The file as text (one character a byte), checked to end with a cross-reference table whose
+    ' entries point at their objects.
+    Private Shared Function ReadPdf(ByVal pdfFile As String) As String
+        Dim s As String = Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(pdfFile))
+        Assert.StartsWith("%PDF-", s)
+        Assert.EndsWith("%%EOF" & vbLf, s)
+        Dim p As Integer = s.LastIndexOf("startxref")
+        Dim xref As Integer = CInt(s.Substring(p + 10).Split(ChrW(10))(0))
+        Assert.Equal("xref", s.Substring(xref, 4))
+        Dim lines() As String = s.Substring(xref).Split(ChrW(10))
+        Dim first As Integer = CInt(lines(1).Split(" "c)(0))
+        Dim count As Integer = CInt(lines(1).Split(" "c)(1))
+        For i As Integer = 0 To count - 1
+            If lines(2 + i).EndsWith(" n ") Then
+                Assert.StartsWith((first + i) & " 0 obj", s.Substring(CInt(lines(2 + i).Substring(0, 10))))
+            End If
+        Next
+        Return s
+    End Function
+
+    Private Shared Function PdfToText(ByVal pdfFile As String) As String
+        If Not File.Exists("/usr/bin/pdftotext") Then Return Nothing
+        Dim psi As New Diagnostics.ProcessStartInfo("/usr/bin/pdftotext", """" & pdfFile & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using pr As Diagnostics.Process = Diagnostics.Process.Start(psi)
+            Dim txt As String = pr.StandardOutput.ReadToEnd()
+            pr.WaitForExit()
+            Return txt
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub TwoPagesWithTextAndImage()
+        Dim offsets() As Long = Nothing
+        Dim fn As String = BuildTwoPageFile(offsets)
+        Dim pdf As String = Path.ChangeExtension(fn, ".pdf")
+        Try
+            Assert.True(Convert(fn, pdf, offsets(0), 2, False))
+            Dim s As String = ReadPdf(pdf)
+            Assert.Contains("/Type /Pages /Kids [", s)
+            Assert.Contains("/Count 2 >>", s)
+            Assert.True(s.IndexOf("(Hello first page) Tj") < s.IndexOf("(Zebra second page) Tj"))
+            Assert.Contains("/Subtype /Image /Width 16 /Height 2", s)
+            Assert.Contains(" Do Q", s)
+            Dim txt As String = PdfToText(pdf)
+            If txt IsNot Nothing Then
+                Assert.Contains("Hello first page", txt)
+                Assert.Contains("Zebra second page", txt)
+            End If
+        Finally
+            File.Delete(fn)
+            File.Delete(pdf)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnePagePerFileSelectedPagesAndAppend()
+        Dim offsets() As Long = Nothing
+        Dim fn As String = BuildTwoPageFile(offsets)
+        Dim pdf As String = Path.ChangeExtension(fn, ".pdf")
+        Dim sel As String = Path.ChangeExtension(fn, ".sel.pdf")
+        Try
+            ' page 2 alone
+            Assert.True(Convert(fn, pdf, offsets(1), 1, False))
+            Dim s As String = ReadPdf(pdf)
+            Assert.Contains("/Count 1 >>", s)
+            Assert.Contains("(Zebra second page) Tj", s)
+            Assert.DoesNotContain("Hello first page", s)
+
+            ' page 1 appended to that file as an incremental update
+            Assert.True(Convert(fn, pdf, offsets(0), 1, True))
+            s = ReadPdf(pdf)
+            Assert.Contains("/Count 2 >>", s)
+            Assert.Contains("/Prev ", s)
+            Assert.Contains("(Hello first page) Tj", s)
+
+            ' selected pages, in selection order, into one file
+            Dim pageOffsets() As Long = {offsets(1), offsets(0)}, pageCounts() As Integer = {1, 1}
+            Dim fonts() As String = {""}, pdfFonts() As String = {""}, sizes() As Double = {0}
+            Dim psegs() As String = {""}, overlays() As String = {""}, cropX() As Integer = {0}, cropY() As Integer = {0}
+            Assert.True(New clsConvert_AFP2PDF().Convert_AFPtoPDF_PageArray(fn, sel, pageOffsets, pageCounts, 2, "", fonts, "", pdfFonts, sizes, "", psegs, overlays, cropX, cropY, False))
+            s = ReadPdf(sel)
+            Assert.Contains("/Count 2 >>", s)
+            Assert.True(s.IndexOf("(Zebra second page) Tj") < s.IndexOf("(Hello first page) Tj"))
+        Finally
+            File.Delete(fn)
+            File.Delete(pdf)
+            File.Delete(sel)
+        End Try
+    End Sub
+
+End Class
