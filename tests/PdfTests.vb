@@ -1,13 +1,13 @@
-' Extract Pages to PDF: a two-page file built with clsAFP's builders (text on both pages, an image
-' on the first) goes through clsConvert_AFP2PDF, and the PDF that clsPDF writes is read back: its
-' cross-reference table, page count, text and image.
+' Extract Pages to PDF: a two-page file built with clsAFP's builders (text and a rule on both
+' pages, an image on the first) goes through clsConvert_AFP2PDF, and the PDF that clsPDF writes is
+' read back: its cross-reference table, page count, text, rule and image.
 Public Class PdfTests
 
     Private Shared Function BuildPage(ByVal afp As clsAFP, ByVal pageName As String, ByVal pageText As String, ByVal withImage As Boolean) As String
         Dim s As String = afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
             afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") &
             afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
-            afp.AFP_BuildEPTstring("")
+            afp.AFP_BuildPTXstring_HLine(300, 400, 1500, 12) & afp.AFP_BuildEPTstring("")
         If withImage Then
             ' 16 x 2 pixels, 1 bit each
             Dim img() As Byte = {&HFF, &H0, &HF0, &HF}
@@ -85,6 +85,8 @@ Public Class PdfTests
             Assert.True(s.IndexOf("(Hello first page) Tj") < s.IndexOf("(Zebra second page) Tj"))
             Assert.Contains("/Subtype /Image /Width 16 /Height 2", s)
             Assert.Contains(" Do Q", s)
+            ' the rule: 1500 x 12 pels at 300 dpi, its top 400 pels down the 792 pt page
+            Assert.Contains(" 692.88 360 2.88 re f", s)
             Dim txt As String = PdfToText(pdf)
             If txt IsNot Nothing Then
                 Assert.Contains("Hello first page", txt)
