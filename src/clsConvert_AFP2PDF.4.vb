@@ -76,7 +76,7 @@ Partial Friend Class clsConvert_AFP2PDF
             AFP2PDF_CachedPDFfonts(AFP2PDF_CachedPDFfontCount).fntFileDate = pdfFontFileDate
             AFP2PDF_CachedPDFfonts(AFP2PDF_CachedPDFfontCount).fntFileLen = pdfFontFileLen
             AFP2PDF_CachedPDFfonts(AFP2PDF_CachedPDFfontCount).fntPointSize = pdfFontPointSize
-            AFP2PDF_CachedPDFfonts(TTF_idx).fntFileName = pdfFontFileName
+            AFP2PDF_CachedPDFfonts(AFP2PDF_CachedPDFfontCount).fntFileName = pdfFontFileName
             AFP2PDF_CachedPDFfontCount = AFP2PDF_CachedPDFfontCount + 1
         End If
         '
