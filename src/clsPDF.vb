@@ -1177,9 +1177,85 @@ ErrRead:
         End If
         PDF_SrcText = System.Text.Encoding.GetEncoding(28591).GetString(srcBytes)
         PDF_SrcIndex = PDF_BuildObjIndex(PDF_SrcText)
+        PDF_SrcAddObjStreams()
         PDF_SrcFileName = srcFileName
         PDF_SrcFileLen = srcLen
         Return True
+    End Function
+
+    ''' <summary>
+    ''' Objects kept in compressed object streams (PDF 1.5) are unpacked and added after the file
+    ''' text as plain objects, so that they are found like the others.
+    ''' </summary>
+    Private Sub PDF_SrcAddObjStreams()
+        Dim sb As New System.Text.StringBuilder(PDF_SrcText)
+        Dim v As String
+        Dim txt As String
+        Dim nums As List(Of Double)
+        Dim numObjs As Integer
+        Dim firstPos As Integer
+        Dim i As Integer
+        Dim objNum As Integer
+        Dim objStart As Integer
+        Dim objEnd As Integer
+
+        For Each kv As KeyValuePair(Of Integer, Integer) In PDF_SrcIndex.ToList()
+            v = PDF_SrcObjectValue(PDF_SrcText, kv.Value)
+            If Trim(PDF_DictGet(v, "Type")) <> "/ObjStm" Then Continue For
+            txt = PDF_SrcStreamData(kv.Value)
+            If txt Is Nothing Then Continue For
+            If PDF_DictGet(v, "Filter").Contains("/FlateDecode") Then txt = PDF_Inflate(txt)
+            numObjs = CInt(Val(PDF_SrcResolve(PDF_DictGet(v, "N"))))
+            firstPos = CInt(Val(PDF_SrcResolve(PDF_DictGet(v, "First"))))
+            If firstPos > txt.Length Then Continue For
+            nums = PDF_Numbers(txt.Substring(0, firstPos))
+            For i = 0 To Math.Min(numObjs, nums.Count \ 2) - 1
+                objNum = CInt(nums(2 * i))
+                objStart = Math.Min(firstPos + CInt(nums(2 * i + 1)), txt.Length)
+                If 2 * i + 3 < nums.Count Then objEnd = Math.Min(firstPos + CInt(nums(2 * i + 3)), txt.Length) Else objEnd = txt.Length
+                If PDF_SrcIndex.ContainsKey(objNum) Or objEnd < objStart Then Continue For
+                sb.Append(vbLf)
+                PDF_SrcIndex(objNum) = sb.Length
+                sb.Append(objNum & " 0 obj" & vbLf & txt.Substring(objStart, objEnd - objStart) & vbLf & "endobj" & vbLf)
+            Next i
+        Next
+        PDF_SrcText = sb.ToString
+    End Sub
+
+    Private Function PDF_Inflate(ByVal zlibData As String) As String
+        Dim b() As Byte = System.Text.Encoding.GetEncoding(28591).GetBytes(zlibData)
+        If b.Length < 2 Then Return ""
+        'the two bytes of the zlib header come before the deflate data
+        Using src As New IO.MemoryStream(b, 2, b.Length - 2), dst As New IO.MemoryStream
+            Using ds As New IO.Compression.DeflateStream(src, IO.Compression.CompressionMode.Decompress)
+                ds.CopyTo(dst)
+            End Using
+            Return System.Text.Encoding.GetEncoding(28591).GetString(dst.ToArray)
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The raw data (one character a byte) of the stream object at objOffset, or Nothing when the
+    ''' object is no stream.
+    ''' </summary>
+    Private Function PDF_SrcStreamData(ByVal objOffset As Integer) As String
+        Dim s As String = PDF_SrcText
+        Dim m As System.Text.RegularExpressions.Match = PDF_ObjAtRegex.Match(s, objOffset)
+        Dim vs As Integer
+        Dim ve As Integer
+        Dim p As Integer
+        Dim dataLen As Integer
+        If Not m.Success Then Return Nothing
+        vs = PDF_SkipWS(s, m.Index + m.Length)
+        ve = PDF_SkipValue(s, vs)
+        p = PDF_SkipWS(s, ve)
+        If String.CompareOrdinal(s, p, "stream", 0, 6) <> 0 Then Return Nothing
+        p = p + 6
+        If p < s.Length AndAlso s.Chars(p) = vbCr Then p = p + 1
+        If p < s.Length AndAlso s.Chars(p) = vbLf Then p = p + 1
+        dataLen = CInt(Val(PDF_SrcResolve(PDF_DictGet(s.Substring(vs, ve - vs), "Length"))))
+        If dataLen < 1 Or p + dataLen > s.Length Then dataLen = Math.Max(s.IndexOf("endstream", p) - p, 0)
+        Return s.Substring(p, dataLen)
     End Function
 
     Private Function PDF_BuildObjIndex(ByVal s As String) As Dictionary(Of Integer, Integer)
@@ -1236,10 +1312,9 @@ ErrRead:
         Dim newNum As Integer
         Dim vs As Integer
         Dim ve As Integer
-        Dim p As Integer
         Dim value As String
         Dim dataBytes() As Byte = Nothing
-        Dim dataLen As Integer
+        Dim dataText As String
 
         If Not m.Success Then Return 0
         oldNum = CInt(m.Groups(1).Value)
@@ -1250,14 +1325,9 @@ ErrRead:
         vs = PDF_SkipWS(s, m.Index + m.Length)
         ve = PDF_SkipValue(s, vs)
         value = s.Substring(vs, ve - vs)
-        p = PDF_SkipWS(s, ve)
-        If String.CompareOrdinal(s, p, "stream", 0, 6) = 0 Then
-            p = p + 6
-            If p < s.Length AndAlso s.Chars(p) = vbCr Then p = p + 1
-            If p < s.Length AndAlso s.Chars(p) = vbLf Then p = p + 1
-            dataLen = CInt(Val(PDF_SrcResolve(PDF_DictGet(value, "Length"))))
-            If dataLen < 1 Or p + dataLen > s.Length Then dataLen = Math.Max(s.IndexOf("endstream", p) - p, 0)
-            dataBytes = System.Text.Encoding.GetEncoding(28591).GetBytes(s.Substring(p, dataLen))
+        dataText = PDF_SrcStreamData(srcOffset)
+        If dataText IsNot Nothing Then
+            dataBytes = System.Text.Encoding.GetEncoding(28591).GetBytes(dataText)
             'the length is written anew
             value = System.Text.RegularExpressions.Regex.Replace(value, "/Length\s+(\d+\s+\d+\s+R|\d+)", "")
             If value.StartsWith("<<") Then value = value.Substring(2, value.Length - 4)
