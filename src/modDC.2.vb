@@ -611,7 +611,7 @@ Partial Module modDC
         Dim tmpBoxX2 As Integer
         Dim tmpBoxY2 As Integer
         Dim bmp As System.Drawing.Bitmap
-        Dim GDIdc As IntPtr
+        Dim GDIdc As Integer
         Dim g As System.Drawing.Graphics
         pBoxW = pBox.Width
         pBoxH = pBox.Height
@@ -740,7 +740,7 @@ Partial Module modDC
             bmp = New Bitmap(pBox.Image, pBox.Width, pBox.Height)
         End If
         g = System.Drawing.Graphics.FromImage(bmp)
-        GDIdc = g.GetHdc()
+        GDIdc = GetHdcOfImage(bmp)
         ' The canvas is cleared to the box colour before the copy because SRCAND ANDs source and
         ' destination bit by bit. A white background leaves the source unchanged; any other colour
         ' darkens it.
@@ -807,7 +807,7 @@ Partial Module modDC
         End If
         '   DELETE THE GDI DC AND THE BMP
 
-        g.ReleaseHdc(GDIdc)
+        ReleaseHdcOfImage(bmp, GDIdc)
         g.Dispose()
         ' The rotation is applied only after ReleaseHdc and Dispose, because no GDI+ call may be
         ' made on this canvas while its HDC is held out. Rotating last also turns the grid lines
@@ -866,7 +866,7 @@ Partial Module modDC
         pBoxW = pBox.Width
         pBoxH = pBox.Height
         Dim bmp As System.Drawing.Bitmap
-        Dim GDIdc As IntPtr
+        Dim GDIdc As Integer
         Dim g As System.Drawing.Graphics
         Call Display_GetInfo(scrnDisplayW, scrnDisplayH, scrnDisplayDPIx, scrnDisplayDPIy, 0)
         If imageDPIx = 0 Or imageDPIy = 0 Then imageDPIx = scrnDisplayDPIx : imageDPIy = scrnDisplayDPIy
@@ -926,7 +926,7 @@ Partial Module modDC
             bmp = New Bitmap(pBox.Image, pBox.Width, pBox.Height)
         End If
         g = System.Drawing.Graphics.FromImage(bmp)
-        GDIdc = g.GetHdc()
+        GDIdc = GetHdcOfImage(bmp)
         Call hDC_Clear(GDIdc, Color_SystemColor_2_Long(ColorTranslator.ToOle(pBox.BackColor)))
         Call hDC_SetStretchToGray(GDIdc, True)
         '
@@ -979,7 +979,7 @@ Partial Module modDC
             Loop Until gX >= gY2
         End If
         '   DELETE THE GDI DC AND THE BMP
-        g.ReleaseHdc(GDIdc)
+        ReleaseHdcOfImage(bmp, GDIdc)
         g.Dispose()
         pBox.Image = New Bitmap(bmp)
         bmp.Dispose()

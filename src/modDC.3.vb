@@ -35,7 +35,7 @@ Partial Module modDC
     Public Sub PicBox_ReplaceColor(ByRef pBox As PictureBox, ByVal findClr As Integer, ByVal newClr As Integer)
 
         Dim tempIMG As System.Drawing.Bitmap
-        Dim tempDC As IntPtr
+        Dim tempDC As Integer
         Dim tempImgGraphics As System.Drawing.Graphics
 
         If pBox.Image Is Nothing Then
@@ -47,11 +47,11 @@ Partial Module modDC
         tempImgGraphics = System.Drawing.Graphics.FromImage(tempIMG)
         ' The HDC must be released before the Graphics is disposed, and before tempIMG is copied,
         ' so that the pixel changes are in the bitmap.
-        tempDC = tempImgGraphics.GetHdc
+        tempDC = GetHdcOfImage(tempIMG)
 
-        Call hDC_ReplaceColor(CInt(tempDC), findClr, newClr)
+        Call hDC_ReplaceColor(tempDC, findClr, newClr)
 
-        tempImgGraphics.ReleaseHdc(tempDC)
+        ReleaseHdcOfImage(tempIMG, tempDC)
         tempImgGraphics.Dispose()
 
         ' The box gets its own copy because tempIMG is disposed on the next line.
@@ -581,8 +581,9 @@ Partial Module modDC
     End Sub
 
     ''' <summary>
-    ''' Colour entry i starts at byte 40 + 4*i, so entry 2 uses bytes 48 to 50. The fourth byte of
-    ''' each entry is not written. numColors is stored as the number of colours used.
+    ''' Colour entry i starts at byte 40 + 4*i in RGBQUAD order (blue, green, red), so entry 2 uses
+    ''' bytes 48 to 50. The fourth byte of each entry is not written. numColors is stored as the
+    ''' number of colours used.
     ''' </summary>
     Private Sub UDT_SetBITMAPINFO_WithColorTable(ByRef udtBytes() As Byte, ByVal biWidth As Integer, ByVal biHeight As Integer, ByVal biPlanes As Short, ByVal biBitCount As Short, ByVal biCompression As Integer, ByRef biSizeImage As Integer, ByVal biPelsPerMeterX As Integer, ByVal biPelsPerMeterY As Integer, ByVal numColors As Integer, ByRef imgColorTable() As Integer)
 
@@ -605,9 +606,9 @@ Partial Module modDC
 
         For i = 0 To numColors - 1
             Call Color_Long_2_RGB(imgColorTable(i), rVal, gVal, bVal)
-            Call CopyMemory_FromINT32toBYTE(udtBytes(40 + i * 4 + 0), rVal, 1)
+            Call CopyMemory_FromINT32toBYTE(udtBytes(40 + i * 4 + 0), bVal, 1)
             Call CopyMemory_FromINT32toBYTE(udtBytes(40 + i * 4 + 1), gVal, 1)
-            Call CopyMemory_FromINT32toBYTE(udtBytes(40 + i * 4 + 2), bVal, 1)
+            Call CopyMemory_FromINT32toBYTE(udtBytes(40 + i * 4 + 2), rVal, 1)
         Next
 
     End Sub

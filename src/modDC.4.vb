@@ -171,12 +171,12 @@ Partial Module modDC
 
         '   Setup the dest bitmap.
         '
-        tempGraphics = System.Drawing.Graphics.FromHdc(retDstDC)
+        tempGraphics = GraphicsFromHdc(retDstDC)
 
         '   Get an image object from the source bitmap handle.
         If 1 = 1 Then
             Call hDC_GetObjectHandles(srcDC, srcBMPhandle, 0, 0, 0, 0)
-            srcImage = System.Drawing.Image.FromHbitmap(srcBMPhandle)
+            srcImage = BitmapFromHbitmap(srcBMPhandle)
         End If
 
         '   Locate the origin of rotation correctly and then rotate
@@ -474,7 +474,7 @@ Partial Module modDC
         retDPIy = inImage.VerticalResolution
 
         '   NOTE: Make sure pbprinter.DC stays CREATED!!!!!!!!
-        outGraphics = System.Drawing.Graphics.FromHdc(retDC)
+        outGraphics = GraphicsFromHdc(retDC)
         ' This Graphics draws onto retDC, so retDC must stay alive until outGraphics is disposed.
         outGraphics.DrawImageUnscaled(outImage, 0, 0)
 
@@ -1131,6 +1131,12 @@ Partial Module modDC
         result = SetPixelV(imageDC, pxlX, pxlY, pxlColor)
         Exit Sub
     End Sub
+    ''' <summary>
+    ''' Returns the colour of one pixel as RGB() packs it, or -1 outside the DC.
+    ''' </summary>
+    Public Function hDC_GetPixel(ByVal imageDC As Integer, ByVal pxlX As Integer, ByVal pxlY As Integer) As Integer
+        hDC_GetPixel = GetPixel(imageDC, pxlX, pxlY)
+    End Function
     Public Function ImageFile_GetFileProps(ByVal imgFileName As String, ByRef imgFileModDate As String, ByRef imgFileModTime As String, ByRef imgFileAttribs As String) As Boolean
 
         Dim tempBuff As String

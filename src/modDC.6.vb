@@ -224,21 +224,21 @@ Partial Module modDC
 
         ' ttfPtSize goes straight into the height argument, so the results are in the DC's logical
         ' units for that height.
-        hFont = modDC.CreateFont(ttfPtSize, 0, 0, 0, FontWeight, ttfItalic, ttfULine, ttfStrike, 1, 0, 0, 0, 0, ttfFontName + Chr(0))
+        hFont = CreateFont(ttfPtSize, 0, 0, 0, FontWeight, ttfItalic, ttfULine, ttfStrike, 1, 0, 0, 0, 0, ttfFontName + Chr(0))
         Dim aSize(0) As Byte
 
         modDC.UDT_InitSIZE(aSize)
         ' A memory DC compatible with the screen gives screen-resolution measurements without
         ' drawing anything.
-        hDC = modDC.CreateCompatibleDC(0)
+        hDC = CreateCompatibleDC(0)
 
-        iTmp = modDC.SelectObject(hDC, hFont)
-        modDC.GetTextExtentPoint32_NoUDT(hDC, ttfText, Len(ttfText), aSize(0))
+        iTmp = SelectObject(hDC, hFont)
+        GetTextExtentPoint32_NoUDT(hDC, ttfText, Len(ttfText), aSize(0))
         ' SelectObject hands back hFont when the old font is restored. hFont is deleted only after
         ' it is deselected, so no DC still holds a freed font.
-        i = modDC.SelectObject(hDC, iTmp)
-        modDC.DeleteObject(i)
-        modDC.DeleteDC(hDC)
+        i = SelectObject(hDC, iTmp)
+        DeleteObject(i)
+        DeleteDC(hDC)
         modDC.UDT_GetSIZE_Info(aSize, ttfTextWidth, ttfTextHeight)
 
     End Sub
@@ -273,23 +273,23 @@ Partial Module modDC
 
         If Len(ttfFontName) > 31 Then ttfFontName = Left$(ttfFontName, 31)
 
-        hFont = modDC.CreateFont(ttfPtSize, 0, 0, 0, FontWeight, ttfItalic, ttfULine, ttfStrike, 1, 0, 0, 0, 0, ttfFontName + Chr(0))
+        hFont = CreateFont(ttfPtSize, 0, 0, 0, FontWeight, ttfItalic, ttfULine, ttfStrike, 1, 0, 0, 0, 0, ttfFontName + Chr(0))
         Dim aSize(0) As Byte
 
         modDC.UDT_InitSIZE(aSize)
-        hDC = modDC.CreateCompatibleDC(0)
+        hDC = CreateCompatibleDC(0)
 
-        iTmp = modDC.SelectObject(hDC, hFont)
-        modDC.GetTextExtentPoint32_NoUDT(hDC, tmpText, Len(tmpText), aSize(0))
-        i = modDC.SelectObject(hDC, iTmp)
-        modDC.DeleteObject(i)
-        modDC.DeleteDC(hDC)
+        iTmp = SelectObject(hDC, hFont)
+        GetTextExtentPoint32_NoUDT(hDC, tmpText, Len(tmpText), aSize(0))
+        i = SelectObject(hDC, iTmp)
+        DeleteObject(i)
+        DeleteDC(hDC)
         modDC.UDT_GetSIZE_Info(aSize, ttfTextWidth, ttfTextHeight)
 
     End Sub
 
     ''' <summary>
-    ''' Each byte becomes one character through Chr$, which maps 128..255 through the system ANSI
+    ''' Each byte becomes one character through Chr, which maps 128..255 through the system ANSI
     ''' code page. A length below 1 returns "".
     ''' </summary>
     Private Function ArrayB_GetString(ByRef byteArray() As Byte, ByVal strStartPos As Integer, ByVal strLength As Integer) As String
@@ -299,12 +299,12 @@ Partial Module modDC
         Dim tmpStr As String
         Dim sb As Integer
 
-        tmpStr = New String(Chr$(0), strLength)
+        tmpStr = New String(Chr(0), strLength)
         ' Reading past the end of byteArray jumps to RESIZE, which returns the characters copied
         ' so far instead of raising.
         On Error GoTo RESIZE
         For sb = 1 To strLength
-            Mid$(tmpStr, sb, 1) = Chr$(byteArray(strStartPos + sb - 1))
+            Mid$(tmpStr, sb, 1) = Chr(byteArray(strStartPos + sb - 1))
         Next sb
 
         ArrayB_GetString = tmpStr
@@ -329,14 +329,12 @@ RESIZE:
         Dim targImg As Bitmap
         Dim targFormat As System.Drawing.Imaging.ImageFormat
 
-        hDC = modDC.GetDC(0)
+        hDC = GetDC(0)
 
         ' Object type 7 (OBJ_BITMAP) returns the bitmap currently selected into the screen DC from
         ' GetDC(0).
-        hReturn = modDC.GetCurrentObject(hDC, 7)
-        Dim targetHandle As New System.IntPtr(hReturn)
-
-        targImg = System.Drawing.Bitmap.FromHbitmap(targetHandle)
+        hReturn = GetCurrentObject(hDC, 7)
+        targImg = BitmapFromHbitmap(hReturn)
 
         Dim tmpFormatCode As String
 
@@ -357,7 +355,7 @@ RESIZE:
 
         targImg.Save(imgFileName, targFormat)
         ' Every GetDC must be matched by ReleaseDC, or the screen DC is not handed back.
-        modDC.ReleaseDC(0, hDC)
+        ReleaseDC(0, hDC)
 
         targImg = Nothing
     End Sub
@@ -378,9 +376,7 @@ RESIZE:
         ' 0 means no bitmap is selected into imageDC, so there is nothing to save.
         If hReturn = 0 Then hDC_SaveToFile = False : Exit Function
 
-        Dim targetHandle As New System.IntPtr(hReturn)
-
-        targImg = System.Drawing.Bitmap.FromHbitmap(targetHandle)
+        targImg = BitmapFromHbitmap(hReturn)
 
         ' Resolution is applied only when both values are non-zero. Setting just one leaves the
         ' bitmap's own values.
@@ -443,7 +439,7 @@ RESIZE:
                 hDC_CopySection_InTiles(imageDC, newDC, 0, 0, -1, -1, 0, 0, -1, -1, False, False, SRCAND, -1)
 
                 hWndMem = modDC.hDC_GetHBitMap(newDC)
-                tmpImg = System.Drawing.Bitmap.FromHbitmap(hWndMem)
+                tmpImg = BitmapFromHbitmap(hWndMem)
 
                 ' tmpImg is a separate Bitmap, so the requested resolution has to be set on it
                 ' again.
@@ -493,14 +489,12 @@ RESIZE:
         Dim hReturn As Integer
         Dim targImg As Bitmap
 
-        hReturn = modDC.GetCurrentObject(imageDC, 7)
+        hReturn = GetCurrentObject(imageDC, 7)
         ' Returns False when imageDC has no bitmap selected. The stream is left open and
         ' positioned after the image for the caller.
         If hReturn = 0 Then hDC_SaveToStream = False : Exit Function
 
-        Dim targetHandle As New System.IntPtr(hReturn)
-
-        targImg = System.Drawing.Bitmap.FromHbitmap(targetHandle)
+        targImg = BitmapFromHbitmap(hReturn)
 
         targImg.Save(imgIOstream, imgFormat)
 
@@ -514,7 +508,7 @@ RESIZE:
 
         Dim hReturn As Integer
 
-        hReturn = modDC.GetCurrentObject(hDC, 7)
+        hReturn = GetCurrentObject(hDC, 7)
         hDC_GetHBitMap = hReturn
 
     End Function

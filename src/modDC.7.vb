@@ -375,6 +375,151 @@ Partial Module modDC
         hDC_BuildGraph_BarGraph_3D = hDC
     End Function
     ''' <summary>
+    ''' Uses the same layout as hDC_BuildGraph_BarGraph_3D, but each value is a dot at the height of
+    ''' its bar top, in the middle of its slot, and the dots of one value position are joined by a
+    ''' line from element to element.
+    ''' </summary>
+    Public Function hDC_BuildGraph_DotGraph(ByVal numHorzElements As Integer, ByRef horzElementLabels() As String, ByVal numVertLines As Integer, ByRef vertLineLabels() As String, ByVal vertValMAX As Integer, ByVal vertValMIN As Integer, ByVal horzNumValsPerElement As Integer, ByRef valColors() As Integer, ByRef valValues() As Double, ByVal imgWidth_Pixels As Integer, ByVal imgHeight_Pixels As Integer, ByVal imgBackColor As Integer, ByRef labelFont As Font, ByVal labelFontColor As Integer, ByVal graphBorderThickness_Pixels As Integer, ByVal graphBorderColor As Integer) As Integer
+        Dim hDC As Integer
+        Dim horzPerElemSpacing As Double
+        Dim i As Integer
+        Dim horzNumVals As Integer
+        Dim vertLine1 As Integer
+        Dim horzLine1 As Integer
+        Dim horzLineSpacing As Integer
+        Dim vertLineSpacing As Integer
+        Dim valIndex As Integer
+        Dim graphHorzThickness As Integer
+        Dim graphVertThickness As Integer
+        Dim gridLineThickness As Integer
+        Dim doDegugClr As Boolean = False
+        Dim valHeight As Double
+        Dim vertTextWidth As Integer
+        Dim vertTextHeight As Integer
+        Dim horzTextWidth As Integer
+        Dim horzTextHeight As Integer
+        Dim horzMaxTextWidth As Integer
+        Dim horzMaxTextHeight As Integer
+        Dim vertMaxTextWidth As Integer
+        Dim vertMaxTextHeight As Integer
+        Dim valueColor As Integer
+        Dim valueNumber As Integer
+        Dim valueHeight As Double
+        Dim vertLineCounter As Integer
+        Dim tmpVertLineValueSpacing As Double
+        Dim tmpVertBottom As Double
+        Dim tmpHorzLine As Double
+
+
+        hDC = hDC_Create(imgWidth_Pixels, imgHeight_Pixels, 24, imgBackColor)
+        Call TTF_GetTextDimensions("W", labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, (vertTextWidth), horzTextHeight)
+        horzMaxTextWidth = 0
+        horzMaxTextHeight = 0
+        vertMaxTextWidth = 0
+        vertMaxTextHeight = 0
+        For i = 0 To numHorzElements - 1
+            Call TTF_GetTextDimensions(horzElementLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, horzTextWidth, horzTextHeight)
+            If horzTextWidth > horzMaxTextWidth Then horzMaxTextWidth = horzTextWidth
+            If horzTextHeight > horzMaxTextHeight Then horzMaxTextHeight = horzTextHeight
+        Next i
+        For i = 0 To numVertLines - 1
+            Call TTF_GetTextDimensions(vertLineLabels(i), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertTextWidth, vertTextHeight)
+            If vertTextWidth > vertMaxTextWidth Then vertMaxTextWidth = vertTextWidth
+            If vertTextHeight > vertMaxTextHeight Then vertMaxTextHeight = vertTextHeight
+        Next i
+        If numVertLines = 0 Then
+            Call TTF_GetTextDimensions(vertValMIN, labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertMaxTextWidth, vertMaxTextHeight)
+            Call TTF_GetTextDimensions(vertValMAX, labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertTextWidth, vertTextHeight)
+            If vertTextWidth > vertMaxTextWidth Then vertMaxTextWidth = vertTextWidth
+            If vertTextHeight > vertMaxTextHeight Then vertMaxTextHeight = vertTextHeight
+        End If
+        If horzMaxTextHeight = 0 Then horzMaxTextHeight = vertMaxTextHeight
+        horzTextHeight = horzMaxTextHeight
+        graphVertThickness = imgHeight_Pixels - horzMaxTextHeight * 2
+        graphHorzThickness = imgWidth_Pixels - vertMaxTextWidth * 1.2
+        vertLine1 = imgWidth_Pixels - graphHorzThickness + graphBorderThickness_Pixels
+        horzLine1 = graphVertThickness - graphBorderThickness_Pixels - 1 + horzTextHeight
+        horzLineSpacing = graphHorzThickness - (graphBorderThickness_Pixels * 2)
+        vertLineSpacing = graphVertThickness - (graphBorderThickness_Pixels * 2)
+        horzPerElemSpacing = horzLineSpacing / ((horzNumValsPerElement + 1) * numHorzElements)
+        horzNumVals = numHorzElements * horzNumValsPerElement
+        tmpVertBottom = vertLine1 - graphBorderThickness_Pixels
+        tmpHorzLine = horzLine1
+        tmpVertLineValueSpacing = (vertLineSpacing - 0) / (numVertLines - 1)
+        gridLineThickness = graphBorderThickness_Pixels / 2
+        If gridLineThickness < 1 Then gridLineThickness = 1
+
+        'start drawing lines **********************************
+        For vertLineCounter = 0 To numVertLines - 1
+            Call TTF_GetTextDimensions(vertLineLabels(vertLineCounter) & "z", labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertTextWidth, vertTextHeight)
+            Call hDC_DrawText(hDC, vertLineLabels(vertLineCounter), tmpVertBottom - vertTextWidth, tmpHorzLine - (vertTextHeight / 2), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, 0, labelFontColor)
+            If (vertLineCounter <> 0) And (vertLineCounter <> numVertLines - 1) Then
+                Call hDC_DrawLine(hDC, vertLine1 - 1, tmpHorzLine, vertLine1 + horzLineSpacing - 1, tmpHorzLine, gridLineThickness, graphBorderColor)
+            End If
+            tmpHorzLine = tmpHorzLine - tmpVertLineValueSpacing
+        Next vertLineCounter
+
+        If numVertLines = 0 Then
+            numVertLines = 2
+            tmpVertLineValueSpacing = (vertLineSpacing - 0) / (numVertLines - 1)
+            Call TTF_GetTextDimensions(vertValMIN & "z", labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertTextWidth, vertTextHeight)
+            Call hDC_DrawText(hDC, vertValMIN, tmpVertBottom - vertTextWidth, tmpHorzLine - (vertTextHeight / 2), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, 0, labelFontColor)
+            tmpHorzLine = tmpHorzLine - tmpVertLineValueSpacing
+            Call TTF_GetTextDimensions(vertValMAX & "z", labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, vertTextWidth, vertTextHeight)
+            Call hDC_DrawText(hDC, vertValMAX, tmpVertBottom - vertTextWidth, tmpHorzLine - (vertTextHeight / 2), labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, 0, labelFontColor)
+            tmpHorzLine = tmpHorzLine - tmpVertLineValueSpacing
+        End If
+
+        'start drawing values ********************************
+        Dim dotRadius As Integer
+        Dim dotX As Integer
+        Dim dotY As Integer
+        Dim prevDotX() As Integer
+        Dim prevDotY() As Integer
+        ReDim prevDotX(horzNumValsPerElement - 1)
+        ReDim prevDotY(horzNumValsPerElement - 1)
+
+        ' The dot is a quarter of a slot across, at least 1 pixel.
+        dotRadius = horzPerElemSpacing / 4
+        If dotRadius < 1 Then dotRadius = 1
+
+        tmpVertBottom = vertLine1 + horzPerElemSpacing / 2
+        For valueNumber = 0 To horzNumVals - 1
+            valIndex = valueNumber Mod horzNumValsPerElement
+            valueColor = valColors(valIndex)
+            valueHeight = valValues(valueNumber) - vertValMIN
+            tmpHorzLine = CInt(valueHeight / (vertValMAX - vertValMIN) * vertLineSpacing)
+            dotX = CInt(tmpVertBottom + horzPerElemSpacing / 2)
+            dotY = CInt(horzLine1 - tmpHorzLine)
+            ' From the second element on, the dot is joined to the one of the same position in the
+            ' element before.
+            If valueNumber >= horzNumValsPerElement Then
+                Call hDC_DrawLine(hDC, prevDotX(valIndex), prevDotY(valIndex), dotX, dotY, gridLineThickness, valueColor)
+            End If
+            Call hDC_DrawCircle(hDC, dotX, dotY, dotRadius, valueColor, False)
+            prevDotX(valIndex) = dotX
+            prevDotY(valIndex) = dotY
+
+            tmpVertBottom = tmpVertBottom + horzPerElemSpacing
+            If valIndex = horzNumValsPerElement - 1 Then
+                tmpVertBottom = tmpVertBottom + horzPerElemSpacing
+            End If
+        Next valueNumber
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphHorzThickness, 0, imgWidth_Pixels - 1, graphBorderThickness_Pixels - 1 + horzTextHeight, imgBackColor, False)
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphHorzThickness, horzTextHeight, imgWidth_Pixels - 1, graphBorderThickness_Pixels - 1 + horzTextHeight, graphBorderColor, False)
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphHorzThickness, horzTextHeight, imgWidth_Pixels - graphHorzThickness + graphBorderThickness_Pixels - 1, graphVertThickness - 1 + horzTextHeight, graphBorderColor, False)
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphHorzThickness, graphVertThickness - graphBorderThickness_Pixels + horzTextHeight, imgWidth_Pixels - 1, imgHeight_Pixels, imgBackColor, False)
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphHorzThickness, graphVertThickness - graphBorderThickness_Pixels + horzTextHeight, imgWidth_Pixels - 1, graphVertThickness - 1 + horzTextHeight, graphBorderColor, False)
+        Call hDC_DrawRect(hDC, imgWidth_Pixels - graphBorderThickness_Pixels, horzTextHeight, imgWidth_Pixels - 1, graphVertThickness - 1 + horzTextHeight, graphBorderColor, False)
+
+        tmpVertBottom = vertLine1 + horzPerElemSpacing / 2
+        For valueNumber = 0 To numHorzElements - 1
+            Call hDC_DrawText(hDC, horzElementLabels(valueNumber), tmpVertBottom, vertLineSpacing + graphBorderThickness_Pixels * 2 + horzTextHeight, labelFont.Name, labelFont.SizeInPoints, labelFont.Bold, labelFont.Italic, labelFont.Underline, labelFont.Strikeout, 0, labelFontColor)
+            tmpVertBottom = tmpVertBottom + horzPerElemSpacing * (horzNumValsPerElement + 1)
+        Next valueNumber
+        hDC_BuildGraph_DotGraph = hDC
+    End Function
+    ''' <summary>
     ''' Shifts each channel by changePercent of 255, not by a fraction of the channel's own value,
     ''' then clamps it to 0..255. Negative percentages darken. Example: 70 adds 178.5, so red 100
     ''' becomes 255 and red 0 becomes 178 (half rounds to even). Channels clip separately, so the

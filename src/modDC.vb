@@ -12,13 +12,15 @@ Partial Module modDC
     Private hDC_LoadedHandles(hDC_MaxHandles) As hDC_Handles
 
     Public Structure hDC_Handles
-        Dim hDC_thisDC As Integer
-        Dim hDC_thisBMP As Integer
-        Dim hDC_ReleaseDriverDC As Boolean
-        Dim hDC_Brush As Integer
-        Dim hDC_Pen As Integer
-        Dim hDC_Palette As Integer
-        Dim hDC_Font As Integer
+        Dim hdc As Integer
+        Dim oldBMP As Integer
+        Dim currBMP As Integer
+        Dim currPtr As Integer
+        Dim currBPP As Integer
+        Dim oldFon As Integer
+        Dim currFON As Integer
+        Dim oldPal As Integer
+        Dim currPAL As Integer
     End Structure
 
 
@@ -39,73 +41,10 @@ Partial Module modDC
     Private Const BLACKNESS = &H42 'dest = BLACK
     Private Const WHITENESS = &HFF0062 'dest = WHITE
 
-    ''' <summary>
-    ''' The ByRef Byte and Int32 parameters here take one element of an array, so the API gets the
-    ''' address of the buffer from that element on. cbCopy, and any size an API writes, must fit in
-    ''' the bytes from that element to the end of the array.
-    ''' </summary>
-    Private Declare Sub CopyMemory_FromBYTEtoINT32 Lib "kernel32" Alias "RtlMoveMemory" (ByRef lpvDest As Int32, ByRef lpvSource As Byte, ByVal cbCopy As Int32)
-    Private Declare Sub CopyMemory_FromINT32toBYTE Lib "kernel32" Alias "RtlMoveMemory" (ByRef lpvDest As Byte, ByRef lpvSource As Int32, ByVal cbCopy As Int32)
-    Private Declare Sub CopyMemory_FromINT16toBYTE Lib "kernel32" Alias "RtlMoveMemory" (ByRef lpvDest As Byte, ByRef lpvSource As Int16, ByVal cbCopy As Int32)
-    Private Declare Sub CopyMemory_FromBYTEtoBYTE Lib "kernel32" Alias "RtlMoveMemory" (ByRef lpvDest As Byte, ByRef lpvSource As Byte, ByVal cbCopy As Int32)
-    Private Declare Function GetDeviceCaps Lib "gdi32" (ByVal hdc As Int32, ByVal nIndex As Int32) As Int32
-    Private Declare Function CreateDC_NoUDT Lib "gdi32" Alias "CreateDCA" (ByVal lpDriverName As String, ByVal lpDeviceName As String, ByVal lpOutput As String, ByRef lpInitData As Byte) As Int32
-    Private Declare Function GetDC Lib "user32" (ByVal hWnd As Int32) As Int32
-
-    Private Declare Function ReleaseDC Lib "user32" (ByVal hWnd As Int32, ByVal hdc As Int32) As Int32
-
-    Private Declare Function CreateDIBSection_NoUDT Lib "gdi32" Alias "CreateDIBSection" (ByVal hdc As Int32, ByRef pBitmapInfo As Byte, ByVal un As Int32, ByRef lplpVoid As Int32, ByVal Handle As Int32, ByVal dw As Int32) As Int32
-
-    Private Declare Function StretchDIBits_NoUDT_ByVal Lib "gdi32" Alias "StretchDIBits" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32, ByVal dx As Int32, ByVal dy As Int32, ByVal SrcX As Int32, ByVal SrcY As Int32, ByVal wSrcWidth As Int32, ByVal wSrcHeight As Int32, ByVal lpBits As Int32, ByRef lpBitsInfo As Byte, ByVal wUsage As Int32, ByVal dwRop As Int32) As Int32
-    Private Declare Function SetDIBColorTable Lib "gdi32" (ByVal hdc As Int32, ByVal un1 As Int32, ByVal un2 As Int32, ByRef pcRGBQuad As Int32) As Int32
-    Private Declare Function CreatePalette_NoUDT Lib "gdi32" Alias "CreatePalette" (ByRef lpLogPalette As Byte) As Int32
-    Private Declare Function CreateFont Lib "gdi32" Alias "CreateFontA" (ByVal nHeight As Int32, ByVal nWidth As Int32, ByVal nEscapement As Int32, ByVal nOrientation As Int32, ByVal fnWeight As Int32, ByVal fdwItalic As Boolean, ByVal fdwUnderline As Boolean, ByVal fdwStrikeOut As Boolean, ByVal fdwCharSet As Int32, ByVal fdwOutputPrecision As Int32, ByVal fdwClipPrecision As Int32, ByVal fdwQuality As Int32, ByVal fdwPitchAndFamily As Int32, ByVal lpszFace As String) As Int32
-    Private Declare Function CreatePen Lib "gdi32" (ByVal nPenStyle As Int32, ByVal nWidth As Int32, ByVal crColor As Int32) As Int32
-    Private Declare Function CreateSolidBrush Lib "gdi32" (ByVal crColor As Int32) As Int32
-    Private Declare Function CreateHatchBrush Lib "gdi32" (ByVal nIndex As Int32, ByVal crColor As Int32) As Int32
-    Private Declare Function CreatePatternBrush Lib "gdi32" (ByVal hBitmap As Int32) As Int32
-    Private Declare Function CreateDIBPatternBrush Lib "gdi32" (ByVal hPackedDIB As Int32, ByVal wUsage As Int32) As Int32
-    'new for test
-    Private Declare Function AngleArc Lib "gdi32" (ByVal hdc As Int32, ByVal x As Int32, ByVal y As Int32, ByVal dwRadius As Int32, ByVal eStartAngle As Double, ByVal eSweepAngle As Double) As Int32
-
-    Private Declare Function CreatePolyPolygonRgn_NoUDT Lib "gdi32" Alias "CreatePolyPolygonRgn" (ByRef lpPointArray As Byte, ByRef lpPointCount As Int32, ByVal nPolygonCount As Int32, ByVal nPolyFillMode As Int32) As Int32
-    Private Declare Function CreatePolygonRgn_NoUDT Lib "gdi32" Alias "CreatePolygonRgn" (ByRef lpPoint As Byte, ByVal nCount As Int32, ByVal nPolyFillMode As Int32) As Int32
-    Private Declare Function Polygon_NoUDT Lib "gdi32" Alias "Polygon" (ByVal hdc As Int32, ByRef lpPointArray As Byte, ByVal nCount As Int32) As Int32
-    Private Declare Function PolyPolygon_NoUDT Lib "gdi32" Alias "PolyPolygon" (ByVal hdc As Int32, ByRef lpPointArray As Byte, ByRef lpPolyCountsArray As Int32, ByVal nCount As Int32) As Int32
-    Private Declare Function Polyline_NoUDT Lib "gdi32" Alias "Polyline" (ByVal hdc As Int32, ByRef lpPointArray As Byte, ByVal nCount As Int32) As Int32
-    Private Declare Function PolyBezier_NoUDT Lib "gdi32" Alias "PolyBezier" (ByVal hdc As Int32, ByRef lpPointArray As Byte, ByVal cPoints As Int32) As Int32
-
-    Private Declare Function CreateCompatibleDC Lib "gdi32" (ByVal hdc As Int32) As Int32
-    Private Declare Function SelectObject Lib "gdi32" (ByVal hdc As Int32, ByVal hObject As Int32) As Int32
-    Private Declare Function DeleteDC Lib "gdi32" (ByVal hdc As Int32) As Int32
-    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As Int32) As Int32
-    Private Declare Function GetCurrentObject Lib "gdi32" (ByVal hdc As Int32, ByVal uObjectType As Int32) As Int32
-    Private Declare Function SelectPalette Lib "gdi32" (ByVal hdc As Int32, ByVal hPalette As Int32, ByVal bForceBackground As Int32) As Int32
-    Private Declare Function RealizePalette Lib "gdi32" (ByVal hdc As Int32) As Int32
-    Private Declare Function SetTextColor Lib "gdi32" (ByVal hdc As Int32, ByVal crColor As Int32) As Int32
-    Private Declare Function SetBkMode Lib "gdi32" (ByVal hdc As Int32, ByVal nBkMode As Int32) As Int32
-    Private Declare Function SetBkColor Lib "gdi32" (ByVal hdc As Int32, ByVal crColor As Int32) As Int32
-    Private Declare Function TextOut Lib "gdi32" Alias "TextOutA" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32, ByVal lpString As String, ByVal nCount As Int32) As Int32
-    Private Declare Function Ellipse Lib "gdi32" (ByVal hdc As Int32, ByVal X1 As Int32, ByVal Y1 As Int32, ByVal X2 As Int32, ByVal Y2 As Int32) As Int32
-    Private Declare Function SetStretchBltMode Lib "gdi32" (ByVal hdc As Int32, ByVal nStretchMode As Int32) As Int32
-
-    Private Declare Function SetBrushOrgEx_NoUDT Lib "gdi32" Alias "SetBrushOrgEx" (ByVal hdc As Int32, ByVal nXOrg As Int32, ByVal nYOrg As Int32, ByRef lppt As Byte) As Int32
-
-    Private Declare Function TransparentBlt Lib "msimg32.dll" (ByVal hdc As Int32, ByVal x As Int32, ByVal y As Int32, ByVal nWidth As Int32, ByVal nHeight As Int32, ByVal hSrcDC As Int32, ByVal xSrc As Int32, ByVal ySrc As Int32, ByVal nSrcWidth As Int32, ByVal nSrcHeight As Int32, ByVal crTransparent As Int32) As Boolean
-    Private Declare Function GetPixel Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32) As Int32
-    Private Declare Function FillRect_NoUDT Lib "user32" Alias "FillRect" (ByVal hdc As Int32, ByRef lpRect As Byte, ByVal hBrush As Int32) As Int32
-
-    Private Declare Function BitBlt Lib "gdi32" (ByVal hDestDC As Int32, ByVal X As Int32, ByVal Y As Int32, ByVal nWidth As Int32, ByVal nHeight As Int32, ByVal hSrcDC As Int32, ByVal XSrc As Int32, ByVal YSrc As Int32, ByVal dwRop As Int32) As Int32
-    Private Declare Function StretchBlt Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32, ByVal nWidth As Int32, ByVal nHeight As Int32, ByVal hSrcDC As Int32, ByVal XSrc As Int32, ByVal YSrc As Int32, ByVal nSrcWidth As Int32, ByVal nSrcHeight As Int32, ByVal dwRop As Int32) As Int32
-    Private Declare Function SetPixelV Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32, ByVal crColor As Int32) As Int32
-    Private Declare Function LineTo Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32) As Int32
-    Private Declare Function MoveToEx_NoUDT Lib "gdi32" Alias "MoveToEx" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32, ByRef lpPoint As Byte) As Int32
-
-    Private Declare Function GetClipBox_NoUDT Lib "gdi32" Alias "GetClipBox" (ByVal hdc As Int32, ByRef lpRect As Byte) As Int32
-
-    Private Declare Function GetSysColor Lib "user32" (ByVal nIndex As Int32) As Int32
-    Private Declare Function GetTextExtentPoint32_NoUDT Lib "gdi32" Alias "GetTextExtentPoint32A" (ByVal hdc As Int32, ByVal lpsz As String, ByVal cbString As Int32, ByRef lpSize As Byte) As Int32
-    Private Declare Function GetObject_NoUDT Lib "gdi32" Alias "GetObjectA" (ByVal hObject As Int32, ByVal nCount As Int32, ByRef lpObject As Byte) As Int32
+    ' The gdi32, user32, kernel32 and msimg32 functions called here come from the stand-in in
+    ' stubs/WinAPI.vb. The ByRef Byte and Int32 parameters take one element of an array, so the
+    ' function gets the buffer from that element on. cbCopy, and any size a function writes, must
+    ' fit in the bytes from that element to the end of the array.
 
     '------------------------ CONSTANTS -----------------------
     Private Const POLYFILLMODE_ALTERNATE = 1
@@ -168,6 +107,7 @@ Partial Module modDC
     Private Const OBJ_BITMAP As Int32 = 7
 
     'Background affects
+    Private Const TRANSPARENT As Int32 = 1
     Private Const BM_TRANSPARENT As Int32 = 1
     Private Const BM_OPAQUE As Int32 = 2
     Private Const BM_BKMODE_LAST As Int32 = 2
@@ -228,6 +168,10 @@ Partial Module modDC
     Private Const FW_THIN As Int32 = 100
     Private Const FW_NORMAL As Int32 = 400
     Private Const FW_BOLD As Int32 = 700
+    Private Const OUT_DEFAULT_PRECIS As Int32 = 0
+    Private Const CLIP_DEFAULT_PRECIS As Int32 = 0
+    Private Const DEFAULT_QUALITY As Int32 = 0
+    Private Const DEFAULT_PITCH As Int32 = 0
     Private Const SIZE_UDTsize As Int32 = 8
 
     'StretchBlt Modes:
