@@ -12,7 +12,6 @@ Friend Class clsConvert_DC2TIF
     ''' <summary>
     ''' Reads one COLORREF per call, so every pixel of every row in the DC variants costs one call.
     ''' </summary>
-    Private Declare Function GetPixel Lib "gdi32" (ByVal hdc As Int32, ByVal X As Int32, ByVal Y As Int32) As Int32
 
     ''' <summary>
     ''' Keeps the source's pixel grid without rescaling; pixels are reduced to black or white by

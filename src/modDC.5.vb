@@ -332,9 +332,10 @@ jumpOut:
 
     ''' <summary>
     ''' The size comes from GetClipBox, so it is the clip region's bounding box in logical units.
-    ''' That can be smaller than the bitmap when a clip region is set.
+    ''' That can be smaller than the bitmap when a clip region is set. Callers may ask for the width
+    ''' or the height alone.
     ''' </summary>
-    Public Sub hDC_GetDimensions(ByVal imgDC As Integer, ByRef imgWidth As Integer, ByRef imgHeight As Integer)
+    Public Sub hDC_GetDimensions(ByVal imgDC As Integer, Optional ByRef imgWidth As Integer = 0, Optional ByRef imgHeight As Integer = 0)
         Dim tlngTop As Integer
         Dim tudtRect() As Byte
         Dim tlngLeft As Integer

@@ -40,32 +40,6 @@ Module modMenu
 	Private Const MF_HELP As Integer = &H4000
 	Private Const MF_MOUSESELECT As Integer = &H8000
 	
-	Private Declare Sub CopyMemory_FromBYTEtoINT32 Lib "kernel32"  Alias "RtlMoveMemory"(ByRef lpvDest As Integer, ByRef lpvSource As Byte, ByVal cbCopy As Integer)
-	Private Declare Function SetForegroundWindow Lib "user32" (ByVal hWnd As Integer) As Integer
-	Private Declare Function PostMessage Lib "user32"  Alias "PostMessageA"(ByVal hWnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-	Private Declare Function CreatePopupMenu Lib "user32" () As Integer
-	Private Declare Function CreateMenu Lib "user32" () As Integer
-	Private Declare Function DestroyMenu Lib "user32" (ByVal hMenu As Integer) As Integer
-	Private Declare Function IsMenu Lib "user32" (ByVal hMenu As Integer) As Integer
-	Private Declare Function GetMenu Lib "user32" (ByVal hWnd As Integer) As Integer
-	Private Declare Function ModifyMenu_Str Lib "user32"  Alias "ModifyMenuA"(ByVal hMenu As Integer, ByVal nPosition As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, ByRef lpString As String) As Integer
-	Private Declare Function ModifyMenu_Lng Lib "user32"  Alias "ModifyMenuA"(ByVal hMenu As Integer, ByVal nPosition As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, ByVal lpString As Integer) As Integer
-	Private Declare Function AppendMenu_Str Lib "user32"  Alias "AppendMenuA"(ByVal hMenu As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, ByRef lpNewItem As String) As Integer
-	Private Declare Function InsertMenu Lib "user32"  Alias "InsertMenuA"(ByVal hMenu As Integer, ByVal nPosition As Integer, ByVal wFlags As Integer, ByVal wIDNewItem As Integer, ByRef lpNewItem As String) As Integer
-	Private Declare Function DeleteMenu Lib "user32" (ByVal hMenu As Integer, ByVal nPosition As Integer, ByVal wFlags As Integer) As Integer
-	Private Declare Function SetMenuItemBitmaps Lib "user32" (ByVal hMenu As Integer, ByVal nPosition As Integer, ByVal wFlags As Integer, ByVal hBitmapUnchecked As Integer, ByVal hBitmapChecked As Integer) As Integer
-	Private Declare Function CheckMenuRadioItem Lib "user32" (ByVal hMenu As Integer, ByVal un1 As Integer, ByVal un2 As Integer, ByVal un3 As Integer, ByVal un4 As Integer) As Integer
-	Private Declare Function CheckMenuItem Lib "user32" (ByVal hMenu As Integer, ByVal wIDCheckItem As Integer, ByVal wCheck As Integer) As Integer
-	Private Declare Function HiliteMenuItem Lib "user32" (ByVal hWnd As Integer, ByVal hMenu As Integer, ByVal wIDHiliteItem As Integer, ByVal wHilite As Integer) As Integer
-	Private Declare Function EnableMenuItem Lib "user32" (ByVal hMenu As Integer, ByVal wIDEnableItem As Integer, ByVal wEnable As Integer) As Integer
-	Private Declare Function SetMenuDefaultItem Lib "user32" (ByVal hMenu As Integer, ByVal uItem As Integer, ByVal fByPos As Integer) As Integer
-	Private Declare Function GetSubMenu Lib "user32" (ByVal hMenu As Integer, ByVal nPos As Integer) As Integer
-	Private Declare Function GetMenuItemID Lib "user32" (ByVal hMenu As Integer, ByVal nPos As Integer) As Integer
-	Private Declare Function GetMenuState Lib "user32" (ByVal hMenu As Integer, ByVal wID As Integer, ByVal wFlags As Integer) As Integer
-	Private Declare Function GetMenuString Lib "user32"  Alias "GetMenuStringA"(ByVal hMenu As Integer, ByVal wIDItem As Integer, ByRef lpString As String, ByVal nMaxCount As Integer, ByVal wFlag As Integer) As Integer
-	Private Declare Function GetMenuItemCount Lib "user32" (ByVal hMenu As Integer) As Integer
-	Private Declare Function TrackPopupMenu_NoUDT Lib "user32"  Alias "TrackPopupMenu"(ByVal hMenu As Integer, ByVal wFlags As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal nReserved As Integer, ByVal hWnd As Integer, ByRef lprc As Byte) As Integer
-	Private Declare Function GetCursorPos_NoUDT Lib "user32"  Alias "GetCursorPos"(ByRef lpPoint As Byte) As Integer
 	
 	Sub hMenu_ClickItem_ByPos(ByVal hWnd As Integer, ByVal hMenu As Integer, ByVal itemPos As Integer)
 		

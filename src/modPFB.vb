@@ -29,19 +29,7 @@ Module modPFB
     '  ----------------------- DLL Procedure List ------------------------
     '  -------------------------------------------------------------------
 
-    Private Declare Function AddFontResourceEx Lib "gdi32" Alias "AddFontResourceExA" ( _
-                        ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
-    Private Declare Function AddFontResource Lib "gdi32" Alias "AddFontResourceA" ( _
-                        ByVal lpFileName As String) As Integer
-    Private Declare Function RemoveFontResourceEx Lib "gdi32" Alias "RemoveFontResourceExA" ( _
-                        ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
 
-    Private Declare Function SendMessage_Long Lib "user32" Alias "SendMessageA" ( _
-                        ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, _
-                        ByRef lParam As IntPtr) As IntPtr
-    Private Declare Function PostMessage_Long Lib "user32" Alias "PostMessageA" ( _
-                        ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, _
-                        ByVal lParam As IntPtr) As IntPtr
 
 
     '------------------------------------------------------------------------------
