@@ -480,7 +480,7 @@ Partial Module modDC
         ReDim prevDotY(horzNumValsPerElement - 1)
 
         ' The dot is a quarter of a slot across, at least 1 pixel.
-        dotRadius = horzPerElemSpacing / 4
+        dotRadius = horzPerElemSpacing / 8
         If dotRadius < 1 Then dotRadius = 1
 
         tmpVertBottom = vertLine1 + horzPerElemSpacing / 2
