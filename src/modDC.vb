@@ -330,6 +330,34 @@ Partial Module modDC
     End Sub
 
     ''' <summary>
+    ''' Rewrites 1-bit image data whose rows follow each other with no padding, so that each row of
+    ''' bitsPerRow bits starts on a byte boundary, as PDF image data needs. totalBits is the number
+    ''' of image bits, rows times bitsPerRow. Example: 3 rows of 10 bits take 4 bytes packed and 6
+    ''' bytes after, 2 per row with the last 6 bits of each row 0. Rows of a multiple of 8 bits
+    ''' are already aligned and are left as they are.
+    ''' </summary>
+    Public Sub ArrayB_AdjustImageBitsToByteBoundary(ByRef imgBytes() As Byte, ByVal bitsPerRow As Int32, ByVal totalBits As Int32)
+        If bitsPerRow <= 0 OrElse bitsPerRow Mod 8 = 0 Then Exit Sub
+        Dim numRows As Int32 = totalBits \ bitsPerRow
+        Dim bytesPerRow As Int32 = (bitsPerRow + 7) \ 8
+        Dim lastByte As Int32 = ArrayB_GetUBound(imgBytes)
+        Dim outBytes(Math.Max(numRows * bytesPerRow, 1) - 1) As Byte
+        Dim rowNum As Int32, bitNum As Int32, srcBit As Int32, dstBit As Int32
+        For rowNum = 0 To numRows - 1
+            For bitNum = 0 To bitsPerRow - 1
+                srcBit = rowNum * bitsPerRow + bitNum
+                If srcBit \ 8 > lastByte Then Exit For
+                ' Bit 7 is the leftmost pixel of a byte.
+                If (imgBytes(srcBit \ 8) And (128 >> (srcBit Mod 8))) <> 0 Then
+                    dstBit = rowNum * bytesPerRow * 8 + bitNum
+                    outBytes(dstBit \ 8) = outBytes(dstBit \ 8) Or CByte(128 >> (dstBit Mod 8))
+                End If
+            Next
+        Next
+        imgBytes = outBytes
+    End Sub
+
+    ''' <summary>
     ''' Copies srcArray(srcFirstItem..srcLastItem) into dstArray starting at dstFirstItem. A
     ''' srcLastItem of -1 means up to the last element. Returns False and copies nothing when the
     ''' source is unallocated or empty, or when srcFirstItem &gt; srcLastItem. Example: a 10-element

@@ -168,6 +168,14 @@ Public Class ModDCTests
     End Sub
 
     <Fact>
+    Public Sub AdjustImageBitsToByteBoundary_StartsEachRowOnAByte()
+        ' Three rows of 10 bits, packed: 1111111111 0000000001 1000000000.
+        Dim data() As Byte = {&HFF, &HC0, &H18, &H0}
+        ArrayB_AdjustImageBitsToByteBoundary(data, 10, 30)
+        Assert.Equal(New Byte() {&HFF, &HC0, &H0, &H40, &H80, &H0}, data)
+    End Sub
+
+    <Fact>
     Public Sub SaveToFile_WritesAReadableImage()
         Dim dc As Integer = hDC_Create(64, 48, 24, White)
         hDC_DrawRect(dc, 0, 0, 31, 47, RGB(200, 0, 0))
