@@ -175,7 +175,7 @@ Partial Friend Class clsConvert_AFP2DC
 
                                 Call modAFP.PTOCA_GetSTCinfo_Bytes(pgDataBytes, ptCharPos, sfColorR, sfColorG, sfColorB, sfColorName)
                                 If sfColorName = "BROWN" Then
-                                    If Not IsNothing(AFP2DC_CurrFileState.spotBrown) Then
+                                    If Not AFP2DC_CurrFileState.spotBrown.IsEmpty Then
                                         sfColorR = AFP2DC_CurrFileState.spotBrown.R
                                         sfColorG = AFP2DC_CurrFileState.spotBrown.G
                                         sfColorB = AFP2DC_CurrFileState.spotBrown.B
@@ -189,7 +189,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 AFP2DC_CurrTextState.ColorRGB = RGB(sfColorR, sfColorG, sfColorB)
 
                             Case 128 'SEC
-                                Call modAFP.PTOCA_GetSECinfo_Bytes(pgDataBytes, ptCharPos, sfColorR, sfColorG, sfColorB)
+                                Call modAFP.PTOCA_GetSECinfo_Bytes(pgDataBytes, ptCharPos, sfColorR, sfColorG, sfColorB, 0, 0, 0, 0, 0)
                                 AFP2DC_CurrTextState.ColorRGB = RGB(sfColorR, sfColorG, sfColorB)
 
                             Case 114 'OVS
@@ -312,7 +312,9 @@ Partial Friend Class clsConvert_AFP2DC
         If (strLength < 1) Then
             ArrayB_GetString = ""
         Else
-            txtString = System.Text.Encoding.Default.GetString(byteArray)
+            ' one character per byte, as Chr gives it (the ANSI code page), from strStartPos on
+            If strLength > byteArray.Length - strStartPos Then strLength = byteArray.Length - strStartPos
+            txtString = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(byteArray, strStartPos, strLength)
             ArrayB_GetString = txtString
         End If
     End Function

@@ -727,7 +727,6 @@ Partial Friend Class clsConvert_AFP2DC
                                 End If
 
                                 currBrushEx = modDC.hBrush_CreateHatchBrush(gocaState.currColor, gocaState.patHatch, patBrushBits, patBrushBG, patBrushFG, patBrushBC)
-                                modDC.hDC_SaveToFile(patBrushBC, "C:\Hatch.BMP", 0, 0)
 
                             Case &HB2
                                 modAFP.GOCA_GetSPCOLinfo_Bytes(parTriplet, Position, gocaLen, parXoffset, parYoffset, parWidth)
