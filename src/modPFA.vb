@@ -13,9 +13,7 @@ Module modPFA
     ' for AddFontResourceEx() and RemoveFontResourceEx()
     '   dwFl: must be FR_PRIVATE as constant defined below
     '   pdv: reserved, must be 0
-    Private Declare Function AddFontResourceEx Lib "gdi32" Alias "AddFontResourceExA" (ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
-    Private Declare Function AddFontResource Lib "gdi32" Alias "AddFontResourceA" (ByVal lpFileName As String) As Integer
-    Private Declare Function RemoveFontResourceEx Lib "gdi32" Alias "RemoveFontResourceExA" (ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
+    ' AddFontResourceEx and RemoveFontResourceEx come from the Windows-DLL stand-in (stubs/).
 
     ''' <summary>
     ''' A font added with this flag is visible only to the calling process and is removed when that
@@ -24,13 +22,7 @@ Module modPFA
     Private Const FR_PRIVATE As Integer = &H10
     Private Const FR_NOT_ENUM As Integer = &H20 ' Can be used only with FR_PRIVATE
 
-    Private Declare Function SendMessageTimeout Lib "user32" Alias "SendMessageTimeoutA" _
-        (ByVal hWnd As Integer, ByVal msg As Integer, ByVal wParam As Integer, _
-        ByVal lParam As Integer, ByVal fuFlags As Integer, ByVal uTimeout As Integer, _
-        ByRef lpdwResult As Integer) As Integer
-    Private Declare Function SendMessage_Long Lib "user32" Alias _
-        "SendMessageA" (ByVal hWnd As Integer, ByVal wMsg As Integer, _
-        ByVal wParam As Integer, ByRef LParam As Integer) As Integer
+    ' SendMessage_Long comes from the Windows-DLL stand-in (stubs/).
     Private Const HWND_BROADCAST As Integer = -1
     Private Const WM_FONTCHANGE As Integer = &H1D
     Private Const SMTO_NORMAL As Integer = &H0

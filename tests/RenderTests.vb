@@ -1,0 +1,159 @@
+Imports System.Drawing.Imaging
+
+''' <summary>
+''' The page renderer: pages built with clsAFP's builders are drawn with Convert_AFPtoDC into a DC
+''' from hDC_Create, and the pixels are checked where each object must be and where nothing must be.
+''' Pages are 2 x 2 inches at 1440 units per inch (2880 x 2880), drawn at 100 DPI (200 x 200 pixels),
+''' so a page unit of 14.4 is one pixel.
+''' </summary>
+Public Class RenderTests
+
+    Private Shared ReadOnly afp As New clsAFP
+
+    ' one structured field: clsAFP's field prefix and the data
+    Private Shared Function Fld(ByVal fieldID As Integer, ByVal data As String) As String
+        Return afp.AFP_CreateFieldPrefix(fieldID, data) & data
+    End Function
+
+    Private Shared Function B2(ByVal v As Integer) As String
+        Return Chr((v >> 8) And 255) & Chr(v And 255)
+    End Function
+
+    Private Shared ReadOnly Name8 As String = New String(Chr(&H40), 8)
+
+    ' a page with its PGD, the given objects between BAG/EAG and EPG
+    Private Shared Function Page(ByVal objects As String) As String
+        Return Fld(&HD3A8AF, Name8) & Fld(&HD3A8C9, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(&HD3A9C9, "") &
+               objects & Fld(&HD3A9AF, Name8)
+    End Function
+
+    ' text "HELLO" (EBCDIC) in font 1, which no MCF maps, with its baseline at (288, 576)
+    Private Shared Function TextObject() As String
+        Dim ptx As String = "+" & Chr(&HD3) & afp.PTOCA_BuildCmdString_SetBLpos(576) & afp.PTOCA_BuildCmdString_SetILpos(288) &
+                            afp.PTOCA_BuildCmdString_SetFontNum(1) &
+                            afp.PTOCA_BuildCmdString_Text(Chr(&HC8) & Chr(&HC5) & Chr(&HD3) & Chr(&HD3) & Chr(&HD6))
+        Return Fld(&HD3A89B, "") & Fld(&HD3EE9B, ptx) & Fld(&HD3A99B, "")
+    End Function
+
+    ' a square rule (432 x 432) whose corner is at (x, y)
+    Private Shared Function RuleObject(ByVal x As Integer, ByVal y As Integer, ByVal size As Integer) As String
+        Return Fld(&HD3A89B, "") & afp.AFP_BuildPTXstring_HLine(x, y, size, size) & Fld(&HD3A99B, "")
+    End Function
+
+    ' a GOCA object, 720 x 720 at (288, 1728), filled solid by a BOX order over its whole window
+    Private Shared Function GocaBoxObject() As String
+        Dim gdd As String = Chr(&HF6) & Chr(18) & Chr(0) & Chr(0) & Chr(0) & Chr(0) & B2(14400) & B2(14400) & B2(14400) &
+                            B2(0) & B2(720) & B2(720) & B2(0)
+        Dim orders As String = Chr(&H28) & Chr(16) &
+                               Chr(&HC0) & Chr(14) & Chr(0) & Chr(0) & B2(0) & B2(0) & B2(720) & B2(720) & B2(0) & B2(0)
+        Return Fld(&HD3A8BB, Name8) & afp.AFP_BuildOBDstring(720, 720, 1440, 1440) & afp.AFP_BuildOBPstring(288, 1728, 0, 0, 0, 0, 1, False) &
+               Fld(&HD3A6BB, gdd) & Fld(&HD3EEBB, orders) & Fld(&HD3A9BB, Name8)
+    End Function
+
+    ' an IM image, 32 x 32 pixels all black at 100 DPI, at (1728, 1728)
+    Private Shared Function ImImageObject() As String
+        Dim iid As String = New String(Chr(0), 14) & B2(1000) & B2(1000) & B2(32) & B2(32) & New String(Chr(0), 14)
+        Return Fld(&HD3A87B, Name8) & afp.AFP_BuildIOCstring(1728, 1728, 0) & Fld(&HD3A67B, iid) &
+               afp.AFP_BuildICPstring(0, 0, 32, 32, 32, 32) & Fld(&HD3EE7B, New String(Chr(255), 128)) & Fld(&HD3A97B, Name8)
+    End Function
+
+    ' writes the AFP file, returns its name and the (1-based) offset of its first BPG
+    Private Shared Function WriteFile(ByVal resources As String, ByVal pages As String, ByRef pageOffset As Long) As String
+        Dim head As String = resources & Fld(&HD3A8A8, Name8)
+        Dim all As String = head & pages & Fld(&HD3A9A8, Name8)
+        Dim data(all.Length - 1) As Byte
+        For i As Integer = 0 To all.Length - 1
+            data(i) = CByte(Asc(all(i)))
+        Next
+        Dim fn As String = Path.Combine(Path.GetTempPath(), "RenderTests_" & Guid.NewGuid().ToString("N") & ".afp")
+        File.WriteAllBytes(fn, data)
+        pageOffset = head.Length + 1
+        Return fn
+    End Function
+
+    Private Shared Function Render(ByVal afpFileName As String, ByVal pageOffset As Long, ByVal resourcePaths As String, ByRef renderer As clsConvert_AFP2DC) As Bitmap
+        Dim dc As Integer = modDC.hDC_Create(200, 200, 24, RGB(255, 255, 255))
+        renderer = New clsConvert_AFP2DC
+        Assert.True(renderer.Convert_AFPtoDC(afpFileName, dc, pageOffset, 2880, 2880, 100, 100, 0, 0, resourcePaths, &HD3A8AF, -1))
+        Dim ms As Stream = New MemoryStream
+        modDC.hDC_SaveToStream(dc, ms, ImageFormat.Png)
+        modDC.hDC_Destroy(dc)
+        ms.Position = 0
+        Return New Bitmap(ms)
+    End Function
+
+    Private Shared Function IsInked(ByVal c As Color) As Boolean
+        Return CInt(c.R) + c.G + c.B < 600
+    End Function
+
+    ' True when some pixel of the rectangle is not white
+    Private Shared Function AnyInk(ByVal bmp As Bitmap, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer) As Boolean
+        For y As Integer = y1 To y2
+            For x As Integer = x1 To x2
+                If IsInked(bmp.GetPixel(x, y)) Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
+    <Fact>
+    Public Sub PageObjectsAreDrawnWhereTheyStand()
+        Dim pageOffset As Long
+        Dim fn As String = WriteFile("", Page(TextObject() & RuleObject(1728, 288, 432) & GocaBoxObject() & ImImageObject()), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            ' text, in the fallback font, just above its baseline at (20, 40)
+            Assert.True(AnyInk(bmp, 18, 24, 90, 41), "text")
+            ' rule: (120, 20) to (150, 50)
+            Assert.True(IsInked(bmp.GetPixel(135, 35)), "rule")
+            ' GOCA box: (20, 120) to (70, 170)
+            Assert.True(IsInked(bmp.GetPixel(45, 145)), "GOCA box")
+            ' IM image: (120, 120) to (152, 152)
+            Assert.True(IsInked(bmp.GetPixel(136, 136)), "IM image")
+            ' nothing stands here
+            Assert.False(AnyInk(bmp, 85, 75, 105, 105), "blank middle")
+            Assert.False(AnyInk(bmp, 165, 60, 195, 110), "blank right")
+            Assert.False(AnyInk(bmp, 80, 175, 195, 195), "blank bottom")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OverlayIsDrawnAtItsOffset()
+        Dim pageOffset As Long
+        Dim overlay As String = afp.AFP_BuildBRstring("OVL1", &HFC) & Fld(&HD3A8DF, Name8) &
+                                Fld(&HD3A8C9, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(&HD3A9C9, "") &
+                                RuleObject(288, 2304, 288) & Fld(&HD3A9DF, Name8) & afp.AFP_BuildERstring("OVL1")
+        Dim fn As String = WriteFile(overlay, Page(afp.AFP_BuildIPOstring("OVL1", 1440, 0, 0)), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            ' the overlay's rule (20, 160)-(40, 180) moved by the IPO offset of one inch (100 pixels)
+            Assert.True(IsInked(bmp.GetPixel(130, 170)), "overlay rule")
+            Assert.False(AnyInk(bmp, 10, 150, 50, 190), "overlay rule left at the page origin")
+            Assert.DoesNotContain("Overlay not found", renderer.AFP2DC_MissingResources)
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MissingResourceIsReportedNotThrown()
+        Dim pageOffset As Long
+        Dim fn As String = WriteFile("", Page(afp.AFP_BuildIPOstring("NOPE", 0, 0, 0) & RuleObject(1728, 288, 432)), pageOffset)
+        Dim missingPath As String = Path.Combine(Path.GetTempPath(), "RenderTests_no_such_dir")
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, missingPath, renderer)
+            Assert.Contains(missingPath, renderer.AFP2DC_MissingResources)
+            Assert.Contains("NOPE", renderer.AFP2DC_MissingResources)
+            ' the rest of the page is still drawn
+            Assert.True(IsInked(bmp.GetPixel(135, 35)), "rule")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+End Class
