@@ -156,4 +156,22 @@ Public Class RenderTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ImageExportDrawsThePage()
+        Dim pageOffset As Long
+        Dim fn As String = WriteFile("", Page(RuleObject(1728, 288, 432) & ImImageObject()), pageOffset)
+        Try
+            Dim png As Stream = New clsConvert_AFP2IMG().Convert_AFPtoIMGstream(fn, "PNG", pageOffset, 1, "", "", New String() {""}, 0, 0, 100)
+            Assert.NotNull(png)
+            png.Position = 0
+            Dim bmp As New Bitmap(png)
+            Assert.Equal(200, bmp.Width)
+            Assert.True(IsInked(bmp.GetPixel(135, 35)), "rule")
+            Assert.True(IsInked(bmp.GetPixel(136, 136)), "IM image")
+            Assert.False(AnyInk(bmp, 10, 10, 100, 100), "blank")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
 End Class
