@@ -451,7 +451,7 @@ Partial Friend Class clsConvert_AFP2DC
                     Call hDC_DrawImageDataS_Raster(imgDataBitmapType, imgDataString, imgWidth, imgHeight, imgBitDepth, 0, 0, 0, sysPix, 8, ColorTranslator.ToOle(Color.White), True, False)
 
                     bitmapHBmp = hDC_GetHBitMap(imgDataBitmapType)
-                    bitmapToMakeTransparent = CType(Gdi_Get(bitmapHBmp), GdiBitmap).CopyToBitmap()
+                    bitmapToMakeTransparent = BitmapFromHbitmap(bitmapHBmp)
 
                     Call hDC_Destroy(imgDataBitmapType)
 
@@ -479,7 +479,7 @@ Partial Friend Class clsConvert_AFP2DC
                     Call hDC_DrawImageDataS_Group4(imgDataBitmapType, imgDataString, imgWidth, imgHeight, 0, 0, 0, False, True, sysPix(0), imgBitsRightToLeft)
 
                     bitmapHBmp = hDC_GetHBitMap(imgDataBitmapType)
-                    bitmapToMakeTransparent = CType(Gdi_Get(bitmapHBmp), GdiBitmap).CopyToBitmap()
+                    bitmapToMakeTransparent = BitmapFromHbitmap(bitmapHBmp)
 
                     Call hDC_Destroy(imgDataBitmapType)
 
@@ -504,7 +504,7 @@ Partial Friend Class clsConvert_AFP2DC
 
                     Call hDC_DrawImageDataS_IBM_MMR(imgDataBitmapType, imgDataString, imgWidth, imgHeight, 0, 0, 0, False, True, sysPix(0), imgBitsRightToLeft)
                     bitmapHBmp = hDC_GetHBitMap(imgDataBitmapType)
-                    bitmapToMakeTransparent = CType(Gdi_Get(bitmapHBmp), GdiBitmap).CopyToBitmap()
+                    bitmapToMakeTransparent = BitmapFromHbitmap(bitmapHBmp)
 
                     Call hDC_Destroy(imgDataBitmapType)
 
@@ -528,7 +528,7 @@ Partial Friend Class clsConvert_AFP2DC
 
                     Call hDC_DrawImageDataS_Group3(imgDataBitmapType, imgDataString, imgWidth, imgHeight, 0, 0, 0, False, sysPix(0), imgBitsRightToLeft)
                     bitmapHBmp = hDC_GetHBitMap(imgDataBitmapType)
-                    bitmapToMakeTransparent = CType(Gdi_Get(bitmapHBmp), GdiBitmap).CopyToBitmap()
+                    bitmapToMakeTransparent = BitmapFromHbitmap(bitmapHBmp)
 
                     Call hDC_Destroy(imgDataBitmapType)
 
@@ -552,7 +552,7 @@ Partial Friend Class clsConvert_AFP2DC
                     imgDataBitmapType = hDC_Create_WithColorTable(imgWidth, imgHeight, imgBitDepth, sysPix, sysPix(1))
                     Call hDC_DrawImageDataS_RL4(imgDataBitmapType, imgDataString, imgWidth, imgHeight, 0, 0, 0, False, sysPix(0), imgBitsRightToLeft)
                     bitmapHBmp = hDC_GetHBitMap(imgDataBitmapType)
-                    bitmapToMakeTransparent = CType(Gdi_Get(bitmapHBmp), GdiBitmap).CopyToBitmap()
+                    bitmapToMakeTransparent = BitmapFromHbitmap(bitmapHBmp)
 
                     Call hDC_Destroy(imgDataBitmapType)
                 End If
@@ -607,9 +607,10 @@ Partial Friend Class clsConvert_AFP2DC
             Dim bmp32bit As New Bitmap(bitmapToMakeTransparent, imgWidth, imgHeight)
 
             outPtr = hDC_Create(imgWidth, imgHeight, 32, RGB(255, 255, 255))
-            sysGraph = Gdi_DCBitmap(outPtr).G()
+            sysGraph = GraphicsFromHdc(outPtr)
 
             sysGraph.DrawImage(bmp32bit, 0, 0, imgWidth, imgHeight)
+            sysGraph.Dispose()
 
             Call hDC_CopySection_InTiles(outPtr, destDC, 0, 0, imgWidth - 1, imgHeight - 1, 0, 0, imgWidth, imgHeight, True, True, &H8800C6, -1)
 
@@ -618,6 +619,7 @@ Partial Friend Class clsConvert_AFP2DC
             bmp32bit.Dispose()
 
             bitmapToMakeTransparent.Dispose()
+            sysGraph.Dispose()
 
         End If
 
@@ -709,8 +711,9 @@ Partial Friend Class clsConvert_AFP2DC
 
             retImgDC = hDC_Create(retImgDCwidth, retImgDCheight, 24, RGB(255, 255, 255))
 
-            retImgGraph = Gdi_DCBitmap(retImgDC).G()
+            retImgGraph = GraphicsFromHdc(retImgDC)
             retImgGraph.DrawImageUnscaled(retImg, 0, 0, retImgDCwidth, retImgDCheight)
+            retImgGraph.Dispose()
 
             retImg.Dispose()
 
