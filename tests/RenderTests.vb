@@ -57,6 +57,34 @@ Public Class RenderTests
                afp.AFP_BuildICPstring(0, 0, 32, 32, 32, 32) & Fld(&HD3EE7B, New String(Chr(255), 128)) & Fld(&HD3A97B, Name8)
     End Function
 
+    ' an IOCA image, 32 x 32 black pixels at 100 DPI, built with clsAFP's IOCA builders, at (x, y)
+    Private Shared Function IocaImageObject(ByVal x As Integer, ByVal y As Integer) As String
+        Dim bmp As New Bitmap(32, 32)
+        Using g As Graphics = Graphics.FromImage(bmp)
+            g.Clear(Color.Black)
+        End Using
+        bmp.SetResolution(100, 100)
+        Dim png As Stream = New MemoryStream
+        bmp.Save(png, ImageFormat.Png)
+        png.Position = 0
+        Dim ipd As Stream = New MemoryStream
+        Dim ipdPos As Long, functionSet As Integer, ipdLen As Long, w As Integer, h As Integer, dpiX As Integer, dpiY As Integer
+        afp.IOCA_BuildBIM_IPD(png, 1, ipd, ipdPos, functionSet, ipdLen, w, h, dpiX, dpiY)
+        Dim bim As Stream = New MemoryStream
+        Dim bimPos As Long
+        afp.IOCA_BuildBIM_StartImage(bim, bimPos, x, y, w, h, dpiX, dpiY, functionSet, False)
+        bim.Position = bimPos
+        ipd.Position = 0
+        ipd.CopyTo(bim)
+        bimPos = bim.Position
+        afp.IOCA_BuildBIM_EndImage(bim, bimPos)
+        Dim result As String = ""
+        For Each b As Byte In CType(bim, MemoryStream).ToArray()
+            result &= Chr(b)
+        Next
+        Return result
+    End Function
+
     ' writes the AFP file, returns its name and the (1-based) offset of its first BPG
     Private Shared Function WriteFile(ByVal resources As String, ByVal pages As String, ByRef pageOffset As Long) As String
         Dim head As String = resources & Fld(&HD3A8A8, Name8)
@@ -115,6 +143,21 @@ Public Class RenderTests
             Assert.False(AnyInk(bmp, 85, 75, 105, 105), "blank middle")
             Assert.False(AnyInk(bmp, 165, 60, 195, 110), "blank right")
             Assert.False(AnyInk(bmp, 80, 175, 195, 195), "blank bottom")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub IocaImageIsDrawn()
+        Dim pageOffset As Long
+        Dim fn As String = WriteFile("", Page(IocaImageObject(1440, 1440)), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            ' IOCA image: (100, 100) to (132, 132)
+            Assert.True(IsInked(bmp.GetPixel(116, 116)), "IOCA image")
+            Assert.False(AnyInk(bmp, 10, 10, 90, 90), "blank")
         Finally
             File.Delete(fn)
         End Try
