@@ -208,15 +208,19 @@ Partial Friend Class frmMain
         Img.SetResolution(AFPvwr_ScaledPageDPIx, AFPvwr_ScaledPageDPIy)
 
         Dim g As Graphics = Graphics.FromImage(Img)
-        Dim bmphDC As IntPtr = g.GetHdc
+        ' The section is copied into a memory DC of the bitmap's size, which is then drawn onto
+        ' the bitmap.
+        Dim bmphDC As Integer = hDC_Create(Img.Width, Img.Height, 24, RGB(255, 255, 255))
 
-        ' Whitens the bitmap first so any area hDC_CopySection does not cover stays white.
+        ' Whitens the DC first so any area hDC_CopySection does not cover stays white.
         hDC_Clear(bmphDC, RGB(255, 255, 255))
         hDC_CopySection(AFPvwr_PageDC, bmphDC, SelX1, SelY1, SelX2, SelY2, 0, 0, 100, 100, False)
 
-        ' The HDC must be released before the bitmap is used again, because the Graphics object
-        ' stays locked while it is held.
-        g.ReleaseHdc(bmphDC)
+        Dim bmpStream As New IO.MemoryStream
+        hDC_SaveToStream(bmphDC, bmpStream, Imaging.ImageFormat.Bmp)
+        hDC_Destroy(bmphDC)
+        bmpStream.Position = 0
+        g.DrawImage(New Bitmap(bmpStream), 0, 0, Img.Width, Img.Height)
         Clipboard.SetImage(Img)
 
         ' Set True when clearing fails, which suppresses a second error box if setting the image
@@ -240,6 +244,11 @@ Partial Friend Class frmMain
         Img.Dispose()
     End Sub
     Private Sub Picture4_Resize(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Picture4.Resize
+    End Sub
+    Private Sub Picture4_Paint(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.PaintEventArgs) Handles Picture4.Paint
+        ' Draws the selection box over the page image; -1 corners mean no selection.
+        If AFPvwr_SelX1 < 0 Or AFPvwr_SelY1 < 0 Or AFPvwr_SelX2 < 0 Or AFPvwr_SelY2 < 0 Then Exit Sub
+        eventArgs.Graphics.DrawRectangle(AFPvwr_SelPen, AFPvwr_SelX1, AFPvwr_SelY1, AFPvwr_SelX2 - AFPvwr_SelX1, AFPvwr_SelY2 - AFPvwr_SelY1)
     End Sub
     Private Sub frmMain_MouseWheel(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
 

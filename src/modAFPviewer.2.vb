@@ -50,8 +50,8 @@ Partial Module modAFPviewer
     Public AFPvwr_PDFfontCount As Int32
 
     'library objects
-    Private modConvert_AFP2DC As clsConvert_AFP2DC
-    Private modConvert_DC2TIF As clsConvert_DC2TIF
+    Private modConvert_AFP2DC As New clsConvert_AFP2DC
+    Private modConvert_DC2TIF As New clsConvert_DC2TIF
 
     Public Function AFPvwr_ASCIItoEBCDIC(ByVal inpStr As String) As String
         AFPvwr_ASCIItoEBCDIC = modAFP.AFP_ascii2ebcdic_String(inpStr)
@@ -410,7 +410,7 @@ Partial Module modAFPviewer
         If Right(outputDir, 1) <> "\" Then outputDir = outputDir & "\"
         imageFolder = AFPvwr_FileTitle
         AFPvwr_IsProcessing = True
-        AFPvwr_VerifyPageResources(afpPageOffset, endPage - startPage + 1)
+        AFPvwr_VerifyPageResources(AFPvwr_FilePageOffsets(startPage - 1), endPage - startPage + 1)
         x = AFPvwr_AFPresPath & "; " & AFPvwr_AFPresSubPaths
         hasOverlay = False
         overlayY = 0
@@ -559,7 +559,7 @@ Partial Module modAFPviewer
         If Right(outputDir, 1) <> "\" Then outputDir = outputDir & "\"
         imageFolder = AFPvwr_FileTitle
         AFPvwr_IsProcessing = True
-        AFPvwr_VerifyPageResources(afpPageOffset, endPage - startPage + 1)
+        AFPvwr_VerifyPageResources(AFPvwr_FilePageOffsets(startPage - 1), endPage - startPage + 1)
         x = AFPvwr_AFPresPath & "; " & AFPvwr_AFPresSubPaths
         hasOverlay = False
         overlayY = 0

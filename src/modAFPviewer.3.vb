@@ -8,7 +8,7 @@ Partial Module modAFPviewer
 	Public AFPvwr_PDFfontsPath As String
 	Public AFPvwr_PDFimagesPath As String
 	
-	Private modConvert_AFP2PDF As clsConvert_AFP2PDF
+	Private modConvert_AFP2PDF As New clsConvert_AFP2PDF
 	
 	
 	''' <summary>

@@ -483,6 +483,26 @@ Partial Module modAFPviewer
 
     End Sub
 
+    ''' <summary>
+    ''' Returns the next zoom step above (zoomIn) or below the current zoom, from the
+    ''' percentages listed in the zoom box. Past the last step the zoom stays as it is.
+    ''' </summary>
+    Public Function AFPvwr_GetNextZoom(ByVal currZoom As Double, ByVal zoomIn As Boolean) As Single
+        Dim zoomSteps() As Single = {25, 50, 100, 125, 150, 200, 400, 800, 1600}
+        Dim i As Integer
+
+        AFPvwr_GetNextZoom = currZoom
+        If zoomIn Then
+            For i = 0 To UBound(zoomSteps)
+                If zoomSteps(i) > currZoom Then Return zoomSteps(i)
+            Next i
+        Else
+            For i = UBound(zoomSteps) To 0 Step -1
+                If zoomSteps(i) < currZoom Then Return zoomSteps(i)
+            Next i
+        End If
+    End Function
+
     Public Sub AFPvwr_UpdatePageDisplay()
 
         Dim outOption, wRgn As Int32, fitWinAspect#

@@ -14,6 +14,22 @@ Partial Module modAFPviewer
     Public AFPvwr_IsCounting As Boolean
     Public AFPvwr_SavePath As String
     Public AFPvwr_Overlay_DragDropFN As String
+    ' A file dropped on the window waits here until TimerOLEDrop opens it.
+    Public AFPvwr_DropFN As String = ""
+
+    ''' <summary>
+    ''' Returns the zero-based index of the page that holds a file offset (the last page starting
+    ''' at or before it), or -1 when the offset lies before the first page.
+    ''' </summary>
+    Public Function AFPvwr_GetPageIndexFromOffset(ByVal afpOffset As Long) As Integer
+        Dim i As Integer
+
+        AFPvwr_GetPageIndexFromOffset = -1
+        For i = 0 To AFPvwr_FilePageCount - 1
+            If AFPvwr_FilePageOffsets(i) > afpOffset Then Exit For
+            AFPvwr_GetPageIndexFromOffset = i
+        Next i
+    End Function
 
 
     Public Sub AFPvwr_UpdateNavFrame()

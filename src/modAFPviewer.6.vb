@@ -403,6 +403,21 @@ TryAgain:
 		Next 
 	End Sub
 	
+	'DPI of each screen (x, y), in the order of Screen.AllScreens
+	Public AFPvwr_ScreensDPI() As Point
+	
+	Public Sub GetAllScreensDPIs()
+		Dim i As Integer
+		Dim dpiX As UInteger
+		Dim dpiY As UInteger
+		
+		ReDim AFPvwr_ScreensDPI(Screen.AllScreens.Length - 1)
+		For i = 0 To Screen.AllScreens.Length - 1
+			Display_GetDPI(Display_GetMonitorFromPoint(Screen.AllScreens(i).Bounds.Location), dpiX, dpiY)
+			AFPvwr_ScreensDPI(i) = New Point(dpiX, dpiY)
+		Next 
+	End Sub
+	
 	Public Sub AFPvwr_PositionControls(ByRef parentForm As frmMain)
 		
 		' Layout is skipped while the form is hidden or minimized.
@@ -534,7 +549,7 @@ TryAgain:
 			Dim OverlayMatchIndex As Integer
 			OverlayMatchIndex = -1 
 			
-			OverlayMatchIndex = AFPvwr_Overlay_ApplyRules(True, prnPgSelect + 1)
+			OverlayMatchIndex = AFPvwr_Overlay_ApplyRules(True, prnPgSelect)
 			If OverlayMatchIndex <> -1 Then
 				ovrDC = AFPvwr_PageOverlays(OverlayMatchIndex).ovrDC
 				ovrWidth = AFPvwr_PageOverlays(OverlayMatchIndex).ovrWidth

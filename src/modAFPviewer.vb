@@ -30,9 +30,48 @@ Partial Module modAFPviewer
 
     Public AFPvwr_NoErrReport As Boolean
 
-    Private modAFP As clsAFP
+    Private modAFP As New clsAFP
 
-    Private modConvert_AFP2XML As clsConvert_AFP2XML
+    Private modConvert_AFP2XML As New clsConvert_AFP2XML
+
+    'last search made through frmFind (Find Again repeats it)
+    Public AFPvwr_SearchText As String = ""
+    Public AFPvwr_SearchMatchCase As Boolean
+    Public AFPvwr_SearchUP As Boolean
+
+    ''' <summary>
+    ''' Returns the name of a new temporary file (the caller deletes it when done).
+    ''' </summary>
+    Public Function AFPvwr_GetTempFileName() As String
+        AFPvwr_GetTempFileName = TempFile_GetTempFile()
+    End Function
+
+    ''' <summary>
+    ''' Downloads resName from the FTP site of the resource settings into the resource path.
+    ''' Returns False when no FTP site is set or the download fails.
+    ''' </summary>
+    Private Function AFPvwr_GetFTPresource(ByVal resName As String, ByVal ftpTimeoutSecs As Integer) As Boolean
+        Dim sURL As String, sDestFN As String
+
+        If AFPvwr_FTPaddress = "" Then Return False
+
+        sURL = "ftp://" & AFPvwr_FTPaddress
+        If AFPvwr_FTPport <> "" Then sURL = sURL & ":" & AFPvwr_FTPport
+        sURL = sURL & "/" & AFPvwr_FTPpath
+        If VB.Right(sURL, 1) <> "/" Then sURL = sURL & "/"
+        sDestFN = AFPvwr_AFPresPath
+        If VB.Right(sDestFN, 1) <> "\" Then sDestFN = sDestFN & "\"
+
+        ' A timeout of 0 or less waits the usual 100 seconds.
+        If ftpTimeoutSecs < 1 Then ftpTimeoutSecs = 100
+        Try
+            My.Computer.Network.DownloadFile(sURL & resName, sDestFN & resName, AFPvwr_FTPuserName, AFPvwr_FTPpassword, False, ftpTimeoutSecs * 1000, True)
+        Catch ex As Exception
+            Return False
+        End Try
+
+        Return True
+    End Function
 
     '## resPath_SubDirArray is zero-based
     Private Function AFPvwr_FindExternalResource(ByVal resName As String, ByVal resType As String, ByRef resPath_SubDirArray() As String, ByVal resPath_SubDirCount As Integer, ByRef retDownloadedFromFTP As Boolean) As Boolean

@@ -1,0 +1,99 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' frmMain's jobs through its own handlers on a two-page file built with clsAFP's builders. The
+''' main form is not shown: its Load would open the test runner's own command line.
+''' </summary>
+Public Class ViewerTests
+
+    Private Shared Function BuildPage(afp As clsAFP, pageName As String, pageText As String) As String
+        Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
+               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") &
+               afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
+               afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
+    End Function
+
+    Private Shared Function BuildTwoPageFile() As String
+        Dim afp As New clsAFP
+        Dim fn As String = Path.Combine(Path.GetTempPath(), "viewertest_" & Guid.NewGuid().ToString("N") & ".afp")
+        Dim s As String = afp.AFP_BuildBDTstring("VIEWTEST") &
+                          BuildPage(afp, "PAGE0001", "Hello first page") &
+                          BuildPage(afp, "PAGE0002", "Zebra second page") &
+                          afp.AFP_BuildEDTstring("VIEWTEST")
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(28591).GetBytes(s))
+        Return fn
+    End Function
+
+    ' WinForms and the clipboard want a single-threaded apartment.
+    Private Shared Sub RunSTA(body As Action)
+        Dim err As Exception = Nothing
+        Dim t As New Thread(Sub()
+                                Try
+                                    body()
+                                Catch ex As Exception
+                                    err = ex
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If err IsNot Nothing Then Throw New Exception("viewer job failed", err)
+    End Sub
+
+    <Fact>
+    Public Sub OpenPageZoomCopyAndFind()
+        RunSTA(Sub()
+                   Dim fn As String = BuildTwoPageFile()
+                   Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   AFPvwr_SelPen = New Pen(Color.Red)
+
+                   ' Open Recent
+                   AFPvwr_MRU = New String() {fn}
+                   f.mnuMRU_Click(f._mnuMRU_0, EventArgs.Empty)
+                   Assert.Equal(2, AFPvwr_FilePageCount)
+                   Assert.Equal(1, AFPvwr_PageNum)
+                   Assert.NotEqual(0, AFPvwr_PageDC)
+
+                   ' next and previous page
+                   f.mnuDocument_NextPage_Click(f, EventArgs.Empty)
+                   Assert.Equal(2, AFPvwr_PageNum)
+                   f.mnuDocument_PrevPage_Click(f, EventArgs.Empty)
+                   Assert.Equal(1, AFPvwr_PageNum)
+
+                   ' zoom in one step from 100%
+                   f.mnuView_ActualSize_Click(f, EventArgs.Empty)
+                   f.mnuView_ZoomIn_Click(f, EventArgs.Empty)
+                   Assert.Equal(125.0, AFPvwr_CurrZoom)
+
+                   ' select all, copy text
+                   f.mnuEdit_SelectAll_Click(f, EventArgs.Empty)
+                   f.mnuEdit_CopyText_Click(f, EventArgs.Empty)
+                   Assert.Contains("Hello first page", Clipboard.GetText())
+
+                   ' find a word that is on page 2 only
+                   f.mnuEdit_Find_Click(f, EventArgs.Empty)
+                   Dim ff As frmFind = Global.AFPviewer.My.MyProject.Forms.frmFind
+                   ff.Combo1.Text = "Zebra"
+                   ff.Command1_Click(ff, EventArgs.Empty)
+                   Assert.Equal(2, AFPvwr_PageNum)
+                   ff.Check2.Checked = True
+                   ff.Command1_Click(ff, EventArgs.Empty)
+                   Assert.Equal(1, ff.List1.Items.Count)
+                   Assert.StartsWith("2" & vbTab, CStr(ff.List1.Items(0)))
+
+                   ff.Close()
+                   AFPvwr_CloseFile()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub NextZoomSteps()
+        Assert.Equal(150.0!, AFPvwr_GetNextZoom(125, True))
+        Assert.Equal(100.0!, AFPvwr_GetNextZoom(125, False))
+        Assert.Equal(50.0!, AFPvwr_GetNextZoom(98.5, False))
+        Assert.Equal(1600.0!, AFPvwr_GetNextZoom(1600, True))
+    End Sub
+
+End Class
