@@ -442,7 +442,8 @@ Partial Module modAFPviewer
             ' show before a long file has been counted.
             AFPvwr_FilePageCount = 1
             AFPvwr_FileName = afpFileName
-            slashPos = InStrRev(afpFileName, "\")
+            ' The folder separator is "\" or, where the program runs on Unix, "/".
+            slashPos = Math.Max(InStrRev(afpFileName, "\"), InStrRev(afpFileName, "/"))
             If slashPos > 0 Then
                 AFPvwr_FileTitle = Mid(afpFileName, slashPos + 1)
             End If
@@ -468,8 +469,8 @@ Partial Module modAFPviewer
             End If
 
             AFPvwr_UpdateNavFrame()
-            frmMain.Text = Microsoft.VisualBasic.Right(AFPvwr_FileName, Len(AFPvwr_FileName) - InStrRev(AFPvwr_FileName, "\")) & "  -  AFPviewer"
-            AFPvwr_OpenPath = Microsoft.VisualBasic.Left(afpFileName, InStrRev(afpFileName, "\"))
+            frmMain.Text = Microsoft.VisualBasic.Right(AFPvwr_FileName, Len(AFPvwr_FileName) - slashPos) & "  -  AFPviewer"
+            AFPvwr_OpenPath = Microsoft.VisualBasic.Left(afpFileName, slashPos)
             ' The save folder defaults to the open folder only when it has not been set yet.
             If AFPvwr_SavePath = "" Then AFPvwr_SavePath = AFPvwr_OpenPath
         End If
