@@ -135,6 +135,33 @@ Public Class XMLprnObjectTreeNode
         Return retAbsRect
     End Function
 
+    ''' <summary>
+    ''' Turns a box given at its origin in a rotated frame (width along the inline direction,
+    ''' height along the baseline direction, the origin blOffset below its top) into the upright
+    ''' box it covers on the page. Rotation is 0, 90, 180 or 270 degrees clockwise.
+    ''' </summary>
+    Private Sub AFPcondenser_XML_GetRotatedDimensions(ByRef OffsetX As Double, ByRef OffsetY As Double, ByRef fullWidth As Double, ByRef fullHeight As Double, ByVal rotation As Integer, ByRef blOffset As Double)
+        Dim i1 As Double = 0, i2 As Double = fullWidth
+        Dim b1 As Double = -blOffset, b2 As Double = fullHeight - blOffset
+        Dim x1 As Double, x2 As Double, y1 As Double, y2 As Double
+
+        Select Case ((rotation Mod 360) + 360) Mod 360
+            Case 90
+                x1 = OffsetX - b2 : x2 = OffsetX - b1 : y1 = OffsetY + i1 : y2 = OffsetY + i2
+            Case 180
+                x1 = OffsetX - i2 : x2 = OffsetX - i1 : y1 = OffsetY - b2 : y2 = OffsetY - b1
+            Case 270
+                x1 = OffsetX + b1 : x2 = OffsetX + b2 : y1 = OffsetY - i2 : y2 = OffsetY - i1
+            Case Else
+                x1 = OffsetX + i1 : x2 = OffsetX + i2 : y1 = OffsetY + b1 : y2 = OffsetY + b2
+        End Select
+
+        OffsetX = x1
+        OffsetY = y1
+        fullWidth = x2 - x1
+        fullHeight = y2 - y1
+    End Sub
+
     Private Sub SwapValues(ByRef inpVal1 As Double, ByRef inpVal2 As Double)
         Dim x As Double = inpVal1
         inpVal1 = inpVal2

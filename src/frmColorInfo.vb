@@ -11,10 +11,6 @@ Public Class frmColorInfo
     ''' </summary>
     Private pxlUpdateLocked As Boolean = False
 
-    Private Declare Function GetDC Lib "user32" (ByVal hWnd As IntPtr) As IntPtr
-
-    Private Declare Function ReleaseDC Lib "user32" (ByVal hWnd As IntPtr, ByVal hdc As IntPtr) As Integer
-
     Private Sub frmColorInfo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         modAFPviewer.GetAllScreensDPIs()
 

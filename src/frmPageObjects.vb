@@ -223,7 +223,7 @@ Public Class frmPageObjects
 
                 ' Pads to six hex digits and keeps only the low 24 bits. For example, 255 gives
                 ' "0000FF" and &HFF123456 gives "123456".
-                Dim hexString As String = Right("000000" & Hex(objColor), 6)
+                Dim hexString As String = Strings.Right("000000" & Hex(objColor), 6)
                 itemX = New ListViewItem(hexString)
                 itemX.SubItems.Add("hexColor")
                 lvwObjectProps.Items.Add(itemX)

@@ -78,12 +78,12 @@ Public Class frmSearchFiles
       If cancelFlag Then Exit For
 
       fileOK = modFileAPI.FileNum_OpenBINARY_ReadOnly(afpFilePath, fhndlr, 100000)
-      modAFP.AFPfile_GetPageOffsetArray(afpFilePath, pageOffset, currFilePgCount, 0, 1L, 0L)
+      modAFP.AFPfile_GetPageOffsetArray(afpFilePath, pageOffset, currFilePgCount, 0, 1L)
 
       For pgLineFromIdx = 0 To currFilePgCount - 1 Step 1
 
         statusStr = "Counting pages in File # " & (i + 1)
-        fileOK = modAFP.AFPread_GetPageTextArray(afpFilePath, pageOffset(pgLineFromIdx), pageText, pageTextCnt, fhndlr, -1, 1)
+        fileOK = modAFP.AFPread_GetPageTextArray(afpFilePath, pageOffset(pgLineFromIdx), pageText, pageTextCnt, fhndlr)
 
         If cancelFlag Then Exit For
 

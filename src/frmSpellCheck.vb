@@ -75,8 +75,9 @@ Public Class frmSpellCheck
         '-----------------Close MS Word---------------'
         If MyWordApplication IsNot Nothing Then
             MyWordApplication.Quit()
-            ' Drops this runtime's reference to the Word object after Quit.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(MyWordApplication)
+            ' Drops this runtime's reference to the Word object after Quit (a stand-in is no COM
+            ' object and has none to drop).
+            If System.Runtime.InteropServices.Marshal.IsComObject(MyWordApplication) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(MyWordApplication)
         End If
 
         If fError Then
