@@ -1,0 +1,86 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class frmPageProps
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.lvwProps = New System.Windows.Forms.ListView
+        Me.colProperty = New System.Windows.Forms.ColumnHeader
+        Me.colValue = New System.Windows.Forms.ColumnHeader
+        Me.btnOK = New System.Windows.Forms.Button
+        Me.SuspendLayout()
+        '
+        'lvwProps
+        '
+        Me.lvwProps.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.colProperty, Me.colValue})
+        Me.lvwProps.FullRowSelect = True
+        Me.lvwProps.HideSelection = False
+        Me.lvwProps.Location = New System.Drawing.Point(8, 8)
+        Me.lvwProps.Size = New System.Drawing.Size(404, 290)
+        Me.lvwProps.UseCompatibleStateImageBehavior = False
+        Me.lvwProps.View = System.Windows.Forms.View.Details
+        Me.lvwProps.TabIndex = 0
+        Me.lvwProps.Name = "lvwProps"
+        '
+        'colProperty
+        '
+        Me.colProperty.Text = "Property"
+        Me.colProperty.Width = 110
+        '
+        'colValue
+        '
+        Me.colValue.Text = "Value"
+        Me.colValue.Width = 270
+        '
+        'btnOK
+        '
+        Me.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.btnOK.Location = New System.Drawing.Point(337, 306)
+        Me.btnOK.Size = New System.Drawing.Size(75, 23)
+        Me.btnOK.Text = "OK"
+        Me.btnOK.UseVisualStyleBackColor = True
+        Me.btnOK.TabIndex = 2
+        Me.btnOK.Name = "btnOK"
+        '
+        'frmPageProps
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(420, 337)
+        Me.Controls.Add(Me.btnOK)
+        Me.Controls.Add(Me.lvwProps)
+        Me.AcceptButton = Me.btnOK
+        Me.CancelButton = Me.btnOK
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
+        Me.Text = "AFPviewer - Page Properties"
+        Me.Name = "frmPageProps"
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents lvwProps As System.Windows.Forms.ListView
+    Friend WithEvents colProperty As System.Windows.Forms.ColumnHeader
+    Friend WithEvents colValue As System.Windows.Forms.ColumnHeader
+    Friend WithEvents btnOK As System.Windows.Forms.Button
+End Class
