@@ -1,0 +1,200 @@
+Imports System.Threading
+Imports System.Windows.Forms
+
+''' <summary>
+''' The viewer's other screens, each on a small AFP file built here: preferences saved and read
+''' back, TLEs listed, in-line resources listed, a text found in a folder of files, a page's words
+''' spell-checked with the Word stand-in, and a file copied and moved.
+''' </summary>
+Public Class ScreensTests
+
+    ' A structured field: X'5A', length, identifier, flags and sequence number, then the data.
+    Private Shared Function Field(sfID As Integer, data As String) As String
+        Dim n As Integer = data.Length + 8
+        Return ChrW(&H5A) & ChrW(n \ 256) & ChrW(n Mod 256) & ChrW((sfID >> 16) And 255) & ChrW((sfID >> 8) And 255) & ChrW(sfID And 255) & ChrW(0) & ChrW(0) & ChrW(0) & data
+    End Function
+
+    ' A Tag Logical Element: the attribute's name (FQN type X'0B') and its value (ATV).
+    Private Shared Function BuildTLE(afp As clsAFP, tleName As String, tleValue As String) As String
+        Return Field(&HD3A090, ChrW(4 + tleName.Length) & ChrW(2) & ChrW(&HB) & ChrW(0) & afp.AFP_ascii2ebcdic_String(tleName) &
+                               ChrW(4 + tleValue.Length) & ChrW(&H36) & ChrW(0) & ChrW(0) & afp.AFP_ascii2ebcdic_String(tleValue))
+    End Function
+
+    Private Shared Function BuildPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
+        Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
+               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") & pageExtra &
+               afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
+               afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
+    End Function
+
+    Private Shared Function WriteAFP(content As String) As String
+        Dim fn As String = Path.Combine(Path.GetTempPath(), "screenstest_" & Guid.NewGuid().ToString("N") & ".afp")
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(28591).GetBytes(content))
+        Return fn
+    End Function
+
+    ' Makes the file the viewer's open file, as AFPvwr_OpenAFPfile leaves it.
+    Private Shared Sub OpenInViewer(fn As String)
+        Dim afp As New clsAFP
+        AFPvwr_FileName = fn
+        afp.AFPfile_GetPageOffsetArray(fn, AFPvwr_FilePageOffsets, AFPvwr_FilePageCount, 0, 1)
+        AFPvwr_PageNum = 1
+    End Sub
+
+    ' WinForms wants a single-threaded apartment.
+    Private Shared Sub RunSTA(body As Action)
+        Dim err As Exception = Nothing
+        Dim t As New Thread(Sub()
+                                Try
+                                    body()
+                                Catch ex As Exception
+                                    err = ex
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If err IsNot Nothing Then Throw New Exception("screen job failed", err)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSavedAndReadBack()
+        RunSTA(Sub()
+                   Dim oldTime As String = GetSetting("AFPviewer", "SlideShow", "PageTime", "5")
+                   Dim f As New frmSettings
+                   AFPvwr_Settings_DefIdx = 3
+                   f.Show()
+                   Assert.Equal(3, f.TabControl1.SelectedIndex)
+                   f.txtSSPageTime.Text = "7"
+                   f.cboSSPageMode.Text = "Random"
+                   f.btnOK.PerformClick()
+                   Assert.Equal("7", GetSetting("AFPviewer", "SlideShow", "PageTime", ""))
+                   Assert.Equal(7, AFPvwr_SS_PageTime)
+                   Assert.Equal("RANDOM", AFPvwr_SS_PageMode)
+
+                   Dim f2 As New frmSettings
+                   f2.Show()
+                   Assert.Equal("7", f2.txtSSPageTime.Text)
+                   Assert.Equal("Random", f2.cboSSPageMode.Text)
+                   f2.Close()
+                   SaveSetting("AFPviewer", "SlideShow", "PageTime", oldTime)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TLEsListed()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TLETEST") &
+                                               BuildPage(afp, "PAGE0001", "First", BuildTLE(afp, "AcctNum", "12345")) &
+                                               BuildPage(afp, "PAGE0002", "Second", BuildTLE(afp, "AcctNum", "67890")) &
+                                               afp.AFP_BuildEDTstring("TLETEST"))
+                   OpenInViewer(fn)
+                   Dim f As New frmTLEs
+                   f.Show()
+                   Assert.Equal(2, f.tvwByPage.Nodes.Count)
+                   Assert.Equal("AcctNum = 67890", f.tvwByPage.Nodes(1).Nodes(0).Text)
+                   Assert.Equal(1, f.tvwByValue.Nodes.Count)
+                   Assert.Equal(2, f.tvwByValue.Nodes(0).Nodes.Count)
+                   AFPvwr_FillListWithTLEs(f.tvwByValue.Nodes(0), f.ListView1, True)
+                   Assert.Equal(2, f.ListView1.Items.Count)
+                   Assert.Equal("2", f.ListView1.Items(1).SubItems(1).Text)
+                   f.Close()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub InlineResourceListed()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBRGstring("RESGRP") &
+                                               afp.AFP_BuildBRstring("S1TEST", &H5F) & afp.AFP_BuildBPSstring("S1TEST") &
+                                               afp.AFP_BuildEPSstring("S1TEST") & afp.AFP_BuildERstring("S1TEST") &
+                                               afp.AFP_BuildERGstring("RESGRP") &
+                                               afp.AFP_BuildBDTstring("RESTEST") &
+                                               BuildPage(afp, "PAGE0001", "Segment page", afp.AFP_BuildIPSstring("S1TEST", 0, 0)) &
+                                               afp.AFP_BuildEDTstring("RESTEST"))
+                   OpenInViewer(fn)
+                   Dim f As frmResourceManager = Global.AFPviewer.My.MyProject.Forms.frmResourceManager
+                   f.Show()
+                   Dim found As ListViewItem = Nothing
+                   For Each itm As ListViewItem In f.ListView1.Items
+                       If itm.Text = "S1TEST" Then found = itm
+                   Next
+                   Assert.NotNull(found)
+                   Assert.Equal("Yes", found.SubItems(2).Text)
+                   Assert.Equal("Yes", found.SubItems(3).Text)
+                   Assert.True(Val(found.SubItems(5).Text) > 0)
+                   f.Close()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SearchFilesFindsText()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn1 As String = WriteAFP(afp.AFP_BuildBDTstring("S1") & BuildPage(afp, "P1", "Nothing here") & afp.AFP_BuildEDTstring("S1"))
+                   Dim fn2 As String = WriteAFP(afp.AFP_BuildBDTstring("S2") & BuildPage(afp, "P1", "Apple") &
+                                                BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("S2"))
+                   Dim f As New frmSearchFiles
+                   f.Show()
+                   f.lvFilesIn.Items.Clear()
+                   f.lvFilesIn.Items.Add(Path.GetFileName(fn1)).Name = fn1
+                   f.lvFilesIn.Items.Add(Path.GetFileName(fn2)).Name = fn2
+                   f.tbTextToFind.Text = "Zebra"
+                   CloseMessageBoxes()
+                   f.Button1.PerformClick()
+                   Assert.Equal(1, f.lvResults.Items.Count)
+                   Assert.Equal(fn2, f.lvResults.Items(0).Name)
+                   Assert.Equal("2", f.lvResults.Items(0).SubItems(1).Text)
+                   f.Close()
+                   File.Delete(fn1) : File.Delete(fn2)
+               End Sub)
+    End Sub
+
+    ' The search ends with a message box; a timer closes it so the test goes on.
+    Private Shared Sub CloseMessageBoxes()
+        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 300}
+        AddHandler tmr.Tick, Sub()
+                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                     If frm.GetType().Name.Contains("MessageBox") Then frm.Close() : tmr.Stop()
+                                 Next
+                             End Sub
+        tmr.Start()
+    End Sub
+
+    <Fact>
+    Public Sub SpellCheckOfPageWords()
+        Dim afp As New clsAFP
+        Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("SPELL") & BuildPage(afp, "P1", "Thsi is the page XQZT") & afp.AFP_BuildEDTstring("SPELL"))
+        OpenInViewer(fn)
+        Dim errs() As String = Nothing
+        Dim n As Integer
+        Dim wordApp As New Microsoft.Office.Interop.Word.Application
+        Assert.True(AFPvwr_SpellCheckPage_NEW(1, True, False, errs, n, wordApp))
+        Assert.Equal(1, n)
+        Assert.Equal("Thsi", errs(0))
+        Assert.True(AFPvwr_SpellCheckPage_NEW(1, True, True, errs, n, wordApp))
+        Assert.Equal(2, n)
+        Assert.Equal("XQZT", errs(1))
+        File.Delete(fn)
+    End Sub
+
+    <Fact>
+    Public Sub CopyAndMoveFile()
+        ' File > Copy To and Move To copy and move with these calls.
+        Dim src As String = WriteAFP("copy me")
+        Dim dst As String = src & ".copy.afp"
+        Dim moved As String = src & ".moved.afp"
+        File_CopyFile(src, dst, False)
+        Assert.True(File.Exists(src))
+        Assert.Equal("copy me", File.ReadAllText(dst))
+        File_MoveFile(dst, moved, True)
+        Assert.False(File.Exists(dst))
+        Assert.Equal("copy me", File.ReadAllText(moved))
+        File.Delete(src) : File.Delete(moved)
+    End Sub
+
+End Class
