@@ -11,6 +11,8 @@ Public Class frmColorInfo
     ''' </summary>
     Private pxlUpdateLocked As Boolean = False
 
+
+
     Private Sub frmColorInfo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         modAFPviewer.GetAllScreensDPIs()
 
