@@ -8,16 +8,17 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class ScreensTests
 
-    ' A structured field: X'5A', length, identifier, flags and sequence number, then the data.
+    ' A structured field: X'5A', length, identifier, flags and sequence number, then the data. The
+    ' strings hold one byte a character as Chr makes them (Windows-1252), like clsAFP's builders.
     Private Shared Function Field(sfID As Integer, data As String) As String
         Dim n As Integer = data.Length + 8
-        Return ChrW(&H5A) & ChrW(n \ 256) & ChrW(n Mod 256) & ChrW((sfID >> 16) And 255) & ChrW((sfID >> 8) And 255) & ChrW(sfID And 255) & ChrW(0) & ChrW(0) & ChrW(0) & data
+        Return Chr(&H5A) & Chr(n \ 256) & Chr(n Mod 256) & Chr((sfID >> 16) And 255) & Chr((sfID >> 8) And 255) & Chr(sfID And 255) & Chr(0) & Chr(0) & Chr(0) & data
     End Function
 
     ' A Tag Logical Element: the attribute's name (FQN type X'0B') and its value (ATV).
     Private Shared Function BuildTLE(afp As clsAFP, tleName As String, tleValue As String) As String
-        Return Field(&HD3A090, ChrW(4 + tleName.Length) & ChrW(2) & ChrW(&HB) & ChrW(0) & afp.AFP_ascii2ebcdic_String(tleName) &
-                               ChrW(4 + tleValue.Length) & ChrW(&H36) & ChrW(0) & ChrW(0) & afp.AFP_ascii2ebcdic_String(tleValue))
+        Return Field(&HD3A090, Chr(4 + tleName.Length) & Chr(2) & Chr(&HB) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleName) &
+                               Chr(4 + tleValue.Length) & Chr(&H36) & Chr(0) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleValue))
     End Function
 
     Private Shared Function BuildPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
@@ -29,7 +30,7 @@ Public Class ScreensTests
 
     Private Shared Function WriteAFP(content As String) As String
         Dim fn As String = Path.Combine(Path.GetTempPath(), "screenstest_" & Guid.NewGuid().ToString("N") & ".afp")
-        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(28591).GetBytes(content))
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(content))
         Return fn
     End Function
 
