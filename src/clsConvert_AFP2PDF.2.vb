@@ -204,40 +204,6 @@ Partial Friend Class clsConvert_AFP2PDF
 
     End Function
 
-    ''' <summary>
-    ''' IM image rows run on bit after bit; each row of imgPxWidth bits is moved to start on a
-    ''' byte boundary (the row padding PDF image data needs). Data of whole padded rows for the
-    ''' image (imgTotalBits = width * height) is left as it is.
-    ''' </summary>
-    Private Sub ArrayB_AdjustImageBitsToByteBoundary(ByRef imgBytes() As Byte, ByVal imgPxWidth As Integer, ByVal imgTotalBits As Integer)
-
-        Dim bytesPerRow As Integer
-        Dim numBits As Integer
-        Dim numRows As Integer
-        Dim r As Integer
-        Dim c As Integer
-        Dim srcBit As Integer
-
-        If imgPxWidth < 1 OrElse (imgPxWidth Mod 8) = 0 Then Exit Sub
-        bytesPerRow = (imgPxWidth + 7) \ 8
-        If imgBytes.Length = bytesPerRow * (imgTotalBits \ imgPxWidth) Then Exit Sub
-
-        numBits = Math.Min(imgBytes.Length * 8, imgTotalBits)
-        numRows = (numBits + imgPxWidth - 1) \ imgPxWidth
-        Dim outBytes(numRows * bytesPerRow - 1) As Byte
-        For r = 0 To numRows - 1
-            For c = 0 To imgPxWidth - 1
-                srcBit = r * imgPxWidth + c
-                If srcBit >= numBits Then Exit For
-                If (imgBytes(srcBit \ 8) And (128 >> (srcBit Mod 8))) <> 0 Then
-                    outBytes(r * bytesPerRow + c \ 8) = outBytes(r * bytesPerRow + c \ 8) Or CByte(128 >> (c Mod 8))
-                End If
-            Next c
-        Next r
-        imgBytes = outBytes
-
-    End Sub
-
 
     Private Sub AFP2PDF_DoPGD_GetPageImages_BII(ByVal afpFieldOffset As Long, ByRef biiBytesRead As Long, addXpos As Integer, addYpos As Integer)
 
@@ -401,7 +367,7 @@ Partial Friend Class clsConvert_AFP2PDF
                             End If
 
                             If imgCurrentDataByteCount > 0 And imgBegunWrite Then
-                                Call ArrayB_AdjustImageBitsToByteBoundary(tmpImageEncodeData, imgData_pxWidth, (imgData_pxWidth * imgData_pxHeight))
+                                Call modDC.ArrayB_AdjustImageBitsToByteBoundary(tmpImageEncodeData, imgData_pxWidth, (imgData_pxWidth * imgData_pxHeight))
                                 imgCurrentDataByteCount = tmpImageEncodeData.Length
                                 Call modPDF.PDFwrite_WriteBytes("", tmpImageEncodeData, AFP2PDF_CurrFileState.pdfFileNumber)
                                 tmpBytesWrote = tmpBytesWrote + imgCurrentDataByteCount
@@ -657,7 +623,7 @@ Partial Friend Class clsConvert_AFP2PDF
                             End If
 
                             If imgCurrentDataByteCount > 0 And imgBegunWrite Then
-                                Call ArrayB_AdjustImageBitsToByteBoundary(tmpImageEncodeData, imgData_pxWidth, (imgData_pxWidth * imgData_pxHeight))
+                                Call modDC.ArrayB_AdjustImageBitsToByteBoundary(tmpImageEncodeData, imgData_pxWidth, (imgData_pxWidth * imgData_pxHeight))
                                 imgCurrentDataByteCount = tmpImageEncodeData.Length
                                 Call modPDF.PDFwrite_WriteBytes("", tmpImageEncodeData, AFP2PDF_CurrFileState.pdfFileNumber)
                                 tmpBytesWrote = tmpBytesWrote + imgCurrentDataByteCount

@@ -49,27 +49,4 @@ Partial Module modDC
         dpiY = dY
     End Sub
 
-    ''' <summary>
-    ''' 1-bit image data whose rows run on without padding (numPixels bits in all) gets each row of
-    ''' pxWidth bits padded to a whole byte. Data that already holds whole-byte rows is left alone.
-    ''' </summary>
-    Public Sub ArrayB_AdjustImageBitsToByteBoundary(ByRef imgBytes() As Byte, ByVal pxWidth As Integer, ByVal numPixels As Integer)
-        If pxWidth < 1 Or pxWidth Mod 8 = 0 Then Exit Sub
-        Dim rowBytes As Integer = (pxWidth + 7) \ 8
-        Dim numRows As Integer = numPixels \ pxWidth
-        If imgBytes.Length >= numRows * rowBytes Then Exit Sub
-        Dim newBytes(numRows * rowBytes - 1) As Byte
-        Dim srcBit As Integer
-        For row As Integer = 0 To numRows - 1
-            For col As Integer = 0 To pxWidth - 1
-                srcBit = row * pxWidth + col
-                If srcBit \ 8 >= imgBytes.Length Then Exit For
-                If (imgBytes(srcBit \ 8) And (&H80 >> (srcBit Mod 8))) <> 0 Then
-                    newBytes(row * rowBytes + col \ 8) = newBytes(row * rowBytes + col \ 8) Or CByte(&H80 >> (col Mod 8))
-                End If
-            Next col
-        Next row
-        imgBytes = newBytes
-    End Sub
-
 End Module
