@@ -12,6 +12,7 @@ Partial Module modAFPviewer
 	Public AFPvwr_Print_PageMarginLeft As Integer
 	Public AFPvwr_Print_PageMarginBottom As Integer
 	Public AFPvwr_Print_PageMarginRight As Integer
+	Public AFPvwr_Print_PageWidth, AFPvwr_Print_PageHeight As Integer
 	
 	''' <summary>
 	''' This is an overlay image held in a DC, plus the rules that choose which pages it is printed
