@@ -10,9 +10,10 @@ Module modPrint
 
     ' The printer, paper and orientation that Page Setup or the print dialog chose last. The next print
     ' takes them, as Windows keeps them in the printer's DEVMODE. Paper sizes are in hundredths of an
-    ' inch, as Windows Forms gives them.
+    ' inch, as Windows Forms gives them; no paper name yet means the printer's own paper (the printer
+    ' stand-in's is letter).
     Friend prnSet_PrinterName As String = ""
-    Friend prnSet_PaperName As String = "Letter"
+    Friend prnSet_PaperName As String = ""
     Friend prnSet_PaperWidth As Integer = 850
     Friend prnSet_PaperHeight As Integer = 1100
     Friend prnSet_Landscape As Boolean
@@ -39,6 +40,15 @@ Module modPrint
         Next
         Return ps
     End Function
+
+    ''' <summary>Gives page settings of an installed printer the paper and orientation chosen last.</summary>
+    Private Sub Prn_ApplySettings(ByVal pg As System.Drawing.Printing.PageSettings)
+        Dim sz As System.Drawing.Printing.PaperSize
+        pg.Landscape = prnSet_Landscape
+        For Each sz In pg.PrinterSettings.PaperSizes
+            If sz.PaperName = prnSet_PaperName Then pg.PaperSize = sz
+        Next
+    End Sub
 
     ''' <summary>The name of the system's default printer ("" when none is installed).</summary>
     Public Function Prn_GetDefaultDeviceName() As String
@@ -71,7 +81,7 @@ Module modPrint
             .FromPage = pageFrom
             .ToPage = pageTo
             .Copies = numCopies
-            If .IsValid Then .DefaultPageSettings.Landscape = prnSet_Landscape
+            If .IsValid Then Prn_ApplySettings(.DefaultPageSettings)
         End With
 
         If dlg.ShowDialog(Control.FromHandle(New IntPtr(hWndOwner))) <> DialogResult.OK Then Return False
@@ -145,7 +155,7 @@ Module modPrint
         dlg.MinMargins = New System.Drawing.Printing.Margins(minMarginLeft * 100, minMarginRight * 100, minMarginTop * 100, minMarginBottom * 100)
         ' without an installed printer the page settings have nothing to hold: the dialog says so
         If ps.IsValid Then
-            dlg.PageSettings.Landscape = prnSet_Landscape
+            Prn_ApplySettings(dlg.PageSettings)
             dlg.PageSettings.Margins = New System.Drawing.Printing.Margins(marginLeft * 100, marginRight * 100, marginTop * 100, marginBottom * 100)
         End If
 

@@ -41,6 +41,7 @@ Public Class PrintTests
                                 Try
                                     Assert.True(AFPvwr_OpenAFPfile(fn, 1, False))
                                     Assert.Equal(2, AFPvwr_FilePageCount)
+                                    prnSet_PaperName = "Letter"
                                     prnSet_Landscape = landscape
                                     Dim okTimer As New System.Windows.Forms.Timer With {.Interval = 300}
                                     AddHandler okTimer.Tick, Sub()
@@ -56,6 +57,7 @@ Public Class PrintTests
                                 Catch ex As Exception
                                     err = ex
                                 Finally
+                                    prnSet_PaperName = ""
                                     prnSet_Landscape = False
                                 End Try
                             End Sub)
