@@ -21,7 +21,7 @@ Public Class ViewerTests
                           BuildPage(afp, "PAGE0001", "Hello first page") &
                           BuildPage(afp, "PAGE0002", "Zebra second page") &
                           afp.AFP_BuildEDTstring("VIEWTEST")
-        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(28591).GetBytes(s))
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(s))
         Return fn
     End Function
 
@@ -49,7 +49,7 @@ Public Class ViewerTests
                    AFPvwr_SelPen = New Pen(Color.Red)
 
                    ' Open Recent
-                   AFPvwr_MRU = New String() {fn}
+                   AFPvwr_MRU = New String() {fn} : AFPvwr_MRU_Size = 1
                    f.mnuMRU_Click(f._mnuMRU_0, EventArgs.Empty)
                    Assert.Equal(2, AFPvwr_FilePageCount)
                    Assert.Equal(1, AFPvwr_PageNum)
