@@ -30,7 +30,7 @@ Partial Friend Class frmMain
         If System.IO.File.Exists(NewFN) Then X = MsgBox("A file with that name already exists in the selected folder!" & vbCrLf & vbCrLf & "Click YES to over-write, NO to cancel.", 52, "Overwrite file?")
 		If X <> MsgBoxResult.Yes Then Exit Sub
 		
-		AFPvwr_SavePath = NewFN
+		AFPvwr_SavePath = System.IO.Path.GetDirectoryName(NewFN)
 		If VB.Right(AFPvwr_SavePath, 1) <> "\" Then AFPvwr_SavePath = AFPvwr_SavePath & "\"
 		
 		' The message shows the start and end clock times, not a computed duration.
@@ -135,7 +135,7 @@ Partial Friend Class frmMain
         If System.IO.File.Exists(NewFN) Then X = MsgBox("A file with that name already exists in the selected folder!" & vbCrLf & vbCrLf & "Click YES to over-write, NO to cancel.", 52, "Overwrite file?")
         If X <> MsgBoxResult.Yes Then Exit Sub
 
-        AFPvwr_SavePath = NewFN
+        AFPvwr_SavePath = System.IO.Path.GetDirectoryName(NewFN)
         If VB.Right(AFPvwr_SavePath, 1) <> "\" Then AFPvwr_SavePath = AFPvwr_SavePath & "\"
 
         ts = TimeString
