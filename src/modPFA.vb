@@ -811,11 +811,11 @@ Module modPFA
         End If
 
         'Convert Byte array subset to a String.
-        strRd = System.Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
+        strRd = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(byteArray, strStartPos, strLength)
 
         'Search for the zero byte (= end-of-string symbol) in the string
         subStrLen = InStr(strRd, Chr(0))
-        ' Encoding.Default is the system ANSI code page. Everything from the first zero byte on is
+        ' The ANSI code page is the one Chr and Asc use. Everything from the first zero byte on is
         ' dropped, so binary data containing zeros is cut short there.
         If subStrLen > 0 Then
             strRd = Left(strRd, subStrLen - 1)

@@ -442,7 +442,7 @@ Module modPFB
         End If
 
         Dim tempStr As String
-        tempStr = System.Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
+        tempStr = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(byteArray, strStartPos, strLength)
 
         Return tempStr
 
