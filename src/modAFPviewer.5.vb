@@ -14,6 +14,22 @@ Partial Module modAFPviewer
     Public AFPvwr_IsCounting As Boolean
     Public AFPvwr_SavePath As String
     Public AFPvwr_Overlay_DragDropFN As String
+    ' A file dropped on the window waits here until TimerOLEDrop opens it.
+    Public AFPvwr_DropFN As String = ""
+
+    ''' <summary>
+    ''' Returns the zero-based index of the page that holds a file offset (the last page starting
+    ''' at or before it), or -1 when the offset lies before the first page.
+    ''' </summary>
+    Public Function AFPvwr_GetPageIndexFromOffset(ByVal afpOffset As Long) As Integer
+        Dim i As Integer
+
+        AFPvwr_GetPageIndexFromOffset = -1
+        For i = 0 To AFPvwr_FilePageCount - 1
+            If AFPvwr_FilePageOffsets(i) > afpOffset Then Exit For
+            AFPvwr_GetPageIndexFromOffset = i
+        Next i
+    End Function
 
 
     Public Sub AFPvwr_UpdateNavFrame()
@@ -426,7 +442,8 @@ Partial Module modAFPviewer
             ' show before a long file has been counted.
             AFPvwr_FilePageCount = 1
             AFPvwr_FileName = afpFileName
-            slashPos = InStrRev(afpFileName, "\")
+            ' The folder separator is "\" or, where the program runs on Unix, "/".
+            slashPos = Math.Max(InStrRev(afpFileName, "\"), InStrRev(afpFileName, "/"))
             If slashPos > 0 Then
                 AFPvwr_FileTitle = Mid(afpFileName, slashPos + 1)
             End If
@@ -452,8 +469,8 @@ Partial Module modAFPviewer
             End If
 
             AFPvwr_UpdateNavFrame()
-            frmMain.Text = Microsoft.VisualBasic.Right(AFPvwr_FileName, Len(AFPvwr_FileName) - InStrRev(AFPvwr_FileName, "\")) & "  -  AFPviewer"
-            AFPvwr_OpenPath = Microsoft.VisualBasic.Left(afpFileName, InStrRev(afpFileName, "\"))
+            frmMain.Text = Microsoft.VisualBasic.Right(AFPvwr_FileName, Len(AFPvwr_FileName) - slashPos) & "  -  AFPviewer"
+            AFPvwr_OpenPath = Microsoft.VisualBasic.Left(afpFileName, slashPos)
             ' The save folder defaults to the open folder only when it has not been set yet.
             If AFPvwr_SavePath = "" Then AFPvwr_SavePath = AFPvwr_OpenPath
         End If

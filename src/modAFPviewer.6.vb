@@ -12,6 +12,7 @@ Partial Module modAFPviewer
 	Public AFPvwr_Print_PageMarginLeft As Integer
 	Public AFPvwr_Print_PageMarginBottom As Integer
 	Public AFPvwr_Print_PageMarginRight As Integer
+	Public AFPvwr_Print_PageWidth, AFPvwr_Print_PageHeight As Integer
 	
 	''' <summary>
 	''' This is an overlay image held in a DC, plus the rules that choose which pages it is printed
@@ -403,6 +404,21 @@ TryAgain:
 		Next 
 	End Sub
 	
+	'DPI of each screen (x, y), in the order of Screen.AllScreens
+	Public AFPvwr_ScreensDPI() As Point
+	
+	Public Sub GetAllScreensDPIs()
+		Dim i As Integer
+		Dim dpiX As UInteger
+		Dim dpiY As UInteger
+		
+		ReDim AFPvwr_ScreensDPI(Screen.AllScreens.Length - 1)
+		For i = 0 To Screen.AllScreens.Length - 1
+			Display_GetDPI(Display_GetMonitorFromPoint(Screen.AllScreens(i).Bounds.Location), dpiX, dpiY)
+			AFPvwr_ScreensDPI(i) = New Point(dpiX, dpiY)
+		Next 
+	End Sub
+	
 	Public Sub AFPvwr_PositionControls(ByRef parentForm As frmMain)
 		
 		' Layout is skipped while the form is hidden or minimized.
@@ -534,7 +550,7 @@ TryAgain:
 			Dim OverlayMatchIndex As Integer
 			OverlayMatchIndex = -1 
 			
-			OverlayMatchIndex = AFPvwr_Overlay_ApplyRules(True, prnPgSelect + 1)
+			OverlayMatchIndex = AFPvwr_Overlay_ApplyRules(True, prnPgSelect)
 			If OverlayMatchIndex <> -1 Then
 				ovrDC = AFPvwr_PageOverlays(OverlayMatchIndex).ovrDC
 				ovrWidth = AFPvwr_PageOverlays(OverlayMatchIndex).ovrWidth
