@@ -28,7 +28,7 @@ Public Class PdfTests
             BuildPage(afp, "PAGE0001", "Hello first page", True) &
             BuildPage(afp, "PAGE0002", "Zebra second page", False) &
             afp.AFP_BuildEDTstring("PDFTEST")
-        File.WriteAllBytes(fn, s.Select(Function(c) CByte(Asc(c))).ToArray())
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(s))
         Dim pgCount As Integer
         Assert.True(afp.AFPfile_GetPageOffsetArray(fn, pageOffsets, pgCount))
         Assert.Equal(2, pgCount)
@@ -131,6 +131,47 @@ Public Class PdfTests
             File.Delete(fn)
             File.Delete(pdf)
             File.Delete(sel)
+        End Try
+    End Sub
+
+    ' Extract Pages to PDF from the program: the open file's two pages into one file, then one file
+    ' a page (the program joins the folder and the name with a backslash, as Windows does).
+    <Fact>
+    Public Sub ExtractPagesJob()
+        Dim offsets() As Long = Nothing
+        Dim fn As String = BuildTwoPageFile(offsets)
+        Dim outDir As String = Path.Combine(Path.GetTempPath(), "pdfjob_" & Guid.NewGuid().ToString("N"))
+        Dim outBase As String = outDir & "\" & Path.GetFileNameWithoutExtension(fn)
+        Dim err As Exception = Nothing
+        Dim t As New Threading.Thread(Sub()
+                                          Try
+                                              Directory.CreateDirectory(outDir)
+                                              Assert.True(AFPvwr_OpenAFPfile(fn, 1, False))
+                                              AFPvwr_ConvertPages_2_PDF(1, 2, outDir, 0, 0, True, "")
+                                              AFPvwr_ConvertPages_2_PDF(1, 2, outDir, 0, 0, False, "")
+                                              AFPvwr_CloseFile()
+                                          Catch ex As Exception
+                                              err = ex
+                                          End Try
+                                      End Sub)
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        t.Join()
+        Try
+            If err IsNot Nothing Then Throw New Exception("extract pages failed", err)
+            Dim s As String = ReadPdf(outBase & ".PDF")
+            Assert.Contains("/Count 2 >>", s)
+            Assert.Contains("(Zebra second page) Tj", s)
+            s = ReadPdf(outBase & "_Pg00000002.PDF")
+            Assert.Contains("/Count 1 >>", s)
+            Assert.Contains("(Zebra second page) Tj", s)
+            Assert.True(File.Exists(outBase & "_Pg00000001.PDF"))
+        Finally
+            File.Delete(fn)
+            For Each suffix As String In {".PDF", "_Pg00000001.PDF", "_Pg00000002.PDF"}
+                File.Delete(outBase & suffix)
+            Next
+            Directory.Delete(outDir, True)
         End Try
     End Sub
 
