@@ -134,8 +134,8 @@ Public Class PdfTests
         End Try
     End Sub
 
-    ' Extract Pages to PDF from the program: the open file's two pages into one file, then one file
-    ' a page (the program joins the folder and the name with a backslash, as Windows does).
+    ' Extract Pages to PDF from the program: the open file's two pages into one file, one file a
+    ' page, and the selected thumbnail (the program joins folder and name with a backslash).
     <Fact>
     Public Sub ExtractPagesJob()
         Dim offsets() As Long = Nothing
@@ -149,6 +149,18 @@ Public Class PdfTests
                                               Assert.True(AFPvwr_OpenAFPfile(fn, 1, False))
                                               AFPvwr_ConvertPages_2_PDF(1, 2, outDir, 0, 0, True, "")
                                               AFPvwr_ConvertPages_2_PDF(1, 2, outDir, 0, 0, False, "")
+                                              ' Selected Thumbnails: page 2 only
+                                              Directory.CreateDirectory(outDir & "/sel")
+                                              Dim thumbs As frmThumbs = Global.AFPviewer.My.MyProject.Forms.frmThumbs
+                                              thumbs.ListViewThumbs.Items.Clear()
+                                              thumbs.ListViewThumbs.Items.Add("Page 1")
+                                              thumbs.ListViewThumbs.Items.Add("Page 2")
+                                              ' the selection counts only once the list has its window handle (Mono)
+                                              Assert.NotEqual(IntPtr.Zero, thumbs.ListViewThumbs.Handle)
+                                              thumbs.ListViewThumbs.Items(1).Selected = True
+                                              Assert.Equal(1, thumbs.ListViewThumbs.SelectedIndices.Count)
+                                              AFPvwr_ConvertPages_2_PDF_NEW(1, 2, outDir & "/sel", 0, 0, True, "", True)
+                                              thumbs.ListViewThumbs.Items.Clear()
                                               AFPvwr_CloseFile()
                                           Catch ex As Exception
                                               err = ex
@@ -166,11 +178,15 @@ Public Class PdfTests
             Assert.Contains("/Count 1 >>", s)
             Assert.Contains("(Zebra second page) Tj", s)
             Assert.True(File.Exists(outBase & "_Pg00000001.PDF"))
+            s = ReadPdf(outDir & "/sel\" & Path.GetFileNameWithoutExtension(fn) & ".PDF")
+            Assert.Contains("/Count 1 >>", s)
+            Assert.Contains("(Zebra second page) Tj", s)
         Finally
             File.Delete(fn)
             For Each suffix As String In {".PDF", "_Pg00000001.PDF", "_Pg00000002.PDF"}
                 File.Delete(outBase & suffix)
             Next
+            File.Delete(outDir & "/sel\" & Path.GetFileNameWithoutExtension(fn) & ".PDF")
             Directory.Delete(outDir, True)
         End Try
     End Sub
