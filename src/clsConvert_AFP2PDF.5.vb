@@ -154,13 +154,14 @@ Partial Friend Class clsConvert_AFP2PDF
     End Sub
     ''' <summary>
     ''' A folder inside filePattern overrides filePath, e.g. filePath "C:\res" with "D:\img\X.*"
-    ''' searches D:\img\. Returns the full path of the first match only, or "" when there is none.
+    ''' searches D:\img\ (a folder given with "/" as well). Returns the full path of the first match
+    ''' only, or "" when there is none.
     ''' </summary>
     Private Function AFP2PDF_GetFirstFileInDIR(ByVal filePath As String, ByVal filePattern As String) As String
         Dim i As Integer
         Dim strDRIVE As String
 
-        i = InStrRev(filePattern, "\")
+        i = Math.Max(InStrRev(filePattern, "\"), InStrRev(filePattern, "/"))
         If Not i = 0 Then
             filePath = Left(filePattern, i)
             filePattern = Mid(filePattern, i + 1)

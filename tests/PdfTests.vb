@@ -36,9 +36,9 @@ Public Class PdfTests
     End Function
 
     ' Converts with the arguments Extract Pages passes when no font is mapped.
-    Private Shared Function Convert(ByVal afpFile As String, ByVal pdfFile As String, ByVal pageOffset As Long, ByVal numPages As Integer, ByVal append As Boolean) As Boolean
+    Private Shared Function Convert(ByVal afpFile As String, ByVal pdfFile As String, ByVal pageOffset As Long, ByVal numPages As Integer, ByVal append As Boolean, Optional ByVal overlayImage As String = "") As Boolean
         Dim fonts() As String = {""}, pdfFonts() As String = {""}, sizes() As Double = {0}
-        Dim psegs() As String = {""}, overlays() As String = {""}, cropX() As Integer = {0}, cropY() As Integer = {0}
+        Dim psegs() As String = {""}, overlays() As String = {overlayImage}, cropX() As Integer = {0}, cropY() As Integer = {0}
         Return New clsConvert_AFP2PDF().Convert_AFPtoPDF(afpFile, pdfFile, pageOffset, numPages, "", fonts, "", pdfFonts, sizes, "", psegs, overlays, cropX, cropY, append)
     End Function
 
@@ -77,9 +77,15 @@ Public Class PdfTests
         Dim offsets() As Long = Nothing
         Dim fn As String = BuildTwoPageFile(offsets)
         Dim pdf As String = Path.ChangeExtension(fn, ".pdf")
+        ' an overlay image for page 1, as Extract Pages passes it
+        Dim jpg As String = Path.ChangeExtension(fn, ".jpg")
+        Using bm As New Bitmap(100, 50)
+            bm.Save(jpg, Imaging.ImageFormat.Jpeg)
+        End Using
         Try
-            Assert.True(Convert(fn, pdf, offsets(0), 2, False))
+            Assert.True(Convert(fn, pdf, offsets(0), 2, False, jpg))
             Dim s As String = ReadPdf(pdf)
+            Assert.Contains("/Width 100 /Height 50 /ColorSpace /DeviceRGB /BitsPerComponent 8 /Filter /DCTDecode", s)
             Assert.Contains("/Type /Pages /Kids [", s)
             Assert.Contains("/Count 2 >>", s)
             Assert.True(s.IndexOf("(Hello first page) Tj") < s.IndexOf("(Zebra second page) Tj"))
@@ -95,6 +101,7 @@ Public Class PdfTests
         Finally
             File.Delete(fn)
             File.Delete(pdf)
+            File.Delete(jpg)
         End Try
     End Sub
 
