@@ -272,8 +272,8 @@ Partial Friend Class clsConvert_AFP2PDF
         Return returnImage
     End Function
     ''' <summary>
-    ''' Builds the font file path. A name without a backslash is appended directly to pdfFontsPath,
-    ''' which must therefore end in "\". An empty name or path gives "".
+    ''' Builds the font file path. A name without a backslash or slash is appended directly to
+    ''' pdfFontsPath, which must therefore end in "\". An empty name or path gives "".
     ''' </summary>
     Private Function AFP2PDF_GetPDFfontFileName(ByVal pdfFontsPath As String, ByRef pdfFontFileNames() As String, ByVal pdfFontIndex As Integer) As String
         Dim pdfExt As String
@@ -283,7 +283,7 @@ Partial Friend Class clsConvert_AFP2PDF
             pdfFontFileName = ""
         ElseIf Len(pdfFontsPath) = 0 Then
             pdfFontFileName = ""
-        ElseIf InStr(1, pdfFontFileNames(pdfFontIndex), "\") = 0 Then
+        ElseIf InStr(1, pdfFontFileNames(pdfFontIndex), "\") = 0 And InStr(1, pdfFontFileNames(pdfFontIndex), "/") = 0 Then
             pdfFontFileName = pdfFontsPath & pdfFontFileNames(pdfFontIndex)
         Else
             pdfFontFileName = pdfFontFileNames(pdfFontIndex)
