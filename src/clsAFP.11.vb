@@ -759,7 +759,7 @@ Partial Friend Class clsAFP
     '*========================================================
     'Inputs 1) 4 subfields of Color data: C, M, Y, K
     'Outputs 2) Created Set Extended Text Color command string
-    ' X'1081 00 04 0000'
+    ' X'1081 00 04 00000000 08080808 CCMMYYKK'
     '*========================================================
     'Warnings:
     '*========================================================
@@ -769,7 +769,7 @@ Partial Friend Class clsAFP
 
         Dim strStc As String = ""
         strStc &= (VB.Chr(16) & VB.Chr(129) & VB.Chr(0) & VB.Chr(4) & VB.Chr(0) & VB.Chr(0) & VB.Chr(0) & VB.Chr(0))
-        strStc &= ""
+        strStc &= (VB.Chr(8) & VB.Chr(8) & VB.Chr(8) & VB.Chr(8))
         strStc &= CStr(VB.Chr(textColorC)) & CStr(VB.Chr(textColorM)) & CStr(VB.Chr(textColorY)) & CStr(VB.Chr(textColorK))
 
         PTOCA_BuildCmdString_SetColor_CMYK = strStc
@@ -780,7 +780,7 @@ Partial Friend Class clsAFP
     '*========================================================
     'Inputs 1) 3 subfields of Color data: R, G, B
     'Outputs 2) Created Set Extended Text Color command string
-    ' X'1081 00 01 00 000000 00'
+    ' X'1081 00 01 00000000 08080800 RRGGBB00'
     '*========================================================
     'Warnings:
     '*========================================================
@@ -790,7 +790,7 @@ Partial Friend Class clsAFP
 
         Dim strStc As String = ""
         strStc &= (VB.Chr(16) & VB.Chr(129) & VB.Chr(0) & VB.Chr(1) & VB.Chr(0) & VB.Chr(0) & VB.Chr(0) & VB.Chr(0))
-        strStc &= ""
+        strStc &= (VB.Chr(8) & VB.Chr(8) & VB.Chr(8) & VB.Chr(0))
         strStc &= CStr(VB.Chr(textColorR)) & CStr(VB.Chr(textColorG)) & CStr(VB.Chr(textColorB)) & CStr(VB.Chr(0))
 
         PTOCA_BuildCmdString_SetColor_RGB = strStc

@@ -611,6 +611,7 @@ L0:
         ptx = ptx & Chr(hiByte) & Chr(loByte)
 
         ptx = ptx & Chr(16) & Chr(129) & Chr(0) & Chr(1) & Chr(0) & Chr(0) & Chr(0) & Chr(0)
+        ptx = ptx & Chr(8) & Chr(8) & Chr(8) & Chr(0)
         ptx = ptx & Chr(rectColorR) & Chr(rectColorG) & Chr(rectColorB) & Chr(0)
 
         ptx = ptx & Chr(7) & Chr(231)
