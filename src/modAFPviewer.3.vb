@@ -168,9 +168,9 @@ again_fontmap:
 		ReDim m_PageOverlayFiles(endPage)
 		ovlyFileGetCount = -1
 		If frmExtractPages.CheckBox1.Checked Then
-			For I = 0 To endPage - 1
+			For I = startPage - 1 To endPage - 1
 				ovlyFileGetCount = AFPvwr_Overlay_ApplyRules(True, I + 1)
-				If ovlyFileGetCount <> -1 Then m_PageOverlayFiles(I) = AFPvwr_PageOverlays(ovlyFileGetCount).ovrFileName
+				If ovlyFileGetCount <> -1 Then m_PageOverlayFiles(I - startPage + 1) = AFPvwr_PageOverlays(ovlyFileGetCount).ovrFileName
 			Next 
 		End If
 
@@ -183,7 +183,7 @@ again_fontmap:
 			For I = startPage - 1 To endPage - 1
 				fileOffset = AFPvwr_FilePageOffsets(I)
 				' per-page files pass -1 instead of AFPvwr_SpotColorOverride
-				AFPstatus = modConvert_AFP2PDF.Convert_AFPtoPDF(AFPvwr_FileName, outputDir & pdfFileTitle & "_Pg" & VB6.Format(I + 1, "####00000000") & ".PDF", fileOffset, 1, afpResPaths, m_IncludeOnly, AFPvwr_PDFfontsPath, m_FontNames, m_FontSizes, AFPvwr_PDFimagesPath, pgReqs_Notes, m_PageOverlayFiles, m_BoxClipX, m_BoxClipY, False, -1)
+				AFPstatus = modConvert_AFP2PDF.Convert_AFPtoPDF(AFPvwr_FileName, outputDir & pdfFileTitle & "_Pg" & VB6.Format(I + 1, "####00000000") & ".PDF", fileOffset, 1, afpResPaths, m_IncludeOnly, AFPvwr_PDFfontsPath, m_FontNames, m_FontSizes, AFPvwr_PDFimagesPath, pgReqs_Notes, New String() {m_PageOverlayFiles(I - startPage + 1)}, m_BoxClipX, m_BoxClipY, False, -1)
 			Next
 		End If
 
