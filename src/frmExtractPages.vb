@@ -299,9 +299,9 @@ Friend Class frmExtractPages
 		Me.Icon = frmMain.Icon
 		Text1.Text = AFPvwr_PageNum
 		Text2.Text = AFPvwr_FilePageCount
-		' Folder of the open file, keeping the trailing backslash. It is empty when the name has
-		' no backslash.
-		Dim strPath As String = Strings.Left(AFPvwr_FileName, InStrRev(AFPvwr_FileName, "\"))
+		' Folder of the open file, keeping the trailing separator ("\" or, where the program runs
+		' on Unix, "/"). It is empty when the name has no separator.
+		Dim strPath As String = Strings.Left(AFPvwr_FileName, Math.Max(InStrRev(AFPvwr_FileName, "\"), InStrRev(AFPvwr_FileName, "/")))
 		Text3.Text = strPath
 		Label3.Text = "of " & AFPvwr_FilePageCount
 		Combo1.Items.Clear()

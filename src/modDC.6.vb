@@ -376,6 +376,10 @@ RESIZE:
         ' 0 means no bitmap is selected into imageDC, so there is nothing to save.
         If hReturn = 0 Then hDC_SaveToFile = False : Exit Function
 
+        ' Image.Save takes the path as it stands (MONO_IOMAP does not reach it), so a "" in the
+        ' name becomes the folder separator of the system the program runs on.
+        imgFileName = Replace(imgFileName, "\", IO.Path.DirectorySeparatorChar)
+
         targImg = BitmapFromHbitmap(hReturn)
 
         ' Resolution is applied only when both values are non-zero. Setting just one leaves the
