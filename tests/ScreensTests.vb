@@ -198,4 +198,55 @@ Public Class ScreensTests
         File.Delete(src) : File.Delete(moved)
     End Sub
 
+    ' Document > Extract Pages: Start (Check4) with XML chosen writes the pages' text.
+    <Fact>
+    Public Sub ExtractPagesToXML()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("EX") & BuildPage(afp, "P1", "Apple") &
+                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("EX"))
+                   OpenInViewer(fn)
+                   AFPvwr_FileTitle = "extest"
+                   Dim outDir As String = Path.Combine(Path.GetTempPath(), "exout_" & Guid.NewGuid().ToString("N"))
+                   Directory.CreateDirectory(outDir)
+                   Dim f As frmExtractPages = Global.AFPviewer.My.MyProject.Forms.frmExtractPages
+                   f.Show()
+                   f.Text1.Text = "1" : f.Text2.Text = "2" : f.Text3.Text = outDir
+                   f.Combo1.SelectedIndex = 2
+                   CloseMessageBoxes()
+                   f.Check4.CheckState = CheckState.Checked
+                   Dim files() As String = Directory.GetFiles(outDir)
+                   Assert.True(files.Length > 0, "no file")
+                   Assert.Contains("Zebra", File.ReadAllText(files(files.Length - 1)))
+                   f.Close()
+                   Directory.Delete(outDir, True)
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' One thumbnail a page; the page object inspector lists the page's text runs.
+    <Fact>
+    Public Sub ThumbnailsAndPageObjects()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TH") & BuildPage(afp, "P1", "Apple") &
+                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("TH"))
+                   OpenInViewer(fn)
+                   AFPvwr_Thumbnails_Load()
+                   Dim th As frmThumbs = Global.AFPviewer.My.MyProject.Forms.frmThumbs
+                   Assert.Equal(2, th.ListViewThumbs.Items.Count)
+                   Assert.Equal(2, th.ImgListThumbs.Images.Count)
+                   AFPvwr_PageW = 2550 : AFPvwr_PageH = 3300 : AFPvwr_PageDPIx = 300 : AFPvwr_PageDPIy = 300
+                   AFPvwr_CurrZoom = 100
+                   AFPvwr_PageNum = 2
+                   Dim po As New frmPageObjects
+                   po.Show()
+                   Assert.Equal(1, po.tvwObjects.Nodes.Count)
+                   Assert.Equal("Text: Zebra crossing", po.tvwObjects.Nodes(0).Nodes(0).Text)
+                   po.tvwObjects.SelectedNode = po.tvwObjects.Nodes(0).Nodes(0)
+                   po.Close()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
 End Class
