@@ -61,7 +61,8 @@ Friend Class frmOverlays
         'each overlay keeps the image in a DC of its own
         newRule.ovrFileName = Trim(txtFile.Text)
         newRule.ovrStretch = chkStretch.Checked
-        If Not hDC_CreateFromImageFile(newRule.ovrFileName, newRule.ovrDC, newRule.ovrWidth, newRule.ovrHeight, newRule.ovrDPIx, newRule.ovrDPIy) Then
+        hDC_CreateFromImageFile(newRule.ovrFileName, newRule.ovrDC, newRule.ovrWidth, newRule.ovrHeight, newRule.ovrDPIx, newRule.ovrDPIy)
+        If newRule.ovrDC = 0 Then
             MsgBox("Unable to read the image file '" & newRule.ovrFileName & "'.", MsgBoxStyle.Critical, "Overlay")
             Exit Sub
         End If

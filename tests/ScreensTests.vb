@@ -249,4 +249,39 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
+    ' View > Manage Overlays: an overlay for all odd pages is drawn on page 1.
+    <Fact>
+    Public Sub OverlayRuleApplied()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & BuildPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
+                   Dim png As String = Path.Combine(Path.GetTempPath(), "ovl_" & Guid.NewGuid().ToString("N") & ".png")
+                   Using bmp As New Bitmap(100, 100)
+                       Using g As Graphics = Graphics.FromImage(bmp)
+                           g.Clear(Color.Red)
+                       End Using
+                       bmp.SetResolution(96, 96)
+                       bmp.Save(png, Imaging.ImageFormat.Png)
+                   End Using
+                   AFPvwr_SelPen = New Pen(Color.Red)
+                   AFPvwr_OpenAFPfile(fn, 1, False)
+                   Assert.NotEqual(0, AFPvwr_PageDC)
+                   Assert.NotEqual(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 5, 5))
+                   Dim f As New frmOverlays
+                   f.Show()
+                   f.txtFile.Text = png
+                   f.rdoAllOdd.Checked = True
+                   f.btnAdd.PerformClick()
+                   Assert.Equal(1, AFPvwr_PageOverlayCount)
+                   Assert.Equal(1, f.lvwOverlays.Items.Count)
+                   Assert.Equal(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 5, 5))
+                   f.lvwOverlays.Items(0).Selected = True
+                   f.btnRemove.PerformClick()
+                   Assert.Equal(0, AFPvwr_PageOverlayCount)
+                   f.Close()
+                   AFPvwr_CloseFile()
+                   File.Delete(png) : File.Delete(fn)
+               End Sub)
+    End Sub
+
 End Class
