@@ -180,6 +180,17 @@ Public Class ScreensTests
         Assert.True(AFPvwr_SpellCheckPage_NEW(1, True, True, errs, n, wordApp))
         Assert.Equal(2, n)
         Assert.Equal("XQZT", errs(1))
+        RunSTA(Sub()
+                   Dim f As New frmSpellCheck
+                   f.Show()
+                   f.rdoPagesAll.Checked = True
+                   f.rdoFormatEBC.Checked = True
+                   CloseMessageBoxes()
+                   f.Button1.PerformClick()
+                   Assert.Equal(1, f.TreeView1.Nodes.Count)
+                   Assert.Equal("Thsi", f.TreeView1.Nodes(0).Nodes(0).Text)
+                   f.Close()
+               End Sub)
         File.Delete(fn)
     End Sub
 
