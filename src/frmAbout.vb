@@ -13,7 +13,7 @@ Friend Class frmAbout
         lblTitle.Text = My.Application.Info.Title
         lblVersion.Text = "Version " & My.Application.Info.Version.ToString()
         lblCopyright.Text = My.Application.Info.Copyright
-        txtDescription.Text = My.Application.Info.Description & vbCrLf & vbCrLf & _
+        txtDescription.Text = IIf(My.Application.Info.Description <> "", My.Application.Info.Description & vbCrLf & vbCrLf, "") & _
             "A viewer for AFP (MO:DCA) print files." & vbCrLf & vbCrLf & _
             "Program folder: " & My.Application.Info.DirectoryPath
     End Sub
