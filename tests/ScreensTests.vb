@@ -180,6 +180,17 @@ Public Class ScreensTests
         Assert.True(AFPvwr_SpellCheckPage_NEW(1, True, True, errs, n, wordApp))
         Assert.Equal(2, n)
         Assert.Equal("XQZT", errs(1))
+        RunSTA(Sub()
+                   Dim f As New frmSpellCheck
+                   f.Show()
+                   f.rdoPagesAll.Checked = True
+                   f.rdoFormatEBC.Checked = True
+                   CloseMessageBoxes()
+                   f.Button1.PerformClick()
+                   Assert.Equal(1, f.TreeView1.Nodes.Count)
+                   Assert.Equal("Thsi", f.TreeView1.Nodes(0).Nodes(0).Text)
+                   f.Close()
+               End Sub)
         File.Delete(fn)
     End Sub
 
@@ -196,6 +207,92 @@ Public Class ScreensTests
         Assert.False(File.Exists(dst))
         Assert.Equal("copy me", File.ReadAllText(moved))
         File.Delete(src) : File.Delete(moved)
+    End Sub
+
+    ' Document > Extract Pages: Start (Check4) with XML chosen writes the pages' text.
+    <Fact>
+    Public Sub ExtractPagesToXML()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("EX") & BuildPage(afp, "P1", "Apple") &
+                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("EX"))
+                   OpenInViewer(fn)
+                   AFPvwr_FileTitle = "extest"
+                   Dim outDir As String = Path.Combine(Path.GetTempPath(), "exout_" & Guid.NewGuid().ToString("N"))
+                   Directory.CreateDirectory(outDir)
+                   Dim f As frmExtractPages = Global.AFPviewer.My.MyProject.Forms.frmExtractPages
+                   f.Show()
+                   f.Text1.Text = "1" : f.Text2.Text = "2" : f.Text3.Text = outDir
+                   f.Combo1.SelectedIndex = 2
+                   CloseMessageBoxes()
+                   f.Check4.CheckState = CheckState.Checked
+                   Dim files() As String = Directory.GetFiles(outDir)
+                   Assert.True(files.Length > 0, "no file")
+                   Assert.Contains("Zebra", File.ReadAllText(files(files.Length - 1)))
+                   f.Close()
+                   Directory.Delete(outDir, True)
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' One thumbnail a page; the page object inspector lists the page's text runs.
+    <Fact>
+    Public Sub ThumbnailsAndPageObjects()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TH") & BuildPage(afp, "P1", "Apple") &
+                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("TH"))
+                   OpenInViewer(fn)
+                   AFPvwr_Thumbnails_Load()
+                   Dim th As frmThumbs = Global.AFPviewer.My.MyProject.Forms.frmThumbs
+                   Assert.Equal(2, th.ListViewThumbs.Items.Count)
+                   Assert.Equal(2, th.ImgListThumbs.Images.Count)
+                   AFPvwr_PageW = 2550 : AFPvwr_PageH = 3300 : AFPvwr_PageDPIx = 300 : AFPvwr_PageDPIy = 300
+                   AFPvwr_CurrZoom = 100
+                   AFPvwr_PageNum = 2
+                   Dim po As New frmPageObjects
+                   po.Show()
+                   Assert.Equal(1, po.tvwObjects.Nodes.Count)
+                   Assert.Equal("Text: Zebra crossing", po.tvwObjects.Nodes(0).Nodes(0).Text)
+                   po.tvwObjects.SelectedNode = po.tvwObjects.Nodes(0).Nodes(0)
+                   po.Close()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' View > Manage Overlays: an overlay for all odd pages is drawn on page 1.
+    <Fact>
+    Public Sub OverlayRuleApplied()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & BuildPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
+                   Dim png As String = Path.Combine(Path.GetTempPath(), "ovl_" & Guid.NewGuid().ToString("N") & ".png")
+                   Using bmp As New Bitmap(100, 100)
+                       Using g As Graphics = Graphics.FromImage(bmp)
+                           g.Clear(Color.Red)
+                       End Using
+                       bmp.SetResolution(96, 96)
+                       bmp.Save(png, Imaging.ImageFormat.Png)
+                   End Using
+                   AFPvwr_SelPen = New Pen(Color.Red)
+                   AFPvwr_OpenAFPfile(fn, 1, False)
+                   Assert.NotEqual(0, AFPvwr_PageDC)
+                   Assert.NotEqual(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 5, 5))
+                   Dim f As New frmOverlays
+                   f.Show()
+                   f.txtFile.Text = png
+                   f.rdoAllOdd.Checked = True
+                   f.btnAdd.PerformClick()
+                   Assert.Equal(1, AFPvwr_PageOverlayCount)
+                   Assert.Equal(1, f.lvwOverlays.Items.Count)
+                   Assert.Equal(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 5, 5))
+                   f.lvwOverlays.Items(0).Selected = True
+                   f.btnRemove.PerformClick()
+                   Assert.Equal(0, AFPvwr_PageOverlayCount)
+                   f.Close()
+                   AFPvwr_CloseFile()
+                   File.Delete(png) : File.Delete(fn)
+               End Sub)
     End Sub
 
 End Class
