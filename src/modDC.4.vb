@@ -483,6 +483,7 @@ Partial Module modDC
         outGraphics.Dispose()
         imgStream.Dispose()
         imgFile.Dispose()
+        hDC_CreateFromImageFile = True
     End Function
     ''' <summary>
     ''' Copies an inclusive source rectangle to destX, destY, scaled to destWidth x destHeight, in
