@@ -76,9 +76,9 @@ Partial Friend Class frmMain
 
     Public Sub mnuFile_FileAssociation_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles mnuFile_FileAssociation.Click
 
-        ' A drive-letter path has ":" as its second character, as in "C:\Tools". A UNC path such
-        ' as "\\server\share" fails this test and is refused.
-        If Mid(My.Application.Info.DirectoryPath, 2, 1) <> ":" Then
+        ' A drive-letter path has ":" as its second character, as in "C:\Tools"; on Unix a local
+        ' path starts with "/". A UNC path such as "\\server\share" fails this test and is refused.
+        If Mid(My.Application.Info.DirectoryPath, 2, 1) <> ":" And VB.Left(My.Application.Info.DirectoryPath, 1) <> "/" Then
             MsgBox("Cannot create a file association to a non-local executable." & vbCrLf & vbCrLf & "Install this program locally to enable file association.", MsgBoxStyle.Critical)
             Exit Sub
         End If

@@ -208,19 +208,15 @@ Partial Friend Class frmMain
         Img.SetResolution(AFPvwr_ScaledPageDPIx, AFPvwr_ScaledPageDPIy)
 
         Dim g As Graphics = Graphics.FromImage(Img)
-        ' The section is copied into a memory DC of the bitmap's size, which is then drawn onto
-        ' the bitmap.
-        Dim bmphDC As Integer = hDC_Create(Img.Width, Img.Height, 24, RGB(255, 255, 255))
+        Dim bmphDC As Integer = GetHdcOfImage(Img)
 
-        ' Whitens the DC first so any area hDC_CopySection does not cover stays white.
+        ' Whitens the bitmap first so any area hDC_CopySection does not cover stays white.
         hDC_Clear(bmphDC, RGB(255, 255, 255))
         hDC_CopySection(AFPvwr_PageDC, bmphDC, SelX1, SelY1, SelX2, SelY2, 0, 0, 100, 100, False)
 
-        Dim bmpStream As New IO.MemoryStream
-        hDC_SaveToStream(bmphDC, bmpStream, Imaging.ImageFormat.Bmp)
-        hDC_Destroy(bmphDC)
-        bmpStream.Position = 0
-        g.DrawImage(New Bitmap(bmpStream), 0, 0, Img.Width, Img.Height)
+        ' The HDC must be released before the bitmap is used again, because the Graphics object
+        ' stays locked while it is held.
+        ReleaseHdcOfImage(Img, bmphDC)
         Clipboard.SetImage(Img)
 
         ' Set True when clearing fails, which suppresses a second error box if setting the image
@@ -240,8 +236,8 @@ Partial Friend Class frmMain
                 If ClipBoardOK = False Then MsgBox("Unable to set ClipBoard image.", MsgBoxStyle.Critical, "Error Copying")
             End Try
         End If
+        ' Img stays undisposed: the clipboard holds the bitmap itself until it is pasted.
         g.Dispose()
-        Img.Dispose()
     End Sub
     Private Sub Picture4_Resize(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Picture4.Resize
     End Sub

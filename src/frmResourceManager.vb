@@ -77,9 +77,9 @@ Friend Class frmResourceManager
         If Me.WindowState = System.Windows.Forms.FormWindowState.Normal Then Me.Top = VB6.TwipsToPixelsY((VB6.PixelsToTwipsY(System.Windows.Forms.Screen.PrimaryScreen.Bounds.Height) / 2) - (VB6.PixelsToTwipsY(Me.Height) / 2))
         Me.Icon = frmMain.Icon
         Dim PathOnly As String
-        ' Keeps the path up to and including the last backslash. With no backslash InStrRev gives
-        ' 0 and the path is empty.
-        PathOnly = VB.Left(AFPvwr_FileName, InStrRev(AFPvwr_FileName, "\"))
+        ' Keeps the path up to and including the last separator ("\" or, on Unix, "/"). With no
+        ' separator the path is empty.
+        PathOnly = VB.Left(AFPvwr_FileName, Math.Max(InStrRev(AFPvwr_FileName, "\"), InStrRev(AFPvwr_FileName, "/")))
         Me.Text1.Text = PathOnly
         ' Extract stays disabled until the resource list is loaded. DoEvents lets the form paint
         ' before the load runs.

@@ -33,7 +33,7 @@ Partial Module modAFPviewer
 
     'dialog boxes
     Public AFPvwr_OpenPath As String
-    Public AFPvwr_SpotColorOverride As Int32
+    Public AFPvwr_SpotColorOverride As Int32 = -1
 
     'overlay
     Public AFPvwr_Overlay_FN As String
