@@ -338,6 +338,7 @@ Partial Module modAFPviewer
                 End If
             Next i
         Next k
+        frmResourceManager.Label2.Text = "Resources:  " & frmResourceManager.ListView1.Items.Count
 
         AFPvwr_IsProcessing = False
     End Sub
