@@ -1,4 +1,3 @@
-Imports System.Threading
 
 ''' <summary>
 ''' Document > Extract Pages to TIF, AFP and image files on a two-page file built with clsAFP's
@@ -33,21 +32,6 @@ Public Class ExtractTests
         Return outDir
     End Function
 
-    ' WinForms wants a single-threaded apartment.
-    Private Shared Sub RunSTA(body As Action)
-        Dim err As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    err = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If err IsNot Nothing Then Throw New Exception("extract job failed", err)
-    End Sub
 
     Private Shared Function PageCount(afpFile As String) As Integer
         Dim offsets() As Long = Nothing, n As Integer

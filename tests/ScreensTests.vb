@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -21,13 +20,6 @@ Public Class ScreensTests
                                Chr(4 + tleValue.Length) & Chr(&H36) & Chr(0) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleValue))
     End Function
 
-    Private Shared Function BuildPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
-        Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
-               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") & pageExtra &
-               afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
-               afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
-    End Function
-
     Private Shared Function WriteAFP(content As String) As String
         Dim fn As String = Path.Combine(Path.GetTempPath(), "screenstest_" & Guid.NewGuid().ToString("N") & ".afp")
         File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(content))
@@ -42,21 +34,6 @@ Public Class ScreensTests
         AFPvwr_PageNum = 1
     End Sub
 
-    ' WinForms wants a single-threaded apartment.
-    Private Shared Sub RunSTA(body As Action)
-        Dim err As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    err = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If err IsNot Nothing Then Throw New Exception("screen job failed", err)
-    End Sub
 
     <Fact>
     Public Sub SettingsSavedAndReadBack()
@@ -87,8 +64,8 @@ Public Class ScreensTests
         RunSTA(Sub()
                    Dim afp As New clsAFP
                    Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TLETEST") &
-                                               BuildPage(afp, "PAGE0001", "First", BuildTLE(afp, "AcctNum", "12345")) &
-                                               BuildPage(afp, "PAGE0002", "Second", BuildTLE(afp, "AcctNum", "67890")) &
+                                               TextPage(afp, "PAGE0001", "First", BuildTLE(afp, "AcctNum", "12345")) &
+                                               TextPage(afp, "PAGE0002", "Second", BuildTLE(afp, "AcctNum", "67890")) &
                                                afp.AFP_BuildEDTstring("TLETEST"))
                    OpenInViewer(fn)
                    Dim f As New frmTLEs
@@ -114,7 +91,7 @@ Public Class ScreensTests
                                                afp.AFP_BuildEPSstring("S1TEST") & afp.AFP_BuildERstring("S1TEST") &
                                                afp.AFP_BuildERGstring("RESGRP") &
                                                afp.AFP_BuildBDTstring("RESTEST") &
-                                               BuildPage(afp, "PAGE0001", "Segment page", afp.AFP_BuildIPSstring("S1TEST", 0, 0)) &
+                                               TextPage(afp, "PAGE0001", "Segment page", afp.AFP_BuildIPSstring("S1TEST", 0, 0)) &
                                                afp.AFP_BuildEDTstring("RESTEST"))
                    OpenInViewer(fn)
                    Dim f As frmResourceManager = Global.AFPviewer.My.MyProject.Forms.frmResourceManager
@@ -136,9 +113,9 @@ Public Class ScreensTests
     Public Sub SearchFilesFindsText()
         RunSTA(Sub()
                    Dim afp As New clsAFP
-                   Dim fn1 As String = WriteAFP(afp.AFP_BuildBDTstring("S1") & BuildPage(afp, "P1", "Nothing here") & afp.AFP_BuildEDTstring("S1"))
-                   Dim fn2 As String = WriteAFP(afp.AFP_BuildBDTstring("S2") & BuildPage(afp, "P1", "Apple") &
-                                                BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("S2"))
+                   Dim fn1 As String = WriteAFP(afp.AFP_BuildBDTstring("S1") & TextPage(afp, "P1", "Nothing here") & afp.AFP_BuildEDTstring("S1"))
+                   Dim fn2 As String = WriteAFP(afp.AFP_BuildBDTstring("S2") & TextPage(afp, "P1", "Apple") &
+                                                TextPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("S2"))
                    Dim f As New frmSearchFiles
                    f.Show()
                    f.lvFilesIn.Items.Clear()
@@ -169,7 +146,7 @@ Public Class ScreensTests
     <Fact>
     Public Sub SpellCheckOfPageWords()
         Dim afp As New clsAFP
-        Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("SPELL") & BuildPage(afp, "P1", "Thsi is the page XQZT") & afp.AFP_BuildEDTstring("SPELL"))
+        Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("SPELL") & TextPage(afp, "P1", "Thsi is the page XQZT") & afp.AFP_BuildEDTstring("SPELL"))
         OpenInViewer(fn)
         Dim errs() As String = Nothing
         Dim n As Integer
@@ -214,8 +191,8 @@ Public Class ScreensTests
     Public Sub ExtractPagesToXML()
         RunSTA(Sub()
                    Dim afp As New clsAFP
-                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("EX") & BuildPage(afp, "P1", "Apple") &
-                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("EX"))
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("EX") & TextPage(afp, "P1", "Apple") &
+                                               TextPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("EX"))
                    OpenInViewer(fn)
                    AFPvwr_FileTitle = "extest"
                    Dim outDir As String = Path.Combine(Path.GetTempPath(), "exout_" & Guid.NewGuid().ToString("N"))
@@ -240,8 +217,8 @@ Public Class ScreensTests
     Public Sub ThumbnailsAndPageObjects()
         RunSTA(Sub()
                    Dim afp As New clsAFP
-                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TH") & BuildPage(afp, "P1", "Apple") &
-                                               BuildPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("TH"))
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("TH") & TextPage(afp, "P1", "Apple") &
+                                               TextPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("TH"))
                    OpenInViewer(fn)
                    AFPvwr_Thumbnails_Load()
                    Dim th As frmThumbs = Global.AFPviewer.My.MyProject.Forms.frmThumbs
@@ -265,7 +242,7 @@ Public Class ScreensTests
     Public Sub OverlayRuleApplied()
         RunSTA(Sub()
                    Dim afp As New clsAFP
-                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & BuildPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & TextPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
                    Dim png As String = Path.Combine(Path.GetTempPath(), "ovl_" & Guid.NewGuid().ToString("N") & ".png")
                    Using bmp As New Bitmap(100, 100)
                        Using g As Graphics = Graphics.FromImage(bmp)

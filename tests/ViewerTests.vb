@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
@@ -7,39 +6,17 @@ Imports System.Windows.Forms
 ''' </summary>
 Public Class ViewerTests
 
-    Private Shared Function BuildPage(afp As clsAFP, pageName As String, pageText As String) As String
-        Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
-               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") &
-               afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
-               afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
-    End Function
-
     Private Shared Function BuildTwoPageFile() As String
         Dim afp As New clsAFP
         Dim fn As String = Path.Combine(Path.GetTempPath(), "viewertest_" & Guid.NewGuid().ToString("N") & ".afp")
         Dim s As String = afp.AFP_BuildBDTstring("VIEWTEST") &
-                          BuildPage(afp, "PAGE0001", "Hello first page") &
-                          BuildPage(afp, "PAGE0002", "Zebra second page") &
+                          TextPage(afp, "PAGE0001", "Hello first page") &
+                          TextPage(afp, "PAGE0002", "Zebra second page") &
                           afp.AFP_BuildEDTstring("VIEWTEST")
         File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(s))
         Return fn
     End Function
 
-    ' WinForms and the clipboard want a single-threaded apartment.
-    Private Shared Sub RunSTA(body As Action)
-        Dim err As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    err = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
-        If err IsNot Nothing Then Throw New Exception("viewer job failed", err)
-    End Sub
 
     <Fact>
     Public Sub OpenPageZoomCopyAndFind()

@@ -1,0 +1,29 @@
+Imports System.Threading
+
+''' <summary>What several test classes share: a page of text built with clsAFP's builders, and a
+''' runner for WinForms jobs, which want a single-threaded apartment.</summary>
+Module TestSupport
+
+    Function TextPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
+        Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
+               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") & pageExtra &
+               afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
+               afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
+    End Function
+
+    Sub RunSTA(body As Action)
+        Dim err As Exception = Nothing
+        Dim t As New Thread(Sub()
+                                Try
+                                    body()
+                                Catch ex As Exception
+                                    err = ex
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.Start()
+        t.Join()
+        If err IsNot Nothing Then Throw New Exception("job failed", err)
+    End Sub
+
+End Module
