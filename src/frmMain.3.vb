@@ -271,6 +271,7 @@ Partial Friend Class frmMain
 			ThisPath = System.IO.Path.GetDirectoryName(AFPvwr_FileName)
             ' The slideshow runs over every *.afp file in the folder of the current document.
             AFPvwr_SS_FileArray = System.IO.Directory.GetFiles(ThisPath, "*.afp")
+            AFPvwr_SS_FileCount = AFPvwr_SS_FileArray.Length
 			
 			' The page and time counters start from zero each time the slideshow starts.
 			AFPvwr_SSincPages = 0

@@ -251,9 +251,9 @@ Partial Module modAFPviewer
                 If InStr(1, AFPvwr_SS_PageMode, "sequential", vbTextCompare) <> 0 Then
                     'sequential
                     currFI = AFPvwr_PageNum
-                    ' After the last page the number wraps to 0 before the page is opened.
+                    ' After the last page the show goes on at page 1.
                     If AFPvwr_PageNum >= AFPvwr_FilePageCount Then
-                        currFI = 0
+                        currFI = 1
                     Else
                         currFI = currFI + 1
                     End If

@@ -66,6 +66,44 @@ Public Class ViewerTests
     End Sub
 
     <Fact>
+    Public Sub SlideshowWrapsToPageOneAndRandomFileOrderMovesOn()
+        RunSTA(Sub()
+                   ' two copies of the two-page file, alone in a folder
+                   Dim dir As String = Path.Combine(Path.GetTempPath(), "viewertest_" & Guid.NewGuid().ToString("N"))
+                   Directory.CreateDirectory(dir)
+                   Dim fn As String = Path.Combine(dir, "a.afp")
+                   File.Move(BuildTwoPageFile(), fn)
+                   File.Copy(fn, Path.Combine(dir, "b.afp"))
+                   Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   AFPvwr_OpenAFPfile(fn, 1, False)
+
+                   ' one second a page, pages in sequence, this file only
+                   AFPvwr_SS_PageTime = 1 : AFPvwr_SS_PageMode = "SEQUENTIAL" : AFPvwr_SS_NumPages = 0
+                   AFPvwr_SS_AllFiles = False : AFPvwr_SS_FileMode = "RANDOM"
+                   f.mnuView_SSstart_Click(f, EventArgs.Empty)
+                   f.TimerSlideShow.Enabled = False ' the test gives the ticks itself
+                   AFPvwr_SlideShow_DoTick()
+                   Assert.Equal(2, AFPvwr_PageNum)
+                   AFPvwr_SlideShow_DoTick()
+                   Assert.Equal(1, AFPvwr_PageNum)
+
+                   ' all files in random order: the show goes through both files (a count of 0 would hang)
+                   Assert.Equal(2, AFPvwr_SS_FileCount)
+                   AFPvwr_SS_AllFiles = True
+                   Dim seen As New HashSet(Of String)
+                   For i As Integer = 1 To 4
+                       AFPvwr_SlideShow_DoTick()
+                       seen.Add(AFPvwr_FileName)
+                   Next
+                   Assert.Equal(2, seen.Count)
+
+                   f.mnuView_SSstart_Click(f, EventArgs.Empty)
+                   AFPvwr_CloseFile()
+                   Directory.Delete(dir, True)
+               End Sub)
+    End Sub
+
+    <Fact>
     Public Sub NextZoomSteps()
         Assert.Equal(150.0!, AFPvwr_GetNextZoom(125, True))
         Assert.Equal(100.0!, AFPvwr_GetNextZoom(125, False))
