@@ -360,7 +360,7 @@ L0:
 
                 If fieldType = AFP_EPG Then
                     pageCount = pageCount + 1
-                    If pageCount >= pgOffsetCount Then Exit Do
+                    Exit Do
                 End If
             Loop
         Next i

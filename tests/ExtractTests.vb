@@ -14,16 +14,17 @@ Public Class ExtractTests
                afp.AFP_BuildPTXstring_HLine(x, 200, 100, 100) & afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
     End Function
 
-    ' Opens a two-page file in the viewer and returns an empty output folder. Page 2 holds an
-    ' in-line page segment.
-    Private Shared Function OpenTwoPageFile(ByRef fn As String) As String
+    ' Opens a two-page file (three with page3) in the viewer and returns an empty output folder.
+    ' Page 2 holds an in-line page segment.
+    Private Shared Function OpenTwoPageFile(ByRef fn As String, Optional page3 As Boolean = False) As String
         Dim afp As New clsAFP
         fn = Path.Combine(Path.GetTempPath(), "extracttest_" & Guid.NewGuid().ToString("N") & ".afp")
         File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(
                            afp.AFP_BuildBRGstring("RESGRP") & afp.AFP_BuildBRstring("S1TEST", &H5F) & afp.AFP_BuildBPSstring("S1TEST") &
                            afp.AFP_BuildEPSstring("S1TEST") & afp.AFP_BuildERstring("S1TEST") & afp.AFP_BuildERGstring("RESGRP") &
                            afp.AFP_BuildBDTstring("EXTEST") & BuildPage(afp, "PAGE0001", "Apple", 100) &
-                           BuildPage(afp, "PAGE0002", "Zebra", 600, afp.AFP_BuildIPSstring("S1TEST", 0, 0)) & afp.AFP_BuildEDTstring("EXTEST")))
+                           BuildPage(afp, "PAGE0002", "Zebra", 600, afp.AFP_BuildIPSstring("S1TEST", 0, 0)) &
+                           If(page3, BuildPage(afp, "PAGE0003", "Mango", 100), "") & afp.AFP_BuildEDTstring("EXTEST")))
         AFPvwr_SelPen = New Pen(Color.Red)
         AFPvwr_OpenAFPfile(fn, 1, False)
         AFPvwr_FileTitle = "extest"
@@ -93,7 +94,7 @@ Public Class ExtractTests
     Public Sub PagesToAFP()
         RunSTA(Sub()
                    Dim fn As String = Nothing
-                   Dim outDir As String = OpenTwoPageFile(fn)
+                   Dim outDir As String = OpenTwoPageFile(fn, True)
                    AFPvwr_ConvertPages_2_AFP(1, 2, outDir, True, True)
                    Assert.Equal(2, PageCount(Path.Combine(outDir, "Pages 1-2 from extest.AFP")))
 
@@ -109,6 +110,15 @@ Public Class ExtractTests
                    Dim afpText As String = Text.Encoding.GetEncoding(1252).GetString(File.ReadAllBytes(files(0)))
                    Assert.Contains(afp.AFP_ascii2ebcdic_String("Zebra"), afpText)
                    Assert.InRange(afpText.IndexOf(afp.AFP_ascii2ebcdic_String("S1TEST")), 0, afpText.IndexOf(afp.AFP_ascii2ebcdic_String("PAGE0002")))
+
+                   ' selected thumbnails 1 and 3, one file: those two pages, not page 2
+                   Directory.Delete(outDir, True) : Directory.CreateDirectory(outDir)
+                   SelectThumbnail(1) : Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items(2).Selected = True
+                   AFPvwr_ConvertPages_2_AFP_NEW(1, 3, outDir, True, True, 0, 0, True)
+                   Assert.Equal(2, PageCount(Path.Combine(outDir, "Pages 1-3 from extest.AFP")))
+                   afpText = Text.Encoding.GetEncoding(1252).GetString(File.ReadAllBytes(Path.Combine(outDir, "Pages 1-3 from extest.AFP")))
+                   Assert.DoesNotContain(afp.AFP_ascii2ebcdic_String("Zebra"), afpText)
+                   Assert.Contains(afp.AFP_ascii2ebcdic_String("Mango"), afpText)
                    Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
                    AFPvwr_CloseFile()
                    Directory.Delete(outDir, True) : File.Delete(fn)
