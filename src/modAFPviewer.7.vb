@@ -481,6 +481,7 @@ Partial Module modAFPviewer
         AFPvwr_Thumbnails_Unload()
         If AFPvwr_FileName = "" Then Exit Sub
 
+        AFPvwr_StopExtract = False
         AFPvwr_IsProcessing = True
         resPaths = AFPvwr_AFPresPath & "; " & AFPvwr_AFPresSubPaths
         thumbSize = frmThumbs.ImgListThumbs.ImageSize.Width
@@ -514,12 +515,13 @@ Partial Module modAFPviewer
     End Sub
 
     ''' <summary>
-    ''' Drops the thumbnails; a thumbnail window left open without a file is closed.
+    ''' Drops the thumbnails. A shown window stays for the next file's pages; a hidden one is closed
+    ''' once no file is open, so that its next show loads them.
     ''' </summary>
     Public Sub AFPvwr_Thumbnails_Unload()
         frmThumbs.ListViewThumbs.Items.Clear()
         frmThumbs.ImgListThumbs.Images.Clear()
-        If AFPvwr_FileName = "" And frmThumbs.Visible Then frmThumbs.Close()
+        If AFPvwr_FileName = "" And Not frmThumbs.Visible Then frmThumbs.Close()
     End Sub
 
 End Module

@@ -237,6 +237,35 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
+    ' File > Thumbnails... shows all the open file's pages after a Cancel in Extract Pages, after
+    ' the window was closed and another file opened, and in the open window when a file opens.
+    <Fact>
+    Public Sub ThumbnailsFollowTheOpenFile()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn3 As String = WriteAFP(afp.AFP_BuildBDTstring("T3") & TextPage(afp, "P1", "A") & TextPage(afp, "P2", "B") &
+                                                TextPage(afp, "P3", "C") & afp.AFP_BuildEDTstring("T3"))
+                   Dim fn2 As String = WriteAFP(afp.AFP_BuildBDTstring("T2") & TextPage(afp, "P1", "A") & TextPage(afp, "P2", "B") & afp.AFP_BuildEDTstring("T2"))
+                   Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   AFPvwr_SelPen = New Pen(Color.Red)
+                   AFPvwr_OpenAFPfile(fn3, 1, False)
+                   Dim ex As frmExtractPages = Global.AFPviewer.My.MyProject.Forms.frmExtractPages
+                   ex.Show() : ex.Check5.CheckState = CheckState.Checked ' Cancel
+                   f.ThumbnailsMenuItem.PerformClick()
+                   Assert.Equal(3, Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items.Count)
+                   Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
+                   AFPvwr_OpenAFPfile(fn2, 1, False)
+                   f.ThumbnailsMenuItem.PerformClick()
+                   Assert.Equal(2, Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items.Count)
+                   AFPvwr_OpenAFPfile(fn3, 1, False)
+                   Assert.True(Global.AFPviewer.My.MyProject.Forms.frmThumbs.Visible)
+                   Assert.Equal(3, Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items.Count)
+                   AFPvwr_CloseFile()
+                   Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
+                   File.Delete(fn3) : File.Delete(fn2)
+               End Sub)
+    End Sub
+
     ' View > Manage Overlays: an overlay for all odd pages is drawn on page 1.
     <Fact>
     Public Sub OverlayRuleApplied()
