@@ -257,8 +257,9 @@ again_fontmap:
 					If sel_Pages_0based(I) > max Then max = sel_Pages_0based(I)
 				Next 
 			Else
-				' nothing selected means nothing is written and IsProcessing stays set
+				' nothing selected means nothing is written
 				MsgBox("No pages/thumbnails are selected to extract!", MsgBoxStyle.Critical, "AFPviewer")
+				AFPvwr_IsProcessing = False
 				Exit Sub
 			End If
 		Else
@@ -431,6 +432,7 @@ again_fontmap:
 				Next 
 			Else
 				MsgBox("No pages/thumbnails are selected to extract!", MsgBoxStyle.Critical, "AFPviewer")
+				AFPvwr_IsProcessing = False
 				Exit Sub
 			End If
 		Else

@@ -459,9 +459,8 @@ FindIt1:
             Next
         End If
 
-        AFPvwr_IsProcessing = False
-
 ExitHere:
+        AFPvwr_IsProcessing = False
 
     End Sub
 
@@ -587,9 +586,8 @@ ExitHere:
             Next n
         End If
 
-        AFPvwr_IsProcessing = False
-
 ExitHere:
+        AFPvwr_IsProcessing = False
 
     End Sub
 

@@ -151,4 +151,32 @@ Public Class ExtractTests
                End Sub)
     End Sub
 
+    ' Extract Pages, Selected Thumbnails with none selected: after the message the viewer pages on.
+    <Fact>
+    Public Sub NoThumbnailSelected()
+        RunSTA(Sub()
+                   Dim fn As String = Nothing
+                   Dim outDir As String = OpenTwoPageFile(fn)
+                   Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   AFPvwr_Thumbnails_Load()
+                   Global.AFPviewer.My.MyProject.Forms.frmThumbs.Show()
+                   For Each extract As Action In New Action() {
+                           Sub() AFPvwr_ConvertPages_2_TIF_NEW(1, 2, outDir, 0, 0, False, "", True),
+                           Sub() AFPvwr_ConvertPages_2_ImageFile_NEW(1, 2, outDir, 0, 0, "PNG", "", True),
+                           Sub() AFPvwr_ConvertPages_2_XML_NEW(1, 2, outDir, True, True),
+                           Sub() AFPvwr_ConvertPages_2_AFP_NEW(1, 2, outDir, True, True, 0, 0, True)}
+                       CloseMessageBoxes()
+                       extract()
+                       Assert.False(AFPvwr_IsProcessing)
+                       f.mnuDocument_NextPage_Click(f, EventArgs.Empty)
+                       Assert.Equal(2, AFPvwr_PageNum)
+                       f.mnuDocument_PrevPage_Click(f, EventArgs.Empty)
+                   Next
+                   Assert.Empty(Directory.GetFiles(outDir))
+                   Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
+                   AFPvwr_CloseFile()
+                   Directory.Delete(outDir, True) : File.Delete(fn)
+               End Sub)
+    End Sub
+
 End Class
