@@ -359,8 +359,8 @@ Partial Module modAFPviewer
     End Sub
 
     ''' <summary>
-    ''' Draws an overlay DC onto the current page image, scaled by the ratio of page DPI to overlay
-    ''' DPI, and refreshes the display.
+    ''' Draws an overlay DC onto the current page image, stretched to the page or scaled by the ratio
+    ''' of page DPI to overlay DPI, and refreshes the display.
     ''' </summary>
     Public Sub AFPvwr_Overlay_Apply2(ByVal ovrDC As Int32, ByVal ovrWidth As Int32, ByVal ovrHeight As Int32, ByVal ovrDPIx As Int32, ByVal ovrDPIy As Int32, ByVal ovrStretch As Boolean)
         'vars
@@ -370,10 +370,6 @@ Partial Module modAFPviewer
         If ovrStretch = True Or ovrWidth < 1 Or ovrHeight < 1 Then
             b = AFPvwr_PageW
             a = AFPvwr_PageH
-            ' Converts overlay pixels to page pixels through the DPI ratio, e.g. 2550 px at 300
-            ' DPI on a 96 DPI page gives 816.
-            b = ovrWidth * AFPvwr_ScaledPageDPIx / ovrDPIx
-            a = ovrHeight * AFPvwr_ScaledPageDPIy / ovrDPIy
         Else
             'get screen's dpi if the overlay's dpi were not retrieved at app startup
             If ovrDPIx = 0 Or ovrDPIy = 0 Then Call Display_GetInfo(0, 0, ovrDPIx, ovrDPIy, 0)

@@ -424,7 +424,7 @@ Partial Module modDC
     ''' <summary>
     ''' Loads an image file into a new 32 bpp DC from hDC_Create, which the caller frees with
     ''' hDC_Destroy. An empty name returns False with every output zeroed. A missing or unreadable
-    ''' file raises the FileStream exception.
+    ''' file raises the FileStream exception; a file that isn't an image returns False.
     ''' </summary>
     Public Function hDC_CreateFromImageFile(ByVal imgFileName As String, ByRef retDC As Integer, ByRef retDCwidth As Integer, ByRef retDCheight As Integer, ByRef retDPIx As Integer, ByRef retDPIy As Integer) As Boolean
 
@@ -460,6 +460,7 @@ Partial Module modDC
         imgStream.Position = 0
         imgFile.Close()
 
+        On Error GoTo notAnImage
         inImage = System.Drawing.Image.FromStream(imgStream)
         imgStream.Close()
 
@@ -484,6 +485,8 @@ Partial Module modDC
         imgStream.Dispose()
         imgFile.Dispose()
         hDC_CreateFromImageFile = True
+        Exit Function
+notAnImage:
     End Function
     ''' <summary>
     ''' Copies an inclusive source rectangle to destX, destY, scaled to destWidth x destHeight, in

@@ -132,12 +132,14 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
-    ' The search ends with a message box; a timer closes it so the test goes on.
+    ' The search ends with a message box; a timer closes it so the test goes on. boxShown keeps
+    ' the title of the box it closed.
+    Private Shared boxShown As String
     Private Shared Sub CloseMessageBoxes()
         Dim tmr As New System.Windows.Forms.Timer With {.Interval = 300}
         AddHandler tmr.Tick, Sub()
                                  For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                     If frm.GetType().Name.Contains("MessageBox") Then frm.Close() : tmr.Stop()
+                                     If frm.GetType().Name.Contains("MessageBox") Then boxShown = frm.Text : frm.Close() : tmr.Stop()
                                  Next
                              End Sub
         tmr.Start()
@@ -269,6 +271,53 @@ Public Class ScreensTests
                    f.Close()
                    AFPvwr_CloseFile()
                    File.Delete(png) : File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' A 1 x 1 inch image at 300 dpi, stretched to fit, covers the page to its far corner.
+    <Fact>
+    Public Sub OverlayStretchedCoversPage()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & TextPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
+                   Dim png As String = fn & ".png"
+                   Using bmp As New Bitmap(300, 300)
+                       Graphics.FromImage(bmp).Clear(Color.Red)
+                       bmp.SetResolution(300, 300)
+                       bmp.Save(png, Imaging.ImageFormat.Png)
+                   End Using
+                   AFPvwr_SelPen = New Pen(Color.Red)
+                   AFPvwr_OpenAFPfile(fn, 1, False)
+                   Dim f As New frmOverlays
+                   f.Show()
+                   f.txtFile.Text = png
+                   f.chkStretch.Checked = True
+                   f.rdoAllOdd.Checked = True
+                   f.btnAdd.PerformClick()
+                   Assert.Equal(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 2500, 3250))
+                   f.lvwOverlays.Items(0).Selected = True
+                   f.btnRemove.PerformClick()
+                   f.Close()
+                   AFPvwr_CloseFile()
+                   File.Delete(png) : File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' Add with a file that isn't an image (an AFP file) gives its message box and adds nothing.
+    <Fact>
+    Public Sub OverlayNotAnImage()
+        RunSTA(Sub()
+                   Dim fn As String = WriteAFP(New clsAFP().AFP_BuildBDTstring("OV"))
+                   Dim f As New frmOverlays
+                   f.Show()
+                   f.txtFile.Text = fn
+                   boxShown = ""
+                   CloseMessageBoxes()
+                   f.btnAdd.PerformClick()
+                   Assert.Equal("Overlay", boxShown)
+                   Assert.Equal(0, AFPvwr_PageOverlayCount)
+                   f.Close()
+                   File.Delete(fn)
                End Sub)
     End Sub
 
