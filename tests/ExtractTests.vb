@@ -47,17 +47,6 @@ Public Class ExtractTests
         Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items(pageNum - 1).Selected = True
     End Sub
 
-    ' Start ends with a message box; a timer closes it so the test goes on.
-    Private Shared Sub CloseMessageBoxes()
-        Dim tmr As New Windows.Forms.Timer With {.Interval = 300}
-        AddHandler tmr.Tick, Sub()
-                                 For Each frm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
-                                     If frm.GetType().Name.Contains("MessageBox") Then frm.Close() : tmr.Stop()
-                                 Next
-                             End Sub
-        tmr.Start()
-    End Sub
-
     ' Group 3 TIFs, one a page, read back with System.Drawing: each page's square is black.
     <Fact>
     Public Sub PagesToTIF()

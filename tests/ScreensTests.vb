@@ -132,19 +132,6 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
-    ' The search ends with a message box; a timer closes it so the test goes on. boxShown keeps
-    ' the title of the box it closed.
-    Private Shared boxShown As String
-    Private Shared Sub CloseMessageBoxes()
-        Dim tmr As New System.Windows.Forms.Timer With {.Interval = 300}
-        AddHandler tmr.Tick, Sub()
-                                 For Each frm As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                     If frm.GetType().Name.Contains("MessageBox") Then boxShown = frm.Text : frm.Close() : tmr.Stop()
-                                 Next
-                             End Sub
-        tmr.Start()
-    End Sub
-
     <Fact>
     Public Sub SpellCheckOfPageWords()
         Dim afp As New clsAFP

@@ -1,7 +1,7 @@
 Imports System.Threading
 
-''' <summary>What several test classes share: a page of text built with clsAFP's builders, and a
-''' runner for WinForms jobs, which want a single-threaded apartment.</summary>
+''' <summary>What several test classes share: a page of text built with clsAFP's builders, a
+''' runner for WinForms jobs, which want a single-threaded apartment, and a closer of message boxes.</summary>
 Module TestSupport
 
     Function TextPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
@@ -24,6 +24,19 @@ Module TestSupport
         t.Start()
         t.Join()
         If err IsNot Nothing Then Throw New Exception("job failed", err)
+    End Sub
+
+    ' A job that ends with a message box: a timer closes it so the test goes on. boxShown keeps
+    ' the title of the box it closed.
+    Friend boxShown As String
+    Sub CloseMessageBoxes()
+        Dim tmr As New Windows.Forms.Timer With {.Interval = 300}
+        AddHandler tmr.Tick, Sub()
+                                 For Each frm As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                     If frm.GetType().Name.Contains("MessageBox") Then boxShown = frm.Text : frm.Close() : tmr.Stop()
+                                 Next
+                             End Sub
+        tmr.Start()
     End Sub
 
 End Module
