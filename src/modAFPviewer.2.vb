@@ -368,8 +368,8 @@ Partial Module modAFPviewer
 
         'get overlay's width & height
         If ovrStretch = True Or ovrWidth < 1 Or ovrHeight < 1 Then
-            b = AFPvwr_PageW
-            a = AFPvwr_PageH
+            b = AFPvwr_PageW * AFPvwr_ScaledPageDPIx / AFPvwr_PageDPIx
+            a = AFPvwr_PageH * AFPvwr_ScaledPageDPIy / AFPvwr_PageDPIy
         Else
             'get screen's dpi if the overlay's dpi were not retrieved at app startup
             If ovrDPIx = 0 Or ovrDPIy = 0 Then Call Display_GetInfo(0, 0, ovrDPIx, ovrDPIy, 0)

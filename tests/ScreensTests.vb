@@ -290,15 +290,17 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
-    ' A 1 x 1 inch image at 300 dpi, stretched to fit, covers the page to its far corner.
+    ' A 1 x 1 inch image at 300 dpi, red with a blue bottom-right quarter, stretched to fit a page
+    ' in 1440 units/inch (drawn at 360 dpi, 3060 x 3960 pixels), covers the page to its far corner.
     <Fact>
     Public Sub OverlayStretchedCoversPage()
         RunSTA(Sub()
                    Dim afp As New clsAFP
-                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & TextPage(afp, "P1", "Apple") & afp.AFP_BuildEDTstring("OV"))
+                   Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("OV") & TextPage(afp, "P1", "Apple", "", 1440) & afp.AFP_BuildEDTstring("OV"))
                    Dim png As String = fn & ".png"
                    Using bmp As New Bitmap(300, 300)
                        Graphics.FromImage(bmp).Clear(Color.Red)
+                       Graphics.FromImage(bmp).FillRectangle(Brushes.Blue, 150, 150, 150, 150)
                        bmp.SetResolution(300, 300)
                        bmp.Save(png, Imaging.ImageFormat.Png)
                    End Using
@@ -310,7 +312,8 @@ Public Class ScreensTests
                    f.chkStretch.Checked = True
                    f.rdoAllOdd.Checked = True
                    f.btnAdd.PerformClick()
-                   Assert.Equal(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 2500, 3250))
+                   Assert.Equal(RGB(255, 0, 0), hDC_GetPixel(AFPvwr_PageDC, 5, 5))
+                   Assert.Equal(RGB(0, 0, 255), hDC_GetPixel(AFPvwr_PageDC, 3050, 3950))
                    f.lvwOverlays.Items(0).Selected = True
                    f.btnRemove.PerformClick()
                    f.Close()

@@ -4,9 +4,9 @@ Imports System.Threading
 ''' runner for WinForms jobs, which want a single-threaded apartment, and a closer of message boxes.</summary>
 Module TestSupport
 
-    Function TextPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "") As String
+    Function TextPage(afp As clsAFP, pageName As String, pageText As String, Optional pageExtra As String = "", Optional pageDPI As Integer = 300) As String
         Return afp.AFP_BuildBPGstring(pageName, "", -1, -1) & afp.AFP_BuildBAGstring("") &
-               afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") & pageExtra &
+               afp.AFP_BuildPGDstring(pageDPI * 17 \ 2, pageDPI * 11, pageDPI, pageDPI) & afp.AFP_BuildEAGstring("") & pageExtra &
                afp.AFP_BuildBPTstring("") & afp.AFP_BuildPTXstring_Text_RGB(1, pageText, 300, 300, 0, True, False, False) &
                afp.AFP_BuildEPTstring("") & afp.AFP_BuildEPGstring(pageName)
     End Function
