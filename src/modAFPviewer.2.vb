@@ -221,12 +221,7 @@ Partial Module modAFPviewer
                     AFPvwr_SS_CurrFileIndex = 0
                 End If
 
-                'open next file in slide show
-                If AFPvwr_SS_FileArray(AFPvwr_SS_CurrFileIndex) <> "" Then
-                    AFPvwr_OpenAFPfile(AFPvwr_SS_FileArray(AFPvwr_SS_CurrFileIndex), 1, False)
-                End If
-
-                If (InStr(1, AFPvwr_SS_FileMode, "sequential", vbTextCompare) <> 0) Or (AFPvwr_SS_FileCount = 1) Then
+                If (InStr(1, AFPvwr_SS_FileMode, "sequential", vbTextCompare) <> 0) Or (AFPvwr_SS_FileCount <= 1) Then
                     'sequential
                     If currFI >= (maxF - 1) Then
                         'reset index
@@ -240,9 +235,15 @@ Partial Module modAFPviewer
                 Else
                     'random
                     Do
-                        rnd1 = Rnd() * AFPvwr_SS_FileCount
+                        rnd1 = Int(Rnd() * AFPvwr_SS_FileCount)
                     Loop While rnd1 = currFI
+                    AFPvwr_SS_CurrFileIndex = rnd1
                     AFPvwr_SSincPages = 0
+                End If
+
+                'open next file in slide show
+                If AFPvwr_SS_FileArray(AFPvwr_SS_CurrFileIndex) <> "" Then
+                    AFPvwr_OpenAFPfile(AFPvwr_SS_FileArray(AFPvwr_SS_CurrFileIndex), 1, False)
                 End If
 
                 AFPvwr_SSincSeconds = 0

@@ -68,12 +68,13 @@ Public Class ViewerTests
     <Fact>
     Public Sub SlideshowWrapsToPageOneAndRandomFileOrderMovesOn()
         RunSTA(Sub()
-                   ' two copies of the two-page file, alone in a folder
+                   ' three copies of the two-page file, alone in a folder
                    Dim dir As String = Path.Combine(Path.GetTempPath(), "viewertest_" & Guid.NewGuid().ToString("N"))
                    Directory.CreateDirectory(dir)
                    Dim fn As String = Path.Combine(dir, "a.afp")
                    File.Move(BuildTwoPageFile(), fn)
                    File.Copy(fn, Path.Combine(dir, "b.afp"))
+                   File.Copy(fn, Path.Combine(dir, "c.afp"))
                    Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
                    AFPvwr_OpenAFPfile(fn, 1, False)
 
@@ -87,15 +88,23 @@ Public Class ViewerTests
                    AFPvwr_SlideShow_DoTick()
                    Assert.Equal(1, AFPvwr_PageNum)
 
-                   ' all files in random order: the show goes through both files (a count of 0 would hang)
-                   Assert.Equal(2, AFPvwr_SS_FileCount)
+                   ' all files in random order: the show goes through all files (a count of 0 would hang),
+                   ' never the same file twice in a row, and not always to the next file of the list
+                   Assert.Equal(3, AFPvwr_SS_FileCount)
                    AFPvwr_SS_AllFiles = True
-                   Dim seen As New HashSet(Of String)
-                   For i As Integer = 1 To 4
+                   Dim shown As New List(Of String)
+                   For i As Integer = 1 To 40
                        AFPvwr_SlideShow_DoTick()
-                       seen.Add(AFPvwr_FileName)
+                       If AFPvwr_SSincPages = 0 Then shown.Add(AFPvwr_FileName) ' a file change
                    Next
-                   Assert.Equal(2, seen.Count)
+                   Assert.Equal(20, shown.Count)
+                   Dim jumps As Integer = 0
+                   For i As Integer = 1 To shown.Count - 1
+                       Assert.NotEqual(shown(i - 1), shown(i))
+                       If shown(i) <> AFPvwr_SS_FileArray((Array.IndexOf(AFPvwr_SS_FileArray, shown(i - 1)) + 1) Mod 3) Then jumps += 1
+                   Next
+                   Assert.NotEqual(0, jumps)
+                   Assert.Equal(3, New HashSet(Of String)(shown).Count)
 
                    f.mnuView_SSstart_Click(f, EventArgs.Empty)
                    AFPvwr_CloseFile()
