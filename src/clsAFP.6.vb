@@ -310,13 +310,13 @@ L0:
             readPos = readPos + fieldLen
         Loop Until readPos >= headerSize Or modFileAPI.FileNum_IsEOF(inFileNum)
 
+        fieldStr = AFP_BuildBDTstring("")
+        modFileAPI.FileNum_Binary_PutString(outFileNum, writePos, fieldStr)
+
         '------------------------- copy each page -------------------------
         For i = 0 To pgOffsetCount - 1
             readPos = pgOffsetArray(i)
             writePos = modFileAPI.FileNum_GetFileSize(outFileNum) + 1
-            fieldStr = AFP_BuildBDTstring("")
-            modFileAPI.FileNum_Binary_PutString(outFileNum, writePos, fieldStr)
-            writePos = writePos + Len(fieldStr)
 
             pgdStr = ""
             Do
