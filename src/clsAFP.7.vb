@@ -612,6 +612,48 @@ Partial Friend Class clsAFP
     End Sub
 
     '=========================================================================================
+    Private Function ArraySsorted_FindItemPos(ByRef strArray() As String, ByVal strArrayItemCount As Integer, ByVal strToFindPos As String) As Integer
+        'binary search array
+        Dim arrayStart As Integer, arrayEnd As Integer, idx As Integer
+        Dim gtn As Integer, highpos As Integer, lowpos As Integer
+
+
+        'validate bounds
+        arrayStart = 0 : arrayEnd = -1
+        On Error Resume Next
+        arrayStart = LBound(strArray, 1) : arrayEnd = UBound(strArray, 1)
+        On Error GoTo 0
+
+        'if array highest bound < lowest bound allowed, exit with 0
+        If arrayEnd < arrayStart Then
+            ArraySsorted_FindItemPos = 0 : Exit Function
+        End If
+
+        If strArrayItemCount < 1 Then
+            ArraySsorted_FindItemPos = 0 : Exit Function
+        End If
+
+        lowpos = arrayStart : highpos = strArrayItemCount - 1 + arrayStart
+        Do
+            idx = Fix((highpos + lowpos) / 2)
+            gtn = StrComp(strToFindPos, strArray(idx), CompareMethod.Binary)
+            If gtn = 1 Then
+                lowpos = idx + 1
+                If lowpos > highpos Then
+                    idx = lowpos
+                    Exit Do
+                End If
+            ElseIf gtn = -1 Then
+                highpos = idx
+                If highpos = lowpos Then Exit Do
+            ElseIf gtn = 0 Then
+                Exit Do
+            End If
+        Loop
+        ArraySsorted_FindItemPos = idx
+    End Function
+
+    '=========================================================================================
     Private Function ArrayINT32sorted_FindItemPos(ByRef lngArray() As Integer, ByVal lngArrayItemCount As Integer, ByVal lngToFindPos As Integer) As Integer
         'binary search array
         Dim arrayStart As Integer, arrayEnd As Integer, idx As Integer

@@ -29,7 +29,19 @@ Module modPFB
     '  ----------------------- DLL Procedure List ------------------------
     '  -------------------------------------------------------------------
 
+    Private Declare Function AddFontResourceEx Lib "gdi32" Alias "AddFontResourceExA" ( _
+                        ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
+    Private Declare Function AddFontResource Lib "gdi32" Alias "AddFontResourceA" ( _
+                        ByVal lpFileName As String) As Integer
+    Private Declare Function RemoveFontResourceEx Lib "gdi32" Alias "RemoveFontResourceExA" ( _
+                        ByVal lpFileName As String, ByVal dwFl As Integer, ByVal pdv As Integer) As Integer
 
+    Private Declare Function SendMessage_Long Lib "user32" Alias "SendMessageA" ( _
+                        ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, _
+                        ByRef lParam As IntPtr) As IntPtr
+    Private Declare Function PostMessage_Long Lib "user32" Alias "PostMessageA" ( _
+                        ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, _
+                        ByVal lParam As IntPtr) As IntPtr
 
 
     '------------------------------------------------------------------------------
@@ -51,6 +63,407 @@ Module modPFB
         ByteMidL = ByteArr(1)
         ByteMidH = ByteArr(2)
         ByteHigh = ByteArr(3)
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo_ExtentTable(ByVal pfmStream As System.IO.Stream, ByVal pfmFileLen As Integer, ByVal extentTableOffset As Integer, _
+                                           ByRef tblWidths() As Integer)
+
+        '// Purpose:
+        '//====================
+        '//____ Character Width Table from PFM File ( Extent Table ) ________
+        '//  Each Entry of the widths table is a 2-byte integer so the
+        '//  Number_of_elements in table = (pfmLastChar - pfmFirstChar + 1)
+        '//
+        '//  PFM File OFFSET = 118
+        '//  LENGTH = 2 bytes * (pfmLastChar - pfmFirstChar + 1)
+        '//____________________________________________________________________
+        '// Inputs: 1) pfmStream   - Stream - Opened Stream containing the PFM file informatiom
+        '//         2) pfmFileLen  - Integer - Total length (bytes) of the PFM info. (Header + Extensions + Text Metrics + Driver info + Extent table)
+        '//         3) extentTableOffset - Integer - Offset (bytes) of the Extent Table
+
+        Dim streamLength As Integer = ((pfmFileLen - extentTableOffset) + 1) \ 2
+        Dim streamBytes((streamLength * 2) - 1) As Byte
+        Dim wps_StreamPos As Long
+        Dim wps_ByteArrayPos As Long
+        Dim bytesTransfered As Integer
+        Dim tblIndex As Integer
+
+        wps_StreamPos = -1
+        wps_ByteArrayPos = 0
+        wps_StreamPos = extentTableOffset
+        pfmStream.Position = wps_StreamPos
+        bytesTransfered = pfmStream.Read(streamBytes, 0, streamBytes.Length)
+
+        ReDim tblWidths(0 To streamLength - 1)
+
+        For tblIndex = 0 To streamLength - 1
+
+            tblWidths(tblIndex) = CInt(PFA_4BytesToLONG(0, 0, streamBytes((tblIndex * 2) + 1), _
+                            streamBytes(tblIndex * 2), _
+                            FR_PRIVATE, False))
+
+        Next tblIndex
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo_ExtendedTextMetrics(ByVal pfmStream As System.IO.Stream, _
+                                           ByRef pfmEtmSize As Integer, ByRef pfmPtSizeX20 As Integer, ByRef pfmOrientation As Integer, ByRef pfmMasterHeight As Integer, _
+                                           ByRef pfmMinScale As Integer, ByRef pfmMaxScale As Integer, ByRef pfmMasterUnits As Integer, ByRef pfmCapHeight As Integer, _
+                                           ByRef pfmXheight As Integer, ByRef pfmLowcaseAscent As Integer, ByRef pfmLowcaseDescent As Integer, ByRef pfmSlant As Integer, _
+                                           ByRef pfmSuperScript As Integer, ByRef pfmSubScript As Integer, ByRef pfmSuperScriptSize As Integer, ByRef pfmSubScriptSize As Integer, _
+                                           ByRef pfmUnderlineOffset As Integer, ByRef pfmUnderlineWidth As Integer, _
+                                           ByRef pfmDoubleUpperUnderlineOffset As Integer, ByRef pfmDoubleLowerUnderlineOffset As Integer, _
+                                           ByRef pfmDoubleUpperUnderlineWidth As Integer, ByRef pfmDoubleLowerUnderlineWidth As Integer, _
+                                           ByRef pfmStrikeOutOffset As Integer, ByRef pfmStrikeOutWidth As Integer, _
+                                           ByRef pfmKernPairs As Integer, ByRef pfmKernTracks As Integer)
+
+        '// Purpose:
+        '//====================
+        '//____ Get Extended Text Metrics from PFM File _____________________
+        '//  The structure of the extended text metrics section in a PFM file matches
+        '//  The Win32 EXTTEXTMETRIC structure exactly.
+        '//
+        '//  PFM File OFFSET = 147
+        '//  LENGTH (total)  = 52 bytes
+        '//____________________________________________________________________
+        '// Inputs: 1) pfmStream   - Stream - Opened Stream containing the PFM file informatiom
+
+        Const streamLength As Integer = 52
+
+        Dim streamBytes(streamLength - 1) As Byte
+        Dim wps_StreamPos As Long
+        Dim wps_ByteArrayPos As Long
+        Dim bytesTransfered As Integer
+
+        wps_StreamPos = -1
+        wps_ByteArrayPos = 0
+        wps_StreamPos = &H93
+        pfmStream.Position = wps_StreamPos
+        bytesTransfered = pfmStream.Read(streamBytes, 0, streamBytes.Length)
+
+        pfmEtmSize = PFA_4BytesToLONG(0, 0, streamBytes(1), streamBytes(0), 0, False)
+        pfmPtSizeX20 = PFA_4BytesToLONG(0, 0, streamBytes(3), streamBytes(2), 0, False)
+        pfmOrientation = PFA_4BytesToLONG(0, 0, streamBytes(5), streamBytes(4), 0, False)
+        pfmMasterHeight = PFA_4BytesToLONG(0, 0, streamBytes(7), streamBytes(6), 0, False)
+        pfmMinScale = PFA_4BytesToLONG(0, 0, streamBytes(9), streamBytes(8), 0, False)
+        pfmMaxScale = PFA_4BytesToLONG(0, 0, streamBytes(11), streamBytes(10), 0, False)
+        pfmMasterUnits = PFA_4BytesToLONG(0, 0, streamBytes(13), streamBytes(12), 0, False)
+        pfmCapHeight = PFA_4BytesToLONG(0, 0, streamBytes(15), streamBytes(14), 0, False)
+        pfmXheight = PFA_4BytesToLONG(0, 0, streamBytes(17), streamBytes(16), 0, False)
+        pfmLowcaseAscent = PFA_4BytesToLONG(0, 0, streamBytes(19), streamBytes(18), FR_PRIVATE, False)
+        pfmLowcaseDescent = PFA_4BytesToLONG(0, 0, streamBytes(21), streamBytes(20), FR_PRIVATE, False)
+        pfmSlant = PFA_4BytesToLONG(0, 0, streamBytes(23), streamBytes(22), FR_PRIVATE, False)
+        pfmSuperScript = PFA_4BytesToLONG(0, 0, streamBytes(25), streamBytes(24), FR_PRIVATE, False)
+        pfmSubScript = PFA_4BytesToLONG(0, 0, streamBytes(27), streamBytes(26), FR_PRIVATE, False)
+        pfmSuperScriptSize = PFA_4BytesToLONG(0, 0, streamBytes(29), streamBytes(28), 0, False)
+        pfmSubScriptSize = PFA_4BytesToLONG(0, 0, streamBytes(31), streamBytes(30), 0, False)
+        pfmUnderlineOffset = PFA_4BytesToLONG(0, 0, streamBytes(33), streamBytes(32), FR_PRIVATE, False)
+        pfmUnderlineWidth = PFA_4BytesToLONG(0, 0, streamBytes(35), streamBytes(34), 0, False)
+        pfmDoubleUpperUnderlineOffset = PFA_4BytesToLONG(0, 0, streamBytes(37), streamBytes(36), FR_PRIVATE, False)
+        pfmDoubleLowerUnderlineOffset = PFA_4BytesToLONG(0, 0, streamBytes(39), streamBytes(38), FR_PRIVATE, False)
+        pfmDoubleUpperUnderlineWidth = PFA_4BytesToLONG(0, 0, streamBytes(41), streamBytes(40), 0, False)
+        pfmDoubleLowerUnderlineWidth = PFA_4BytesToLONG(0, 0, streamBytes(43), streamBytes(42), 0, False)
+        pfmStrikeOutOffset = PFA_4BytesToLONG(0, 0, streamBytes(45), streamBytes(44), FR_PRIVATE, False)
+        pfmStrikeOutWidth = PFA_4BytesToLONG(0, 0, streamBytes(47), streamBytes(46), 0, False)
+        pfmKernPairs = PFA_4BytesToLONG(0, 0, streamBytes(49), streamBytes(48), 0, False)
+        pfmKernTracks = PFA_4BytesToLONG(0, 0, streamBytes(51), streamBytes(50), 0, False)
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo_Extension(ByVal pfmStream As System.IO.Stream, _
+                                       ByRef pfmXtnSize As Integer, ByRef pfmExtMetricsOffset As Integer, _
+                                       ByRef pfmExtentTableOffset As Integer, _
+                                       ByRef pfmOriginTableOffset As Integer, _
+                                       ByRef pfmPairKernTableOffset As Integer, _
+                                       ByRef pfmTrackKernTableOffset As Integer, _
+                                       ByRef pfmDriverInfoPSnameOffset As Integer, _
+                                       ByRef pfmReserved As Integer)
+
+        '// Purpose:
+        '//====================
+        '//____________ Extension - PFM Header Files _________________________
+        '//  The PFM font metrics file includes header information that is
+        '//  identical to the AFM font metrics file data, in addition to
+        '//  several extensions that are not present in an AFM file.
+        '//  The extended data includes the EXTTEXTMETRIC structure
+        '//  and offsets within the PFM file that point to additional font information.
+        '//  The offsets point to variable length tables that contain
+        '//  information about character widths, vertical and horizontal kerning,
+        '//  and Postscript font driver info.
+        '//
+        '//  PFM File OFFSET = 117
+        '//  LENGTH (total)  = 30 bytes
+        '//____________________________________________________________________
+        '// Inputs: 1) pfmStream   - Stream - Opened Stream containing the PFM file informatiom
+
+        Const streamLength As Integer = 30
+
+        Dim streamBytes(streamLength - 1) As Byte
+        Dim wps_StreamPos As Long
+        Dim wps_ByteArrayPos As Long
+        Dim bytesTransfered As Integer
+
+        wps_StreamPos = -1
+        wps_ByteArrayPos = 0
+        wps_StreamPos = 117
+        pfmStream.Position = wps_StreamPos
+        bytesTransfered = pfmStream.Read(streamBytes, 0, streamBytes.Length)
+
+        pfmXtnSize = PFA_4BytesToLONG(0, 0, streamBytes(1), streamBytes(0), 0, False)
+        pfmExtMetricsOffset = PFA_4BytesToLONG(streamBytes(5), streamBytes(4), streamBytes(3), streamBytes(2), 0, False)
+        pfmExtentTableOffset = PFA_4BytesToLONG(streamBytes(9), streamBytes(8), streamBytes(7), streamBytes(6), 0, False)
+        pfmOriginTableOffset = PFA_4BytesToLONG(streamBytes(13), streamBytes(12), streamBytes(11), streamBytes(10), 0, False)
+        pfmPairKernTableOffset = PFA_4BytesToLONG(streamBytes(17), streamBytes(16), streamBytes(15), streamBytes(14), 0, False)
+        pfmTrackKernTableOffset = PFA_4BytesToLONG(streamBytes(21), streamBytes(20), streamBytes(19), streamBytes(18), 0, False)
+        pfmDriverInfoPSnameOffset = PFA_4BytesToLONG(streamBytes(25), streamBytes(24), streamBytes(23), streamBytes(22), 0, False)
+        pfmReserved = PFA_4BytesToLONG(streamBytes(29), streamBytes(28), streamBytes(27), streamBytes(26), 0, False)
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo_PSDriverInfo(ByVal pfmStream As System.IO.Stream, _
+                                     ByRef drvDeviceType As String, ByRef drvWindowsName As String, ByRef drvPSname As String)
+
+        '// Purpose:
+        '//====================
+        '//____ PS Driver Info & Device/Printer Name (WINDOWS) _______________
+        '// Access these strings as characters after the structures.
+        '//  PS Landscape driver is <pfmPSnameOffset> from start of PFM header.
+        '//  First string is a null terminated string (100 bytes max) of the Device type.
+        '//      For PostScriptQMS fonts the DeviceType string is "PostScript".
+        '//  Then 2nd null terminate string (1000 bytes max) = printer name.
+        '//      In Windows 3.1, for PS fonts printer name string is
+        '//      left as ";;;" (tells driver to refer to Generic section
+        '//      of WIN.INI to get the actual printer name).
+        '//  Then 3rd null terminated string (1000 bytes max) that is
+        '//      required by some printer drivers and Ghostscript.
+        '//      For PostScriptQMS fonts this Postscript name is
+        '//      The Postscript name w/o spaces for this font.
+        '//
+        '//  PFM File OFFSET = 199
+        '//____________________________________________________________________
+        '// Inputs: 1) pfmStream   - Stream - Opened Stream containing the PFM file informatiom
+
+        '// Purpose: Extract the 3 Printer Driver Setting Strings from the PFM File
+
+        Const MAX_DRV_WIN As Integer = 1001
+
+        Dim streamBytes(MAX_DRV_WIN - 1) As Byte
+        Dim byt As Integer
+        Dim k As Integer
+        Dim wps_StreamPos As Long
+        Dim wps_ByteArrayPos As Long
+        Dim wps_StreamLen As Long
+        Dim wps_byteCount As Long
+        Dim bytesTransfered As Integer
+
+        wps_StreamLen = 1000
+        wps_StreamPos = -1
+        wps_ByteArrayPos = 0
+        wps_StreamPos = 199
+        pfmStream.Position = wps_StreamPos
+        bytesTransfered = pfmStream.Read(streamBytes, 0, streamBytes.Length)
+
+        byt = 0
+        drvDeviceType = ""
+        For k = byt To 99
+            If (streamBytes(k) = 0) Then
+                byt = k + 1
+                Exit For
+            Else : drvDeviceType = drvDeviceType & Chr(streamBytes(k))
+            End If
+        Next k
+
+        drvWindowsName = ""
+        For k = byt To wps_StreamLen - 1
+
+            If (streamBytes(k) = 0) Then
+                byt = k + 1
+                Exit For
+            Else : drvWindowsName = drvWindowsName & Chr(streamBytes(k))
+            End If
+        Next k
+
+        drvPSname = ""
+        For k = byt To wps_StreamLen - 1
+
+            If (streamBytes(k) = 0) Then
+                byt = k + 1
+                Exit For
+            Else : drvPSname = drvPSname & Chr(streamBytes(k))
+            End If
+        Next k
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo_Header(ByVal pfmStream As System.IO.Stream, _
+                               ByRef pfmVersion As Integer, ByRef pfmFileSize As Integer, ByRef pfmCopyright As String, _
+                               ByRef pfmType As Integer, ByRef pfmPoint As Integer, ByRef pfmResVert As Integer, ByRef pfmResHorz As Integer, _
+                               ByRef pfmAscent As Integer, ByRef pfmIntLeading As Integer, ByRef pfmExtLeading As Integer, _
+                               ByRef pfmItalic As Integer, ByRef pfmUnderline As Integer, ByRef pfmStrikeout As Integer, _
+                               ByRef pfmWeight As Integer, ByRef pfmCharSet As Integer, ByRef pfmPixWidth As Integer, ByRef pfmPixHeight As Integer, _
+                               ByRef pfmPitchAndFamily As Integer, ByRef pfmAvgWidth As Integer, ByRef pfmMaxWidth As Integer, _
+                               ByRef pfmFirstChar As Integer, ByRef pfmLastChar As Integer, ByRef pfmDefaultChar As Integer, _
+                               ByRef pfmBreakChar As Integer, ByRef pfmWidthBytes As Integer, ByRef pfmDeviceOffset As Integer, _
+                               ByRef pfmFaceOffset As Integer, ByRef pfmBitsPointer As Integer, ByRef pfmBitsOffset As Integer)
+
+
+        '// Purpose:
+        '//====================
+        '//____ PFM Header ___________________________________________________
+        '// from the Windows 3.0 Resource Guide "Adobe Type Manager" Appendix G
+        '//  PFM File OFFSET = 0
+        '//  LENGTH (total)  = 117 bytes
+        '//____________________________________________________________________
+        '// Inputs: 1) pfmStream   - Stream - Opened Stream containing the PFM file informatiom
+
+        Const streamLength As Integer = 117
+
+        Dim streamBytes(streamLength - 1) As Byte
+        Dim char1Offset As Integer
+        Dim wps_StreamPos As Long
+        Dim wps_ByteArrayPos As Long
+        Dim wps_abc As Integer
+        Dim bytesTransfered As Integer
+
+        wps_StreamPos = -1
+        wps_ByteArrayPos = 0
+        wps_StreamPos = &H0         '// = 00
+        pfmStream.Position = wps_StreamPos
+        bytesTransfered = pfmStream.Read(streamBytes, 0, streamLength)
+
+        pfmVersion = PFA_4BytesToLONG(0, 0, streamBytes(1), streamBytes(0), 0, False)
+        pfmFileSize = PFA_4BytesToLONG(streamBytes(5), streamBytes(4), streamBytes(3), streamBytes(2), 0, False)
+
+        pfmCopyright = ""
+        For wps_abc = 1 To 60
+            If (streamBytes((6 + wps_abc) - 1) = 0) Then
+                Exit For
+            Else : pfmCopyright = pfmCopyright & Chr(streamBytes((6 + wps_abc) - 1))
+            End If
+        Next wps_abc
+
+        pfmType = PFA_4BytesToLONG(0, 0, streamBytes(67), streamBytes(66), 0, False)
+        pfmPoint = PFA_4BytesToLONG(0, 0, streamBytes(69), streamBytes(68), 0, False)
+        pfmResVert = PFA_4BytesToLONG(0, 0, streamBytes(71), streamBytes(70), 0, False)
+        pfmResHorz = PFA_4BytesToLONG(0, 0, streamBytes(73), streamBytes(72), 0, False)
+        pfmAscent = PFA_4BytesToLONG(0, 0, streamBytes(75), streamBytes(74), FR_PRIVATE, False)
+        pfmIntLeading = PFA_4BytesToLONG(0, 0, streamBytes(77), streamBytes(76), FR_PRIVATE, False)
+        pfmExtLeading = PFA_4BytesToLONG(0, 0, streamBytes(79), streamBytes(78), FR_PRIVATE, False)
+        pfmItalic = (streamBytes(80))
+        pfmUnderline = (streamBytes(81))
+        pfmStrikeout = (streamBytes(82))
+        pfmWeight = PFA_4BytesToLONG(0, 0, streamBytes(84), streamBytes(83), 0, False)
+        pfmCharSet = PFA_4BytesToLONG(0, 0, 0, streamBytes(85), 0, False)
+        pfmPixWidth = PFA_4BytesToLONG(0, 0, streamBytes(87), streamBytes(86), 0, False)
+        pfmPixHeight = PFA_4BytesToLONG(0, 0, streamBytes(89), streamBytes(88), 0, False)
+        pfmPitchAndFamily = PFA_4BytesToLONG(0, 0, 0, streamBytes(90), 0, False)
+        pfmAvgWidth = PFA_4BytesToLONG(0, 0, streamBytes(92), streamBytes(91), 0, False)
+        pfmMaxWidth = PFA_4BytesToLONG(0, 0, streamBytes(94), streamBytes(93), 0, False)
+        pfmFirstChar = PFA_4BytesToLONG(0, 0, 0, streamBytes(95), 0, False)
+        pfmLastChar = PFA_4BytesToLONG(0, 0, 0, streamBytes(96), 0, False)
+        pfmDefaultChar = PFA_4BytesToLONG(0, 0, 0, streamBytes(97), 0, False)
+        pfmBreakChar = PFA_4BytesToLONG(0, 0, 0, streamBytes(98), 0, False)
+        pfmWidthBytes = PFA_4BytesToLONG(0, 0, streamBytes(100), streamBytes(99), 0, False)
+        pfmDeviceOffset = PFA_4BytesToLONG(streamBytes(104), streamBytes(103), streamBytes(102), streamBytes(101), 0, False)
+        pfmFaceOffset = PFA_4BytesToLONG(streamBytes(108), streamBytes(107), streamBytes(106), streamBytes(105), 0, False)
+        pfmBitsPointer = PFA_4BytesToLONG(streamBytes(112), streamBytes(111), streamBytes(110), streamBytes(109), 0, False)
+        pfmBitsOffset = PFA_4BytesToLONG(streamBytes(116), streamBytes(115), streamBytes(114), streamBytes(113), 0, False)
+
+    End Sub
+
+    Public Sub PFMfile_GetInfo(ByVal pfmStream As System.IO.Stream)
+        Dim pfmVersion As Integer
+        Dim pfmFileSize As Integer
+        Dim pfmCopyright As String = ""
+        Dim pfmType As Integer
+        Dim pfmPoint As Integer
+        Dim pfmResVert As Integer
+        Dim pfmResHorz As Integer
+        Dim pfmAscent As Integer
+        Dim pfmIntLeading As Integer
+        Dim pfmExtLeading As Integer
+        Dim pfmItalic As Integer
+        Dim pfmUnderline As Integer
+        Dim pfmStrikeout As Integer
+        Dim pfmWeight As Integer
+        Dim pfmCharSet As Integer
+        Dim pfmPixWidth As Integer
+        Dim pfmPixHeight As Integer
+        Dim pfmPitchAndFamily As Integer
+        Dim pfmAvgWidth As Integer
+        Dim pfmMaxWidth As Integer
+        Dim pfmFirstChar As Integer
+        Dim pfmLastChar As Integer
+        Dim pfmDefaultChar As Integer
+        Dim pfmBreakChar As Integer
+        Dim pfmWidthBytes As Integer
+        Dim pfmDeviceOffset As Integer
+        Dim pfmFaceOffset As Integer
+        Dim pfmBitsPointer As Integer
+        Dim pfmBitsOffset As Integer
+        Dim pfmXtnSize As Integer
+        Dim pfmExtMetricsOffset As Integer
+        Dim pfmExtentTableOffset As Integer
+        Dim pfmOriginTableOffset As Integer
+        Dim pfmPairKernTableOffset As Integer
+        Dim pfmTrackKernTableOffset As Integer
+        Dim pfmDriverInfoPSnameOffset As Integer
+        Dim pfmReserved As Integer
+        Dim pfmEtmSize As Integer
+        Dim pfmPtSizeX20 As Integer
+        Dim pfmOrientation As Integer
+        Dim pfmMasterHeight As Integer
+        Dim pfmMinScale As Integer
+        Dim pfmMaxScale As Integer
+        Dim pfmMasterUnits As Integer
+        Dim pfmCapHeight As Integer
+        Dim pfmXheight As Integer
+        Dim pfmLowcaseAscent As Integer
+        Dim pfmLowcaseDescent As Integer
+        Dim pfmSlant As Integer
+        Dim pfmSuperScript As Integer
+        Dim pfmSubScript As Integer
+        Dim pfmSuperScriptSize As Integer
+        Dim pfmSubScriptSize As Integer
+        Dim pfmUnderlineOffset As Integer
+        Dim pfmUnderlineWidth As Integer
+        Dim pfmDoubleUpperUnderlineOffset As Integer
+        Dim pfmDoubleLowerUnderlineOffset As Integer
+        Dim pfmDoubleUpperUnderlineWidth As Integer
+        Dim pfmDoubleLowerUnderlineWidth As Integer
+        Dim pfmStrikeOutOffset As Integer
+        Dim pfmStrikeOutWidth As Integer
+        Dim pfmKernPairs As Integer
+        Dim pfmKernTracks As Integer
+        Dim drvDeviceType As String = ""
+        Dim drvWindowsName As String = ""
+        Dim drvPSname As String = ""
+        Dim pfmExtentTable() As Integer
+
+
+        '// File PFM Header 
+        PFMfile_GetInfo_Header(pfmStream, pfmVersion, pfmFileSize, pfmCopyright, pfmType, pfmPoint, pfmResVert, pfmResHorz, _
+                        pfmAscent, pfmIntLeading, pfmExtLeading, pfmItalic, pfmUnderline, pfmStrikeout, pfmWeight, pfmCharSet, _
+                        pfmPixWidth, pfmPixHeight, pfmPitchAndFamily, pfmAvgWidth, pfmMaxWidth, pfmFirstChar, pfmLastChar, _
+                        pfmDefaultChar, pfmBreakChar, pfmWidthBytes, pfmDeviceOffset, pfmFaceOffset, pfmBitsPointer, pfmBitsOffset)
+
+        '// Extension PFM Information
+        PFMfile_GetInfo_Extension(pfmStream, pfmXtnSize, pfmExtMetricsOffset, pfmExtentTableOffset, pfmOriginTableOffset, pfmPairKernTableOffset, _
+                        pfmTrackKernTableOffset, pfmDriverInfoPSnameOffset, pfmReserved)
+
+        '// Extended Text Metrics Info
+        PFMfile_GetInfo_ExtendedTextMetrics(pfmStream, pfmEtmSize, pfmPtSizeX20, pfmOrientation, pfmMasterHeight, pfmMinScale, pfmMaxScale, _
+                        pfmMasterUnits, pfmCapHeight, pfmXheight, pfmLowcaseAscent, pfmLowcaseDescent, pfmSlant, pfmSuperScript, pfmSubScript, _
+                        pfmSuperScriptSize, pfmSubScriptSize, pfmUnderlineOffset, pfmUnderlineWidth, pfmDoubleUpperUnderlineOffset, pfmDoubleLowerUnderlineOffset, _
+                        pfmDoubleUpperUnderlineWidth, pfmDoubleLowerUnderlineWidth, pfmStrikeOutOffset, pfmStrikeOutWidth, pfmKernPairs, pfmKernTracks)
+
+        '// PS Driver Info 
+        PFMfile_GetInfo_PSDriverInfo(pfmStream, drvDeviceType, drvWindowsName, drvPSname)
+
+        '// Get the Extent Table (pt sizes * 2 bytes ea)
+        ReDim pfmExtentTable(0)
+        PFMfile_GetInfo_ExtentTable(pfmStream, pfmFileSize, pfmExtentTableOffset, pfmExtentTable)
 
     End Sub
 
@@ -421,7 +834,51 @@ Module modPFB
     '======================== Installing/Uninstalling Font =========================
     '------------------------------------------------------------------------------
 
+    Public Function PFM_InstallFontFilePrivate(ByVal pfmFileName As String, _
+                                                ByVal pfbFileName As String) As Boolean
+
+        '// Purpose: Install a font for the current application (private font)
+
+        '// Registers the PFM + PFB file pair with AddFontResourceEx (FR_PRIVATE)
+        '//  so that the font is visible to this process only.
+
+        Dim numFonts As Integer
+        Dim fntName As String
+
+        fntName = pfmFileName & "|" & pfbFileName & vbNullChar
+        numFonts = AddFontResourceEx(fntName, FR_PRIVATE, 0)
+
+        '// Post a WM_FONTCHANGE message to all top-level windows 
+        Dim lng_hWnd As New IntPtr(HWND_BROADCAST)
+        PostMessage_Long(lng_hWnd, WM_FONTCHANGE, System.IntPtr.Zero, System.IntPtr.Zero)
+
+        '// Return value of AddFontResourceEx() Is the number of fonts installed.
+        PFM_InstallFontFilePrivate = (numFonts <> 0)
+
+    End Function
+
     '------------------------------------------------------------------------------
+
+    Public Function PFM_UninstallFontFilePrivate(ByVal pfmFileName As String, _
+                                                ByVal pfbFileName As String) As Boolean
+
+        '// Purpose: Remove a previously installed font from the Windows environment
+
+        Dim numFonts As Integer
+        Dim fntName As String
+
+        fntName = pfmFileName & "|" & pfbFileName
+        numFonts = RemoveFontResourceEx( _
+                    fntName, FR_PRIVATE, 0)
+
+        '// Post a WM_FONTCHANGE message to all top-level windows 
+        Dim lng_hWnd As New IntPtr(HWND_BROADCAST)
+        PostMessage_Long(lng_hWnd, WM_FONTCHANGE, System.IntPtr.Zero, System.IntPtr.Zero)
+
+        '//  Return value of RemoveFontResourceEx() Is the number of fonts removed.
+        PFM_UninstallFontFilePrivate = (numFonts <> 0)
+
+    End Function
 
     '------------------------------------------------------------------------------
     '============================ PFB File Processing =============================
@@ -442,7 +899,7 @@ Module modPFB
         End If
 
         Dim tempStr As String
-        tempStr = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(byteArray, strStartPos, strLength)
+        tempStr = System.Text.Encoding.Default.GetString(byteArray, strStartPos, strLength)
 
         Return tempStr
 
@@ -1245,6 +1702,116 @@ Module modPFB
 
     '----------------------------------------------------------------------
 
+    Public Function PFBfile_ChangeFontName(ByVal pfbInputStream As System.IO.Stream, _
+                                           ByVal pfbOutputStream As System.IO.Stream, _
+                                            ByVal newFullName As String, _
+                                            ByVal newFamilyName As String, _
+                                            ByVal newFontName As String) As Boolean
+
+        '// Purpose: Read a PFB stream to change the FullName, FamilyName and FontName values for a typeface.
+
+        Dim funcRetValue As Boolean = True
+
+        '// Basically we will read 1 line of text
+        '// Checking for pfb file sections and EndOfFile condition
+        Dim n_LEN_BUFF As Integer = 50 * 200
+        Dim pfbByteArr(n_LEN_BUFF) As Byte
+        Dim pfbByteStr As String = ""
+        Dim pfbByteStrPos As Integer = 0
+        Dim byteIdx As Integer = 0
+        Dim wps_NextBytePosition As Long = 0
+        Dim pfbChar As String = ""
+
+        '// Goto first text line
+        pfbOutputStream.Position = 0
+        Dim currentLine As String
+        Dim iNameInStr As Integer
+        Dim lineLen As Integer
+        Dim n_Idx1 As Integer = 0
+        Dim newPfbOutStreamlen As Integer = 0
+        Dim newAddEraseText As Boolean = True      ' count the bytes of the ASCII section
+        Dim newPfbTextLine(0) As Byte
+
+        Do While (True)
+            If (wps_NextBytePosition > pfbInputStream.Length - 1) Then : Exit Do
+            End If
+
+            pfbInputStream.Position = wps_NextBytePosition
+            If (pfbByteArr.Length > (pfbInputStream.Length - wps_NextBytePosition)) Then
+                ReDim pfbByteArr((CInt(pfbInputStream.Length - wps_NextBytePosition)))
+            End If
+            pfbInputStream.Read(pfbByteArr, 0, pfbByteArr.Length)
+            pfbByteStr = ArrayB_GetString(pfbByteArr, 0, pfbByteArr.Length)
+
+            '// Find the Carriage Return = EndOfLine value
+            Dim lfPosition As Integer = InStr(1, pfbByteStr, vbLf, CompareMethod.Binary)
+            Dim crPosition As Integer = InStr(1, pfbByteStr, vbCr, CompareMethod.Binary)
+            If (((crPosition > 0) And (crPosition < lfPosition)) Or ((crPosition > 0) And (lfPosition = 0))) Then
+                lfPosition = crPosition
+            End If
+            If (lfPosition = 0) Then
+                lfPosition = pfbByteStr.Length
+            Else : pfbChar = Mid(pfbByteStr, lfPosition, 1)
+            End If
+
+            currentLine = Left$(pfbByteStr, lfPosition - 1)
+
+            '// Now look For the Matching text lines
+            iNameInStr = InStr(1, currentLine, "/FullName", CompareMethod.Text)
+            If (iNameInStr <> 0) Then
+                currentLine = "/FullName" & " (" & newFullName _
+                                            & ") readonly def"
+            End If
+
+            iNameInStr = InStr(1, currentLine, "/FamilyName", CompareMethod.Text)
+            If (iNameInStr <> 0) Then
+                currentLine = "/FamilyName" & " (" & newFamilyName _
+                                            & ") readonly def"
+            End If
+
+            iNameInStr = InStr(1, currentLine, "/FontName", CompareMethod.Text)
+            If (iNameInStr <> 0) Then
+                currentLine = "/FontName" & " /" & newFontName _
+                                            & " def"
+            End If
+
+            '// Write the current Line to the new Stream
+            ReDim newPfbTextLine(Len(currentLine))
+            currentLine = currentLine & pfbChar
+            lineLen = Len(currentLine)
+            For n_Idx1 = 1 To lineLen
+                newPfbTextLine(n_Idx1 - 1) = Asc(Mid$(currentLine, n_Idx1, 1))
+            Next n_Idx1
+            pfbOutputStream.Write(newPfbTextLine, 0, newPfbTextLine.Length)
+            If (newAddEraseText = True) Then
+                newPfbOutStreamlen = newPfbOutStreamlen + newPfbTextLine.Length
+            End If
+
+            If (InStr(1, currentLine, "currentfile eexec", CompareMethod.Text) <> 0) Then
+                If (newAddEraseText = True) Then
+                    n_Idx1 = InStr(1, currentLine, Chr(&H80) & Chr(2), CompareMethod.Binary)
+                    If (n_Idx1 <> 0) Then
+                        newPfbOutStreamlen = newPfbOutStreamlen - newPfbTextLine.Length + (n_Idx1 - 1)
+                    End If
+                End If
+                newAddEraseText = False
+            End If
+
+            wps_NextBytePosition = wps_NextBytePosition + lfPosition
+
+        Loop
+
+        '// Update the size field of the PFB file
+        newPfbOutStreamlen = newPfbOutStreamlen - 6     ' Remove the PFB section header from the total byte count
+        pfbOutputStream.Position = 2
+        ReDim newPfbTextLine(3)
+        PFA_4BytesFromLONG(newPfbOutStreamlen, newPfbTextLine(3), newPfbTextLine(2), newPfbTextLine(1), newPfbTextLine(0))
+        pfbOutputStream.Write(newPfbTextLine, 0, 4)
+
+        Return funcRetValue
+
+    End Function
+
     '----------------------------------------------------------------------
     '=============== PFA File (Decrypted Metrics) Processing ===============
     '----------------------------------------------------------------------
@@ -1671,6 +2238,212 @@ Module modPFB
 
     '----------------------------------------------------------------------
 
+    Public Function PFBfile_BuildPFMfile(ByVal pfbStream As System.IO.Stream, _
+                                         ByVal pfmStream As System.IO.Stream) As Boolean
+        Dim pfaStream As System.IO.Stream
+        pfaStream = Nothing
+
+        pfaStream = New System.IO.MemoryStream
+        pfbStream.Position = 0
+        Dim pfaFontName As String = ""
+        Dim pfaBBox(0) As Integer
+        Dim pfaCharWidths(0) As Integer
+        Dim pfaCharNames(0) As String
+        Dim pfaCharCount As Integer
+        Dim pfaFontMatrix(0) As Double
+        Dim pfaCharLSBs(0) As Integer
+        Dim pfaLowestCharVal As Integer
+        Dim pfaHighestCharVal As Integer
+        Dim pfaSpaceCharVal As Integer
+        Dim pfaFlags As Integer
+        PFBfile_GetDecryptedInfo(pfbStream, _
+                        pfaFontName, pfaBBox, pfaCharNames, pfaCharWidths, pfaCharCount, _
+                        0, 0, "", 0.0, _
+                        Nothing, Nothing, pfaFontMatrix, pfaCharLSBs, _
+                        pfaLowestCharVal, pfaHighestCharVal, pfaSpaceCharVal, pfaFlags)
+        pfaStream.Close()
+        pfaStream.Dispose()
+
+        If (pfaLowestCharVal <> -1) Then
+            '//Create the PFM File Stream From the PFB Info
+            PFM_BuildStream(pfmStream, pfaBBox(3), pfaBBox(1), pfaCharWidths, pfaCharNames, pfaLowestCharVal, pfaHighestCharVal, pfaFontName)
+        End If
+
+        pfmStream.Close()
+        pfmStream.Dispose()
+
+        Return (pfaLowestCharVal <> -1)
+
+    End Function
+
     '----------------------------------------------------------------------
+
+    Public Function PFBfile_ConvertToPFAfile(ByVal inpStream As System.IO.Stream, _
+                                             ByVal outStream As System.IO.Stream, _
+                                             ByVal decryptData As Boolean) As Boolean
+
+        '// Purpose: Convert a PFB font stream into a PFA font stream.
+        '//  The binary (eexec) segment is either written as hex text, or decrypted
+        '//  with the CharStrings and Subrs decoded into text commands.
+
+        PFBfile_ConvertToPFAfile = False
+
+        '// Each PFB segment starts with a 6 byte header:
+        '//  &H80, segment type (1 = ASCII, 2 = Binary), 4-byte segment length (low byte first)
+
+        Dim segmentHead(5) As Byte          '//6 bytes for each segment section
+
+        Dim segment1_size As Integer                 '//Get ASCII segment size
+        inpStream.Position = 0
+        inpStream.Read(segmentHead, 0, 6)   '//Read off 6 bytes to get size
+        segment1_size = PFA_4BytesToLONG(segmentHead(5), segmentHead(4), segmentHead(3), segmentHead(2), 0, False)
+
+        Dim segment2_size As Integer                 '//Get BINARY segment size
+        inpStream.Position = 6 + segment1_size
+        inpStream.Read(segmentHead, 0, 6)
+
+        Dim searchIdx As Integer
+        If ((segmentHead(0) <> &H80) Or (segmentHead(1) <> &H2)) Then
+            inpStream.Position = 8
+            ' Look for the binary header
+            For searchIdx = 0 To CInt(inpStream.Length - 6)
+                Dim headByte1 As Integer = inpStream.ReadByte
+                If headByte1 = &H80 Then
+                    Dim headByte2 As Integer = inpStream.ReadByte
+                    If headByte2 = &H2 Then
+                        segment1_size = CInt(inpStream.Position - 2) - 6
+                    End If
+                End If
+            Next searchIdx
+        End If
+
+        '// The ASCII segment must lie within the stream
+        If ((segment1_size < 0) OrElse (segment1_size > (inpStream.Length - 6))) Then
+            Exit Function
+        End If
+
+        Dim segment1Byte(0 To segment1_size) As Byte
+        inpStream.Position = 6
+        inpStream.Read(segment1Byte, 0, segment1_size)
+
+        Dim segmentStr As String = ""
+        segmentStr = ArrayB_GetString(segment1Byte, 0, segment1_size)
+
+        '//Text Usually ends before the point segment 2 starts
+        Dim lfPosition As Integer = InStr(1, segmentStr, vbLf, CompareMethod.Binary)
+        Dim crPosition As Integer = InStr(1, segmentStr, vbCr, CompareMethod.Binary)
+        Dim segmentStrLines(0) As String
+        If ((crPosition > lfPosition) And (lfPosition = 0)) Then
+            segmentStrLines = Split(segmentStr, vbCr)
+        Else
+            segmentStrLines = Split(segmentStr, vbLf)
+        End If
+
+        '// Load the Binary segment
+        Dim segmentHex(5) As Byte
+
+        inpStream.Position = 6 + segment1_size
+        inpStream.Read(segmentHex, 0, 6)
+        segment2_size = PFA_4BytesToLONG(segmentHex(5), segmentHex(4), segmentHex(3), segmentHex(2), 0, False)
+
+        '// The binary segment must lie within the stream
+        If ((segment2_size < 0) OrElse (segment2_size > Math.Max(0L, inpStream.Length - (6 + segment1_size + 6)))) Then
+            Exit Function
+        End If
+
+        Dim segment2Byt(0 To segment2_size) As Byte
+        inpStream.Position = 6 + segment1_size + 6
+        inpStream.Read(segment2Byt, 0, segment2_size)
+
+        '// Add the ASCII Text to the new PFA stream file
+        outStream.Position = 0
+        outStream.Write(segment1Byte, 0, segment1_size)
+
+        Dim byteIdx As Integer
+
+        If (decryptData = False) Then
+            '//To read single byte and turn into string digits
+            Dim byteSec2Hex As String = ""
+            Dim parsedByte As String
+
+            '//Copy the binary part of the PFB file as hex text
+            '//directly into the PFA file after the ASCII section
+            For byteIdx = 0 To segment2_size - 1
+                '//Render a pair of characters for each binary character
+                byteSec2Hex = Hex(segment2Byt(byteIdx))
+                '//Need to add 0 on the front if it is not paired
+                If (Len(byteSec2Hex) = 1) Then byteSec2Hex = "0" & byteSec2Hex
+                parsedByte = Mid(byteSec2Hex, 1, 1)
+                outStream.WriteByte(Asc(parsedByte))
+                parsedByte = Mid(byteSec2Hex, 2, 1)
+                outStream.WriteByte(Asc(parsedByte))
+            Next byteIdx
+
+        Else
+            '//Decrypt the eexec section (key 55665), then decrypt (key 4330) and decode
+            '//the CharStrings and Subrs entries into text commands.
+            Dim const_C1 As Long = 52845        '// Multiplication constant
+            Dim const_C2 As Long = 22719        '// Addition constant
+
+            Dim iterationsR As UInt16 = 55665
+            Dim charStringR As UInt16
+            Dim lastChars As String = ""
+
+            Dim segmentCharStrings As Boolean = False
+            Dim segmentSubrs As Boolean = False
+
+            Dim spacePos As Integer
+            Dim charStringLen As Integer
+            Dim charStringIdx As Integer
+
+            Dim charStringByte As UInt16
+            Dim decryptedByte As UInt16
+            Dim charStringBytes(0) As Byte
+            Dim charStringCmds As String = ""
+            Dim cmdIdx As Integer = 0
+
+            For byteIdx = 0 To segment2_size - 1
+                decryptedByte = PFA_DecryptByte(segment2Byt(byteIdx), iterationsR)
+                lastChars = lastChars & Chr(decryptedByte)
+                If (Len(lastChars) > 12) Then lastChars = Right(lastChars, 12)
+
+                If (segmentCharStrings Or segmentSubrs) Then
+                    '// Start of an encrypted CharString: "<len> RD " or "<len> -| "
+                    If ((Right(lastChars, 4) = " RD ") Or (Right(lastChars, 4) = " -| ")) Then
+                        spacePos = InStrRev(lastChars, " ", 8, CompareMethod.Binary)
+                        charStringLen = CInt(Val(Mid(lastChars, spacePos, 8 - spacePos + 1)))
+                        charStringIdx = -1
+                        charStringR = 4330
+                        ReDim charStringBytes(charStringLen - 1)
+                    End If
+
+                    If ((charStringIdx >= 0) And (charStringIdx < charStringLen)) Then
+                        charStringByte = PFA_DecryptByte(decryptedByte, charStringR)
+                        decryptedByte = charStringByte
+                        charStringBytes(charStringIdx) = decryptedByte
+                        If (charStringIdx = charStringLen - 1) Then
+                            '// Write the decoded CharString commands as text
+                            charStringCmds = PFA_DecodeCharStringBytes(charStringBytes, charStringLen)
+                            ReDim charStringBytes(Len(charStringCmds) - 1)
+                            For cmdIdx = 0 To charStringBytes.Length - 1
+                                charStringBytes(cmdIdx) = Asc(Mid(charStringCmds, cmdIdx + 1, 1))
+                            Next cmdIdx
+                            outStream.Write(charStringBytes, 0, charStringBytes.Length)
+                        End If
+                    Else
+                        outStream.WriteByte(decryptedByte)
+                    End If
+                    charStringIdx = charStringIdx + 1
+                End If
+
+                If ((Not segmentCharStrings) And (Not segmentSubrs)) Then
+                    If (UCase(lastChars) = "/CHARSTRINGS") Then segmentCharStrings = True
+                    If (Right(UCase(lastChars), 6) = "/SUBRS") Then segmentSubrs = True
+                    outStream.WriteByte(decryptedByte)
+                End If
+            Next byteIdx
+        End If
+
+    End Function
 
 End Module
