@@ -52,12 +52,12 @@ Class BitBoolArray
     ''' Copies numBools entries starting at inpStartIdx; -1 means the whole of boolArray.
     ''' </summary>
     Sub New(ByRef boolArray() As Boolean, Optional ByVal inpStartIdx As Integer = 0, Optional ByVal numBools As Integer = -1)
-        If numBools = -1 Then numBools = boolArray.Length
+        If numBools = -1 Then numBools = boolArray.Length - inpStartIdx
 
         ReDim prvBools(numBools - 1)
         Array.Copy(boolArray, inpStartIdx, prvBools, 0, numBools)
 
-        prvLength_Bits = boolArray.Length
+        prvLength_Bits = numBools
     End Sub
 
 
@@ -86,7 +86,7 @@ Class BitBoolArray
     End Function
     Public Sub GetBits(ByVal bitIdx As Integer, ByVal numBitsToGet As Integer, ByRef retBits() As Boolean)
         ' retBits is reused when it already has numBitsToGet entries and is reallocated otherwise.
-        If Not retBits.Length = numBitsToGet Then ReDim retBits(numBitsToGet - 1)
+        If retBits Is Nothing OrElse Not retBits.Length = numBitsToGet Then ReDim retBits(numBitsToGet - 1)
         Array.Copy(prvBools, bitIdx, retBits, 0, retBits.Length)
     End Sub
 
@@ -128,6 +128,7 @@ Class BitBoolArray
     End Sub
 
     Public Sub Append(ByVal bitsToAdd As BitBoolArray, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
+        If numBitsToAdd = -1 Then numBitsToAdd = bitsToAdd.prvLength_Bits - bitStartIdx
         Call Append(bitsToAdd.prvBools, bitStartIdx, numBitsToAdd)
     End Sub
     Public Sub Append(ByVal boolsToAdd() As Boolean, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
@@ -281,7 +282,7 @@ Class BitBoolArray
         If IsNothing(prvBools) Then Return ""
         Dim sb As New System.Text.StringBuilder
 
-        Dim stopPos As Integer = prvLength_Bits
+        Dim stopPos As Integer = prvLength_Bits - 1
         ' stopPos is the last index read, inclusive: 3 bits from index 5 reads 5 to 7.
         If numBitsToRead > -1 Then stopPos = startIdx + numBitsToRead - 1
 
