@@ -53,7 +53,7 @@ Class BitByteArray8
         prvLength_Bits = 0
 
         ReDim BitLongArray_2powers(64 - 1)
-        For i As Integer = 0 To BitLongArray_2powers.Length - 1
+        For i As Integer = 0 To BitLongArray_2powers.Length - 2
             BitLongArray_2powers(i) = CLng(Math.Pow(2, i))
         Next
     End Sub
@@ -202,7 +202,8 @@ Class BitByteArray8
     End Sub
 
     Public Sub Append(ByVal bitsToAdd As BitByteArray8, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
-        Call Append(prvBytes, bitStartIdx, numBitsToAdd)
+        If numBitsToAdd < 0 Then numBitsToAdd = bitsToAdd.Length - bitStartIdx
+        Call Append(bitsToAdd.ToByteArray(), bitStartIdx, numBitsToAdd)
     End Sub
 
     Public Sub Append(ByVal bytesToAdd() As Byte, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
@@ -217,19 +218,23 @@ Class BitByteArray8
         Call GetByteAndIndexAndMask(bitStartIdx, byteIdx, idxInByte, bitMask)
         Dim currBit As Boolean
         Dim tmpVal As Byte
-        For addCtr = 0 To numBitsToAdd
+        If numBitsToAdd < 0 Then numBitsToAdd = bytesToAdd.Length * prvBitsPerArrayEntry - bitStartIdx
+        Dim oldBitLen As Integer = Length
+        Length += numBitsToAdd
+        For addCtr = 0 To numBitsToAdd - 1
             tmpVal = bytesToAdd(byteIdx)
             currBit = (tmpVal And bitMask) = bitMask
-            Call SetBit(bitStartIdx, currBit)
+            Call SetBit(oldBitLen + addCtr, currBit)
             bitMask >>= 1
             ' After mask 1 shifts to 0, the mask restarts at 128.
-            If bitMask = 0 Then bitMask = indexInByteMask 'Roll to next byte
+            If bitMask = 0 Then bitMask = indexInByteMask : byteIdx += 1 'Roll to next byte
             bitStartIdx += 1
         Next
     End Sub
 
     Public Sub Append(ByVal strBitsToAdd As String, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
         Dim oldByteLen As Integer = Length
+        If numBitsToAdd < 0 Then numBitsToAdd = strBitsToAdd.Length
         Length += numBitsToAdd
         For k As Integer = 0 To strBitsToAdd.Length - 1
             SetBit(oldByteLen + k, strBitsToAdd.Chars(k) = char1)
@@ -238,6 +243,7 @@ Class BitByteArray8
 
     Public Sub Append(ByRef bitsToAdd() As Boolean, Optional ByVal bitStartIdx As Integer = 0, Optional ByVal numBitsToAdd As Integer = -1)
         Dim oldByteLen As Integer = Length
+        If numBitsToAdd < 0 Then numBitsToAdd = bitsToAdd.Length
         Length += numBitsToAdd
         For k As Integer = 0 To bitsToAdd.Length - 1
             SetBit(oldByteLen + k, bitsToAdd(k))
@@ -273,7 +279,7 @@ Class BitByteArray8
         retBits = New System.Text.StringBuilder
         If IsNothing(prvBytes) OrElse prvLength_Bits < 1 Then Return
 
-        Dim stopPos As Integer = prvLength_Bits
+        Dim stopPos As Integer = prvLength_Bits - 1
         ' stopPos is inclusive when numBitsToRead is given.
         If numBitsToRead > -1 Then stopPos = startIdx + numBitsToRead - 1
 
