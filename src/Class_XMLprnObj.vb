@@ -23,6 +23,7 @@ End Class
 Public Class XMLprnObjectTreeNode
     Inherits XMLprnObj
     Public subObjects As New List(Of XMLprnObjectTreeNode)
+    Private StoredBLoffset As Double = 0
 
 
     ''' <summary>
@@ -32,9 +33,10 @@ Public Class XMLprnObjectTreeNode
     Public Function GetAbsoluteRect(Optional ByRef retBLoffset As Double = 0, Optional ByRef retRotationX As Double = 0) As RectangleF
         retRotationX = objRotationX
         ' The first result is cached, so later changes to this object's or any parent's fields are
-        ' not reflected. On a cached call only retRotationX is set, and retBLoffset keeps the
-        ' caller's value.
+        ' not reflected. A cached call sets retRotationX and returns the stored baseline offset in
+        ' retBLoffset.
         If IsAbsRectStored Then
+            retBLoffset = StoredBLoffset
             Return StoredAbsRect
         End If
 
@@ -130,6 +132,7 @@ Public Class XMLprnObjectTreeNode
 
         Dim retAbsRect As New RectangleF(CSng(OffsetX), CSng(OffsetY), CSng(fullWidth), CSng(fullHeight))
         StoredAbsRect = New RectangleF(retAbsRect.Location, retAbsRect.Size)
+        StoredBLoffset = retBLoffset
         IsAbsRectStored = True
 
         Return retAbsRect
@@ -180,6 +183,10 @@ Public Class XMLprnObjectTreeNode
         retSubObjectsBoundsAbs = New RectangleF(Ltmp, Ttmp, Rtmp - Ltmp + 1, Btmp - Ttmp + 1)
 
         GetSubObjectsBounds_Prv(retSubObjectsBoundsAbs, recurseSubObjects)
+        Ltmp = retSubObjectsBoundsAbs.Left
+        Ttmp = retSubObjectsBoundsAbs.Top
+        Rtmp = retSubObjectsBoundsAbs.Right - 1
+        Btmp = retSubObjectsBoundsAbs.Bottom - 1
 
         Dim scaleX As Double = (objRect_Pixels.Width / objBoundsAbs.Width)
         Dim scaleY As Double = (objRect_Pixels.Height / objBoundsAbs.Height)
@@ -258,6 +265,12 @@ Public Class XMLprnObjectTreeNode
         Dim baselineOffs As Double
         Dim rotX As Double
         Dim absRect As RectangleF = GetAbsoluteRect(baselineOffs, rotX)
+        Dim rotParent As XMLprnObj = objParent
+        Do While Not IsNothing(rotParent)
+            rotX += rotParent.objRotationX
+            rotParent = rotParent.objParent
+        Loop
+        rotX = rotX Mod 360
         ' Keeps Y rotation 90 degrees past X, as in the field defaults of 0 and 90.
         Dim rotY As Double = (rotX + 90) Mod 360
         absObj.dpiX = dpiX
