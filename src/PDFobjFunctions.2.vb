@@ -1139,7 +1139,7 @@ Partial Module PDFobjFunctions
         If Left(inpFontName, 1) = "/" Then
             inpFontName = Mid(inpFontName, 2)
             '  if has "XXXXXX+" prefix, then (probably) valid (random) subset
-            If Mid(inpFontName, 8, 1) = "+" Then
+            If Mid(inpFontName, 7, 1) = "+" Then
                 Return True
             End If
         Else
