@@ -597,25 +597,32 @@ Partial Module PDFobjFunctions
             bestComprFilter = PDFstream_GetBestImageCompressionFilter_GrayOrColor(imgRasterBytes, compressedBytes, imgWidth, imgHeight, imgDataBitDepth, imgDataIsJPEG)
         End If
 
+        Dim filterKeyName As String = "/Filter"
+        Dim decodeParmsKeyName As String = "/DecodeParms"
+        If returnInlineCode And imgDataBitDepth = 1 Then
+            filterKeyName = "/F"
+            decodeParmsKeyName = "/DP"
+        End If
+
         Dim retDecodeParmsValueItemPos As Integer
-        retDecodeParmsValueItemPos = InStr(1, bestComprFilter, "/DecodeParms")
+        retDecodeParmsValueItemPos = InStr(1, bestComprFilter, decodeParmsKeyName)
 
         'PDF32000_2008.pdf page 27, top of page "table 8 - Abbreviations for standard filter names"
         retDecodeParmsValue = ""
         retFilterValue = ""
 
 
-        ' The split assumes the text starts with the full "/Filter" spelling. Example:
+        ' The split assumes the text starts with "/Filter", or "/F" for inline 1-bit code. Example:
         ' "/Filter/CCITTFaxDecode/DecodeParms<</K -1/Columns 200>>" gives a filter value of
         ' "/CCITTFaxDecode" and DecodeParms of "<</K -1/Columns 200>>".
         If retDecodeParmsValueItemPos > 0 Then
             retFilterValue = Left(bestComprFilter, retDecodeParmsValueItemPos - 1)
-            retFilterValue = Trim(Mid(retFilterValue, 1 + Len("/Filter")))
-            retDecodeParmsValue = Trim(Mid(bestComprFilter, retDecodeParmsValueItemPos + Len("/DecodeParms")))
+            retFilterValue = Trim(Mid(retFilterValue, 1 + Len(filterKeyName)))
+            retDecodeParmsValue = Trim(Mid(bestComprFilter, retDecodeParmsValueItemPos + Len(decodeParmsKeyName)))
         Else
-            ' Without "/DecodeParms", everything after the leading seven characters becomes the
+            ' Without the DecodeParms key, everything after the leading filter key becomes the
             ' filter value. An empty best filter gives two empty strings.
-            retFilterValue = Trim(Mid(bestComprFilter, 1 + Len("/Filter")))
+            retFilterValue = Trim(Mid(bestComprFilter, 1 + Len(filterKeyName)))
             retDecodeParmsValue = ""
         End If
         PDFstream_GetBestImageCompressionFilter_Bytes = bestComprFilter
@@ -660,8 +667,7 @@ Partial Module PDFobjFunctions
         Dim copy_of_imgRasterBytes(imgRasterBytes.Length - 1) As Byte
         Array.Copy(imgRasterBytes, 0, copy_of_imgRasterBytes, 0, imgRasterBytes.Length)
         ' Flate, RunLength, LZW and the unfiltered result all use this inverted copy. G4 alone
-        ' uses the original bits. Flate over G4 uses the original bits for inline images and the
-        ' inverted copy otherwise.
+        ' uses the original bits. Flate over G4 also uses the original bits.
         ArrayB_InvertBits(copy_of_imgRasterBytes)
 
         ' Under 10 bytes no filter is tried. The inverted raw bytes are returned with empty filter
@@ -723,7 +729,7 @@ Partial Module PDFobjFunctions
                 modFileAPI.StreamFilter_Deflate_CompressBytes(g4_compr_array, g4_compr_array.Length, flate_compr_G4_Array, flate_compr_G4_ArrayLen)
             Else
                 Dim g4_Array() As Byte = New Byte(0) {}
-                CCITT_RasterBytes1bitToGroup4(copy_of_imgRasterBytes, imgWidth, imgHeight, 1, g4_Array, True)
+                CCITT_RasterBytes1bitToGroup4(imgRasterBytes, imgWidth, imgHeight, 1, g4_Array, True)
                 modFileAPI.StreamFilter_Deflate_CompressBytes(g4_Array, g4_Array.Length, flate_compr_G4_Array, flate_compr_G4_ArrayLen)
             End If
         End If
