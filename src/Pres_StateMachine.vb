@@ -36,11 +36,11 @@ Public Class Pres_StateMachine
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Return Me.Value.GetHashCode
+            Return If(Me.Value, "").GetHashCode
         End Function
 
         Public Overrides Function ToString() As String
-            Return Me.Value.ToString()
+            Return If(Me.Value, "")
         End Function
 
         'Define the rules for equality and other binary operators
@@ -304,9 +304,10 @@ Public Class Pres_StateMachine
 
         ''' <summary>
         ''' Only strings 5 to 8 characters long are accepted. Any other length returns Nothing,
-        ''' which for a structure is the default PresTime whose Value is DateTime.MinValue. The
-        ''' stored time comes from CType(s, DateTime), which follows the current culture and throws
-        ''' InvalidCastException on text it cannot read.
+        ''' which for a structure is the default PresTime whose Value is DateTime.MinValue. Strings
+        ''' of 5 or 6 characters are read as HMMSS or HHMMSS; for 7 or 8 the stored time comes from
+        ''' CType(s, DateTime), which follows the current culture and throws InvalidCastException on
+        ''' text it cannot read.
         ''' </summary>
         Public Shared Widening Operator CType(ByVal s As String) As PresTime
             Dim h As Integer
@@ -315,16 +316,16 @@ Public Class Pres_StateMachine
             Select Case Len(s)
                 Case 5
                     h = Val(Mid(s, 1, 1))
-                    m = Val(Mid(s, 3, 2))
-                    sec = Val(Mid(s, 5, 2))
+                    m = Val(Mid(s, 2, 2))
+                    sec = Val(Mid(s, 4, 2))
                 Case 6
                     h = Val(Mid(s, 1, 2))
                     m = Val(Mid(s, 3, 2))
                     sec = Val(Mid(s, 5, 2))
                 Case 7
                     h = Val(Mid(s, 1, 1))
-                    m = Val(Mid(s, 4, 2))
-                    sec = Val(Mid(s, 7, 2))
+                    m = Val(Mid(s, 3, 2))
+                    sec = Val(Mid(s, 6, 2))
                 Case 8
                     h = Val(Mid(s, 1, 2))
                     m = Val(Mid(s, 4, 2))
@@ -332,6 +333,7 @@ Public Class Pres_StateMachine
                 Case Else
                     Return Nothing
             End Select
+            If Len(s) < 7 Then Return New PresTime With {.Value = New DateTime(1, 1, 1, h, m, sec)}
             Return New PresTime With {.Value = CType(s, DateTime)}
         End Operator
 
@@ -346,16 +348,16 @@ Public Class Pres_StateMachine
             Select Case Len(CStr(s))
                 Case 5
                     h = Val(Mid(s, 1, 1))
-                    m = Val(Mid(s, 3, 2))
-                    sec = Val(Mid(s, 5, 2))
+                    m = Val(Mid(s, 2, 2))
+                    sec = Val(Mid(s, 4, 2))
                 Case 6
                     h = Val(Mid(s, 1, 2))
                     m = Val(Mid(s, 3, 2))
                     sec = Val(Mid(s, 5, 2))
                 Case 7
                     h = Val(Mid(s, 1, 1))
-                    m = Val(Mid(s, 4, 2))
-                    sec = Val(Mid(s, 7, 2))
+                    m = Val(Mid(s, 3, 2))
+                    sec = Val(Mid(s, 6, 2))
                 Case 8
                     h = Val(Mid(s, 1, 2))
                     m = Val(Mid(s, 4, 2))
@@ -363,6 +365,7 @@ Public Class Pres_StateMachine
                 Case Else
                     Return Nothing
             End Select
+            If Len(CStr(s)) < 7 Then Return New PresTime With {.Value = New DateTime(1, 1, 1, h, m, sec)}
             Return New PresTime With {.Value = CType(CStr(s), DateTime)}
         End Operator
 
