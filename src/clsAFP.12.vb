@@ -221,7 +221,7 @@ Partial Friend Class clsAFP
         If trnTextLen < 1 Then Exit Sub
 
         Dim textPos As Integer = trnCSpos + 2
-        If textPos + trnTextLen >= afpFieldData.Length - 1 Then trnTextLen = afpFieldData.Length - textPos
+        If textPos + trnTextLen > afpFieldData.Length Then trnTextLen = afpFieldData.Length - textPos
         If trnTextLen < 1 Then Exit Sub
         ReDim trnTextBytes(trnTextLen - 1)
         Array.Copy(afpFieldData, trnCSpos + 2, trnTextBytes, 0, trnTextLen)
@@ -606,6 +606,7 @@ Partial Friend Class clsAFP
         'ESP use SF flags as given below...
 
         introExtensionBytes = 0
+        fieldPaddingBytes = 0
 
         Dim sfInfo As String
         Dim ceFlag As Boolean
@@ -626,11 +627,11 @@ Partial Friend Class clsAFP
         pFlag = False
 
         If Mid(sfInfo, 1, 1) = "1" Then ceFlag = True
-        If Mid(sfInfo, 3, 1) = "1" Then fieldSegmented = True
+        fieldSegmented = (Mid(sfInfo, 3, 1) = "1")
         If Mid(sfInfo, 5, 1) = "1" Then pFlag = True
 
         'If CE-flag is set, the first byte after the id byte holds the CE length...
-        If ceFlag Then introExtensionBytes = afpFieldData(9)
+        If ceFlag Then introExtensionBytes = afpFieldData(sfStartPos)
 
         'If P-flag is set, skip the defined number of padding bytes at the end
         'of the field...
@@ -702,6 +703,7 @@ Partial Friend Class clsAFP
         afpPGD = Me.AFP_BuildPGDstring(2550, 3300, newPageDPI, newPageDPI)
         afpPTD = Me.AFP_BuildPTDstring(2550, 3300, newPageDPI, newPageDPI)
 
+        Try
         Do While scanPos < fSize
 
             'Read current field...
@@ -754,8 +756,10 @@ Partial Friend Class clsAFP
 
         Loop
 
-        Call modFileAPI.FileNum_Close(iAFPfileNum)
-        Call modFileAPI.FileNum_Close(iOUTPUTAFPfileNum)
+        Finally
+            Call modFileAPI.FileNum_Close(iAFPfileNum)
+            Call modFileAPI.FileNum_Close(iOUTPUTAFPfileNum)
+        End Try
 
         'When no new file name was given, the temporary version is copied
         'onto the original afp-file...

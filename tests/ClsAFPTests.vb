@@ -121,6 +121,30 @@ Public Class ClsAFPTests
     End Sub
 
     <Fact>
+    Public Sub PaddingOfOneTextFieldLeavesTheNextWhole()
+        Dim afp As New clsAFP
+        ' two PTX fields in a row: the first ends with 2 padding bytes (flag x'08'), the second has none
+        Dim ptx1 As String = "+" & Chr(&HD3) & afp.PTOCA_BuildCmdString_Text(afp.AFP_ascii2ebcdic_String("Hello")) & Chr(0) & Chr(2)
+        Dim ptx2 As String = "+" & Chr(&HD3) & afp.PTOCA_BuildCmdString_Text(afp.AFP_ascii2ebcdic_String("Zebra"))
+        Dim padded As String = afp.AFP_CreateFieldPrefix(clsAFP.AFP_PTX, ptx1) & ptx1
+        Mid(padded, 7, 1) = Chr(8)
+        Dim doc As String = afp.AFP_BuildBDTstring("TESTDOC") & afp.AFP_BuildBPGstring("PAGE0001", "", -1, -1) &
+            afp.AFP_BuildBAGstring("") & afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & afp.AFP_BuildEAGstring("") &
+            afp.AFP_BuildBPTstring("") & padded & afp.AFP_CreateFieldPrefix(clsAFP.AFP_PTX, ptx2) & ptx2 & afp.AFP_BuildEPTstring("") &
+            afp.AFP_BuildEPGstring("PAGE0001") & afp.AFP_BuildEDTstring("TESTDOC")
+        Dim fileName As String = Path.GetTempFileName()
+        File.WriteAllBytes(fileName, ToBytes(doc))
+        Try
+            Dim pgOffsets() As Long = Nothing, pgCount As Integer, txt() As String = Nothing, txtCount As Integer
+            Assert.True(afp.AFPfile_GetPageOffsetArray(fileName, pgOffsets, pgCount))
+            Assert.True(afp.AFPread_GetPageTextArray(fileName, pgOffsets(0), txt, txtCount))
+            Assert.Equal(afp.AFP_ascii2ebcdic_String("Hello") & " " & afp.AFP_ascii2ebcdic_String("Zebra"), txt(0))
+        Finally
+            File.Delete(fileName)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ObpAreaPositionId()
         Dim afp As New clsAFP
         Dim b() As Byte = ToBytes(afp.AFP_BuildOBPstring(-100, 200, 0, 5, 6, 0, 3, False))
