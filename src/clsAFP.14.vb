@@ -17,8 +17,8 @@ Partial Friend Class clsAFP
         If Not AFPfile_FileExists(afpFileName) Then Return False
         Dim fo As Integer '< file object
         Dim fs As Long '< file size
-        ' Only the two opening blocks jump to ErrorHandler. After On Error GoTo 0, a failure in
-        ' the copy loops is raised to the caller instead of returning False.
+        ' Only the two opening blocks jump to ErrorHandler. A failure in the copy loops goes to
+        ' CopyError, which closes the files and raises it to the caller instead of returning False.
         On Error GoTo ErrorHandler
         FileNum_OpenBINARY_ReadOnly(afpFileName, fo)
         fs = FileNum_GetFileSize(fo)
@@ -32,7 +32,7 @@ Partial Friend Class clsAFP
         FileNum_OpenOUTPUT(outputFileName, fno_Copy)
         FileNum_Close(fno_Copy)
         FileNum_OpenBINARY(outputFileName, fno_Copy)
-        On Error GoTo 0
+        On Error GoTo CopyError
 
         Dim fl As Integer '< field length
         Dim ft2 As Long '< field position in resfile
@@ -174,6 +174,13 @@ Partial Friend Class clsAFP
         FileNum_Close(fo)
         FileNum_Close(fno_Copy)
         Return True
+
+CopyError:
+        Dim copyEx As Exception = Err.GetException()
+        FileNum_Close(fobjResFile)
+        FileNum_Close(fo)
+        FileNum_Close(fno_Copy)
+        Throw copyEx
 
 ErrorHandler:
         FileNum_Close(fobjResFile)
@@ -755,7 +762,7 @@ ErrorHandler:
         'The position is determined by placing the bottom-left corner of the first marker symbol at the current position with respect to x and y coordinates.
 
         mrkPointsCount = afpFieldData(cmdPos + 1)
-        mrkPointsCount \= 2
+        mrkPointsCount \= 4
         '     End Point
         ReDim mrkPointsXarray(mrkPointsCount - 1)
         ReDim mrkPointsYarray(mrkPointsCount - 1)
@@ -787,7 +794,7 @@ ErrorHandler:
         'The position is determined by placing the bottom-left corner of the first marker symbol at the current position with respect to x and y coordinates.
 
         cmrkPointsCount = afpFieldData(cmdPos + 1)
-        cmrkPointsCount \= 2
+        cmrkPointsCount \= 4
         '     End Point
         ReDim cmrkPointsXarray(cmrkPointsCount - 1)
         ReDim cmrkPointsYarray(cmrkPointsCount - 1)

@@ -41,11 +41,11 @@ Public Class RenderTests
     End Function
 
     ' a GOCA object, 720 x 720 at (288, 1728), filled solid by a BOX order over its whole window
-    Private Shared Function GocaBoxObject() As String
+    Private Shared Function GocaBoxObject(Optional ByVal moreOrders As String = "") As String
         Dim gdd As String = Chr(&HF6) & Chr(18) & Chr(0) & Chr(0) & Chr(0) & Chr(0) & B2(14400) & B2(14400) & B2(14400) &
                             B2(0) & B2(720) & B2(720) & B2(0)
         Dim orders As String = Chr(&H28) & Chr(16) &
-                               Chr(&HC0) & Chr(14) & Chr(0) & Chr(0) & B2(0) & B2(0) & B2(720) & B2(720) & B2(0) & B2(0)
+                               Chr(&HC0) & Chr(14) & Chr(0) & Chr(0) & B2(0) & B2(0) & B2(720) & B2(720) & B2(0) & B2(0) & moreOrders
         Return Fld(&HD3A8BB, Name8) & afp.AFP_BuildOBDstring(720, 720, 1440, 1440) & afp.AFP_BuildOBPstring(288, 1728, 0, 0, 0, 0, 1, False) &
                Fld(&HD3A6BB, gdd) & Fld(&HD3EEBB, orders) & Fld(&HD3A9BB, Name8)
     End Function
@@ -143,6 +143,21 @@ Public Class RenderTests
             Assert.False(AnyInk(bmp, 85, 75, 105, 105), "blank middle")
             Assert.False(AnyInk(bmp, 165, 60, 195, 110), "blank right")
             Assert.False(AnyInk(bmp, 80, 175, 195, 195), "blank bottom")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GocaMarkerOrderIsRead()
+        Dim pageOffset As Long
+        ' a marker (MRK) order with one point, after the box
+        Dim fn As String = WriteFile("", Page(GocaBoxObject(Chr(&HC2) & Chr(4) & B2(360) & B2(360))), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            Assert.True(IsInked(bmp.GetPixel(45, 145)), "GOCA box")
+            Assert.DoesNotContain("Page not drawn completely", renderer.AFP2DC_MissingResources)
         Finally
             File.Delete(fn)
         End Try
