@@ -110,11 +110,11 @@ Partial Friend Class clsAFP
         parcMultiplier = parcMultiplier + wholePart
 
         decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), MODCA_TRIP_FCI, False)
-        wholePart = decPart / 65535 Mod 360
+        wholePart = decPart / 65536 Mod 360
         parcStartAngle = wholePart
 
         decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 16), afpFieldData(cmdPos + 17), afpFieldData(cmdPos + 18), afpFieldData(cmdPos + 19), MODCA_TRIP_FCI, False)
-        wholePart = decPart / 65535 Mod 360
+        wholePart = decPart / 65536
         parcSweepAngle = wholePart
     End Sub
 
@@ -133,11 +133,11 @@ Partial Friend Class clsAFP
         cparcMultiplier = cparcMultiplier + wholePart
 
         decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 8), afpFieldData(cmdPos + 9), afpFieldData(cmdPos + 10), afpFieldData(cmdPos + 11), MODCA_TRIP_FCI, False)
-        wholePart = decPart / 65535 Mod 360
+        wholePart = decPart / 65536 Mod 360
         cparcStartAngle = wholePart
 
         decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), MODCA_TRIP_FCI, False)
-        wholePart = decPart / 65535 Mod 360
+        wholePart = decPart / 65536
         cparcSweepAngle = wholePart
     End Sub
 
@@ -243,7 +243,7 @@ Partial Friend Class clsAFP
         afpFilePos = resStartPos
         Call FileNum_OpenBINARY_ReadOnly(resxxFileName, fID)
         fileSize = FileNum_GetFileSize(fID)
-        On Error GoTo 0
+        On Error GoTo getResourceExit
         Do While afpFilePos < fileSize
             Call AFPfile_ReadField("", afpFilePos, afpResourceIDCode, resLength, fID)
             Select Case afpResourceIDCode
