@@ -72,7 +72,7 @@ Partial Friend Class clsAFP
         On Error GoTo out
         FileNum_OpenBINARY_ReadOnly(afpFileName, afpFileNum)
         vFileLen = FileNum_GetFileSize(afpFileNum)
-        On Error GoTo 0
+        On Error GoTo out
 
         Dim ipo_IPS_BR_pos As Integer
         Dim ipo_BR() As String
