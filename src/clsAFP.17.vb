@@ -167,7 +167,7 @@ Partial Friend Class clsAFP
         currYpos = yPos_OfBottomMark_Inches * currPageDPIy
         ' Assigning the Double to an Integer rounds to the nearest dot, with halves going to the
         ' even value.
-        currXPos = omrXpos_Inches * currPageDPIy
+        currXPos = omrXpos_Inches * currPageDPIx
 
         'Create presentation text object:
         QESP_BuildPTXforOMR_Cycle15 = AFP_BuildBPTstring("J-OMR-" & Format(currQESPcycler, "00"))
@@ -268,7 +268,7 @@ Partial Friend Class clsAFP
         lineThickness = omrLineThickness_Inches * currPageDPIy
         'Convert the Inches values to corresponding DPI values:
         currYpos = yPos_OfBottomMark_Inches * currPageDPIy
-        currXPos = omrXpos_Inches * currPageDPIy
+        currXPos = omrXpos_Inches * currPageDPIx
 
         'Create presentation text object:
         QESP_BuildPTXforOMR_VegasCycle15 = AFP_BuildBPTstring("J-OMR-" & Format(currQESPcycler, "00"))
@@ -360,7 +360,7 @@ Partial Friend Class clsAFP
         lineThickness = omrLineThickness_Inches * currPageDPIy
         'Convert the Inches values to corresponding DPI values:
         currYpos = yPos_OfBottomMark_Inches * currPageDPIy
-        currXPos = omrXpos_Inches * currPageDPIy
+        currXPos = omrXpos_Inches * currPageDPIx
 
         'Create presentation text object:
         QESP_BuildPTXforOMR_Simple = AFP_BuildBPTstring("J-OMR-" & Format(currQESPcycler, "00"))
