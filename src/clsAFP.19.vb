@@ -469,6 +469,7 @@ Partial Friend Class clsAFP
 			' Its name is not recorded, so the next call retries.
 			ReDim AFPread_RES_Array(0)
 			AFPread_RES_Count = 0
+			AFPread_RES_CurrentFN = ""
 		End If
 
 		BR_Name = ""
@@ -483,7 +484,6 @@ Partial Friend Class clsAFP
 
 		On Error GoTo L1
         FileNum_OpenBINARY_ReadOnly(afpFileName, fileNum)
-		On Error GoTo 0
 
 		fileLen = FileNum_GetFileSize(fileNum)
 
@@ -567,6 +567,7 @@ Partial Friend Class clsAFP
 
 		Loop
 
+		On Error GoTo 0
         FileNum_Close(fileNum)
 
 		AFPread_LoadHeaderResources = AFPread_RES_Count
@@ -574,6 +575,7 @@ Partial Friend Class clsAFP
 
 L1:
         FileNum_Close(fileNum)
+		AFPread_RES_CurrentFN = ""
 		AFPread_LoadHeaderResources = -1
 
 	End Function
