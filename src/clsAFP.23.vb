@@ -821,6 +821,7 @@ Partial Friend Class clsAFP
             cf_Name = ""
             cs_Name = ""
             cp_Name = ""
+            pointSize = 0
 
             ' step through the triplets & get the required info
             tripletCur = 2
