@@ -414,7 +414,7 @@ Partial Friend Class clsAFP
         afpTable_EBC2ASC(124) = CByte(64)
         afpTable_EBC2ASC(125) = MODCA_TRIP_PPM
         afpTable_EBC2ASC(126) = CByte(61)
-        afpTable_EBC2ASC(127) = CByte(180)
+        afpTable_EBC2ASC(127) = CByte(34)
         afpTable_EBC2ASC(128) = CByte(34)
         afpTable_EBC2ASC(129) = CByte(97)
         afpTable_EBC2ASC(130) = MODCA_TRIP_ODT

@@ -117,6 +117,7 @@ Public Class ClsAFPTests
         Assert.Equal(&HC8, Asc(e(0)))            ' H
         Assert.Equal({&H6B, &H40}, {Asc(e(5)), Asc(e(6))})   ' comma, space
         Assert.Equal(s, afp.AFP_ebcdic2ascii_String(e))
+        Assert.Equal("""", afp.AFP_ebcdic2ascii_String(Chr(&H7F)))   ' EBCDIC double quote
         Assert.Equal("", afp.AFP_ebcdic2ascii_String(""))
     End Sub
 
