@@ -336,7 +336,6 @@ Partial Friend Class clsAFP
         If openFileNumber < 1 Then
             On Error GoTo L0
             FileNum_OpenBINARY_ReadOnly(afpFileName, fileNum)
-            On Error GoTo 0
         Else
             fileNum = openFileNumber
         End If
@@ -379,7 +378,7 @@ Partial Friend Class clsAFP
                             If returnDataBytes Then
                                 ArrayB_AppendArrayB(retTotalImageData, imagedataLen, tempDataBytes, ipdDataOffset)
                             End If
-                            imagedataLen = ipdDataOffset
+                            imagedataLen = imagedataLen + ipdDataOffset
                         Else
                             'ignore it
                         End If
