@@ -138,7 +138,7 @@ Partial Friend Class clsAFP
         Else
             i = 8
         End If
-        bcaTableName = ArrayB_GetString(fieldData, 9, 8)
+        bcaTableName = ArrayB_GetString(fieldData, i, 8)
         bcaComment = ""
         bcaName = ""
         commentName = ""
@@ -522,6 +522,7 @@ Partial Friend Class clsAFP
             If sfllength < 1 Then Exit While
             ' Stays -1 until an RLI triplet sets it, and groups left at -1 are not stored.
             i = -1
+            pageName = ""
             strInvokedResource = ""
             j = 2
 
@@ -585,6 +586,7 @@ Partial Friend Class clsAFP
             sfllength = AFP_4BytesToLONG(0, 0, fieldData(p), fieldData(p + 1), 0, False)
             If sfllength < 1 Then Exit While
             i = -1
+            tableName = ""
             strInvokedResource = ""
             j = 2
             Do
