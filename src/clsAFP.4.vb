@@ -72,9 +72,9 @@ Partial Friend Class clsAFP
         End If
 
         faL = FileNum_GetFileSize(fnumAFP)
-        ' From here on, errors are not routed to FRBIMerror and reach the caller instead. Only a
-        ' failure to open or size the file gives the False result with zeroed outputs.
-        On Error GoTo 0
+        ' Errors while walking the fields are also routed to FRBIMerror, which closes a file opened
+        ' here and gives the False result with zeroed outputs.
+        On Error GoTo FRBIMerror
 
         L = bimOffset
         Do While L <= faL
@@ -105,9 +105,10 @@ Partial Friend Class clsAFP
                     ' The image size is recomputed from the object area rather than kept from the
                     ' IDD. For example, obdWidth 2400 at obdDPIx 1440 with iddDPIx 240 gives
                     ' 2400*240/1440 = 400. This depends on the OBD field coming before the IDD in
-                    ' the object, so that obdDPIx and obdDPIy are already set.
-                    iddWidth = CInt((obdWidth * iddDPIx) / obdDPIx)
-                    iddHeight = CInt((obdHeight * iddDPIy) / obdDPIy)
+                    ' the object, so that obdDPIx and obdDPIy are already set. Without them the
+                    ' IDD size is kept as read.
+                    If obdDPIx <> 0 Then iddWidth = CInt((obdWidth * iddDPIx) / obdDPIx)
+                    If obdDPIy <> 0 Then iddHeight = CInt((obdHeight * iddDPIy) / obdDPIy)
                 Case AFP_OBP
                     ReDim abin(afpLenINT - 1)
                     FileNum_Binary_GetBytes(fnumAFP, L, -1, abin)
@@ -666,11 +667,11 @@ FRerror:
 
         ' coord system is defined in OBP command
         Call AFPcoordinate_GetIBfromXY(obpAreaPosX, obpAreaPosY, obpAreaRotX, obpAreaRotY, obdWidth, obdHeight, getX1, getY1)
-        ' The origin is converted through the OBP rotation before the far corner is worked out.
+        ' Both corners are converted from the position as read, through the OBP rotation.
         ' The coordinate system comes from OBP, so OBD and OBP must both have been read by now.
+        Call AFPcoordinate_GetIBfromXY(obpAreaPosX + bddWidth, obpAreaPosY + bddHeight, obpAreaRotX, obpAreaRotY, obdWidth, obdHeight, getX2, getY2)
         obpAreaPosX = getX1
         obpAreaPosY = getY1
-        Call AFPcoordinate_GetIBfromXY(obpAreaPosX + bddWidth, obpAreaPosY + bddHeight, obpAreaRotX, obpAreaRotY, obdWidth, obdHeight, getX2, getY2)
         ' A rotation can put the second corner before the first. Swapping keeps X1 <= X2 and Y1 <=
         ' Y2, so the width and height below are never negative. For example, getX1 500 and getX2
         ' 200 swap to a width of 300.
