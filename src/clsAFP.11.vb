@@ -138,6 +138,7 @@ Partial Friend Class clsAFP
 
             '--Get next triplet stats
             AFPfield_ReadTriplet_Bytes(fieldData, iOffset, nextTripletId, nextTripletLength)
+            If nextTripletLength = 0 Then Exit Do 'last triplet has 0 len
 
             If (nextTripletId = 2) Then '== X'02'
                 AFPtrip_GetFQNinfo_Bytes(fieldData, iOffset, tempString, iCommandTypeX00, 0)

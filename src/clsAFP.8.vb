@@ -683,6 +683,7 @@ Partial Friend Class clsAFP
         Do Until tripPos >= fieldLength
             'Get the next triplet
             AFPfield_ReadTriplet_Bytes(fieldData, tripPos, tripType, tripLng)
+            If tripLng = 0 Then Exit Do 'last triplet has 0 len
 
             ' For FQN triplets (type 2), id GOCA_ORD_CCHST (&H83) fills the document name, and id
             ' 1 replaces the 8-byte page name read above. A later matching triplet overwrites an

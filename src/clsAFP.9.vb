@@ -59,11 +59,12 @@ Partial Friend Class clsAFP
         bngName = ArrayB_GetString(fieldData, ucIntroLength, 8)
         StrVal = ""
         ' I1 is the offset of the current triplet. Each pass advances it by the length that
-        ' AFPfield_ReadTriplet_Bytes returns, until it reaches fieldLength.
+        ' AFPfield_ReadTriplet_Bytes returns, until it reaches fieldLength or that length is 0.
         I1 = ucIntroLength + 8
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal, fqTypeId)
@@ -110,6 +111,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -161,6 +163,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -203,6 +206,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case MODCA_TRIP_NOP
                     AFPtrip_GetNOPinfo_Bytes(fieldData, I1, StrVal2)
@@ -234,6 +238,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case MODCA_TRIP_NOP
                     AFPtrip_GetNOPinfo_Bytes(fieldData, I1, StrVal2)
@@ -270,6 +275,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -323,6 +329,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     ' This call also returns the FQN format, which decides whether the name is
@@ -388,6 +395,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -418,6 +426,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -456,6 +465,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -491,6 +501,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -521,6 +532,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -561,6 +573,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -598,6 +611,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -628,6 +642,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -658,6 +673,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -688,6 +704,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -718,6 +735,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -748,6 +766,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -778,6 +797,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -808,6 +828,7 @@ Partial Friend Class clsAFP
         'Loop through the triplets and find the Begin Named End triplet
         Do While (I1 < fieldLength)
             AFPfield_ReadTriplet_Bytes(fieldData, I1, tripID, TripLen)
+            If TripLen = 0 Then Exit Do 'last triplet has 0 len
             Select Case tripID
                 Case &H2
                     AFPtrip_GetFQNinfo_Bytes(fieldData, I1, StrVal1, fqTypeId)
@@ -820,8 +841,8 @@ Partial Friend Class clsAFP
         Loop
     End Sub
     ''' <summary>
-    ''' Unlike the other readers, this one clamps the name to the field length and stops at a
-    ''' zero-length triplet.
+    ''' Unlike the other readers, this one clamps the name to the field length. Like them, it
+    ''' stops at a zero-length triplet.
     ''' </summary>
     Public Sub AFP_GetBPGinfo_Bytes(ByRef fieldData() As Byte, ByVal fieldLength As Integer, ByRef bpgName As String, ByRef bpgMediumMapName As String, ByRef bpgMediumMapPageNum As Integer, ByRef bpgPGPrgIndex As Integer)
         Dim tripID As Integer
