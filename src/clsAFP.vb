@@ -116,7 +116,7 @@ Partial Friend Class clsAFP
             AFP_4BytesFromLONG(pgpPosY, 0, beg2, beg3, beg4)
             dataStr &= Chr(beg2) & Chr(beg3) & Chr(beg4)
 
-            pgpXrotation = pgpXrotation Mod 360
+            pgpXrotation = (pgpXrotation * 2) Mod 360
             pgpXrotation = pgpXrotation \ 2
             dataStr &= Chr(pgpXrotation) & Chr(0)
             dataStr &= Chr(1)
