@@ -468,7 +468,7 @@ Exit Function
         On Error GoTo FileError
         Call FileNum_OpenBINARY_ReadOnly(afpFileName, m)
         FileLength = FileNum_GetFileSize(m)
-        On Error GoTo 0
+        On Error GoTo FileError
         posn = 1
         Do While posn < FileLength
             Call AFPfile_ReadField(afpFileName, posn, afpStructID, lenField, m)
@@ -621,6 +621,7 @@ AFP_FileLen_File_Missing:
         Dim prevTray As String
         Dim trayStr As String
 
+        On Error GoTo ApplyOMRError
         Call FileNum_OpenBINARY_ReadOnly(inpAFPfileName, iHandle)
         afpFileSize = FileNum_GetFileSize(iHandle)
         Call AFPfile_GetPageOffsetArray(inpAFPfileName, pgOffset, pageCount, 0, 1)
@@ -659,7 +660,7 @@ AFP_FileLen_File_Missing:
                         pageSequence = QESP_GetPageSequence(qespString)
                         postalSplit = QESP_GetPostalSplit(qespString)
                         If postalSplit <> prevPostalSplit Then   ' add banner page as needed
-                            outStr = QESP_BuildBannerPage(inpAFPfileName, postalSplit, pkgTray, fileIsDuplex, bannerCodedFont, pgQuery, oneSecEstimate, oneMilEstimate)
+                            outStr = QESP_BuildBannerPage(inpAFPfileName, postalSplit, trayStr, fileIsDuplex, bannerCodedFont, pgQuery, oneSecEstimate, oneMilEstimate)
                             Call FileNum_Binary_PutString(fnOut, -1, outStr)
                         End If
                     End If
@@ -690,6 +691,9 @@ AFP_FileLen_File_Missing:
                                                       omrLineThickness_Inches, omrLineLength_Inches, False, Not (displayEndorsement = 0))
                         End If
                         Call FileNum_Binary_PutString(fnOut, -1, outStr)      ' add OMR marks before the end of the page
+                        If displayEndorsement > 0 Then
+                            displayEndorsement = displayEndorsement - 1
+                        End If
                     End If
             End Select
 
@@ -701,6 +705,13 @@ AFP_FileLen_File_Missing:
         Call FileNum_Close(iHandle)
         Call FileNum_Close(fnOut)
         QESP_ApplyOMRtoAFPfile = True
+
+Exit Function
+
+ApplyOMRError:
+        Call FileNum_Close(iHandle)
+        Call FileNum_Close(fnOut)
+        QESP_ApplyOMRtoAFPfile = False
 
     End Function
 
