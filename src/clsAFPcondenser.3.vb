@@ -40,7 +40,12 @@ Partial Friend Class clsAFPcondenser
         ' Rewinds so the whole stream is read wherever the caller left its position. The
         ' buffer is sized to the full stream length.
         imgStream.Position = 0
-        imgStream.Read(lngData, 0, lngData.Length)
+        Dim readTotal As Integer = 0, readNow As Integer
+        Do While readTotal < lngData.Length
+            readNow = imgStream.Read(lngData, readTotal, lngData.Length - readTotal)
+            If readNow < 1 Then Exit Do
+            readTotal = readTotal + readNow
+        Loop
 
 
         If imgBPP = 8 Then
@@ -53,6 +58,8 @@ Partial Friend Class clsAFPcondenser
                                                       imgBPP, lngData, lngData.Length)
         End If
         FileNum_Binary_PutString(fNum, -1, strData)
+
+        Return True
 
     End Function
 
@@ -744,7 +751,7 @@ ERRORHANDLER:
                             ' after the lookup whatever its result.
                             discardResource = False
                     End Select
-                    If Not discardResource Then
+                    If Not discardResource And Not (tmp_fType = 252 And resourceUsed) Then
                         FileNum_Binary_PutBytes(newFnum, -1, lngByte)
                         newOffs = newOffs + fLen
                     End If
@@ -964,6 +971,8 @@ ERRORHANDLER:
                         Next jj2
                         If loc <> -1 Then
                             pageMPSarray(pageImgCount + ii2 - newImageCount) = "S1" & Format$(loc, "000000")
+                        Else
+                            newImageCount = newImageCount + 1
                         End If
                     End If
                 End If
