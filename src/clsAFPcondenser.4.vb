@@ -42,7 +42,8 @@ Partial Friend Class clsAFPcondenser
         ' are known. The array is shrunk after the loop.
         ReDim Preserve currResourceMPSdefIDarray(retNumImagesOnPage + retNumObjectsOnPage)
         ' Builds the resource names for this page's MPS. Names already on the page fill slots 0 to
-        ' retNumImagesOnPage - 1. x counts objects left in place (-1), so the next slot for object
+        ' retNumImagesOnPage - 1. x counts objects that add no name (left in place, repeated or not
+        ' found), so the next slot for object
         ' j is retNumImagesOnPage + j - x. A name already in the filled slots is not added again,
         ' so an image placed twice on one page is declared once.
         For j As Integer = 0 To retNumObjectsOnPage - 1
@@ -53,7 +54,7 @@ Partial Friend Class clsAFPcondenser
                 'Find the ImageUniqueID of the image at this offset-position, and write the offset at the end of the offset array for that uniqueID; increment the offset count...
                 currUniqueImgIndex = ArrayLsorted_FindItem(uniqueIDarray, uniqueIDcount, imgIDarray(currImgIndex + j))
                 If currUniqueImgIndex = -1 Then
-                    'Do nothing...
+                    x += 1
                 Else
                     For y As Integer = 0 To retNumImagesOnPage + j - x - 1
                         If currResourceMPSdefIDarray(y) = "S1" & Format(currUniqueImgIndex, "000000") Then
@@ -63,7 +64,7 @@ Partial Friend Class clsAFPcondenser
                     Next y
 
                     If currUniqueImgIndex = -1 Then
-                        'Do nothing...
+                        x += 1
                     Else
                         'this object/resource-call is unique so far, add it to the end of the historic array...
                         currResourceMPSdefIDarray(retNumImagesOnPage + j - x) = "S1" & Format(currUniqueImgIndex, "000000")
@@ -275,7 +276,7 @@ Partial Friend Class clsAFPcondenser
                     'Find the ImageUniqueID of the image at this offset-position, and write the offset at the end of the offset array for that uniqueID; increment the offset count...
                     currUniqueImgIndex = ArrayLsorted_FindItem(uniqueIDarray, uniqueIDcount, imgIDarray(currImgIndex + j))
                     If currUniqueImgIndex = -1 Then
-                        'Do nothing...
+                        xnum += 1
                     Else
                         For l As Integer = 0 To retNumResources + j - xnum - 1
                             If currResourceMPSdefIDarray(l) = "S1" & Format(currUniqueImgIndex, "000000") Then
@@ -285,7 +286,7 @@ Partial Friend Class clsAFPcondenser
                         Next l
 
                         If currUniqueImgIndex = -1 Then
-                            'Do nothing...
+                            xnum += 1
                         Else
                             'this object/resource-call is unique so far, add it to the end of the historic array...
                             currResourceMPSdefIDarray(retNumResources + j - xnum) = "S1" & Format(currUniqueImgIndex, "000000")
