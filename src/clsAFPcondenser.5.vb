@@ -84,8 +84,8 @@ Partial Friend Class clsAFPcondenser
         FileNum_OpenBINARY(afpFileName, fh)
         afpFileLength = FileNum_GetFileSize(fh)
 
-        ' Errors after this point are not caught here; they are raised to the caller.
-        On Error GoTo 0
+        ' Errors after this point close the file and are then raised to the caller.
+        On Error GoTo AFPcondenser_GetImageAsPSEGstring_ParseError
         '******************************************************************
 
         pgPsegStr = ""
@@ -165,12 +165,18 @@ Partial Friend Class clsAFPcondenser
         data_String = modAFP.AFP_BuildERstring(psgImageName)
         pgPsegStr = pgPsegStr & data_String
 
+        On Error GoTo 0
         FileNum_Close(fh)
         Return pgPsegStr
 
 AFPcondenser_GetImageAsPSEGstring_Error:
         FileNum_Close(fh)
         Return ""
+
+AFPcondenser_GetImageAsPSEGstring_ParseError:
+        Dim parseError As Exception = Err.GetException()
+        FileNum_Close(fh)
+        Throw parseError
     End Function
 
     ''' <summary>
@@ -198,7 +204,7 @@ AFPcondenser_GetImageAsPSEGstring_Error:
         FileNum_OpenBINARY(afpFileName, fh)
         afpFileLength = FileNum_GetFileSize(fh)
 
-        On Error GoTo 0
+        On Error GoTo AFPcondenser_GetObjectAsPSEGstring_ParseError
         '******************************************************************
 
         data_String = ""
@@ -273,12 +279,18 @@ AFPcondenser_GetImageAsPSEGstring_Error:
         data_String = modAFP.AFP_BuildERstring(psgImageName)
         psegString.Append(data_String)
 
+        On Error GoTo 0
         FileNum_Close(fh)
         Return psegString.ToString
 
 AFPcondenser_GetObjectAsPSEGstring_Error:
         FileNum_Close(fh)
         Return ""
+
+AFPcondenser_GetObjectAsPSEGstring_ParseError:
+        Dim parseError As Exception = Err.GetException()
+        FileNum_Close(fh)
+        Throw parseError
     End Function
 
     ''' <summary>
