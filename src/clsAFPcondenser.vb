@@ -148,6 +148,7 @@ Partial Class clsAFPcondenser
         bagIsActive = False
         macIsActive = False
 
+        Try
         Do Until curPos > (inpFileSize - 7)
 
             fld.AFPfile_ReadField(afpFileName, curPos, iFieldType, iFieldLen, iFNum, False)
@@ -291,8 +292,10 @@ nextINPline:
 
         hDC_Destroy(AFPopt_RenderTrueHDC)
 
+        Finally
         FileNum_Close(iFNum)
         FileNum_Close(oFNum)
+        End Try
 
         Return True
     End Function
@@ -532,6 +535,7 @@ nextINPline:
 
         ' curPos is 1-based and the loop runs while at least 8 bytes remain. For a 100-byte file
         ' the last field read starts at position 93 or earlier.
+        Try
         Do Until curPos > (inpFileSize - 7)
 
             ' This overload also fills bytStream with the field, and every copy below writes those
@@ -787,8 +791,10 @@ nextINPline:
         ' itself is not reset.
         hDC_Destroy(AFPopt_RenderTrueHDC)
 
+        Finally
         FileNum_Close(iFNum)
         FileNum_Close(oFNum)
+        End Try
 
         Return True
     End Function
@@ -969,11 +975,13 @@ nextINPline:
                 ' A tile that is a single color after thresholding keeps its type.
                 If allPixelMatches = True Then
                     exportBitmap.Dispose()
+                    tmpTileImage.Dispose()
                     GoTo COL2BW_nextTile
                 End If
 
                 If outSTR = True Then
                     exportBitmap.Dispose()
+                    tmpTileImage.Dispose()
                     GoTo COL2BW_nextTile
                 End If
 
@@ -1065,11 +1073,13 @@ COL2BW_nextTile:
 
                 If allPixelMatches = True Then
                     exportBitmap.Dispose()
+                    tmpSMALLimage.Dispose()
                     GoTo COL2BW_nextBlck
                 End If
 
                 If outSTR = True Then
                     exportBitmap.Dispose()
+                    tmpSMALLimage.Dispose()
                     GoTo COL2BW_nextBlck
                 End If
 
