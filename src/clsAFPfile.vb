@@ -53,7 +53,7 @@ Partial Friend Class clsAFP
         'table 1.2, prep2 pg5.
         'return the field len and type.
         'if the length is > 32k then need to read the field in parts. see prep1 sec 5.3.5.2 pg 29
-        If byteBuffer(0) = 10 Or byteBuffer(0) = 13 Then
+        If byteBuffer(afpFieldPos) = 10 Or byteBuffer(afpFieldPos) = 13 Then
             'if the first byte is a CRLF then it must be padding remaining at end of page. read it as such.
             afpFieldLength = 1  'take up one space
             afpFieldType = 0    'zero will not exist as a valid field type
@@ -644,7 +644,9 @@ AFPgetPgOffsets_FileHandlingError:
         pgCount = 0
         Application.DoEvents()
         While pgBDTOffset < fLen
-            Call AFPfile_ReadField("", pgBDTOffset, theModca, afpFieldLength, fh)
+            If Not AFPfile_ReadField("", pgBDTOffset, theModca, afpFieldLength, fh) Then
+                Exit While
+            End If
 
             If afpFieldLength < 1 Then
                 GoTo AFPgetPgOffsets_FileHandlingError
@@ -1008,6 +1010,7 @@ AFPfileReadText_FileHandlingError:
         ReDim cpPercentCoverage(0)
         fontCGID = ""
         defCharNum = -1
+        ReDim charNameMap(65535)
 
         Do Until locPos >= fLen
             Call AFPfile_ReadField("", locPos, fieldType, fieldLen, fh)
@@ -1033,7 +1036,6 @@ AFPfileReadText_FileHandlingError:
                     ReDim bufferAfpFieldData(fieldLen - 1)
                     Call FileNum_Binary_GetBytes(fh, locPos, -1, bufferAfpFieldData)
                     Call AFP_GetCPIinfo_Bytes(bufferAfpFieldData, fieldLen, cpPosition, cpcValue, cpCGID, cpIDE, cpPercentCoverage, fieldCounter)      'cpPercentCoverage represents reserved in the modca structured field
-                    ReDim charNameMap(65535)
                     For fIter = 0 To fieldCounter - 1
                         fontCGID = cpCGID(fIter)
                         fontPct = cpPercentCoverage(fIter)
