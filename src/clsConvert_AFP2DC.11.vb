@@ -80,7 +80,7 @@ Partial Friend Class clsConvert_AFP2DC
         If m <> 0 Then UPCE_specialChar = Mid(BCfullData, 2, 2) & Mid(BCfullData, 10, 3) & "2"
         m = InStr(1, BCfullData, "00-000", CompareMethod.Binary)
         If m <> 0 Then UPCE_specialChar = Mid(BCfullData, 2, 3) & Mid(BCfullData, 11, 2) & "3"
-        m = InStr(1, BCfullData, "0-000", CompareMethod.Binary)
+        m = InStr(1, BCfullData, "0-0000", CompareMethod.Binary)
         If m <> 0 Then UPCE_specialChar = Mid(BCfullData, 2, 4) & Mid(BCfullData, 12, 1) & "4"
         m = InStr(1, BCfullData, "-00005", CompareMethod.Binary)
         If m <> 0 Then UPCE_specialChar = Mid(BCfullData, 2, 5) & "5"
@@ -94,6 +94,7 @@ Partial Friend Class clsConvert_AFP2DC
         If m <> 0 Then UPCE_specialChar = Mid(BCfullData, 2, 5) & "9"
 
         bdaBCdata = UPCE_specialChar
+        If bdaBCdata = "" Then parityInt = -1
 
         retStr = ""
         convertorChar = 0
