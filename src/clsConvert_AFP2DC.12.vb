@@ -137,7 +137,7 @@ Partial Friend Class clsConvert_AFP2DC
         If expoVal = 0 Then
             AFP2DC_DrawBBC_DataMatrix_Galois_Exponent = 1
         Else
-            tmpRes = numVal
+            tmpRes = 1
             For CntA = 1 To expoVal
                 tmpRes = AFP2DC_DrawBBC_DataMatrix_Galois_Mult2(tmpRes, numVal, moduloVal)
             Next
@@ -366,7 +366,7 @@ Partial Friend Class clsConvert_AFP2DC
         ' If the CRC bit is 1, then the character is
         ' bitwise inverted and masked.
         tmpStrA = AFP2DC_DrawBBC_OneCodeIMB_BinStr_Dec2Bin_INT(inpCRCvalInt)
-        tmpStrA = Right(tmpStrA, 11)
+        tmpStrA = Right(New String("0", 11) & tmpStrA, 11)
 
         tmpStrB = ""
 
@@ -476,7 +476,7 @@ Partial Friend Class clsConvert_AFP2DC
 
 
         tmpStrA = AFP2DC_DrawBBC_OneCodeIMB_BinStr_Dec2Bin_INT(inpCRCvalInt)
-        tmpStrA = Right(tmpStrA, 11)
+        tmpStrA = Right(New String("0", 11) & tmpStrA, 11)
 
         ' The top bit of the 11-bit CRC is carried in codeword 0 as an offset of 659. The other
         ' ten bits are applied in CodeWordsToCharCodes.

@@ -45,9 +45,9 @@ Partial Friend Class clsConvert_AFP2DC
         ' charCodes must have at least indices 0 to 9, or this loop raises an index error.
         For i = 0 To 9
             bitStr_CharCodesB(i) = AFP2DC_DrawBBC_OneCodeIMB_BinStr_Dec2Bin_INT(charCodes(i), False)
-            ' Keeps at most the last 13 characters. BitsToBars reads character 13 − bit, so each
+            ' Pads to 13 characters and keeps the last 13. BitsToBars reads character 13 − bit, so each
             ' string must be exactly 13 characters long with bit 0 last.
-            bitStr_CharCodesB(i) = Right(bitStr_CharCodesB(i), 13)
+            bitStr_CharCodesB(i) = Right(New String("0", 13) & bitStr_CharCodesB(i), 13)
         Next i
         '
         'convert character codes to hex string
