@@ -246,7 +246,7 @@ Partial Friend Class clsConvert_AFP2DC
          Case 2
             Dim iCheckDigit1 As Integer
 
-            iCheckDigit1 = AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
+            iCheckDigit1 = AFP2DC_DrawBBC_EAN13_GetCheckDigit(bdaBCdata)
             bdaBCdata = bdaBCdata & iCheckDigit1
       End Select
       ' Interleaving needs digit pairs, so an odd count gets a leading zero. This runs after the

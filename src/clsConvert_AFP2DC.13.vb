@@ -333,7 +333,7 @@ Partial Friend Class clsConvert_AFP2DC
 	
     ''' <summary>
     ''' Code 93 C check value. Values are 0-9 for the digits, 10-35 for A-Z, and 36-42 for - . space
-    ''' $ / + %. Weights run 1 to 20 from the rightmost character and wrap to 1 after 20; the sum is
+    ''' $ / + %. Weights run 1 to 20 from the rightmost symbol and wrap to 1 after 20; the sum is
     ''' taken mod 47. Example "AB": 11 × 1 + 10 × 2 = 31, check character "V".
     ''' </summary>
     Private Sub AFP2DC_DrawBBC_Code93_GetCheckDigit_C(ByVal bdaBCdata As String, ByRef charBars() As String, ByRef retCheckChar As String, ByRef retCheckInt As Integer, ByRef retCheckBits As String)
@@ -393,20 +393,19 @@ Partial Friend Class clsConvert_AFP2DC
         help_weightFactor = 1
         help_abFound = False
         help_sum = 0
-        ' Characters not in the table, lower-case letters included, add nothing but still advance
-        ' the weight.
+        ' Characters above 127 add nothing but still advance the weight.
         For i = Len(bdaBCdata) To 1 Step -1
             help_abFound = False
-            For j = 0 To UBound(CodeChars)
-                If CodeChars(j) = Mid(bdaBCdata, i, 1) Then
-                    help_sum = help_sum + (j * help_weightFactor)
-                    help_abFound = True
-                    Exit For
-                End If
+            ' A shifted character counts as two symbols, the shift and then the letter, each
+            ' taking its own weight from the right.
+            Dim symbolValues() As Integer = AFP2DC_DrawBBC_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+            For j = symbolValues.Length - 1 To 0 Step -1
+                help_sum = help_sum + (symbolValues(j) * help_weightFactor)
+                help_abFound = True
+                '
+                help_weightFactor = help_weightFactor + 1
+                If help_weightFactor > 20 Then help_weightFactor = 1
             Next j
-            '
-            help_weightFactor = help_weightFactor + 1
-            If help_weightFactor > 20 Then help_weightFactor = 1
         Next i
         help_iCheckDigitModulo = help_sum Mod 47
         retCheckInt = help_iCheckDigitModulo
@@ -438,7 +437,7 @@ Partial Friend Class clsConvert_AFP2DC
 	
     ''' <summary>
     ''' Code 93 K check value. The C value enters with weight 1, as if it were the rightmost
-    ''' character. Data weights then run 2 to 15 from the rightmost data character and wrap to 1,
+    ''' character. Data weights then run 2 to 15 from the rightmost data symbol and wrap to 1,
     ''' and the sum is taken mod 47. Example "AB" with C = 31: 31 + 11 × 2 + 10 × 3 = 83, and 83 mod
     ''' 47 = 36, check character "-". checkIntC must be retCheckInt from the C routine.
     ''' </summary>
@@ -501,15 +500,13 @@ Partial Friend Class clsConvert_AFP2DC
         ' Starting the sum at checkIntC is the weight-1 term for the C value.
         help_sum = checkIntC
         For i = Len(bdaBCdata) To 1 Step -1
-            For j = 0 To UBound(CodeChars)
-                If CodeChars(j) = Mid(bdaBCdata, i, 1) Then
-                    help_sum = help_sum + (j * help_weightFactor)
-                    Exit For
-                End If
+            Dim symbolValues() As Integer = AFP2DC_DrawBBC_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+            For j = symbolValues.Length - 1 To 0 Step -1
+                help_sum = help_sum + (symbolValues(j) * help_weightFactor)
+                '
+                help_weightFactor = help_weightFactor + 1
+                If help_weightFactor > 15 Then help_weightFactor = 1
             Next j
-            '
-            help_weightFactor = help_weightFactor + 1
-            If help_weightFactor > 15 Then help_weightFactor = 1
         Next i
         help_iCheckDigitModulo = help_sum Mod 47
         retCheckInt = help_iCheckDigitModulo
@@ -538,6 +535,33 @@ Partial Friend Class clsConvert_AFP2DC
         End Select
         '
     End Sub
+	
+    ''' <summary>
+    ''' Symbol values for one data character in drawn order. A shifted character gives the shift
+    ''' value (43-46 for $ % / +) followed by the letter value.
+    ''' </summary>
+    Private Function AFP2DC_DrawBBC_Code93_GetSymbolValues(ByVal ch As Integer) As Integer()
+        Select Case ch
+            Case 0 : Return {44, 30}
+            Case 1 To 26 : Return {43, ch + 9}
+            Case 27 To 31 : Return {44, ch - 17}
+            Case 32 : Return {38}
+            Case 33 To 44 : Return {45, ch - 23}
+            Case 45 : Return {36}
+            Case 46 : Return {37}
+            Case 47 : Return {45, 24}
+            Case 48 To 57 : Return {ch - 48}
+            Case 58 : Return {45, 35}
+            Case 59 To 63 : Return {44, ch - 44}
+            Case 64 : Return {44, 31}
+            Case 65 To 90 : Return {ch - 55}
+            Case 91 To 95 : Return {44, ch - 71}
+            Case 96 : Return {44, 32}
+            Case 97 To 122 : Return {46, ch - 87}
+            Case 123 To 127 : Return {44, ch - 98}
+            Case Else : Return {0}
+        End Select
+    End Function
 	
     ''' <summary>
     ''' RM4SCC check character. The string is read in groups of four letters weighted 4, 2, 1, 0. T
@@ -704,8 +728,8 @@ Partial Friend Class clsConvert_AFP2DC
 	
     ''' <summary>
     ''' Code 39 modulo 43 check value. It uses the same value table as Code 93 for 0 to 42. Values
-    ''' are weighted 1 to 20 from the rightmost character, wrapping after 20, and summed mod 43.
-    ''' Example "AB": 11 + 20 = 31, giving "V". Any remainder 0 to 42 has a character, so
+    ''' are summed without weights, mod 43.
+    ''' Example "AB": 10 + 11 = 21, giving "L". Any remainder 0 to 42 has a character, so
     ''' retCheckChar is never empty here; charBars must be indexable up to 90.
     ''' </summary>
     Private Sub AFP2DC_DrawBBC_Code39_GetCheckDigit(ByVal bdaBCdata As String, ByRef charBars() As String, ByRef retCheckChar As String, ByRef retCheckInt As Integer, ByRef retCheckBits As String)
@@ -756,12 +780,10 @@ Partial Friend Class clsConvert_AFP2DC
         '
         For i = Len(bdaBCdata) To 1 Step -1
             help_abFound = False
-            For j = 0 To UBound(CodeChars)
-                If CodeChars(j) = Mid(bdaBCdata, i, 1) Then
-                    help_sum = help_sum + (j * help_weightFactor)
-                    help_abFound = True
-                    Exit For
-                End If
+            ' A shifted character adds its shift symbol ($ 39, % 42, / 40, + 41) and its letter.
+            For Each j In AFP2DC_DrawBBC_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+                help_sum = help_sum + If(j > 42, CInt(Choose(j - 42, 39, 42, 40, 41)), j)
+                help_abFound = True
             Next j
             help_weightFactor = help_weightFactor + 1
             If help_weightFactor > 20 Then
@@ -907,7 +929,7 @@ Partial Friend Class clsConvert_AFP2DC
             Case 1
                 'implied decimal point
             Case 2
-                help_CD = AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
+                help_CD = AFP2DC_DrawBBC_EAN13_GetCheckDigit(bdaBCdata)
                 bdaBCdata = bdaBCdata & CStr(help_CD)
         End Select
         '

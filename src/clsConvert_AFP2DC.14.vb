@@ -52,7 +52,7 @@ Partial Friend Class clsConvert_AFP2DC
             Case 1
             Case 2
                 Dim checkDigit As Integer
-                checkDigit = AFP2DC_DrawBBC_UPC_GetCheckDigit(bdaBCdata)
+                checkDigit = AFP2DC_DrawBBC_EAN13_GetCheckDigit(bdaBCdata)
                 bdaBCdata = bdaBCdata & checkDigit
         End Select
         BCcombo = ""
