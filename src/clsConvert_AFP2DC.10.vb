@@ -78,7 +78,7 @@ Partial Friend Class clsConvert_AFP2DC
 
       Dim usefgColor As Boolean
       ' CInt rounds halves to even, so 2.5 pixels becomes 2.
-      Dim fH As Double = CInt((bddElementHeight_Inches * bddDPIy))
+      Dim fH As Double = CInt((bddElementHeight_Inches * bddElementHeightMult * bddDPIy))
       Dim nW As Double = CInt(bddModuleWidth_Inches * bddDPIx)
       Dim wW As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
 
@@ -210,7 +210,7 @@ Partial Friend Class clsConvert_AFP2DC
 
       End If
 
-      Dim fH As Double = CInt((bddElementHeight_Inches * bddDPIy))
+      Dim fH As Double = CInt((bddElementHeight_Inches * bddElementHeightMult * bddDPIy))
       Dim nW As Double = CInt(bddModuleWidth_Inches * bddDPIx)
       Dim wW As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
 
@@ -340,7 +340,7 @@ Partial Friend Class clsConvert_AFP2DC
       End If
 
 
-      Dim fH As Double = CInt((bddElementHeight_Inches * bddDPIy))
+      Dim fH As Double = CInt((bddElementHeight_Inches * bddElementHeightMult * bddDPIy))
       Dim nW As Double = CInt(bddModuleWidth_Inches * bddDPIx)
       Dim wW As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
 

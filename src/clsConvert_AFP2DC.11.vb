@@ -33,7 +33,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         ' CInt rounds to the nearest whole dot, with halves going to even, so every width below is
         ' a whole number of dots. A module narrower than half a dot rounds to 0.
-        Dim barcodeHeight_DOTS As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim barcodeHeight_DOTS As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim narrowW_DOTS As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim wideW_DOTS As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
 

@@ -909,7 +909,7 @@ Partial Friend Class clsConvert_AFP2DC
         End If
         If (bddWideToNarrowRatio = &HFFFF&) Then bddWideToNarrowRatio = 3 '3 is default value according to manual
         If (bddModuleWidth_Inches = &HFF) Then bddModuleWidth_Inches = 0.01 '1/100 of inch
-        barElementHeight = CInt(bddElementHeight_Inches * bddDPIy)
+        barElementHeight = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         narrowBarWidth = CInt(bddModuleWidth_Inches * bddDPIx)
         wideBarWidth = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
         '

@@ -21,7 +21,7 @@ Partial Friend Class clsConvert_AFP2DC
         ' Sizes are rounded to whole pixels. At 240 dpi the narrow element is 2.4, giving 2 px.
         ' The wide element is rounded from the full product, 7.2 giving 7 px, not from 3 times the
         ' rounded narrow.
-        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim BCnarrow As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BCwide As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
         Dim BCcombo As String
@@ -106,7 +106,7 @@ Partial Friend Class clsConvert_AFP2DC
         If bddWideToNarrowRatio = 65535 Then bddWideToNarrowRatio = 2.25
         If bddModuleWidth_Inches = 255 Then bddModuleWidth_Inches = 0.013
 
-        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         ' Example: 0.013 in at 300 dpi is 3.9, which rounds to 4 px per module.
         Dim BCnarrow As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BCwide As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
@@ -254,7 +254,7 @@ Partial Friend Class clsConvert_AFP2DC
         If bddWideToNarrowRatio = 65535 Then bddWideToNarrowRatio = 2.25
         If bddModuleWidth_Inches = 255 Then bddModuleWidth_Inches = 0.013
 
-        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BCheight As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim BCnarrow As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BCwide As Double = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
         Dim BCcombo As String

@@ -47,7 +47,7 @@ Partial Friend Class clsConvert_AFP2DC
         ' whole-pixel width and the total width is modules × BarInPixelsX. At 300 dpi, 0.013 in is
         ' 3.9 → 4 px and 0.7 in is 210 px. At 38 dpi or less the default module width rounds to 0
         ' and the bars take no width.
-        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim BarInPixelsX As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BarInPixelsXw As Double = CInt((bddModuleWidth_Inches * bddDPIx) * bddWideToNarrowRatio)
 
@@ -318,7 +318,7 @@ Partial Friend Class clsConvert_AFP2DC
             bddModuleWidth_Inches = 0.013
         End If
 
-        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim BarInPixelsX As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BarInPixelsXw As Double = CInt((bddModuleWidth_Inches * bddDPIx) * bddWideToNarrowRatio)
 
@@ -453,7 +453,7 @@ Partial Friend Class clsConvert_AFP2DC
             bddModuleWidth_Inches = 0.013
         End If
 
-        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddDPIy)
+        Dim BarInPixelsY As Double = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         Dim BarInPixelsX As Double = CInt(bddModuleWidth_Inches * bddDPIx)
         Dim BarInPixelsXw As Double = CInt((bddModuleWidth_Inches * bddDPIx) * bddWideToNarrowRatio)
 
@@ -481,10 +481,7 @@ Partial Friend Class clsConvert_AFP2DC
             Case 1
                 'nothing to do
             Case 2
-                ' The last data digit is repeated before the modulus digit is taken over the
-                ' lengthened string. With empty data, Val("") is 0, so "0" is appended.
-                checkChar = CInt(Val(Right(bdaBCdata, 1)))
-                bdaBCdata = bdaBCdata & checkChar
+                ' A single modulus-10 digit is taken over the data and appended.
                 checkChar = AFP2DC_DrawBBC_MSI_GetCheckDigit_IBM10(bdaBCdata)
                 bdaBCdata = bdaBCdata & checkChar
             Case 3

@@ -28,7 +28,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         'Portrait orientation modules are oriented in the X-dimension (width);
         'Landscape orientation modules are oriented in the Y-dimension (height);
-        barcodeElementHeight = CInt(bddElementHeight_Inches * bddDPIy)
+        barcodeElementHeight = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         ' Every bar and space is a whole multiple of this width. At 38 DPI or less the 0.013-inch
         ' default rounds to 0, so every element has zero width.
         moduleWidthX = CInt(bddModuleWidth_Inches * bddDPIx)
@@ -385,7 +385,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         'Portrait orientation modules are oriented in the X-dimension (width);
         'Landscape orientation modules are oriented in the Y-dimension (height);
-        barcodeElementHeight = CInt(bddElementHeight_Inches * bddDPIy)
+        barcodeElementHeight = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         ' Rounded to whole pixels: 0.013 inch is 4 pixels at 300 DPI and 0 at 38 DPI or less.
         moduleWidthX = CInt(bddModuleWidth_Inches * bddDPIx)
         moduleWidthXW = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)

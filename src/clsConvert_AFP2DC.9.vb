@@ -53,7 +53,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         '----------------------------------------
         'height of the bars in pixels
-        bdal_module_height = CInt(bddElementHeight_Inches * bddDPIy)
+        bdal_module_height = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         'narrow char has width of 1 module width
         bdal_width_char = CInt(bddModuleWidth_Inches * bddDPIx)
         ' With 6 px per narrow module, 6 × 2.25 = 13.5 px, which CInt rounds to a whole pixel.
@@ -386,7 +386,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         '----------------------------------------
         'height of the bars in pixels
-        bdal_module_height = CInt(bddElementHeight_Inches * bddDPIy)
+        bdal_module_height = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         'narrow char has width of 1 module width
         bdal_width_char = CInt(bddModuleWidth_Inches * bddDPIx)
         bdal_width_wnc = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)
@@ -973,7 +973,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         '----------------------------------------
         'height of the bars in pixels
-        bdal_module_height = CInt(bddElementHeight_Inches * bddDPIy)
+        bdal_module_height = CInt(bddElementHeight_Inches * bddElementHeightMult * bddDPIy)
         'narrow char has width of 1 module width
         bdal_width_char = CInt(bddModuleWidth_Inches * bddDPIx)
         bdal_width_wnc = CInt(bddModuleWidth_Inches * bddDPIx * bddWideToNarrowRatio)

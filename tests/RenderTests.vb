@@ -85,6 +85,20 @@ Public Class RenderTests
         Return result
     End Function
 
+    ' a bar code object at (x, y) with its BDD at 100 DPI: 2-pixel modules, bars 30 pixels high times
+    ' the height multiplier, in black; data are digits
+    Private Shared Function BarcodeObject(ByVal x As Integer, ByVal y As Integer, ByVal codeType As Integer, ByVal modifier As Integer,
+                                          ByVal heightMultiplier As Integer, ByVal digits As String) As String
+        Dim bdd As String = Chr(0) & Chr(0) & B2(1000) & B2(1000) & B2(190) & B2(80) & B2(0) & Chr(codeType) & Chr(modifier) &
+                            Chr(&HFF) & B2(&HFF07) & Chr(20) & B2(30) & Chr(heightMultiplier) & B2(&HFFFF)
+        Dim data As String = ""
+        For Each d As Char In digits
+            data &= Chr(&HF0 + Val(d))
+        Next
+        Return Fld(&HD3A8EB, Name8) & afp.AFP_BuildOBPstring(x, y, 0, 0, 0, 0, 1, False) & Fld(&HD3A6EB, bdd) &
+               Fld(&HD3EEEB, Chr(0) & B2(0) & B2(0) & data) & Fld(&HD3A9EB, Name8)
+    End Function
+
     ' writes the AFP file, returns its name and the (1-based) offset of its first BPG
     Private Shared Function WriteFile(ByVal resources As String, ByVal pages As String, ByRef pageOffset As Long) As String
         Dim head As String = resources & Fld(&HD3A8A8, Name8)
@@ -209,6 +223,25 @@ Public Class RenderTests
             Assert.Contains("NOPE", renderer.AFP2DC_MissingResources)
             ' the rest of the page is still drawn
             Assert.True(IsInked(bmp.GetPixel(135, 35)), "rule")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BarcodesAreDrawnToTheirDescriptor()
+        Dim pageOffset As Long
+        ' EAN-13 at (10, 10) with height multiplier 2; MSI "1234" with one check digit at (10, 100)
+        Dim fn As String = WriteFile("", Page(BarcodeObject(144, 144, 9, 0, 2, "400638133393") & BarcodeObject(144, 1440, 2, 2, 1, "1234")), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            ' the EAN-13 start bar (10, 10)-(11, 70) is 60 pixels high
+            Assert.True(IsInked(bmp.GetPixel(10, 60)), "EAN-13 bar height")
+            Assert.False(AnyInk(bmp, 5, 75, 195, 95), "below the EAN-13")
+            ' MSI: start, five digits and stop are 67 modules, (10, 100) to (143, 130)
+            Assert.True(IsInked(bmp.GetPixel(10, 115)), "MSI start bar")
+            Assert.False(AnyInk(bmp, 146, 100, 195, 130), "right of the MSI")
         Finally
             File.Delete(fn)
         End Try
