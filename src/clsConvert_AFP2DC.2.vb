@@ -471,6 +471,7 @@ Partial Friend Class clsConvert_AFP2DC
         Dim AFPreadFontFromSystem As Boolean
         AFPreadFontFromSystem = False
 
+        Try
         Do Until Position >= AFPsearch_ResultLength
 
             modAFP.AFPfile_ReadField(afpFileName, Position, FieldID, FieldLength, AFPsearch_Fnmres)
@@ -543,8 +544,9 @@ Partial Friend Class clsConvert_AFP2DC
 
             Position = Position + FieldLength             'set us up to read the next field from the file
         Loop
-
+        Finally
         If StrComp(afpFileName, workingCSFileName, CompareMethod.Text) <> 0 Then FileNum_Close(AFPsearch_Fnmres)
+        End Try
 
         AFP_returnedFontInfo.DefaultCharVal = AFPread_FNBdefCharVal
         AFP_returnedFontInfo.SpaceCharVal = AFPread_FNBspaceCharVal
