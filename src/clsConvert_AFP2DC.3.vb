@@ -271,6 +271,9 @@ buildFont:
         FNDinfo_facename = ""
             
         FQNx = 0
+        For var = 0 To UBound(tempCS)
+            tempCS(var) = -1
+        Next
 
         ReDim theFNX(200)
         ReDim theFNG(200)
@@ -426,7 +429,7 @@ readNextField:
                     tempCSidx = tempCS(var)
                     FQNx = 0
                     Do
-                        charIndex = ArrayS_FindItem(uniqueCharacterIDs, FNIgcgidBuffers(var), FQNx)
+                        If tempCSidx > -1 Then charIndex = ArrayS_FindItem(uniqueCharacterIDs, uniqueCharacterIDs(tempCSidx), FQNx) Else charIndex = -1
                         If charIndex > -1 Then
                             If tempCSidx > -1 Then
                                 Call modAFP.AFP_GetFNMinfo_Bytes(FieldBuffer, _
@@ -738,6 +741,9 @@ buildFont:
         ReDim tempCS(&H10000)
         
         FNDinfo_facename = ""
+        For var = 0 To UBound(tempCS)
+            tempCS(var) = -1
+        Next
 
         ReDim theFNX(200)
         ReDim theFNG(200)
