@@ -295,6 +295,7 @@ Partial Friend Class clsConvert_AFP2DC
                                                            parXoffset, parYoffset, parWidth, parHeight, True, True, &HCC0020, -1) 'SRCCOPY
 
                                 modDC.hDC_Destroy(ImgDC)
+                                ImgDC = 0
                             Case &H71
                             Case &H3E
                             Case &HC5
@@ -527,10 +528,10 @@ Partial Friend Class clsConvert_AFP2DC
                                     px = tmpArrayX(i) : py = tmpArrayY(i)
                                     tmpArrayX(i) = modDC.Coordinate_Translate(tmpArrayX(i) + tmpX2, gocaState.winLeft, gocaState.winRight, 0, ObdWidth)
                                     tmpArrayY(i) = modDC.Coordinate_Translate(tmpArrayY(i) + tmpY2, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
-                                    tmpX2 = px : tmpY2 = py
+                                    tmpX2 = tmpX2 + px : tmpY2 = tmpY2 + py
                                 Next
 
-                                gocaState.winCurrPosX = parHeight : gocaState.winCurrPosY = tmpX3
+                                gocaState.winCurrPosX = tmpX2 : gocaState.winCurrPosY = tmpY2
 
                                 If gocaState.currAreaActive Then
 
@@ -561,12 +562,13 @@ Partial Friend Class clsConvert_AFP2DC
                                 parYoffset = modDC.Coordinate_Translate(gocaState.winCurrPosY, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
 
                                 For i = 0 To parWidth - 1
-                                    tmpArrayX(i) = modDC.Coordinate_Translate(tmpArrayX(i) + tmpX2, gocaState.winLeft, gocaState.winRight, 0, ObdWidth)
-                                    tmpArrayY(i) = modDC.Coordinate_Translate(tmpArrayY(i) + tmpY2, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
+                                    tmpX2 = tmpX2 + tmpArrayX(i) : tmpY2 = tmpY2 + tmpArrayY(i)
+                                    tmpArrayX(i) = modDC.Coordinate_Translate(tmpX2, gocaState.winLeft, gocaState.winRight, 0, ObdWidth)
+                                    tmpArrayY(i) = modDC.Coordinate_Translate(tmpY2, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
                                 Next
 
-                                gocaState.winCurrPosX = parHeight
-                                gocaState.winCurrPosY = tmpX3
+                                gocaState.winCurrPosX = tmpX2
+                                gocaState.winCurrPosY = tmpY2
 
                                 If (gocaState.currAreaActive) Then
                                     ReDim Preserve verticesArrayX(verticesCount - 1 + parWidth + 1)
