@@ -275,6 +275,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 objHeight = gocaOBJECT.imgHeight
                                 Call hDC_CopySection_InTiles(hImgDC, retImgDC, 0, 0, gocaOBJECT.imgWidth - 1, gocaOBJECT.imgHeight - 1, imgX, imgY, objWidth, objHeight, True, True, &H8800C6, -1)
                                 Call hDC_Destroy((hImgDC))
+                                hImgDC = 0
 
                             Case &H71 'ESG - End Segment
 
@@ -512,11 +513,11 @@ Partial Friend Class clsConvert_AFP2DC
                                     imgPointX(ctr) = Coordinate_Translate(imgPointX(ctr) + iStartX, gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX)
                                     imgPointY(ctr) = Coordinate_Translate(imgPointY(ctr) + iStartY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
 
-                                    iStartX = DX
-                                    iStartY = DY
+                                    iStartX = iStartX + DX
+                                    iStartY = iStartY + DY
                                 Next ctr
-                                gocaOBJECT.winCurrPosX = objHeight
-                                gocaOBJECT.winCurrPosY = auxA
+                                gocaOBJECT.winCurrPosX = iStartX
+                                gocaOBJECT.winCurrPosY = iStartY
 
                                 'Adds the points to the boundary of the current area
                                 If gocaOBJECT.currAreaActive Then
@@ -534,7 +535,7 @@ Partial Friend Class clsConvert_AFP2DC
 
                             Case &HA1
                                 'CRLINE - Relative Line at current position
-                                Call modAFP.GOCA_GetCRLINEinfo_Bytes(fieldBYTES, nextFieldOffset, currGOCAfieldLength, imgPointX, imgPointY, imgX)
+                                Call modAFP.GOCA_GetCRLINEinfo_Bytes(fieldBYTES, nextFieldOffset, currGOCAfieldLength, imgPointX, imgPointY, objWidth)
 
                                 imgX = gocaOBJECT.winCurrPosX
                                 imgY = gocaOBJECT.winCurrPosY
@@ -546,11 +547,13 @@ Partial Friend Class clsConvert_AFP2DC
                                 imgY = Coordinate_Translate(gocaOBJECT.winCurrPosY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
 
                                 For ctr = 0 To objWidth - 1
-                                    imgPointX(ctr) = Coordinate_Translate(imgPointX(ctr) + iStartX, gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX)
-                                    imgPointY(ctr) = Coordinate_Translate(imgPointY(ctr) + iStartY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
+                                    iStartX = iStartX + imgPointX(ctr)
+                                    iStartY = iStartY + imgPointY(ctr)
+                                    imgPointX(ctr) = Coordinate_Translate(iStartX, gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX)
+                                    imgPointY(ctr) = Coordinate_Translate(iStartY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
                                 Next ctr
-                                gocaOBJECT.winCurrPosX = objHeight
-                                gocaOBJECT.winCurrPosY = auxA
+                                gocaOBJECT.winCurrPosX = iStartX
+                                gocaOBJECT.winCurrPosY = iStartY
 
                                 'Adds the points to the boundary of the current area
                                 If gocaOBJECT.currAreaActive Then
