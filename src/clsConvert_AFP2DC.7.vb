@@ -582,8 +582,10 @@ Partial Friend Class clsConvert_AFP2DC
 
                 Call ArrayB_to_Image(imgData_Bytes, bitmapToMakeTransparent)
 
-                imgWidth = bitmapToMakeTransparent.Width
-                imgHeight = bitmapToMakeTransparent.Height
+                If Not IsNothing(bitmapToMakeTransparent) Then
+                    imgWidth = bitmapToMakeTransparent.Width
+                    imgHeight = bitmapToMakeTransparent.Height
+                End If
 
             Case Else
 
@@ -716,6 +718,8 @@ Partial Friend Class clsConvert_AFP2DC
             retImgGraph.Dispose()
 
             retImg.Dispose()
+
+            AFP2DC_DrawBOC = True
 
         End If
 
