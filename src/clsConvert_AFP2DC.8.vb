@@ -513,6 +513,7 @@ Partial Friend Class clsConvert_AFP2DC
                     codeWordsIx = codeWordsIx + 1
                 ElseIf inputAscValue > 127 Then
                     ' Add character as per FNC4, value -128
+                    numericCount = 0
                     For ci2 = ci To inputLen
                         If Asc(Mid(inputString, ci2, 1)) > 127 Then
                             numericCount = numericCount + 1
@@ -573,7 +574,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         If codeWordsIx < remainingLen Then
             For ci = 1 To remainingLen - codeWordsIx
-                codeWords(codeWordsIx) = "235"
+                codeWords(codeWordsIx) = "129"
                 If ci = 2 Then startPadPos = codeWordsIx
                 codeWordsIx = codeWordsIx + 1
                 numPad = numPad + 1
@@ -582,7 +583,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         If (startPadPos <> 0) And (numPad >= 2) Then
             For ci = 1 To numPad - 1
-                padValue = ((149 * (ci - 1 + startPadPos)) Mod 253) + 1
+                padValue = ((149 * (ci + startPadPos)) Mod 253) + 1
                 intData = Val(codeWords(ci - 1 + startPadPos)) + padValue
                 If intData <= 254 Then
                     codeWords(ci - 1 + startPadPos) = Str(intData)
@@ -607,12 +608,12 @@ Partial Friend Class clsConvert_AFP2DC
                 End If
                 For ci2 = ci + 1 To ci + parmLen
                     '------------------------------------
-                    padValue = ((149 * (ci2 - 1 + ci)) Mod 255) + ci2
-                    intData = Val(codeWords(ci2 - 1 + ci)) + padValue
-                    If intData <= 256 Then
-                        codeWords(ci2 - 1 + ci) = Trim(Str(padValue))
+                    padValue = ((149 * (ci2 + 1)) Mod 255) + 1
+                    intData = Val(codeWords(ci2)) + padValue
+                    If intData <= 255 Then
+                        codeWords(ci2) = Trim(Str(intData))
                     Else
-                        codeWords(ci2 - 1 + ci) = Trim(Str(padValue - 256))
+                        codeWords(ci2) = Trim(Str(intData - 256))
                     End If
                     '------------------------------------
                 Next
