@@ -131,8 +131,9 @@ Partial Friend Class clsConvert_AFP2DC
          Case 1
             'do nothing
          Case 2
-            ' Any other modifier draws the data as given.
-            bdaBCdata = bdaBCdata & AFP2DC_DrawBBC_Codabar_GetCheckDigit(bdaBCdata)
+            ' Any other modifier draws the data as given. The check value goes in as its Codabar
+            ' character just before the stop character.
+            bdaBCdata = Left(bdaBCdata, bdaBCdata.Length - 1) & Mid("0123456789-$:/.+", AFP2DC_DrawBBC_Codabar_GetCheckDigit(bdaBCdata) + 1, 1) & Right(bdaBCdata, 1)
       End Select
 
       Dim strwork As String

@@ -250,9 +250,6 @@ Partial Friend Class clsConvert_AFP2DC
         Dim bail_text As String
 
         '----------------------------------------
-        'TEMPORARY DEBUG
-        bdaBCdata = "123456"
-        '----------------------------------------
         If bddElementHeightMult = 65535 Then bddElementHeightMult = 1
         If bddElementHeight_Inches = 65535 Then bddElementHeightMult = 1 : bddElementHeight_Inches = 0.3
 
@@ -332,13 +329,13 @@ Partial Friend Class clsConvert_AFP2DC
         c_term_f5 = AFP2DC_DrawBBC_DataMatrix_Galois_Exponent(c_pick, 5, 301)
         c_term_f5 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult2(CByte(c_term_f5), 1, 301)
         c_term_f4 = AFP2DC_DrawBBC_DataMatrix_Galois_Exponent(c_pick, 4, 301)
-        c_term_f4 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(CInt(c_pick), 62, 301)
+        c_term_f4 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(c_term_f4, 62, 301)
         c_term_f3 = AFP2DC_DrawBBC_DataMatrix_Galois_Exponent(c_pick, 3, 301)
-        c_term_f3 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(CInt(c_pick), 111, 301)
+        c_term_f3 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(c_term_f3, 111, 301)
         c_term_f2 = AFP2DC_DrawBBC_DataMatrix_Galois_Exponent(c_pick, 2, 301)
-        c_term_f2 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(CInt(c_pick), 15, 301)
+        c_term_f2 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(c_term_f2, 15, 301)
         c_term_f1 = AFP2DC_DrawBBC_DataMatrix_Galois_Exponent(c_pick, 1, 301)
-        c_term_f1 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(CInt(c_pick), 48, 301)
+        c_term_f1 = AFP2DC_DrawBBC_DataMatrix_Galois_Mult(c_term_f1, 48, 301)
         c_term_f0 = 228
 
         Dim f_sum As Integer
@@ -676,8 +673,9 @@ Partial Friend Class clsConvert_AFP2DC
         bdaCB56_mult = 1
 
         For loopCount = 1 To bdaBCdata.Length
-            ' Val gives 0 for a non-digit, so only digits add to the sum.
-            bdaCB56 = bdaCB56 + CInt(Val(VB.Mid(bdaBCdata, loopCount, 1)))
+            ' Digits count 0-9, - $ : / . + count 10-15 and the start/stop letters 16-19 (T N * E as
+            ' A B C D mod 16); any other character adds nothing.
+            bdaCB56 = bdaCB56 + Math.Max(0, VB.InStr("0123456789-$:/.+ABCDTN*E", VB.UCase(VB.Mid(bdaBCdata, loopCount, 1))) - 1) Mod 20
         Next
 
         '----------------------------------------
@@ -1169,10 +1167,10 @@ Partial Friend Class clsConvert_AFP2DC
         If isCode39 = True Then
             ' The four shift patterns are copied out before the loops below overwrite entries
             ' 33-44 and 47. Moving this read after them would pick up extended sequences instead.
-            c93_start_start = charBars(37)
-            c93_start_next = charBars(36)
-            c93_stop_start = charBars(47)
-            c93_stop_next = charBars(43)
+            c93_start_start = charBars(37) & " "
+            c93_start_next = charBars(36) & " "
+            c93_stop_start = charBars(47) & " "
+            c93_stop_next = charBars(43) & " "
         End If
 
 
@@ -1187,7 +1185,7 @@ Partial Friend Class clsConvert_AFP2DC
         Next bail_extended_offset
 
         For bail_extended_offset = 0 To 4
-            charBars(27 + bail_extended_offset) = c93_start_next & charBars(65 + bail_extended_offset)
+            charBars(27 + bail_extended_offset) = c93_start_start & charBars(65 + bail_extended_offset)
         Next bail_extended_offset
 
         For bail_extended_offset = 0 To 11
@@ -1198,24 +1196,24 @@ Partial Friend Class clsConvert_AFP2DC
         charBars(58) = c93_stop_start & charBars(90)
 
         For bail_extended_offset = 0 To 4
-            charBars(59 + bail_extended_offset) = c93_stop_start & charBars(65 + bail_extended_offset + 5)
+            charBars(59 + bail_extended_offset) = c93_start_start & charBars(65 + bail_extended_offset + 5)
         Next bail_extended_offset
 
         charBars(64) = c93_start_start & charBars(86)
 
         For bail_extended_offset = 0 To 4
-            charBars(91 + bail_extended_offset) = c93_stop_start & charBars(65 + bail_extended_offset + 5 + 5)
+            charBars(91 + bail_extended_offset) = c93_start_start & charBars(65 + bail_extended_offset + 5 + 5)
         Next bail_extended_offset
 
-        charBars(96) = c93_start_start & charBars(86)
+        charBars(96) = c93_start_start & charBars(87)
 
         'lowercase letters
         For bail_extended_offset = 0 To 25
-            charBars(97 + bail_extended_offset) = c93_start_next & charBars(65 + bail_extended_offset)
+            charBars(97 + bail_extended_offset) = c93_stop_next & charBars(65 + bail_extended_offset)
         Next bail_extended_offset
 
         For bail_extended_offset = 0 To 4
-            charBars(123 + bail_extended_offset) = c93_stop_start & charBars(65 + bail_extended_offset + 5 + 5 + 5)
+            charBars(123 + bail_extended_offset) = c93_start_start & charBars(65 + bail_extended_offset + 5 + 5 + 5)
         Next bail_extended_offset
 
     End Sub

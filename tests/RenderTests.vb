@@ -93,7 +93,7 @@ Public Class RenderTests
                             Chr(&HFF) & B2(&HFF07) & Chr(20) & B2(30) & Chr(heightMultiplier) & B2(&HFFFF)
         Dim data As String = ""
         For Each d As Char In digits
-            data &= Chr(&HF0 + Val(d))
+            data &= afp.AFP_ascii2ebcdic_String(d)
         Next
         Return Fld(&HD3A8EB, Name8) & afp.AFP_BuildOBPstring(x, y, 0, 0, 0, 0, 1, False) & Fld(&HD3A6EB, bdd) &
                Fld(&HD3EEEB, Chr(0) & B2(0) & B2(0) & data) & Fld(&HD3A9EB, Name8)
@@ -231,8 +231,10 @@ Public Class RenderTests
     <Fact>
     Public Sub BarcodesAreDrawnToTheirDescriptor()
         Dim pageOffset As Long
-        ' EAN-13 at (10, 10) with height multiplier 2; MSI "1234" with one check digit at (10, 100)
-        Dim fn As String = WriteFile("", Page(BarcodeObject(144, 144, 9, 0, 2, "400638133393") & BarcodeObject(144, 1440, 2, 2, 1, "1234")), pageOffset)
+        ' EAN-13 at (10, 10) with height multiplier 2; MSI "1234" with one check digit at (10, 100);
+        ' Codabar "A123A" with its check character at (10, 150)
+        Dim fn As String = WriteFile("", Page(BarcodeObject(144, 144, 9, 0, 2, "400638133393") & BarcodeObject(144, 1440, 2, 2, 1, "1234") &
+                                              BarcodeObject(144, 2160, 13, 2, 1, "A123A")), pageOffset)
         Dim renderer As clsConvert_AFP2DC = Nothing
         Try
             Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
@@ -242,6 +244,9 @@ Public Class RenderTests
             ' MSI: start, five digits and stop are 67 modules, (10, 100) to (143, 130)
             Assert.True(IsInked(bmp.GetPixel(10, 115)), "MSI start bar")
             Assert.False(AnyInk(bmp, 146, 100, 195, 130), "right of the MSI")
+            ' Codabar: A, 1, 2, 3, check "-" (value 10) and A are (10, 150) to (131, 180)
+            Assert.True(IsInked(bmp.GetPixel(131, 165)), "Codabar stop bar")
+            Assert.False(AnyInk(bmp, 134, 150, 195, 180), "right of the Codabar")
         Finally
             File.Delete(fn)
         End Try
