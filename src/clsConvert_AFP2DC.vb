@@ -88,6 +88,7 @@ Partial Friend Class clsConvert_AFP2DC
                 Else
                     AFP2DC_DoBPT_DrawText_MissingFont(imageDC, ptxTRNtextBytes, ptxTRNtextLength, currAFPfont, pgWidth, pgHeight, PageDPIx, PageDPIy, imageDPIx, imageDPIy)
                 End If
+                tmpAFPfont.Dispose()
                 tmpAFPfont = Nothing
         End Select
     End Sub
@@ -405,12 +406,12 @@ Partial Friend Class clsConvert_AFP2DC
                     bcXpos2 = chartDC.NumCols
                     bcYpos2 = chartDC.NumRows
                     modAFP.AFP_CoordinateMove(currCharXwide, currCharYwide, _
-                                              pgWidth, pgHeight, _
+                                              endULstartX, endULstartY, _
                                               AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, _
                                               0, ErrY2 / imageDPIy_req, _
                                               currCharXwide, currCharYwide)
                     modAFP.AFP_CoordinateMove(currCharXwide, currCharYwide, _
-                                              pgWidth, pgHeight, _
+                                              endULstartX, endULstartY, _
                                               AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, _
                                               (cX1 + cX2) / imageDPIx_req, 0, _
                                               currCharXwide, currCharYwide)
@@ -425,12 +426,12 @@ Partial Friend Class clsConvert_AFP2DC
                     bcXpos2 = chartDC.NumRows
                     bcYpos2 = chartDC.NumCols
                     modAFP.AFP_CoordinateMove(currCharXwide, currCharYwide, _
-                                              pgWidth, pgHeight, _
+                                              endULstartX, endULstartY, _
                                               AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, _
                                               0, -cY1 / imageDPIy_req, _
                                               currCharXwide, currCharYwide)
                     modAFP.AFP_CoordinateMove(currCharXwide, currCharYwide, _
-                                              pgWidth, pgHeight, _
+                                              endULstartX, endULstartY, _
                                               AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, _
                                               (cX1 + cX2) / imageDPIx_req, 0, _
                                               currCharXwide, currCharYwide)
@@ -462,7 +463,7 @@ Partial Friend Class clsConvert_AFP2DC
                                                          AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, _
                                                          cXposInc / imageDPIx_req, ULthickness / imageDPIy_req, rectX1, rectY1, rectX2, rectY2)
 
-                hDC_DrawRect(imageDC, Fix(rectX1 / imageDPIx_req), Fix(rectY1 / imageDPIy_req), Fix(rectX2 / imageDPIx_req), Fix(rectY2 / imageDPIy_req), AFP2DC_CurrTextState.ColorRGB, True)
+                hDC_DrawRect(imageDC, rectX1, rectY1, rectX2, rectY2, AFP2DC_CurrTextState.ColorRGB, True)
             End If
         End If
         AFP2DC_CoordinateMove(currXpos, currYpos, pgWidth, pgHeight, AFP2DC_CurrTextState.ILRotation, AFP2DC_CurrTextState.BLrotation, ((tmpX1 * (PageDPIx / imageDPIx)) / imageDPIx_req), 0, currXpos, currYpos)
