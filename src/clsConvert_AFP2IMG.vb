@@ -77,8 +77,8 @@ Friend Class clsConvert_AFP2IMG
             ImgPageDPIy = forceDPI
         End If
 
-        ImgPageWidth_Pixels = CInt(pageWidth * PageDPIx / ImgPageDPIx)
-        ImgPageHeight_Pixels = CInt(pageHeight * PageDPIy / ImgPageDPIy)
+        ImgPageWidth_Pixels = CInt(pageWidth * ImgPageDPIx / PageDPIx)
+        ImgPageHeight_Pixels = CInt(pageHeight * ImgPageDPIy / PageDPIy)
 
         ' Create a BMP to render the AFP onto
         BMPhDC = modDC.hDC_Create(CInt(pageWidth * (ImgPageDPIx / PageDPIx)), CInt(pageHeight * (ImgPageDPIy / PageDPIy)), 16, RGB(255, 255, 255))
@@ -97,6 +97,7 @@ Friend Class clsConvert_AFP2IMG
         For Tmp1 = 0 To imgOverlayFileNames.Length - 1
             If VB.Trim(imgOverlayFileNames(Tmp1)) <> "" Then
                 Success = modDC.hDC_CreateFromImageFile(imgOverlayFileNames(Tmp1), ImgOverlayHandle, ImgOverlayWidth, ImgOverlayHeight, ImgOverlayDPIx, ImgOverlayDPIy)
+                If Success = False Then Continue For
                 ' Overlays are scaled from their own DPI to the render DPI. Example: a
                 ' 2400-pixel-wide overlay at 300 DPI on a 150 DPI render is drawn 1200 pixels
                 ' wide.
@@ -171,8 +172,8 @@ Friend Class clsConvert_AFP2IMG
             ImgPageDPIy = forceDPI
         End If
 
-        ImgPageWidth_Pixels = CInt(pageWidth * PageDPIx / ImgPageDPIx)
-        ImgPageHeight_Pixels = CInt(pageHeight * PageDPIy / ImgPageDPIy)
+        ImgPageWidth_Pixels = CInt(pageWidth * ImgPageDPIx / PageDPIx)
+        ImgPageHeight_Pixels = CInt(pageHeight * ImgPageDPIy / PageDPIy)
 
         ' Create a BMP to render the AFP onto
         BMPhDC = modDC.hDC_Create(CInt(pageWidth * (ImgPageDPIx / PageDPIx)), CInt(pageHeight * (ImgPageDPIy / PageDPIy)), 16, RGB(255, 255, 255))
@@ -189,6 +190,7 @@ Friend Class clsConvert_AFP2IMG
         For Tmp1 = 0 To imgOverlayFileNames.Length - 1
             If VB.Trim(imgOverlayFileNames(Tmp1)) <> "" Then
                 Success = modDC.hDC_CreateFromImageFile(imgOverlayFileNames(Tmp1), ImgOverlayHandle, ImgOverlayWidth, ImgOverlayHeight, ImgOverlayDPIx, ImgOverlayDPIy)
+                If Success = False Then Continue For
                 ImgOverlayOutWidth = CInt(ImgOverlayWidth * ImgPageDPIx / ImgOverlayDPIx)
                 ImgOverlayOutHeight = CInt(ImgOverlayHeight * ImgPageDPIy / ImgOverlayDPIy)
                 ' copy the overlay onto the converted image
@@ -224,6 +226,11 @@ Friend Class clsConvert_AFP2IMG
 
         'dispose BMPhDC
         modDC.hDC_Destroy(BMPhDC)
+
+        If Success = False Then
+            imageReturn.Dispose()
+            Return Nothing
+        End If
 
         Convert_AFPtoIMGstream = imageReturn
     End Function

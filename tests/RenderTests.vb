@@ -256,6 +256,7 @@ Public Class RenderTests
     Public Sub ImageExportDrawsThePage()
         Dim pageOffset As Long
         Dim fn As String = WriteFile("", Page(RuleObject(1728, 288, 432) & ImImageObject()), pageOffset)
+        Dim notImage As String = Path.GetTempFileName()
         Try
             Dim png As Stream = New clsConvert_AFP2IMG().Convert_AFPtoIMGstream(fn, "PNG", pageOffset, 1, "", "", New String() {""}, 0, 0, 100)
             Assert.NotNull(png)
@@ -265,8 +266,14 @@ Public Class RenderTests
             Assert.True(IsInked(bmp.GetPixel(135, 35)), "rule")
             Assert.True(IsInked(bmp.GetPixel(136, 136)), "IM image")
             Assert.False(AnyInk(bmp, 10, 10, 100, 100), "blank")
+
+            ' an overlay file that is no image is left out, and the page is still exported
+            png = New clsConvert_AFP2IMG().Convert_AFPtoIMGstream(fn, "PNG", pageOffset, 1, "", "", New String() {notImage}, 0, 0, 100)
+            Assert.NotNull(png)
+            png.Position = 0
+            Assert.True(IsInked(New Bitmap(png).GetPixel(135, 35)), "rule under an unreadable overlay")
         Finally
-            File.Delete(fn)
+            File.Delete(fn) : File.Delete(notImage)
         End Try
     End Sub
 
