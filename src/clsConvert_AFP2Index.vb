@@ -201,6 +201,7 @@ ErrorHandler:
             On Error GoTo 0
 
             modFileAPI.FileNum_Binary_PutString(indexF, -1, "FILE:" & afpFileTitle & vbCrLf)
+            On Error GoTo ErrorHandler
 
             inPage = False
             nopWritten = False
@@ -295,16 +296,14 @@ ErrorHandler:
                     ' Names collected in EBCDIC are converted and trimmed before writing.
                     fontList(idx) = Trim(modAFP.AFP_ebcdic2ascii_String(fontList(idx)))
                 Next idx
-                ' These lines are written as UTF-16 little-endian bytes with no byte-order mark.
-                outBytes = Encoding.Unicode.GetBytes("FONTS:" & Join(fontList, "|") & vbCrLf)
-                modFileAPI.FileNum_Binary_PutBytes(indexF, -1, outBytes)
+                ' These lines are written as text in the same way as the rest of the index.
+                modFileAPI.FileNum_Binary_PutString(indexF, -1, "FONTS:" & Join(fontList, "|") & vbCrLf)
             End If
             If psegCount > 0 Then
                 For idx = 0 To psegCount - 1
                     psegList(idx) = Trim(modAFP.AFP_ebcdic2ascii_String(psegList(idx)))
                 Next idx
-                outBytes = Encoding.Unicode.GetBytes("PSEGS:" & Join(psegList, "|") & vbCrLf)
-                modFileAPI.FileNum_Binary_PutBytes(indexF, -1, outBytes)
+                modFileAPI.FileNum_Binary_PutString(indexF, -1, "PSEGS:" & Join(psegList, "|") & vbCrLf)
             End If
 
             modFileAPI.FileNum_Binary_PutString(indexF, -1, "EOF" & vbCrLf)
