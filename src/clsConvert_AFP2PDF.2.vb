@@ -293,6 +293,7 @@ Partial Friend Class clsConvert_AFP2PDF
                     If tmpBytesWrote > 0 Then
                         Call modPDF.PDFwrite_AddRes_EndImageData("", tmpBytesWrote, AFP2PDF_CurrFileState.pdfFileNumber)
                     End If
+                    tmpBytesWrote = 0
                     imgBegunWrite = False
 
                 Case &HD3EE7B
@@ -334,7 +335,7 @@ Partial Friend Class clsConvert_AFP2PDF
                                      imgData_pxWidth, imgData_pxHeight, _
                                      (imgData_pxWidth * 72) / AFP2PDF_CurrPageState.pgdDPIx * imgData_ScaleX, (imgData_pxHeight * 72) / AFP2PDF_CurrPageState.pgdDPIy * imgData_ScaleY, _
                                      (imgData_pxWidth * 72) / AFP2PDF_CurrPageState.pgdDPIx * imgData_ScaleX, (imgData_pxHeight * 72) / AFP2PDF_CurrPageState.pgdDPIy * imgData_ScaleY, _
-                                     ((imgBii_Xpos + imgBii_XorgAdd) * 72) / AFP2PDF_CurrPageState.pgdDPIx * imgData_ScaleX, AFP2PDF_CurrPageState.pdfPageHeight - ((imgBii_Ypos + imgBii_YorgAdd) * 72) / AFP2PDF_CurrPageState.pgdDPIy * imgData_ScaleX, AFP2PDF_CurrFileState.pdfFileNumber)
+                                     ((imgBii_Xpos + imgBii_XorgAdd) * 72) / AFP2PDF_CurrPageState.pgdDPIx * imgData_ScaleX, AFP2PDF_CurrPageState.pdfPageHeight - ((imgBii_Ypos + imgBii_YorgAdd) * 72) / AFP2PDF_CurrPageState.pgdDPIy * imgData_ScaleY, AFP2PDF_CurrFileState.pdfFileNumber)
 
                         End If
                     End If
@@ -684,12 +685,15 @@ Partial Friend Class clsConvert_AFP2PDF
         ' the drawn image is taken from the memory DC through a stream
         memoryStream1 = New MemoryStream()
         Call modDC.hDC_SaveToStream(tmpImgData_HBitmap, memoryStream1, Imaging.ImageFormat.Png)
+        memoryStream1.Position = 0
         tmpPgdImage = New Bitmap(Image.FromStream(memoryStream1))
         Call tmpPgdImage.SetResolution(tmpImgData_DPIx, tmpImgData_DPIy)
 
 
         memoryStream1 = New MemoryStream()
         tmpPgdImage.Save(memoryStream1, Imaging.ImageFormat.Jpeg)
+        memoryStream1.Position = 0
+        tmpPgdImage.Dispose()
         tmpPgdImage = Bitmap.FromStream(memoryStream1)
         ReDim tmpIID_byteData(0)
         tmpImgLen = memoryStream1.Length

@@ -35,6 +35,32 @@ Public Class PdfTests
         Return fn
     End Function
 
+    ' one structured field: clsAFP's field prefix and the data
+    Private Shared Function Fld(ByVal afp As clsAFP, ByVal fieldID As Integer, ByVal data As String) As String
+        Return afp.AFP_CreateFieldPrefix(fieldID, data) & data
+    End Function
+
+    ' An IM image of one black cell, 32 x 32 pixels at 100 dpi across and dpiY10 / 10 dpi down,
+    ' its origin at (0, y) image units and the cell repeated over fill x fill pixels.
+    Private Shared Function ImImage(ByVal afp As clsAFP, ByVal y As Integer, ByVal dpiY10 As Integer, ByVal fill As Integer) As String
+        Dim iid As String = New String(Chr(0), 14) & Chr(3) & Chr(&HE8) & Chr(dpiY10 \ 256) & Chr(dpiY10 Mod 256) & Chr(0) & Chr(32) & Chr(0) & Chr(32) & New String(Chr(0), 14)
+        Return Fld(afp, &HD3A87B, "IMG1") & afp.AFP_BuildIOCstring(0, y, 0) & Fld(afp, &HD3A67B, iid) &
+            afp.AFP_BuildICPstring(0, 0, 32, 32, fill, fill) & Fld(afp, &HD3EE7B, New String(Chr(255), 128)) & Fld(afp, &HD3A97B, "IMG1")
+    End Function
+
+    ' Writes the resources and a one-page file (2550 x 3300 at 300 dpi) holding the objects, and
+    ' returns its name and the page offset.
+    Private Shared Function BuildOnePageFile(ByVal afp As clsAFP, ByVal resources As String, ByVal objects As String, ByRef pageOffset As Long) As String
+        Dim fn As String = Path.Combine(Path.GetTempPath(), "pdftest_" & Guid.NewGuid().ToString("N") & ".afp")
+        File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(resources & afp.AFP_BuildBDTstring("PDFTEST") &
+            afp.AFP_BuildBPGstring("PAGE0001", "", -1, -1) & afp.AFP_BuildBAGstring("") & afp.AFP_BuildPGDstring(2550, 3300, 300, 300) &
+            afp.AFP_BuildEAGstring("") & objects & afp.AFP_BuildEPGstring("PAGE0001") & afp.AFP_BuildEDTstring("PDFTEST")))
+        Dim offsets() As Long = Nothing, pgCount As Integer
+        Assert.True(afp.AFPfile_GetPageOffsetArray(fn, offsets, pgCount))
+        pageOffset = offsets(0)
+        Return fn
+    End Function
+
     ' Converts with the arguments Extract Pages passes when no font is mapped.
     Private Shared Function Convert(ByVal afpFile As String, ByVal pdfFile As String, ByVal pageOffset As Long, ByVal numPages As Integer, ByVal append As Boolean, Optional ByVal overlayImage As String = "") As Boolean
         Dim fonts() As String = {""}, pdfFonts() As String = {""}, sizes() As Double = {0}
@@ -195,6 +221,22 @@ Public Class PdfTests
             Next
             File.Delete(outDir & "/sel\" & Path.GetFileNameWithoutExtension(fn) & ".PDF")
             Directory.Delete(outDir, True)
+        End Try
+    End Sub
+
+    ' An IM image cell smaller than its fill area becomes a tiling pattern; the cell is 32 x 32
+    ' pixels at 100 x 50 dpi (23.04 x 46.08 pt), its top 100 rows of 50 dpi (144 pt) down the page.
+    <Fact>
+    Public Sub ImImageTileIsPlacedAtItsOwnScale()
+        Dim afp As New clsAFP, pageOffset As Long
+        Dim fn As String = BuildOnePageFile(afp, "", ImImage(afp, 100, 500, 64), pageOffset)
+        Dim pdf As String = Path.ChangeExtension(fn, ".pdf")
+        Try
+            Assert.True(Convert(fn, pdf, pageOffset, 1, False))
+            Assert.Contains("/BBox [0 0 23.04 46.08] /XStep 23.04 /YStep 46.08 /Matrix [1 0 0 1 0 601.92]", ReadPdf(pdf))
+        Finally
+            File.Delete(fn)
+            File.Delete(pdf)
         End Try
     End Sub
 
