@@ -223,8 +223,8 @@ Partial Friend Class clsConvert_AFP2PDF
                                                 (ieIPDheight * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
                                                 (ieIPDwidth * 72) / AFP2PDF_CurrPageState.pgdDPIx, _
                                                 (ieIPDheight * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
-                                                ((ieOBPxPos) * 72) / AFP2PDF_CurrPageState.pgdDPIx + addXpos, _
-                                                AFP2PDF_CurrPageState.pdfPageHeight - ((ieOBPyPos) * 72) / AFP2PDF_CurrPageState.pgdDPIy + addYpos, _
+                                                ((ieOBPxPos + addXpos) * 72) / AFP2PDF_CurrPageState.pgdDPIx, _
+                                                AFP2PDF_CurrPageState.pdfPageHeight - ((ieOBPyPos + addYpos) * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
                                                 AFP2PDF_CurrFileState.pdfFileNumber)
                                         ElseIf bandNum = 8 Then
                                             modPDF.PDFwrite_AddRes_ColoredTilePatternBytes_8bitGrey("", rtnImgName, _
@@ -235,8 +235,8 @@ Partial Friend Class clsConvert_AFP2PDF
                                                 (ieIPDheight * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
                                                 (ieIPDwidth * 72) / AFP2PDF_CurrPageState.pgdDPIx, _
                                                 (ieIPDheight * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
-                                                ((ieOBPxPos) * 72) / AFP2PDF_CurrPageState.pgdDPIx + addXpos, _
-                                                AFP2PDF_CurrPageState.pdfPageHeight - ((ieOBPyPos) * 72) / AFP2PDF_CurrPageState.pgdDPIy + addYpos, _
+                                                ((ieOBPxPos + addXpos) * 72) / AFP2PDF_CurrPageState.pgdDPIx, _
+                                                AFP2PDF_CurrPageState.pdfPageHeight - ((ieOBPyPos + addYpos) * 72) / AFP2PDF_CurrPageState.pgdDPIy, _
                                                 AFP2PDF_CurrFileState.pdfFileNumber)
 
                                         End If
@@ -286,6 +286,7 @@ Partial Friend Class clsConvert_AFP2PDF
                             ' the drawn image is taken from the memory DC through a stream
                             jpgFileStream = New System.IO.MemoryStream
                             hDC_SaveToStream(byDev, jpgFileStream, System.Drawing.Imaging.ImageFormat.Png)
+                            jpgFileStream.Position = 0
                             jpgBitmap = New System.Drawing.Bitmap(System.Drawing.Image.FromStream(jpgFileStream))
 
                             jpgBitmap.SetResolution(ieOBDxUnits, ieOBDyUnits)
@@ -293,6 +294,8 @@ Partial Friend Class clsConvert_AFP2PDF
                             jpgFileStream = New System.IO.MemoryStream
 
                             jpgBitmap.Save(jpgFileStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+                            jpgBitmap.Dispose()
+                            jpgFileStream.Position = 0
                             jpgBitmap = System.Drawing.Bitmap.FromStream(jpgFileStream)
 
                             imgObBitsPerPixel = CType(jpgFileStream.Length, Integer)
@@ -666,19 +669,19 @@ Partial Friend Class clsConvert_AFP2PDF
                                     If returnDataBytes = True Then
                                         ArrayB_AppendArrayB(retTotalImageData, imageDataLen, imageNewData, imgComprSizeIPD)
                                     End If
-                                    imageDataLen = imgComprSizeIPD
+                                    imageDataLen += imgComprSizeIPD
                                 End If
                                 If ieMIOData = 16 Then
                                     If returnDataBytes = True Then
                                         ArrayB_AppendArrayB(retTotalImageData, imageDataLen, imageNewData, imgComprSizeIPD)
                                     End If
-                                    imageDataLen = imgComprSizeIPD
+                                    imageDataLen += imgComprSizeIPD
                                 End If
                                 If ieMIOData = 32 Then
                                     If returnDataBytes = True Then
                                         ArrayB_AppendArrayB(retTotalImageData, imageDataLen, imageNewData, imgComprSizeIPD)
                                     End If
-                                    imageDataLen = imgComprSizeIPD
+                                    imageDataLen += imgComprSizeIPD
                                 End If
 
 
