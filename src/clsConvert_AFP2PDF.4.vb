@@ -172,7 +172,7 @@ Partial Friend Class clsConvert_AFP2PDF
         '
         ReDim ptnIndexArray(1023)
         cIdx = 0
-        For iIdx = 0 To 1019 Step 4
+        For iIdx = 0 To 1023 Step 4
             ptnIndexArray(iIdx) = cIdx
             On Error Resume Next
             ' cIdx stops growing at 255, because a Byte cannot hold 256.
@@ -364,7 +364,7 @@ lastStringIdx:
         psegidx = ArrayS_FindItem(afpPSegNames, afpPSegNamesMAX + 1, iprtnPrgChars)
         If (psegidx = -1) Then
         ElseIf (psegImgInfoArray(psegidx).imgDPIx <> 0) And (psegImgInfoArray(psegidx).imgDPIy <> 0) Then
-            mtxStatus = modPDF.PDFwrite_AddPageObject_ImageRef("", tPosX * tHPercent, AFP2PDF_CurrPageState.pdfPageHeight - (tPosY * tVPercent), (psegImgInfoArray(psegidx).imgWidth * 72) / psegImgInfoArray(psegidx).imgDPIx, (psegImgInfoArray(psegidx).imgHeight * 72) / psegImgInfoArray(psegidx).imgDPIy, 0, psegImgInfoArray(psegidx).imgName, psegImgInfoArray(psegidx).imgBitDepth, AFP2PDF_CurrFileState.pdfFileNumber)
+            mtxStatus = modPDF.PDFwrite_AddPageObject_ImageRef("", (tPosX + currOffsetX) * tHPercent, AFP2PDF_CurrPageState.pdfPageHeight - ((tPosY + currOffsetY) * tVPercent), (psegImgInfoArray(psegidx).imgWidth * 72) / psegImgInfoArray(psegidx).imgDPIx, (psegImgInfoArray(psegidx).imgHeight * 72) / psegImgInfoArray(psegidx).imgDPIy, 0, psegImgInfoArray(psegidx).imgName, psegImgInfoArray(psegidx).imgBitDepth, AFP2PDF_CurrFileState.pdfFileNumber)
         Else
             '   no dimension on image
             psegidx = -1
@@ -377,7 +377,7 @@ lastStringIdx:
             mtxStatus = modAFP.AFPread_GetResourceInfo_ASCII(AFP2PDF_CurrFileState.afpFileName, iprtnPrgChars, tPSegName, tPSegOffset, tPSegLen, "")
             If (mtxStatus) Then
                 '   found the image, include it on page
-                Call Me.AFP2PDF_DoIPS_BII(tPSegOffset, tPosX, tPosY)
+                Call Me.AFP2PDF_DoIPS_BII(tPSegOffset, tPosX + currOffsetX, tPosY + currOffsetY)
             End If
         End If
         '
@@ -454,8 +454,8 @@ lastStringIdx:
                     '
                 Case &HD3AF5F   'IPS, Include Page Segment
                     ' Page segments inside the overlay are placed at the overlay's offset. The
-                    ' 72/DPI ratios are passed as the extra scale.
-                    Call AFP2PDF_DoIPS(afpOffset, afpFieldLen, afpPsegNames, afpPsegNamesMAX, psegImgInfoArray, ovlyOffsetX, ovlyOffsetY, tHPercent, tVPercent)
+                    ' default scale is used, as DoIPS applies the 72/DPI conversion itself.
+                    Call AFP2PDF_DoIPS(afpOffset, afpFieldLen, afpPsegNames, afpPsegNamesMAX, psegImgInfoArray, ovlyOffsetX, ovlyOffsetY)
                     afpOffset = afpOffset + afpFieldLen
                     '
                 Case &HD3AB8A, &HD3B18A    'MCF, Map Coded Font (Format 1) (Format 2)
@@ -575,7 +575,7 @@ lastStringIdx:
             familyFontName = ""
             codedFontName = ""
             ' pdfFontSizes is grown to cover every AFP font index. Added entries are 0.
-            If (afpFontCount > 0) Then ReDim Preserve pdfFontSizes(afpFontCount)    'make sure we have enough points
+            If (afpFontCount >= 0) Then ReDim Preserve pdfFontSizes(afpFontCount)    'make sure we have enough points
 
             '
             For idx = 0 To afpFontCount

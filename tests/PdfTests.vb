@@ -240,4 +240,25 @@ Public Class PdfTests
         End Try
     End Sub
 
+    ' A page segment included by an overlay lies at the overlay's offset plus its own: IPO at
+    ' (600, 300) and IPS at (150, 60) put the 23.04 pt image's top left corner at (180, 705.6) pt.
+    <Fact>
+    Public Sub OverlayPageSegmentIsPlacedAtTheOverlayOffset()
+        Dim afp As New clsAFP, pageOffset As Long
+        Dim name8 As String = New String(Chr(&H40), 8)
+        Dim resources As String = afp.AFP_BuildBRGstring("RESGRP") & afp.AFP_BuildBRstring("OVL1", &HFC) & Fld(afp, &HD3A8DF, name8) &
+            Fld(afp, &HD3A8C9, "") & afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & Fld(afp, &HD3A9C9, "") & afp.AFP_BuildIPSstring("S1", 150, 60) &
+            Fld(afp, &HD3A9DF, name8) & afp.AFP_BuildERstring("OVL1") & afp.AFP_BuildBRstring("S1", &H5F) & afp.AFP_BuildBPSstring("S1") &
+            ImImage(afp, 0, 1000, 32) & afp.AFP_BuildEPSstring("S1") & afp.AFP_BuildERstring("S1") & afp.AFP_BuildERGstring("RESGRP")
+        Dim fn As String = BuildOnePageFile(afp, resources, afp.AFP_BuildIPOstring("OVL1", 600, 300, 0), pageOffset)
+        Dim pdf As String = Path.ChangeExtension(fn, ".pdf")
+        Try
+            Assert.True(Convert(fn, pdf, pageOffset, 1, False))
+            Assert.Contains("23.04 0 0 23.04 180 682.56 cm" & vbLf & "BI /W 32 /H 32 ", ReadPdf(pdf))
+        Finally
+            File.Delete(fn)
+            File.Delete(pdf)
+        End Try
+    End Sub
+
 End Class
