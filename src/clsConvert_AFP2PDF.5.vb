@@ -36,7 +36,7 @@ Partial Friend Class clsConvert_AFP2PDF
             ret = modAFP.AFPread_GetResourceInfo_EBCDIC(AFP2PDF_CurrFileState.afpFileName, mmapOvlyNameArray(i), pdfFileName, ovlyStartOffset, ovlyUnits, "")
             ' MMAP overlays are shifted by the medium map page position and join the same image
             ' list as the page segments.
-            AFP2PDF_DoPGD_GetPageImages(ovlyStartOffset, True, afpPSegNames, afpPSegNamesMAX, psegImgInfoArray, AFP2PDF_CurrPageState.mmPGPoffsetX, AFP2PDF_CurrPageState.mmPGPoffsetY)
+            If ret Then AFP2PDF_DoPGD_GetPageImages(ovlyStartOffset, True, afpPSegNames, afpPSegNamesMAX, psegImgInfoArray, AFP2PDF_CurrPageState.mmPGPoffsetX, AFP2PDF_CurrPageState.mmPGPoffsetY)
         Next i
 
         'always add blank page - it may be used for a "base-10 font"
@@ -423,6 +423,11 @@ Partial Friend Class clsConvert_AFP2PDF
 
             'add font element to output PDF file
             fontAdded = modPDF.PDFwrite_AddRes_FontFromPDFfile(AFP2PDF_CurrFileState.pdfFileName, pdfFontFileName, pdfFontOffset, pdfFontID, AFP2PDF_CurrFileState.pdfFileNumber, pdfFontOpenFileNumber)
+            If Not fontAdded Then
+                retPDFfont.fntFontName = "DEFAULT"
+                retPDFfont.fntOffset = 0
+                Return False
+            End If
             Return True
         Else
             retPDFfont.fntPointSize = pdfFontPointSize
@@ -455,9 +460,9 @@ Partial Friend Class clsConvert_AFP2PDF
                 If txtBytes_ASCII(j) = 32 Then
                     If txtAFPfont.dpiX = 0 Then
                         If txtPDFfont.fntFileName = AFP2PDF_CurrFileState.afpFileName Then
-                            widthPT = widthPT + (txtAFPfont.pdfSpaceAdd * txtAFPfont.NominalVSize * txtAFPpageDPIx / 72000 / 72)
+                            widthPT = widthPT + (txtAFPfont.pdfSpaceAdd * txtAFPfont.NominalVSize * txtAFPpageDPIx / 72000 * (72 / txtAFPpageDPIx))
                         Else
-                            widthPT = widthPT + (txtAFPfont.pdfSpaceAdd * txtAFPfont.NominalVSize * txtAFPpageDPIx / 72000 / 72)
+                            widthPT = widthPT + (txtAFPfont.pdfSpaceAdd * txtAFPfont.NominalVSize * txtAFPpageDPIx / 72000 * (72 / txtAFPpageDPIx))
                         End If
                     Else
                         widthPT = widthPT + txtAFPfont.pdfSpaceAdd
