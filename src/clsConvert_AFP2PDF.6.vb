@@ -548,7 +548,7 @@ Partial Friend Class clsConvert_AFP2PDF
                 Case &HEE 'RPS
                     IntelliTX = 0
                     Call modAFP.PTOCA_GetRPSinfo_Bytes(buffer, ptxDataOffset, trnDATA, trnDATAlen, IntelliTX)
-                    rtString = rtString & AFP2PDF_DoBPT2_PTX2_TRN2(ptxILpos, ptxBLpos, ptxILrotation, ptxBLrotation, ptxFontID, trnDATA, trnDATAlen, ptxColorR, ptxColorG, ptxColorB, originXoffset, originYoffset, cachedAFPfonts, cachedPDFfonts, cachedFontMAX, cacheMapIndex, mcfAFPfontMaxNum, ULenable, OSenable, ptxIntercharAdjust, VarSpaceInc, 0)
+                    rtString = rtString & AFP2PDF_DoBPT2_PTX2_TRN2(ptxILpos, ptxBLpos, ptxILrotation, ptxBLrotation, ptxFontID, trnDATA, trnDATAlen, ptxColorR, ptxColorG, ptxColorB, originXoffset, originYoffset, cachedAFPfonts, cachedPDFfonts, cachedFontMAX, cacheMapIndex, mcfAFPfontMaxNum, ULenable, OSenable, ptxIntercharAdjust, VarSpaceInc, IntelliTX)
             End Select
             'Increment to next control sequence
             ptxDataOffset = ptxDataOffset + ctrlseqLen
