@@ -255,9 +255,18 @@ Partial Friend Class clsConvert_AFP2PDF
         'Get PTX current preferred rotation
         Dim ptxPDFrotation As Integer = ptxILrotation
 
-        'Copy text bytes
-        ReDim newTrnTxtByteArray(trnTxtLen - 1)
-        Array.Copy(trnTxtBytes, 0, newTrnTxtByteArray, 0, trnTxtLen)
+        'Copy text bytes (expand if REPEAT set)
+        If ptxRPSrepeatLen < 1 Then
+            ptxRPSrepeatLen = trnTxtLen
+        End If
+        ReDim newTrnTxtByteArray(ptxRPSrepeatLen + trnTxtLen)
+        For i = 0 To ptxRPSrepeatLen - 1 Step trnTxtLen
+            Array.Copy(trnTxtBytes, 0, newTrnTxtByteArray, i, trnTxtLen)
+        Next i
+        ReDim Preserve newTrnTxtByteArray(ptxRPSrepeatLen - 1)
+        trnTxtLen = ptxRPSrepeatLen
+        Dim rptTxtBytes(trnTxtLen - 1) As Byte
+        Array.Copy(newTrnTxtByteArray, rptTxtBytes, trnTxtLen)
 
         'Fill in defaults incase no font found
         pdfFontName = "DEFAULT"
@@ -287,7 +296,7 @@ Partial Friend Class clsConvert_AFP2PDF
             cacheMapFontIdx = -1
         End If
 
-        'If valid font not found then measure NO-FONT text
+        'If valid font not found then measure and add NO-FONT text
         If cacheMapFontIdx = -1 Then
             'Convert Text To ASCII Or Latin1
             If ArrayB_IsEBCDIC(newTrnTxtByteArray, trnTxtLen) = True Then
@@ -300,6 +309,24 @@ Partial Friend Class clsConvert_AFP2PDF
             Call modDC.TTF_GetTextDimensions_Bytes(newTrnTxtByteArray, trnTxtLen, "Courier New", 10, False, False, False, False, pdfFontTextWidth, pdfFontTextHeight)
             defaultTextWidth = ((pdfFontTextWidth * AFP2PDF_CurrPageState.pgdDPIx) / 72)
             pdfTextWidth = defaultTextWidth
+
+            'Add default text to stream
+            If AFP2PDF_TextStream_PrevFontID <> pdfFontName Or AFP2PDF_TextStream_PrevFontSize <> pdfFontSize Then
+                returnStr = returnStr & modPDF.PDF_BuildStreamEntryEx_Text_SetFont(pdfFontName, pdfFontSize)
+                AFP2PDF_TextStream_PrevFontID = pdfFontName
+                AFP2PDF_TextStream_PrevFontSize = pdfFontSize
+            End If
+            If AFP2PDF_TextStream_PrevHScale <> pdfFontHorzScale Then
+                returnStr = returnStr & modPDF.PDF_BuildStreamEntryEx_Text_SetHScale(pdfFontHorzScale)
+                AFP2PDF_TextStream_PrevHScale = pdfFontHorzScale
+            End If
+            If AFP2PDF_TextStream_PrevSpaceAdd <> pdfSpaceAdd Then
+                returnStr = returnStr & modPDF.PDF_BuildStreamEntryEx_Text_SetAdditionalSpaceWidth(pdfSpaceAdd)
+                AFP2PDF_TextStream_PrevSpaceAdd = pdfSpaceAdd
+            End If
+            returnStr = returnStr & modPDF.PDF_BuildStreamEntryEx_Text_SetTransformOffset(pdfXpos, pdfYpos)
+            returnStr = returnStr & modPDF.PDF_BuildStreamEntryEx_Text_AddText(newTrnTxtByteArray, trnTxtLen)
+            ptxILpos = ptxILpos + pdfTextWidth
         End If
 
         If cacheMapFontIdx > cachedFontMAX Then
@@ -335,7 +362,7 @@ Partial Friend Class clsConvert_AFP2PDF
                 pdfTextWidth = defaultTextWidth
             Else
                 'Get AFP text width
-                pdfTextWidth = AFP2PDF_DoBPT_PTX_TRN_GetTextWidth_AFP(trnTxtBytes, trnTxtLen, cachedAFPfonts(cacheMapFontIdx), ptxIntercharAdjust, ptxVarSpaceInc, AFP2PDF_CurrPageState.pgdDPIx)
+                pdfTextWidth = AFP2PDF_DoBPT_PTX_TRN_GetTextWidth_AFP(rptTxtBytes, trnTxtLen, cachedAFPfonts(cacheMapFontIdx), ptxIntercharAdjust, ptxVarSpaceInc, AFP2PDF_CurrPageState.pgdDPIx)
 
                 'Get BASE PDF width
                 pdfTextWidthDiff = AFP2PDF_DoBPT_PTX_TRN_GetTextWidth_PDF(newTrnTxtByteArray, trnTxtLen, cachedPDFfonts(cacheMapFontIdx), cachedAFPfonts(cacheMapFontIdx), AFP2PDF_CurrPageState.pgdDPIx)
@@ -356,7 +383,6 @@ Partial Friend Class clsConvert_AFP2PDF
                 Else
                     If cachedAFPfonts(cacheMapFontIdx).dpiX = 0 Then
                         PDFhscale = ((pdfTextWidth / AFP2PDF_CurrPageState.pgdDPIx) / (pdfTextWidthDiff / 72)) * 100
-                        Call modPDF.PDFwrite_AddPageObject_Text_Bytes("", newTrnTxtByteArray, trnTxtLen, pdfXpos, pdfYpos, cachedPDFfonts(cacheMapFontIdx).fntFontName, cachedPDFfonts(cacheMapFontIdx).fntPointSize, ptxPDFrotation, ptxColorR, ptxColorG, ptxColorB, PDFhscale, (cachedAFPfonts(cacheMapFontIdx).pdfSpaceAdd * ((cachedAFPfonts(cacheMapFontIdx).NominalVSize * AFP2PDF_CurrPageState.pgdDPIx) / 72000)) * (72 / AFP2PDF_CurrPageState.pgdDPIx), 0, AFP2PDF_CurrFileState.pdfFileNumber)
                     Else
                         PDFhscale = ((pdfTextWidth / (pdfTextWidthDiff * cachedAFPfonts(cacheMapFontIdx).dpiX / 72)) * 100)
                     End If
