@@ -125,7 +125,7 @@ Partial Friend Class clsConvert_AFP2PDF
         On Error Resume Next
         tg = UBound(pdfPageCropWidths) : stc = UBound(pdfPageCropHeights)
         PsegsN = UBound(afpPSegNames) : ain = UBound(pdfPageOverlayFileNames)
-        On Error GoTo 0
+        On Error GoTo ErrOnConvert
 
         ' init page state
         ReDim oi(0)
@@ -260,6 +260,7 @@ Partial Friend Class clsConvert_AFP2PDF
             ' conversion from it would overwrite that state mid-run.
             pPT = pPT + 1 : If (pPT > 250) Then pPT = 0 : Application.DoEvents()
         End While
+        On Error GoTo 0
 
         ' ensure that pdf file is closed & info written to disk
         aT = System.Environment.TickCount
@@ -408,7 +409,7 @@ ErrOnConvert:
         On Error Resume Next
         tg = UBound(pdfPageCropWidths) : stc = UBound(pdfPageCropHeights)
         PsegsN = UBound(afpPSegNames) : ain = UBound(pdfPageOverlayFileNames)
-        On Error GoTo 0
+        On Error GoTo ErrOnConvert
 
         ' init page state
         ReDim oi(0)
@@ -532,6 +533,7 @@ ErrOnConvert:
                 pPT = pPT + 1 : If (pPT > 250) Then pPT = 0 : Application.DoEvents()
             End While
         Next az
+        On Error GoTo 0
 
         ' ensure that pdf file is closed & info written to disk
         aT = System.Environment.TickCount
