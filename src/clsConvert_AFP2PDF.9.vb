@@ -234,7 +234,7 @@ Partial Friend Class clsConvert_AFP2PDF
 
 
         retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCodePageName, newCPfilename, newCPlength, 0, ExternalResourcePaths)
-        retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCharSetName, newCFfilename, newCFlength, 0, ExternalResourcePaths)
+        retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCharSetName, newCFfilename, newCFlength, 0, ExternalResourcePaths) And retValLoaded
 
         'if the AFP resource library is not set-up properly either
         '   these files exist as simple ASCII file names, or
@@ -415,7 +415,7 @@ Partial Friend Class clsConvert_AFP2PDF
                                     If j <> -1 Then
 
                                         modAFP.AFP_GetFNIinfo_CharProps_Bytes(tmpBytes, i, _
-                                                    newFNIcharWidth, 0, 0, newFNIgcid, newFNIbsA, newFNIbsC, newFNIbsD, newFNIbsLeft)
+                                                    newFNIcharWidth, newFNIsAscend, newFNIsDescend, newFNIgcid, newFNIbsA, newFNIbsC, newFNIbsD, newFNIbsLeft)
 
                                         retAFPfont.CharWidths(j) = newFNIcharWidth
                                         retAFPfont.CharIsValid(j) = True
@@ -641,7 +641,7 @@ LabelExitFont:
         End If
 
         retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCodePageName, newCPfilename, newCPlength, 0, ExternalResourcePaths)
-        retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCharSetName, newCFfilename, newCFlength, 0, ExternalResourcePaths)
+        retValLoaded = modAFP.AFPread_GetResourceInfo_EBCDIC(afpFileName, afpCharSetName, newCFfilename, newCFlength, 0, ExternalResourcePaths) And retValLoaded
 
         'if the AFP resource library is not set-up properly either
         '   these files exist as simple ASCII file names, or
@@ -795,6 +795,10 @@ LabelExitFont:
         retAFPfont.NominalVSize = tmpFNDpointS
         retAFPfont.dpiX = tmpFNCdpX
         retAFPfont.dpiY = tmpFNCdpY
+        retAFPfont.maxHeight = tmpFNCmaxB
+        retAFPfont.fntTechnology = tmpFNCesc
+        retAFPfont.ULpos = tmpFNPyoffst
+        retAFPfont.ULwidth = tmpFNPyincrm
 
         ReDim retAFPfont.Chars(newFCCslen)
 
