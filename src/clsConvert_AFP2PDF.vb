@@ -554,7 +554,7 @@ ERR_HANDLER:
                 pos = InStr(tmpRetCD, Chr(211) & Chr(238) & Chr(137))
                 If pos < 1 Then Exit Do
                 If (pos < 4) Then tmpRetCD = Mid(tmpRetCD, pos + 6)
-                If (pos < 6) Then tmpRetCD = Left(tmpRetCD, pos - 4) & Mid(tmpRetCD, pos + 6)
+                If (pos >= 4 And pos < 6) Then tmpRetCD = Left(tmpRetCD, pos - 4) & Mid(tmpRetCD, pos + 6)
                 If ((pos >= 6)) Then
                     Dim pos2 As Integer
                     ' pos2 = pos - 5 means a CRLF sits directly before the three bytes ahead of
