@@ -1069,7 +1069,7 @@ readmmInfoFail:
     On Error GoTo 0
 
     modFileAPI.FileNum_Binary_PutString(outputFileNum, 1, "<?xml version='1.0' encoding='UTF-8'?>" & vbCrLf)
-    modFileAPI.FileNum_Binary_PutString(outputFileNum, -1, "<AFP InputFile='" & afpFileName & "'>" & vbCrLf)
+    modFileAPI.FileNum_Binary_PutString(outputFileNum, -1, "<AFP InputFile='" & Replace(Replace(Replace(afpFileName, "&", "&amp;"), "'", "&apos;"), "<", "&lt;") & "'>" & vbCrLf)
 
     Dim bpgMMname As String = ""
     Dim bpgMMpageNum As Integer
@@ -1199,7 +1199,7 @@ convertFail:
     On Error GoTo 0
 
     modFileAPI.FileNum_Binary_PutString(outputFileNum, 1, "<?xml version='1.0' encoding='UTF-8'?>" & vbCrLf)
-    modFileAPI.FileNum_Binary_PutString(outputFileNum, -1, "<AFP InputFile='" & afpFileName & "'>" & vbCrLf)
+    modFileAPI.FileNum_Binary_PutString(outputFileNum, -1, "<AFP InputFile='" & Replace(Replace(Replace(afpFileName, "&", "&amp;"), "'", "&apos;"), "<", "&lt;") & "'>" & vbCrLf)
 
     Dim pageCount As Integer
     Dim bpgMMname As String = ""
@@ -1239,7 +1239,7 @@ convertFail:
       foff = afpPageOffsetArray(pageNum1)
       pageCount = afpPageCountArray(pageNum1)
       If foff < 1 Then foff = 1
-      pageCount = -1
+      If pageCount < 1 Then pageCount = -1
       tmpPageNumsToConvert = 0
 
       Do While foff <= afpFileLen

@@ -182,6 +182,8 @@ Public Class ScreensTests
                    Dim afp As New clsAFP
                    Dim fn As String = WriteAFP(afp.AFP_BuildBDTstring("EX") & TextPage(afp, "P1", "Apple") &
                                                TextPage(afp, "P2", "Zebra crossing") & afp.AFP_BuildEDTstring("EX"))
+                   ' A file name with & and ' still gives well-formed XML.
+                   File.Move(fn, fn & "_R&D's.afp") : fn = fn & "_R&D's.afp"
                    OpenInViewer(fn)
                    AFPvwr_FileTitle = "extest"
                    Dim outDir As String = Path.Combine(Path.GetTempPath(), "exout_" & Guid.NewGuid().ToString("N"))
@@ -195,6 +197,7 @@ Public Class ScreensTests
                    Dim files() As String = Directory.GetFiles(outDir)
                    Assert.True(files.Length > 0, "no file")
                    Assert.Contains("Zebra", File.ReadAllText(files(files.Length - 1)))
+                   Call New System.Xml.XmlDocument().Load(files(files.Length - 1))
                    f.Close()
                    Directory.Delete(outDir, True)
                    File.Delete(fn)
