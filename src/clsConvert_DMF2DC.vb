@@ -297,7 +297,7 @@ Class clsConvert_DMF2DC
                     'get image fileInfo
                     imageResPath = imageResourcesPath_Local
                     If Microsoft.VisualBasic.Right(imageResPath, 1) <> "\" Then imageResPath &= "\"
-                    imageResPath &= imageFileLocal
+                    imageResPath &= imageRelPath
                     F_open_OK = FileNum_OpenBINARY_ReadOnly(imageResPath, fHandleB)
                     If F_open_OK Then
                         If UCase$(Microsoft.VisualBasic.Right(imageFileLocal, 4)) = ".JPG" Then
@@ -342,10 +342,13 @@ Class clsConvert_DMF2DC
         For i = 0 To fontFilesCount - 1
             fontFilesArray(i) = UCase$(Trim$(fontFilesArray(i)))
             If fontFilesArray(i) <> "" Then
-                ReDim Preserve DMF2DC_Fonts(DMF2DC_FontCount)
-                DMF2DC_Fonts(i).dmfFontName = fontFilesArray(i)
-                DMF2DC_GetFont_AFP_SuperNew("", fontFilesArray(i), "", "", DMF2DC_FontsPath_AFP, DMF2DC_Fonts(i).fontAFP, DMF2DC_FontsPath_AFP, True)
-                DMF2DC_FontCount += 1
+                Dim fontSlot As Integer = DMF2DC_FontCount
+                Dim loadedAFP As AFPfont = Nothing
+                DMF2DC_GetFont_AFP_SuperNew("", fontFilesArray(i), "", "", DMF2DC_FontsPath_AFP, loadedAFP, DMF2DC_FontsPath_AFP, True)
+                ReDim Preserve DMF2DC_Fonts(fontSlot)
+                DMF2DC_Fonts(fontSlot).dmfFontName = fontFilesArray(i)
+                DMF2DC_Fonts(fontSlot).fontAFP = loadedAFP
+                DMF2DC_FontCount = fontSlot + 1
             End If
         Next i
 
@@ -457,7 +460,7 @@ Class clsConvert_DMF2DC
 
                     If LineNum = 0 Then
                         If justStyle = "R" And paraFirstIndent < 0.0 Then
-                            currX2 = currX1 + paraFirstIndent + currX2
+                            currX2 = currX1 + paraFirstIndent
                             adjWrapWidth = justWidth - paraFirstIndent
                         Else
                             currX2 = currX1 + paraFirstIndent
