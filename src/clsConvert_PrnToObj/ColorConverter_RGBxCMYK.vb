@@ -29,6 +29,7 @@ Public Class ColorConverter_RGBxCMYK
             Array.Copy(colorCodeBytes, 0, colorBytes, colorCodeIDX * 3, 3)
         Next
         Dim colorImage As BitmapSource = modWPFimaging.BitmapImage_FromPixelBytes(colorBytes, 4096, 4096, System.Windows.Media.PixelFormats.Rgb24, 96, 96, True)
+#If DUMP_RGB_TO_CMYK_JPEG Then
         Dim sFileName As String = "c:\temp\testRGBtoCMYK1.jpg"
 
         Dim strm As MemoryStream = modWPFimaging.BitmapImage2JPEGbytes(colorImage, 100, 0)
@@ -39,6 +40,7 @@ Public Class ColorConverter_RGBxCMYK
         strm.Dispose()
         fs.Close()
         fs.Dispose()
+#End If
 
         ' After this, each pixel takes 4 bytes, so the table is 67108864 bytes long.
         Dim imgCMYK As BitmapSource = modWPFimaging.BitmapImage2BitmapImage_ChangeFormat(colorImage, System.Windows.Media.PixelFormats.Cmyk32)
