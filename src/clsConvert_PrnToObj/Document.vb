@@ -34,7 +34,7 @@ Public Class Document
 
     End Function
     Public Function Resources_GetImages(ByRef retImageNames() As String, ByRef retImageOffsets() As Long, ByRef retImageCount As Integer) As Boolean
-        prvPrnObj.Resources_GetImages(retImageNames, retImageOffsets, retImageCount)
+        Return prvPrnObj.Resources_GetImages(retImageNames, retImageOffsets, retImageCount)
     End Function
     Public Function SetCurrentPage(ByVal pgIdx As Integer) As Boolean
         ' An index out of range clears the current page instead of keeping the previous one, so
