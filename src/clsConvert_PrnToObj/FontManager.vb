@@ -659,7 +659,7 @@ Public Class FontManager
             Dim lngOnlyFontCharFileOffset() As Long = {0}
             Dim strCSnameASC_4 As String = ""
 
-            objAFP.AFPread_GetObjectInfo_BFN_Chars_Indexed(inpAFPfileName, csResOffset, strCSnameASC_4, lngOnlyFontCharGID, lngOnlyFontCharFileOffset,
+            objAFP.AFPread_GetObjectInfo_BFN_Chars_Indexed(csResFileName, csResOffset, strCSnameASC_4, lngOnlyFontCharGID, lngOnlyFontCharFileOffset,
                                                            lngOnlyFontCharWidth, lngOnlyFontCharHeight,
                                                            lngOnlyFontCharAWidth, lngOnlyFontCharBWidth, lngOnlyFontCharCWidth, lngOnlyFontCharLeftBearing,
                                                            lngOnlyFontCharIncrement, lngOnlyFontCharAscender, lngOnlyFontCharDescender, lngOnlyFontCharCount, fpID2)
@@ -740,9 +740,9 @@ Public Class FontManager
             Next i
             retCodePage.highestCodePoint = highestCodePoint
             retCodePage.spaceCharCodePoint = 32
-            retCodePage.spaceCharName = retCodePage.CharNames(retCodePage.spaceCharCodePoint)
+            If retCodePage.spaceCharCodePoint < numChars Then retCodePage.spaceCharName = retCodePage.CharNames(retCodePage.spaceCharCodePoint)
             retCodePage.defaultCharCodePoint = 32
-            retCodePage.defaultCharName = retCodePage.CharNames(retCodePage.defaultCharCodePoint)
+            If retCodePage.defaultCharCodePoint < numChars Then retCodePage.defaultCharName = retCodePage.CharNames(retCodePage.defaultCharCodePoint)
             retCodePage.cpGID = 1252
             retCodePage.fileName = ""
             retCodePage.fileOffset = -1
@@ -858,13 +858,14 @@ Public Class FontManager
             Dim maxHeight As Single = 0
             Dim i As Integer
             For i = 0 To numChars - 1
-                Dim fntSize As SizeF = gText.MeasureString(Chr(i), lofW)
+                Dim fntSize As SizeF = gText.MeasureString(Chr(firstCharVal + i), lofW)
                 If fntSize.Width > maxWidth Then maxWidth = fntSize.Width
                 If fntSize.Height > maxHeight Then maxHeight = fntSize.Height
             Next i
             gText.ReleaseHdc(IntPtr.Zero)
             gText.Dispose()
             brText.Dispose()
+            lofW.Dispose()
             modDC.hDC_Destroy(dcText)
 
 
@@ -902,8 +903,9 @@ Public Class FontManager
                 retOffsetY = Me.CharSet.maxAscender - objChar.Ascender
                 retH2 = retOffsetY + objChar.Height
             End If
-            Dim bmTemp As New Bitmap(retW2, retH2, Drawing.Imaging.PixelFormat.Format1bppIndexed)
+            Dim bmTemp As New Bitmap(retW2, retH2, Drawing.Imaging.PixelFormat.Format24bppRgb)
             Dim gTemp As Graphics = Graphics.FromImage(bmTemp)
+            gTemp.Clear(Color.White)
             ' &H8800C6 is the GDI SRCAND raster operation.
             modDC.Graphics_CopyDCsection(dcCharImage, gTemp, retOffsetX, retOffsetY, -1, -1, 0, 0, -1, -1, False, False, &H8800C6, -1)
             gTemp.Dispose()
@@ -990,6 +992,8 @@ Public Class FontManager
 
                 Dim retEntry As TTFlistEntry = objFontManager.GetTTFinfo(ttfFileName)
                 objFontManager.TrueTypeFontList.Add(ttfFileName, retEntry)
+                Me.New_LoadWindowsFont(retEntry.Name_Full, objFontManager)
+                Me.tempFile1 = ttfFileName
 
             Else
 
@@ -1020,6 +1024,8 @@ Public Class FontManager
 
             Dim newWindowsFont As Font = New Font(strFontName, 72)
             Me.New_LoadWindowsFont(newWindowsFont, objFontManager)
+            Me.tempFile1 = pfmFileName
+            Me.tempFile2 = pfbFileName
 
         End Sub
 
@@ -1060,6 +1066,8 @@ Public Class FontManager
             ' The font is created from the new name, so it matches the name written into the PFB.
             Dim newWindowsFont As Font = New Font(newFontName, 72)
             Me.New_LoadWindowsFont(newWindowsFont, objFontManager)
+            Me.tempFile1 = pfmTempFILE
+            Me.tempFile2 = pfbTempFILE
 
         End Sub
 
