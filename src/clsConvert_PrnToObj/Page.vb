@@ -31,7 +31,7 @@ Public Class Page
         ' GetPageText reads.
         Dim retList As New List(Of XMLprnObj)(pgObjList)
         Dim pgObj As New XMLprnObj
-        pgObj = pgDoc.CurrentPage.pgObjTree
+        pgObj = Me.pgObjTree
         retList.Insert(0, pgObj)
         Return retList
     End Function
@@ -51,12 +51,12 @@ Public Class Page
     Public Function GetPageInfo(ByRef retPgOffset As Long, ByRef retPageName As String, ByRef retPgIsBack As Boolean, ByRef retPgTrayNum As Integer, ByRef retPgMediaName As String, ByRef retPgDuplexType As Integer, ByRef retPgJog As Boolean) As Boolean
         Dim idx As Integer = pgIndex
 
-        retPageName = pgDoc.prvPrnObj.PRNobj_PageNames(idx)
+        retPageName = If(idx < pgDoc.prvPrnObj.PRNobj_PageNames.Length, pgDoc.prvPrnObj.PRNobj_PageNames(idx), "")
         retPgIsBack = pgDoc.prvPrnObj.PRNobj_FilePageInfos_IsBack(idx)
         retPgTrayNum = pgDoc.prvPrnObj.PRNobj_FilePageInfos_TrayNum(idx)
-        retPgMediaName = pgDoc.prvPrnObj.PRNobj_FilePageInfos_MMapName(idx)
+        retPgMediaName = If(idx < pgDoc.prvPrnObj.PRNobj_FilePageInfos_MMapName.Length, pgDoc.prvPrnObj.PRNobj_FilePageInfos_MMapName(idx), "")
         retPgDuplexType = pgDoc.prvPrnObj.PRNobj_FilePageInfos_DuplexType(idx)
-        retPgJog = pgDoc.prvPrnObj.PRNobj_FilePageInfos_Jog(idx)
+        retPgJog = If(idx < pgDoc.prvPrnObj.PRNobj_FilePageInfos_Jog.Length, pgDoc.prvPrnObj.PRNobj_FilePageInfos_Jog(idx), False)
 
         retPgOffset = pgDoc.prvPrnObj.PRNobj_FilePageOffsets(idx)
 
@@ -170,6 +170,7 @@ Public Class Page
 
             Image_Clear(outputImg, Color.White)
             newDC = pgDoc.objPCLtoDC.ConvertPCL_FileImageToDC(pgDoc.prvPrnObj.PRNobj_FileName, inpObjPrnOffset, tmpWidth, tmpHeight, pgDoc.prvPrnObj.PRNobj_FileNum, pgNum)
+            outputImg.Dispose()
             outputImg = New Bitmap(tmpWidth, tmpHeight, Imaging.PixelFormat.Format24bppRgb)
 
             Image_CopyDCsection_GDIplus(newDC, outputImg, 0, 0, -1, -1, 0, 0, -1, -1, False, False, &H8800C6, -1)
