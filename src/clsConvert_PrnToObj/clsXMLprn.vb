@@ -95,9 +95,9 @@ Friend Class clsXMLprn
         'return info
         retPgIsBack = PRNobj_FilePageInfos_IsBack(pgIdx)
         retPgTrayNum = PRNobj_FilePageInfos_TrayNum(pgIdx)
-        retPgMediaName = PRNobj_FilePageInfos_MMapName(pgIdx)
+        retPgMediaName = If(pgIdx < PRNobj_FilePageInfos_MMapName.Length, PRNobj_FilePageInfos_MMapName(pgIdx), "")
         retPgDuplexType = PRNobj_FilePageInfos_DuplexType(pgIdx)
-        retPgJog = PRNobj_FilePageInfos_Jog(pgIdx)
+        retPgJog = If(pgIdx < PRNobj_FilePageInfos_Jog.Length, PRNobj_FilePageInfos_Jog(pgIdx), False)
 
         Return True
 
@@ -117,7 +117,11 @@ Friend Class clsXMLprn
             ' Page offsets and the count must be found first, because the front/back call reads
             ' both.
             Success = objAFP.AFPfile_GetPageOffsetsAndBNGs(PRNobj_FileName, PRNobj_FilePageOffsets, PRNobj_PageNames, PRNobj_FilePageCount, PRNobj_FileBNGoffsets, PRNobj_FileBNGcount, 0, 1)
-            Success = objAFP.AFPfile_GetPageFrontBackArray(PRNobj_FileName, PRNobj_FilePageOffsets, PRNobj_FilePageCount, PRNobj_FilePageInfos_MMapName, PRNobj_FilePageInfos_TrayNum, PRNobj_FilePageInfos_IsBack, PRNobj_FilePageInfos_DuplexType, PRNobj_FilePageInfos_Jog, PRNobj_FileNum)
+            If Success Then Success = objAFP.AFPfile_GetPageFrontBackArray(PRNobj_FileName, PRNobj_FilePageOffsets, PRNobj_FilePageCount, PRNobj_FilePageInfos_MMapName, PRNobj_FilePageInfos_TrayNum, PRNobj_FilePageInfos_IsBack, PRNobj_FilePageInfos_DuplexType, PRNobj_FilePageInfos_Jog, PRNobj_FileNum)
+            If Not Success Then
+                Close()
+                Throw New System.IO.InvalidDataException("Cannot read pages of file: " + PRNobj_FileName)
+            End If
 
         ElseIf (PRNobj_FileType = "PCL") Then  'get page offsets for PCL
 
@@ -128,6 +132,7 @@ Friend Class clsXMLprn
             Array.Copy(PRNobj_PCL_PageDPIsX, 0, PRNobj_PCL_PageDPIsY, 0, PRNobj_FilePageCount)
 
         Else
+            Close()
             Throw New System.NotSupportedException("Unknown file type: " + PRNobj_FileType)
         End If
 
@@ -169,12 +174,17 @@ Friend Class clsXMLprn
                                                     PRNobj_FileNum, True, True, tempXmlFileNum)
 
         Else 'if the file is another type, then forget it.
+            Success = False
+        End If
 
+        If Not Success Then
+            FileNum_Close(tempXmlFileNum)
+            Return False
         End If
 
         ' The tree is read from the same handle the converter wrote to, starting at position 1.
-        ' The handle is closed right after, so the tree is the only result kept. For an unknown
-        ' type nothing was written before this read.
+        ' The handle is closed right after, so the tree is the only result kept. Only a successful
+        ' conversion reaches this read.
         XMLprn_GetPageContentTree(tempXmlFileName, tempXmlFileNum, 1, retStructuredPage)
         FileNum_Close(tempXmlFileNum) 'destroy the temporary file .. 
 
@@ -222,6 +232,7 @@ Friend Class clsXMLprn
         If (PRNobj_FileType = "AFP") Then   'get resource offset info for AFP
 
             objAFP.AFPread_GetFileResourceArray(PRNobj_FileName, retCodedFontNames, retCodedFontOffsets, retCodedFontCount, 66)
+            Success = True
 
         ElseIf (PRNobj_FileType = "PCL") Then   'get resource offset info for PCL
 
@@ -241,6 +252,7 @@ Friend Class clsXMLprn
             retCodedFontNames = PCL_FileResNames
             retCodedFontOffsets = PCL_FileResOffsets
             retCodedFontCount = PCL_FileResCount
+            Success = True
 
         Else
 
@@ -260,6 +272,7 @@ Friend Class clsXMLprn
         If (PRNobj_FileType = "AFP") Then   'get resource offset info for AFP
 
             objAFP.AFPread_GetFileResourceArray(PRNobj_FileName, retImageNames, retImageOffsets, retImageCount, 6)
+            Success = True
 
         ElseIf (PRNobj_FileType = "PCL") Then   'get resource offset info for PCL
 
@@ -279,6 +292,7 @@ Friend Class clsXMLprn
             retImageNames = PCL_FileResNames
             retImageOffsets = PCL_FileResOffsets
             retImageCount = PCL_FileResCount
+            Success = True
 
         Else
 
