@@ -48,9 +48,9 @@ Partial Public Class clsConvert_XML2AFP
         lineWidth_noSpaces = 0
 
         For xw = 0 To x2aWordCount - 1
-            ' Only the first lineWidthCount - 1 widths are loaded. From line lineWidthCount - 1
+            ' Each of the first lineWidthCount lines loads its own width. From line lineWidthCount
             ' on, x2aLineWidth keeps the width loaded for the line before it.
-            If (x2aLineNum < lineWidthCount - 1) Then
+            If (x2aLineNum < lineWidthCount) Then
                 i_lineWidth_inches = lineWidths_Inches(x2aLineNum)
                 ' Inches to device pixels, rounded on assignment to Integer: 6.5 in at 300 dpi
                 ' gives 1950.
@@ -89,11 +89,11 @@ Partial Public Class clsConvert_XML2AFP
                         For i = xw + 1 To x2aWordCount - 1
                             If (x2aWords(i).wordIsTab = True) Then Exit For
                             If (x2aWords(i).wordIsCRLF = True) Then Exit For
+                            k = k + x2aWords(i).wordWidth_Pixels
                             If (k > wordWidth) Then
                                 k = 0 '-beyond limit
                                 Exit For
                             End If
-                            k = k + x2aWords(i).wordWidth_Pixels
                         Next i
                         x2aWords(xw).wordWidth_Pixels = wordWidth - k
 
@@ -107,11 +107,11 @@ Partial Public Class clsConvert_XML2AFP
                         For i = xw + 1 To x2aWordCount - 1
                             If (x2aWords(i).wordIsTab = True) Then Exit For
                             If (x2aWords(i).wordIsCRLF = True) Then Exit For
+                            k = k + x2aWords(i).wordWidth_Pixels
                             If (k > wordWidth * 2) Then
                                 k = 0 '-beyond limit
                                 Exit For
                             End If
-                            k = k + x2aWords(i).wordWidth_Pixels
                         Next i
                         ' \ is integer division, so an odd text width loses half a pixel.
                         x2aWords(xw).wordWidth_Pixels = wordWidth - (k \ 2)
@@ -420,6 +420,8 @@ VELVODOR_Line_RemoveSpacesNext:
                 ' With more than two parameters, the last one is a separator placed before each
                 ' appended piece: APPEND $A "x" "y" "-" builds $A-x-y.
                 x2aAppend = x2aParams(x2aParamCount - 1)
+                If (Left(x2aAppend, 1) = """") Then x2aAppend = Mid(x2aAppend, 2)
+                If (Right(x2aAppend, 1) = """") Then x2aAppend = Left(x2aAppend, Len(x2aAppend) - 1)
                 For x2aIndex = 1 To x2aParamCount - 2
                     x2aParam = VELVODOR_String_ReplacePresVars(x2aParams(x2aIndex))
                     If (Left(x2aParam, 1) = """") Then x2aParam = Mid(x2aParam, 2)
@@ -612,8 +614,12 @@ VELVODOR_Line_RemoveSpacesNext:
             Call JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aRect, False, disableWrite)
 
             '--- do calculations here and alter position
-            x2aXpos = x2aXpos + (x2aBoxLength * x2aRepeatCount)
-            XMLtoAFP_CurrX_Inches = x2aXpos
+            If (x2aRepeatCount < 0) Then
+                XMLtoAFP_CurrY_Inches = x2aYpos - (x2aBoxLength * x2aRepeatCount)
+            Else
+                x2aXpos = x2aXpos + (x2aBoxLength * x2aRepeatCount)
+                XMLtoAFP_CurrX_Inches = x2aXpos
+            End If
 
         End With
     End Sub
@@ -688,8 +694,12 @@ VELVODOR_Line_RemoveSpacesNext:
             Call JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aRect, False, disableWrite)
 
             '--- do calculations here and alter position
-            x2aYpos = x2aYpos + (x2aBoxLength * x2aRepeatCount)
-            XMLtoAFP_CurrY_Inches = x2aYpos
+            If (x2aRepeatCount < 0) Then
+                XMLtoAFP_CurrX_Inches = x2aXpos - (x2aBoxLength * x2aRepeatCount)
+            Else
+                x2aYpos = x2aYpos + (x2aBoxLength * x2aRepeatCount)
+                XMLtoAFP_CurrY_Inches = x2aYpos
+            End If
 
         End With
 
@@ -740,7 +750,7 @@ VELVODOR_Line_RemoveSpacesNext:
                 .rectWidth_Inches = Val(x2aParams(1))
                 .rectHeight_Inches = Val(x2aParams(0))
                 .rectFillColor = x2aFillColor
-                .rectRepeatXinc_Inches = x2aBoxLength
+                .rectRepeatXinc_Inches = .rectWidth_Inches
                 .rectRepeatYinc_Inches = 0
                 .rectBorderWidth_Inches = Val(x2aParams(2))
             End With
