@@ -216,6 +216,7 @@ Partial Public Class clsConvert_XML2AFP
                     Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(resizeBMP)
 
                     g.DrawImage(bmp, 0, 0)
+                    g.Dispose()
                     resizeBMP.Save(newImageStream, decoder, xParam)
                     resizeBMP.Dispose()
                     newData = newImageStream.ToArray
@@ -262,6 +263,8 @@ Partial Public Class clsConvert_XML2AFP
         outStreamPos = outStreamPos + byteIdx
         retIPDdataLen = byteIdx
 
+
+        bmp.Dispose()
 
         retWidth = newWidth
         retHeight = newHeight
@@ -670,18 +673,18 @@ Partial Public Class clsConvert_XML2AFP
                     ' The trailing character space of the last word is removed so that right and
                     ' centre alignment measure to the visible end of the line.
                     noSpacesBoxWidth_Pixels = noSpacesBoxWidth_Pixels - thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWords(thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWordCount - 1).wordLastCharCspace_Pixels
-                    ' Start = (line start + box width in inches) × DPI − line width, so the line
-                    ' ends at the box's right side.
-                    lastWordRightPosXoriginal = ((paraPosILrunning + paraWidth_Inches) * x2aPage.pageDPIx) - noSpacesBoxWidth_Pixels
+                    ' Start = line start × DPI + the line's available width − line width, so the line
+                    ' ends at the right indent.
+                    lastWordRightPosXoriginal = (paraPosILrunning * x2aPage.pageDPIx) + paraWidth_Pixels - noSpacesBoxWidth_Pixels
                     paraLineSpaceInc = -1
-                    lastWordRightPosX = lastWordRightPosXoriginal
+                    lastWordRightPosX = lastWordRightPosXoriginal + noSpacesBoxWidth_Pixels
                 Case "C"
                     noSpacesBoxWidth_Pixels = noSpacesBoxWidth_Pixels - thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWords(thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWordCount - 1).wordLastCharCspace_Pixels
-                    ' Start = centre of the box in pixels − half the line width. Integer division
-                    ' drops an odd pixel.
-                    lastWordRightPosXoriginal = ((paraPosILrunning + (paraWidth_Inches / 2)) * x2aPage.pageDPIx) - (noSpacesBoxWidth_Pixels \ 2)
+                    ' Start = centre of the line's available width in pixels − half the line width.
+                    ' Integer division drops an odd pixel.
+                    lastWordRightPosXoriginal = (paraPosILrunning * x2aPage.pageDPIx) + (paraWidth_Pixels \ 2) - (noSpacesBoxWidth_Pixels \ 2)
                     paraLineSpaceInc = -1
-                    lastWordRightPosX = lastWordRightPosXoriginal + (noSpacesBoxWidth_Pixels \ 2)
+                    lastWordRightPosX = lastWordRightPosXoriginal + noSpacesBoxWidth_Pixels
                 Case "J"
                     If thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWordCount = 0 Then
                         noSpacesBoxWidth_Pixels = 0
@@ -704,10 +707,14 @@ Partial Public Class clsConvert_XML2AFP
                         ' floored. For example, 1400 px with spaces, 1340 px without, 4 spaces and
                         ' a 1575 px box give a base of 60 \ 4 = 15, a share of 175 / 4 = 43.75 →
                         ' 43, and 58 in total.
-                        paraAlignWordSpaceInc = (noSpacesBoxWidth_Pixels - wordWidthWithoutSpaces) \ paraLineSpaceCount
-                        paraLineSpaceInc = paraAlignWordSpaceInc + CInt((paraWidth_Pixels - noSpacesBoxWidth_Pixels) / paraLineSpaceCount)
-                        If paraLineSpaceInc > paraAlignWordSpaceInc + ((paraWidth_Pixels - noSpacesBoxWidth_Pixels) / paraLineSpaceCount) Then
-                            paraLineSpaceInc = paraLineSpaceInc - 1
+                        If paraLineSpaceCount > 0 Then
+                            paraAlignWordSpaceInc = (noSpacesBoxWidth_Pixels - wordWidthWithoutSpaces) \ paraLineSpaceCount
+                            paraLineSpaceInc = paraAlignWordSpaceInc + CInt((paraWidth_Pixels - noSpacesBoxWidth_Pixels) / paraLineSpaceCount)
+                            If paraLineSpaceInc > paraAlignWordSpaceInc + ((paraWidth_Pixels - noSpacesBoxWidth_Pixels) / paraLineSpaceCount) Then
+                                paraLineSpaceInc = paraLineSpaceInc - 1
+                            End If
+                        Else
+                            paraLineSpaceInc = -1
                         End If
                         paraLineLengthNoSpaces = thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWords(thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWordCount - 1).wordWidth_Pixels - thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWords(thisTBwrapBlock.wrapLines(wrapLineIDX).wrapWordCount - 1).wordLastCharCspace_Pixels
                     End If
@@ -908,12 +915,27 @@ Partial Public Class clsConvert_XML2AFP
         Dim totalTboxHeight As Double : totalTboxHeight = 0
         Dim thisParaHeight As Double : thisParaHeight = 0
         Dim tObj As VELVODOR_Rect
+        Dim savedCurrX As Object = XMLtoAFP_CurrX_Inches
+        Dim savedCurrY As Object = XMLtoAFP_CurrY_Inches
+        Dim savedCurrFont As Object = XMLtoAFP_CurrFontInternalID
+        Dim savedCurrLineInc As Object = XMLtoAFP_CurrLineInc_Inches
+        Dim savedCurrIncA As Object = XMLtoAFP_CurrParaIncA_Inches
+        Dim savedCurrIncB As Object = XMLtoAFP_CurrParaIncB_Inches
+        Dim savedCurrColor As Object = XMLtoAFP_CurrDrawColor
         'Paragraph
         For paraIdx = 0 To x2aText.tboxParagraphCount - 1
             thisParaHeight = JDXobj_ToAFPstream_AddPage_TextBox_Paragraph(x2aPage, x2aText.tboxParagraphs(paraIdx), x2aText, paraIdx, x2aText.tboxParagraphCount, True)
             totalTboxHeight = totalTboxHeight + thisParaHeight
             x2aText.tboxHeight_Inches = totalTboxHeight
         Next paraIdx
+
+        XMLtoAFP_CurrX_Inches = savedCurrX
+        XMLtoAFP_CurrY_Inches = savedCurrY
+        XMLtoAFP_CurrFontInternalID = savedCurrFont
+        XMLtoAFP_CurrLineInc_Inches = savedCurrLineInc
+        XMLtoAFP_CurrParaIncA_Inches = savedCurrIncA
+        XMLtoAFP_CurrParaIncB_Inches = savedCurrIncB
+        XMLtoAFP_CurrDrawColor = savedCurrColor
 
         '== If FillColor, write BOX
         If x2aText.tboxFillColor <> "" Then
@@ -927,6 +949,7 @@ Partial Public Class clsConvert_XML2AFP
         End If
 
         '== Write out paragraphs
+        totalTboxHeight = 0
         For paraIdx = 0 To x2aText.tboxParagraphCount - 1
             thisParaHeight = JDXobj_ToAFPstream_AddPage_TextBox_Paragraph(x2aPage, x2aText.tboxParagraphs(paraIdx), x2aText, paraIdx, x2aText.tboxParagraphCount, disableWrite)
             totalTboxHeight = totalTboxHeight + thisParaHeight
