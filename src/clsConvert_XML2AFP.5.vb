@@ -99,6 +99,14 @@ Partial Public Class clsConvert_XML2AFP
                     End If
                 End If
                 scanPos = scanPos + 1
+                If scanPos > txtLen Then
+                    If startPos <= txtLen Then
+                        ReDim Preserve retLines(retLineCount)
+                        retLines(retLineCount) = Mid(txtString, startPos)
+                        retLineCount = retLineCount + 1
+                    End If
+                    Exit Do
+                End If
             Loop
         End If
     End Sub
@@ -369,8 +377,8 @@ Partial Public Class clsConvert_XML2AFP
                     ' count 0 and no border of its own. It is passed as a frame, so it is always
                     ' filled.
                     x2aTempRect.rectFillColor = x2aRect.rectBorderColor
-                    x2aTempRect.rectX_Inches = x2aRect.rectX_Inches
-                    x2aTempRect.rectY_Inches = x2aRect.rectY_Inches
+                    x2aTempRect.rectX_Inches = Str(currX_Inches)
+                    x2aTempRect.rectY_Inches = Str(currY_Inches)
                     x2aTempRect.rectHeight_Inches = x2aRect.rectBorderWidth_Inches
                     x2aTempRect.rectWidth_Inches = x2aRect.rectWidth_Inches
                     JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aTempRect, True, disableWrite)
@@ -378,7 +386,7 @@ Partial Public Class clsConvert_XML2AFP
                     'bottom border
                     x2aTempRect = Nothing
                     x2aTempRect.rectFillColor = x2aRect.rectBorderColor
-                    x2aTempRect.rectX_Inches = x2aRect.rectX_Inches
+                    x2aTempRect.rectX_Inches = Str(currX_Inches)
                     ' Str is used rather than ToString because Val reads the value back and both
                     ' always use a period as decimal separator. The bottom strip lies inside the
                     ' rectangle: y 1, height 2, border 0.1 gives 2.9.
@@ -390,8 +398,8 @@ Partial Public Class clsConvert_XML2AFP
                     'left border
                     x2aTempRect = Nothing
                     x2aTempRect.rectFillColor = x2aRect.rectBorderColor
-                    x2aTempRect.rectX_Inches = x2aRect.rectX_Inches
-                    x2aTempRect.rectY_Inches = x2aRect.rectY_Inches
+                    x2aTempRect.rectX_Inches = Str(currX_Inches)
+                    x2aTempRect.rectY_Inches = Str(currY_Inches)
                     x2aTempRect.rectHeight_Inches = x2aRect.rectHeight_Inches
                     x2aTempRect.rectWidth_Inches = x2aRect.rectBorderWidth_Inches
                     JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aTempRect, True, disableWrite)
@@ -400,7 +408,7 @@ Partial Public Class clsConvert_XML2AFP
                     x2aTempRect = Nothing
                     x2aTempRect.rectFillColor = x2aRect.rectBorderColor
                     x2aTempRect.rectX_Inches = Str(currX_Inches + x2aRect.rectWidth_Inches - x2aRect.rectBorderWidth_Inches)
-                    x2aTempRect.rectY_Inches = x2aRect.rectY_Inches
+                    x2aTempRect.rectY_Inches = Str(currY_Inches)
                     x2aTempRect.rectHeight_Inches = x2aRect.rectHeight_Inches
                     x2aTempRect.rectWidth_Inches = x2aRect.rectBorderWidth_Inches
                     JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aTempRect, True, disableWrite)
