@@ -363,7 +363,7 @@ Partial Public Class clsConvert_XML2AFP
 
         Dim iCtr As Integer
         Dim FinOK As Boolean
-        Dim inpLen As Long : inpLen = inpStream1Pos + compareLen - 1
+        Dim inpLen As Long : inpLen = inpStream1Pos + compareLen
 
 
         Dim tmpBytes1(0) As Byte
@@ -423,7 +423,7 @@ Partial Public Class clsConvert_XML2AFP
         outStream.Position = outStreamPos
 
         Dim FinOK As Boolean
-        Dim inpLen As Long : inpLen = inpStreamPos + copyLen - 1
+        Dim inpLen As Long : inpLen = inpStreamPos + copyLen
         Dim tmpBytes(0) As Byte
         Dim BlockReadLen As Integer
         BlockReadLen = 32000
