@@ -886,6 +886,7 @@ Partial Public Class clsConvert_XML2AFP
         tmpAFPstrLen = 0
 
         tempFont_Reader = New IO.FileStream(resFileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+        Try
 
         If fileIsBNR = False Then
             tmpAFPstrData = modAFP.AFP_BuildBRstring(resName, resType)
@@ -921,8 +922,10 @@ Partial Public Class clsConvert_XML2AFP
             outStreamPos = outStreamPos + tmpAFPstrLen
         End If
 
+        Finally
         tempFont_Reader.Close()
         tempFont_Reader.Dispose()
+        End Try
 
     End Sub
 
