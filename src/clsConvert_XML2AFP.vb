@@ -568,7 +568,7 @@ Partial Public Class clsConvert_XML2AFP
                             End If
                             radQuoteFont = newFont
                         End If
-                        x2aWords(j).wordHeight_Points = workTextHeight
+                        x2aWords(j).wordHeight_Points = Math.Max(x2aWords(j).wordHeight_Points, workTextHeight)
                     End If
                     workTextHeight = Val(Mid(newFont, 5, 2))
                     If (workTextHeight > x2aWords(j).wordHeight_Points) Then
