@@ -164,7 +164,9 @@ Public Class clsImageCacher
         If (matchIdx = -1) Then Return -1
 
         'by here, we found a hash match, so now compare the bytes, and verify that we have a complete match
-        Dim Equal As Boolean = ArrayB_Compare(ImageCache_Array(matchIdx).imgDataBytes, imgBytes)
+        Dim imgBytesUsed(0 To imgNumBytes - 1) As Byte
+        Array.Copy(imgBytes, 0, imgBytesUsed, 0, imgNumBytes)
+        Dim Equal As Boolean = ArrayB_Compare(ImageCache_Array(matchIdx).imgDataBytes, imgBytesUsed)
         If (Equal = False) Then
             Return -1
         End If
