@@ -44,7 +44,7 @@ Public Class clsListviewSorter
             ' Numbers are compared by value only when both cells parse, so "10" sorts after "9".
             ' Mixed cells fall through to a string comparison.
             If (IsNumeric(item_1) And IsNumeric(item_2)) Then
-                Return Val(item_1).CompareTo(Val(item_2))
+                Return CDbl(item_1).CompareTo(CDbl(item_2))
             ElseIf (IsDate(item_1) And IsDate(item_2)) Then
                 Return Date.Parse(item_1).CompareTo(Date.Parse(item_2))
             Else
@@ -54,7 +54,7 @@ Public Class clsListviewSorter
         Else
             ' Descending order swaps the arguments instead of negating the result.
             If (IsNumeric(item_1) And IsNumeric(item_2)) Then
-                Return Val(item_2).CompareTo(Val(item_1))
+                Return CDbl(item_2).CompareTo(CDbl(item_1))
             ElseIf (IsDate(item_1) And IsDate(item_2)) Then
                 Return Date.Parse(item_2).CompareTo(Date.Parse(item_1))
             Else
