@@ -76,9 +76,9 @@ Public Class frmColorInfo
 
         ' Val turns empty or non-numeric text into 0, so a cleared box counts as zero. Each value
         ' must be within 0 to 255, or Color.FromArgb throws.
-        Dim pxlR As Integer = CInt(Val(txTestRed.Text))
-        Dim pxlG As Integer = CInt(Val(txTestGreen.Text))
-        Dim pxlB As Integer = CInt(Val(txTestBlue.Text))
+        Dim pxlR As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestRed.Text))))
+        Dim pxlG As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestGreen.Text))))
+        Dim pxlB As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestBlue.Text))))
         txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(pxlR, pxlG, pxlB))
 
         Dim pxlC As Double, pxlM As Double, pxlY As Double, pxlK As Double
@@ -93,9 +93,9 @@ Public Class frmColorInfo
         Dim txSender As Control = DirectCast(sender, Control)
         If txSender.Focused = False Then Exit Sub
 
-        Dim pxlR As Integer = CInt(Val(txTestRed.Text))
-        Dim pxlG As Integer = CInt(Val(txTestGreen.Text))
-        Dim pxlB As Integer = CInt(Val(txTestBlue.Text))
+        Dim pxlR As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestRed.Text))))
+        Dim pxlG As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestGreen.Text))))
+        Dim pxlB As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestBlue.Text))))
         txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(pxlR, pxlG, pxlB))
 
         Dim pxlC As Double, pxlM As Double, pxlY As Double, pxlK As Double
@@ -110,9 +110,9 @@ Public Class frmColorInfo
         Dim txSender As Control = DirectCast(sender, Control)
         If txSender.Focused = False Then Exit Sub
 
-        Dim pxlR As Integer = CInt(Val(txTestRed.Text))
-        Dim pxlG As Integer = CInt(Val(txTestGreen.Text))
-        Dim pxlB As Integer = CInt(Val(txTestBlue.Text))
+        Dim pxlR As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestRed.Text))))
+        Dim pxlG As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestGreen.Text))))
+        Dim pxlB As Integer = Math.Max(0, Math.Min(255, CInt(Val(txTestBlue.Text))))
         txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(pxlR, pxlG, pxlB))
 
         Dim pxlC As Double, pxlM As Double, pxlY As Double, pxlK As Double
@@ -142,7 +142,7 @@ Public Class frmColorInfo
         txTestGreen.Text = CStr(CInt(pxlB))
         txTestBlue.Text = CStr(CInt(pxlG))
 
-        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(CInt(pxlR), CInt(pxlB), CInt(pxlG)))
+        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(Math.Max(0, Math.Min(255, CInt(pxlR))), Math.Max(0, Math.Min(255, CInt(pxlB))), Math.Max(0, Math.Min(255, CInt(pxlG)))))
     End Sub
 
     Private Sub frmColorInfo_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
@@ -168,7 +168,7 @@ Public Class frmColorInfo
         txTestGreen.Text = CStr(CInt(pxlB))
         txTestBlue.Text = CStr(CInt(pxlG))
 
-        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(CInt(pxlR), CInt(pxlB), CInt(pxlG)))
+        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(Math.Max(0, Math.Min(255, CInt(pxlR))), Math.Max(0, Math.Min(255, CInt(pxlB))), Math.Max(0, Math.Min(255, CInt(pxlG)))))
     End Sub
 
     Private Sub txTestYellow_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txTestYellow.TextChanged
@@ -186,7 +186,7 @@ Public Class frmColorInfo
         txTestGreen.Text = CStr(CInt(pxlB))
         txTestBlue.Text = CStr(CInt(pxlG))
 
-        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(CInt(pxlR), CInt(pxlB), CInt(pxlG)))
+        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(Math.Max(0, Math.Min(255, CInt(pxlR))), Math.Max(0, Math.Min(255, CInt(pxlB))), Math.Max(0, Math.Min(255, CInt(pxlG)))))
     End Sub
 
     Private Sub txTestBlack_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txTestBlack.TextChanged
@@ -204,6 +204,6 @@ Public Class frmColorInfo
         txTestGreen.Text = CStr(CInt(pxlB))
         txTestBlue.Text = CStr(CInt(pxlG))
 
-        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(CInt(pxlR), CInt(pxlB), CInt(pxlG)))
+        txTestExample.BackColor = Color.FromArgb(CInt(255), Color.FromArgb(Math.Max(0, Math.Min(255, CInt(pxlR))), Math.Max(0, Math.Min(255, CInt(pxlB))), Math.Max(0, Math.Min(255, CInt(pxlG)))))
     End Sub
 End Class
