@@ -83,6 +83,11 @@ Friend Class frmExtractPages
 					Exit Sub
 				Else
 					blnCust = Dir_Make(strPath)
+					If Not System.IO.Directory.Exists(strPath) Then
+						MsgBox("The path '" & strPath & "' could not be created.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "Create Path?")
+						Check4.CheckState = System.Windows.Forms.CheckState.Unchecked
+						Exit Sub
+					End If
 				End If
 			End If
 			
