@@ -204,7 +204,7 @@ Partial Friend Class frmMain
 		End If
 		
 		' The range check runs after the search, so out-of-range input opens nothing.
-		If theOffset < 1 Or theOffset > FileLen - 1 Then Exit Sub
+		If theOffset < 0 Or theOffset > FileLen - 1 Or ReturnString = "" Then Exit Sub
 		
 		AFPvwr_OpenPage(AFPvwr_FileName, pg + 1)
 	End Sub
@@ -284,10 +284,10 @@ Partial Friend Class frmMain
 		dx = CInt(dx * 100 / zoom * AFPvwr_PageDPIy / ScrHeight)
 		dy = CInt(dy * 100 / zoom * AFPvwr_PageDPIy / ScrHeight)
 
-		' Scroll positions become fractions of the bar's travel. For example Value 50 with Maximum
-		' 109 and LargeChange 8 gives 50 / 100 = 0.5.
-		ypos = VScroll1.Value / (VScroll1.Maximum - (VScroll1.LargeChange + 1))
-		xpos = HScroll1.Value / (HScroll1.Maximum - (HScroll1.LargeChange + 1))
+		' Scroll positions become fractions of the bar's travel. For example Value 51 with Maximum
+		' 109 and LargeChange 8 gives 51 / 102 = 0.5.
+		ypos = VScroll1.Value / (VScroll1.Maximum - VScroll1.LargeChange + 1)
+		xpos = HScroll1.Value / (HScroll1.Maximum - HScroll1.LargeChange + 1)
 
 		xscroll = 0
 		yscroll = 0

@@ -63,8 +63,8 @@ Partial Friend Class frmMain
 
         Dim vP, hP As Double
         ' Scroll position as a fraction of the travel, 0 at the top or left.
-        vP = VScroll1.Value / (VScroll1.Maximum - (VScroll1.LargeChange + 1))
-        hP = HScroll1.Value / (HScroll1.Maximum - (HScroll1.LargeChange + 1))
+        vP = VScroll1.Value / (VScroll1.Maximum - VScroll1.LargeChange + 1)
+        hP = HScroll1.Value / (HScroll1.Maximum - HScroll1.LargeChange + 1)
 
         Dim VAdjust, HAdjust As Integer
 
@@ -186,8 +186,8 @@ Partial Friend Class frmMain
         SelY2 = SelY2 * 100 / Zoom * AFPvwr_ScaledPageDPIy / H
 
         Dim vP, hP As Double
-        vP = VScroll1.Value / (VScroll1.Maximum - (VScroll1.LargeChange + 1))
-        hP = HScroll1.Value / (HScroll1.Maximum - (HScroll1.LargeChange + 1))
+        vP = VScroll1.Value / (VScroll1.Maximum - VScroll1.LargeChange + 1)
+        hP = HScroll1.Value / (HScroll1.Maximum - HScroll1.LargeChange + 1)
 
         Dim VAdjust, HAdjust As Integer
 
