@@ -75,7 +75,7 @@ Public Class frmPageObjects
                 End Select
                 ' Scale also resizes the child controls on pbxObjects, so the object overlays move
                 ' and resize with the page.
-                pbxObjects.Scale(New SizeF(newZ / 100, newZ / 100))
+                pbxObjects.Scale(New SizeF(newZ / objInspector_CurrZoom, newZ / objInspector_CurrZoom))
                 objInspector_CurrZoom = newZ
         End Select
 
