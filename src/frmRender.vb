@@ -34,7 +34,11 @@ Friend Class frmRender
         End If
     End Sub
 
+    Private mLastWindowState As System.Windows.Forms.FormWindowState = System.Windows.Forms.FormWindowState.Normal
+
     Private Sub frmRender_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+        Dim lLeftPct As Double
+        Dim lTopPct As Double
 
         'Resize the scroll bars to fit neatly inside the form
         VScrollBar1.Left = Me.ClientRectangle.Width - VScrollBar1.Width
@@ -51,6 +55,16 @@ Friend Class frmRender
         ' the area to their left and above them.
         PictureBox1.Width = VScrollBar1.Left - PictureBox1.Left
         PictureBox1.Height = HScrollBar1.Top - PictureBox1.Top
+
+        'Maximizing does not raise ResizeEnd, so redraw the enlarged area here
+        If Me.WindowState <> mLastWindowState Then
+            mLastWindowState = Me.WindowState
+            If mLastWindowState = System.Windows.Forms.FormWindowState.Maximized Then
+                lTopPct = (VScrollBar1.Value / (VScrollBar1.Maximum - VScrollBar1.LargeChange + 1)) * 100
+                lLeftPct = (HScrollBar1.Value / (HScrollBar1.Maximum - HScrollBar1.LargeChange + 1)) * 100
+                ObjRender_RedrawImage(AFPexp_RenderZoomPct, AFPexp_RenderScaledDPIx, AFPexp_RenderScaledDPIy, PictureBox1, lLeftPct, lTopPct)
+            End If
+        End If
 
     End Sub
 
