@@ -69,6 +69,7 @@ Public Class frmSearchFiles
 
     For i = 0 To itemCnt - 1 Step 1
 
+      If i >= lvFilesIn.Items.Count Then Exit For
       afpFilePath = lvFilesIn.Items(i).Name
       ' Reset before the cancel check so the status never shows the previous file's page count.
       currFilePgCount = 0
