@@ -9,7 +9,7 @@ Partial Module modAFPviewer
 	''' Extract Pages to PDF from frmExtractPages. Without useThumbsSel it is AFPvwr_ConvertPages_2_PDF
 	''' for startPage to endPage. With it, the pages are the thumbnails selected in frmThumbs, in
 	''' selection order, as its siblings (_XML_NEW, _TIF_NEW) take them: one file holds them all
-	''' (Convert_AFPtoPDF_PageArray), or each page gets its own file numbered by its place in the list.
+	''' (Convert_AFPtoPDF_PageArray), or each page gets its own file numbered by its page number.
 	''' </summary>
 	Public Sub AFPvwr_ConvertPages_2_PDF_NEW(ByVal startPage As Integer, ByVal endPage As Integer, ByVal outputDir As String, ByVal cropWidthInches As Single, ByVal cropHeightInches As Single, ByVal createMultiPageFile As Boolean, ByVal overlayImage As String, ByVal useThumbsSel As Boolean)
 		Dim n As Integer
@@ -156,7 +156,7 @@ again_fontmap:
 		Else
 			For n = 0 To iPagesListOffset.Length - 1
 				pgOverlayFile(0) = m_PageOverlayFiles(n)
-				AFPstatus = modConvert_AFP2PDF.Convert_AFPtoPDF(AFPvwr_FileName, outputDir & pdfFileTitle & "_Pg" & VB6.Format(n + 1, "####00000000") & ".PDF", iPagesListOffset(n), 1, afpResPaths, m_IncludeOnly, AFPvwr_PDFfontsPath, m_FontNames, m_FontSizes, AFPvwr_PDFimagesPath, pgReqs_Notes, pgOverlayFile, m_BoxClipX, m_BoxClipY, False, -1)
+				AFPstatus = modConvert_AFP2PDF.Convert_AFPtoPDF(AFPvwr_FileName, outputDir & pdfFileTitle & "_Pg" & VB6.Format(iPagesList(n) + 1, "####00000000") & ".PDF", iPagesListOffset(n), 1, afpResPaths, m_IncludeOnly, AFPvwr_PDFfontsPath, m_FontNames, m_FontSizes, AFPvwr_PDFimagesPath, pgReqs_Notes, pgOverlayFile, m_BoxClipX, m_BoxClipY, False, -1)
 				If AFPvwr_StopExtract Then Exit For
 			Next
 		End If

@@ -142,7 +142,7 @@ Partial Module modAFPviewer
                 ' later prompt while it stays True.
                 If Not AFPvwr_NoErrReport Then
                     Dim iMsg As Integer
-                    iMsg = AFPvwr_ShowMsgBox("Missing " & resType & " Resource '" & resName & "'." & vbCrLf & vbCrLf & "Do you want to continue to see these messages for this file?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2, "Missing Resource")
+                    iMsg = AFPvwr_ShowMsgBox("Missing " & resType & " Resource '" & resName & "'." & vbCrLf & vbCrLf & "Do you want to continue to see these messages for this file?", MsgBoxStyle.YesNo + MsgBoxStyle.Critical + MsgBoxStyle.DefaultButton2, "Missing Resource")
                     If iMsg = vbNo Then AFPvwr_NoErrReport = True
                 End If
                 bFound = False
@@ -444,18 +444,18 @@ FindIt1:
 
         resPath = AFPvwr_AFPresPath & "; " & AFPvwr_AFPresSubPaths
 
-        ' This test uses startPage and endPage even when the pages come from the thumbnail
-        ' selection.
-        If createMultiPageFile Or startPage = endPage Then
+        ' This test uses the page list, so it holds whether the pages come from the range or the
+        ' thumbnail selection.
+        If createMultiPageFile Or iPagesListOffset.Length = 1 Then
             'Create ONE file or only ONE page selected
             iRetV = modConvert_AFP2XML.Convert_AFPtoXML_PageArray(AFPvwr_FileName, iPagesListOffset, iPagesRepeat, iPagesListOffset.Length, resPath, outputDir & sFileTitle & ".XML")
         Else
             'Create page oriented files
             For n = 0 To iPagesListOffset.Length - 1
                 pageOffset = iPagesListOffset(n)
-                ' Files are numbered by position in the list, not by page number. Selecting pages
-                ' 3 and 7 writes _Pg00000001 and _Pg00000002.
-                iRetV = modConvert_AFP2XML.Convert_AFPtoXML(AFPvwr_FileName, pageOffset, 1, resPath, outputDir & sFileTitle & "_Pg" & VB6.Format(n + 1, "####00000000") & ".XML")
+                ' Files are numbered by page number. Selecting pages 3 and 7 writes _Pg00000003
+                ' and _Pg00000007.
+                iRetV = modConvert_AFP2XML.Convert_AFPtoXML(AFPvwr_FileName, pageOffset, 1, resPath, outputDir & sFileTitle & "_Pg" & VB6.Format(iPagesList(n) + 1, "####00000000") & ".XML")
             Next
         End If
 
@@ -571,17 +571,17 @@ ExitHere:
         pageOffset = AFPvwr_FilePageOffsets(startPage - 1)
 
         ' ExtractPages3 takes the explicit offset list, so the pages need not be contiguous. The
-        ' file name is still built from startPage and endPage.
-        If createMultiPageFile Or startPage = endPage Then
+        ' file name is built from the lowest and highest pages in the list.
+        If createMultiPageFile Or iPagesListOffset.Length = 1 Then
             'Create ONE file for ALL pages
-            iRetV = modAFP.AFPfile_ExtractPages3(AFPvwr_FileName, iPagesListOffset, iPagesListOffset.Length, outputDir & "Pages " & startPage & "-" & endPage & " from " & sFileTitle & ".AFP", embedResources, "", cropWidth_Inches, cropHeight_Inches, True)
+            iRetV = modAFP.AFPfile_ExtractPages3(AFPvwr_FileName, iPagesListOffset, iPagesListOffset.Length, outputDir & "Pages " & (iPageMin + 1) & "-" & (iPageMax + 1) & " from " & sFileTitle & ".AFP", embedResources, "", cropWidth_Inches, cropHeight_Inches, True)
         Else
             'Create page oriented files
             For n = 0 To iPagesList.Length - 1
 
                 pageOffset = iPagesListOffset(n)
 
-                iRetV = modAFP.AFPfile_ExtractPages2(AFPvwr_FileName, pageOffset, 1, outputDir & sFileTitle & "_Pg" & VB6.Format(n + 1, "####00000000") & ".AFP", embedResources, "", cropWidth_Inches, cropHeight_Inches, True)
+                iRetV = modAFP.AFPfile_ExtractPages2(AFPvwr_FileName, pageOffset, 1, outputDir & sFileTitle & "_Pg" & VB6.Format(iPagesList(n) + 1, "####00000000") & ".AFP", embedResources, "", cropWidth_Inches, cropHeight_Inches, True)
 
             Next n
         End If
@@ -884,8 +884,8 @@ ExitHere:
         Dim sDate As String, sTime As String
         Dim retStr As String
 
-        sDate = File_GetDateModified(AFPvwr_FileName)
-        sTime = File_GetTimeModified(AFPvwr_FileName)
+        sDate = File_GetDateModified(aFileName)
+        sTime = File_GetTimeModified(aFileName)
 
         'NOTE: File_GetDate_Modified returns m/d/yyyy
         sDate = VB.Replace(sDate, "/", "-")

@@ -111,6 +111,13 @@ Public Class ExtractTests
                    ' one Begin Document (D3A8A8) and one End Document (D3A9A8)
                    Assert.Equal(1, afpText.Split({ChrW(&HD3) & ChrW(&HA8) & ChrW(&HA8)}, StringSplitOptions.None).Length - 1)
                    Assert.Equal(1, afpText.Split({ChrW(&HD3) & ChrW(&HA9) & ChrW(&HA8)}, StringSplitOptions.None).Length - 1)
+
+                   ' selected thumbnails 2 and 3, a file a page (start and end both 1): each file named by its page
+                   Directory.Delete(outDir, True) : Directory.CreateDirectory(outDir)
+                   SelectThumbnail(2) : Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items(2).Selected = True
+                   AFPvwr_ConvertPages_2_AFP_NEW(1, 1, outDir, True, False, 0, 0, True)
+                   Assert.Equal(1, PageCount(Path.Combine(outDir, "extest_Pg00000002.AFP")))
+                   Assert.Equal(1, PageCount(Path.Combine(outDir, "extest_Pg00000003.AFP")))
                    Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
                    AFPvwr_CloseFile()
                    Directory.Delete(outDir, True) : File.Delete(fn)
@@ -147,6 +154,23 @@ Public Class ExtractTests
                    Dim files() As String = Directory.GetFiles(outDir)
                    Assert.Equal(1, files.Length)
                    Assert.EndsWith("extest_Pg00000002.PNG", files(0))
+                   Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
+                   AFPvwr_CloseFile()
+                   Directory.Delete(outDir, True) : File.Delete(fn)
+               End Sub)
+    End Sub
+
+    ' Extract Pages to XML, Selected Thumbnails 2 and 3, a file a page (start and end both 1): one
+    ' file for each page, named by its page.
+    <Fact>
+    Public Sub SelectedPagesToXML()
+        RunSTA(Sub()
+                   Dim fn As String = Nothing
+                   Dim outDir As String = OpenTwoPageFile(fn, True)
+                   SelectThumbnail(2) : Global.AFPviewer.My.MyProject.Forms.frmThumbs.ListViewThumbs.Items(2).Selected = True
+                   AFPvwr_ConvertPages_2_XML_NEW(1, 1, outDir, False, True)
+                   Assert.Contains("Zebra", File.ReadAllText(Path.Combine(outDir, "extest_Pg00000002.XML")))
+                   Assert.Contains("Mango", File.ReadAllText(Path.Combine(outDir, "extest_Pg00000003.XML")))
                    Global.AFPviewer.My.MyProject.Forms.frmThumbs.Close()
                    AFPvwr_CloseFile()
                    Directory.Delete(outDir, True) : File.Delete(fn)
