@@ -66,6 +66,7 @@ Module modAcroPDF
         pdfPageRotation = 0
 
         Dim AcroApp As Acrobat.AcroApp
+        Dim AcroPdDoc As Acrobat.AcroPDDoc = Nothing
         Dim AcrobatPr() As System.Diagnostics.Process = New System.Diagnostics.Process(0) {}
         AcrobatPr = System.Diagnostics.Process.GetProcessesByName("Acrobat.exe")
         Dim nAcrobatInstances As Integer = AcrobatPr.Length
@@ -80,7 +81,6 @@ Module modAcroPDF
                         New System.Guid("85DE1C45-2C66-101B-B02E-04021C009402"))), Acrobat.AcroApp)
             End If
 
-            Dim AcroPdDoc As Acrobat.AcroPDDoc
             AcroPdDoc = CType(System.Activator.CreateInstance( _
                             System.Runtime.InteropServices.Marshal.GetTypeFromCLSID( _
                                     New System.Guid("FF76CB60-2E68-101B-B02E-04021C009402"))), Acrobat.AcroPDDoc)
@@ -95,6 +95,7 @@ Module modAcroPDF
             numPagesInThisDoc = AcroPdDoc.GetNumPages()
             ' pdfPageIdx is zero-based, so a three-page file accepts 0 to 2.
             If pdfPageIdx > numPagesInThisDoc - 1 Then
+                AcroPDF_CloseAndExit(AcroPdDoc, AcroApp, nAcrobatInstances = 0)
                 Return False
             End If
             pdfPage = CType(AcroPdDoc.AcquirePage(pdfPageIdx), Acrobat.AcroPDPage)
@@ -131,6 +132,7 @@ Module modAcroPDF
             System.GC.Collect()
 
         Catch ex As Exception
+            AcroPDF_CloseAndExit(AcroPdDoc, AcroApp, nAcrobatInstances = 0)
             retVal = False
             Return retVal
         End Try
@@ -205,7 +207,8 @@ Module modAcroPDF
             ' displayAtDPI above 23592 overflows the Short and the OverflowException leaves the
             ' function.
             Dim scale As Short = displayDPI / 72 * 100
-            Dim AcroApp As Acrobat.AcroApp
+            Dim AcroApp As Acrobat.AcroApp = Nothing
+            Dim AcroPdDoc As Acrobat.AcroPDDoc = Nothing
             Try
 
                 AcroApp = Nothing
@@ -216,7 +219,6 @@ Module modAcroPDF
                             New System.Guid("85DE1C45-2C66-101B-B02E-04021C009402"))), Acrobat.AcroApp)
                 End If
 
-                Dim AcroPdDoc As Acrobat.AcroPDDoc
                 AcroPdDoc = CType(System.Activator.CreateInstance( _
                                 System.Runtime.InteropServices.Marshal.GetTypeFromCLSID( _
                                         New System.Guid("FF76CB60-2E68-101B-B02E-04021C009402"))), Acrobat.AcroPDDoc)
@@ -288,7 +290,7 @@ Module modAcroPDF
                 System.GC.Collect()
 
             Catch ex As Exception
-
+                AcroPDF_CloseAndExit(AcroPdDoc, AcroApp, nInstances = 0)
             End Try
 
             ' A bitmap ends the retries. After four failed attempts Nothing is returned.
@@ -355,7 +357,8 @@ Module modAcroPDF
 
     Private Function AcroPDF_GetNumPages_PRV(ByVal pdfFileName As String) As Integer
 
-        Dim AcroApp As Acrobat.AcroApp
+        Dim AcroApp As Acrobat.AcroApp = Nothing
+        Dim AcroPdDoc As Acrobat.AcroPDDoc = Nothing
         Dim AcrobatPr() As System.Diagnostics.Process = New System.Diagnostics.Process(0) {}
         AcrobatPr = System.Diagnostics.Process.GetProcessesByName("Acrobat.exe")
         Dim nAcrobatInstances As Integer = AcrobatPr.Length
@@ -373,7 +376,6 @@ Module modAcroPDF
                         New System.Guid("85DE1C45-2C66-101B-B02E-04021C009402"))), Acrobat.AcroApp)
             End If
 
-            Dim AcroPdDoc As Acrobat.AcroPDDoc
             AcroPdDoc = CType(System.Activator.CreateInstance( _
                             System.Runtime.InteropServices.Marshal.GetTypeFromCLSID( _
                                     New System.Guid("FF76CB60-2E68-101B-B02E-04021C009402"))), Acrobat.AcroPDDoc)
@@ -397,11 +399,32 @@ Module modAcroPDF
             System.GC.Collect()
 
         Catch ex As Exception
-
+            AcroPDF_CloseAndExit(AcroPdDoc, AcroApp, nAcrobatInstances = 0)
         End Try
         Return pageCount
 
     End Function
+
+    Private Sub AcroPDF_CloseAndExit(ByVal AcroPdDoc As Acrobat.AcroPDDoc, ByVal AcroApp As Acrobat.AcroApp, ByVal exitApp As Boolean)
+        Try
+            If Not IsNothing(AcroPdDoc) Then AcroPdDoc.Close()
+        Catch ex As Exception
+            ex = Nothing
+        End Try
+        Try
+            If Not IsNothing(AcroPdDoc) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(AcroPdDoc)
+        Catch ex As Exception
+            ex = Nothing
+        End Try
+        Try
+            If exitApp AndAlso Not IsNothing(AcroApp) Then
+                AcroApp.Exit()
+                System.Runtime.InteropServices.Marshal.FinalReleaseComObject(AcroApp)
+            End If
+        Catch ex As Exception
+            ex = Nothing
+        End Try
+    End Sub
 
     Private Sub AcroPDF_GetDisplayInfo( _
                                     ByRef dispW As Integer, _
