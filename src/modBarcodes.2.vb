@@ -195,7 +195,7 @@ Partial Module modBarcodes
     End Sub
 
     ''' <summary>
-    ''' Weighted Mod 43 check character. charBars must still hold the base patterns.
+    ''' Mod 43 check character from the unweighted sum. charBars must still hold the base patterns.
     ''' </summary>
     Public Sub BarCode_Code39_CalculateCheckDigit(ByVal bdaBCdata As String,
                                                   ByRef charBars() As String,
@@ -243,24 +243,17 @@ Partial Module modBarcodes
 
             isFound = False
 
-            ' Characters not in b, such as lowercase or control codes, add nothing but still
-            ' advance the weight. b(43) to b(46) never match a data character.
-            For x As Integer = 0 To b.Length - 1
-
-                'Use x to get the values and weights.
-                If b(x) = Mid(bdaBCdata, i, 1) Then
-                    weightedValue = weightedValue + x * weight
-                    isFound = True
-                    Exit For
-                End If
-
+            ' A shifted character adds its shift symbol ($ 39, % 42, / 40, + 41) and its letter.
+            For Each x As Integer In BarCode_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+                weightedValue = weightedValue + If(x > 42, CInt(Choose(x - 42, 39, 42, 40, 41)), x)
+                isFound = True
             Next x
 
             weight = weight + 1
 
-            ' Weights run 1..20 from the rightmost character and then restart at 1. For "AB": B =
-            ' 11 at weight 1 and A = 10 at weight 2, so the sum is 31; 31 Mod 43 = 31, which is
-            ' "V".
+            ' Weights run 1..20 from the rightmost character and then restart at 1, but the Mod 43
+            ' sum does not use them. For "AB": B = 11 and A = 10, so the sum is 21; 21 Mod 43 =
+            ' 21, which is "L".
             If weight > 20 Then
                 weight = 1
             End If
@@ -284,13 +277,13 @@ Partial Module modBarcodes
         ' The prefixes are read from the table before the loops below overwrite entries 36, 37, 43
         ' and 47, so these four lines must come first. The literal values above are replaced here
         ' before any use.
-        char45 = charBars(37)
-        char36 = charBars(36)
-        char43 = charBars(47)
-        char37 = charBars(43)
+        char45 = charBars(37) & " "
+        char36 = charBars(36) & " "
+        char43 = charBars(47) & " "
+        char37 = charBars(43) & " "
 
-        ' Each extended entry is a prefix pattern joined directly to a base letter pattern with no
-        ' separator, so it renders as two symbols.
+        ' Each extended entry is a prefix pattern, a separator and a base letter pattern, so it
+        ' renders as two symbols.
         charBars(0) = char45 & charBars(85) 'NUL
 
         For i = 0 To 25
@@ -298,7 +291,7 @@ Partial Module modBarcodes
         Next
 
         For i = 0 To 4
-            charBars(27 + i) = char36 & charBars(65 + i) 'ESC-US
+            charBars(27 + i) = char45 & charBars(65 + i) 'ESC-US
         Next
 
         For i = 0 To 11
@@ -310,18 +303,18 @@ Partial Module modBarcodes
         charBars(58) = char43 & charBars(90) 'Code 58
 
         For i = 0 To 4
-            charBars(59 + i) = char43 & charBars(65 + i + 5) 'Codes 59-63
+            charBars(59 + i) = char45 & charBars(65 + i + 5) 'Codes 59-63
         Next
         charBars(64) = char45 & charBars(86) 'Code 64
         For i = 0 To 4
-            charBars(91 + i) = char43 & charBars(65 + i + 5 + 5) 'Codes 91-95
+            charBars(91 + i) = char45 & charBars(65 + i + 5 + 5) 'Codes 91-95
         Next
-        charBars(96) = char45 & charBars(86)  'Code 96
+        charBars(96) = char45 & charBars(87)  'Code 96
         For i = 0 To 25
-            charBars(97 + i) = char36 & charBars(65 + i) 'a-z
+            charBars(97 + i) = char37 & charBars(65 + i) 'a-z
         Next
         For i = 0 To 4
-            charBars(123 + i) = char43 & charBars(65 + i + 5 + 5 + 5) 'Codes 123-127
+            charBars(123 + i) = char45 & charBars(65 + i + 5 + 5 + 5) 'Codes 123-127
         Next
 
     End Sub
@@ -488,24 +481,23 @@ Partial Module modBarcodes
 
             isFound = False
 
-            For x As Integer = 0 To b.Length - 1
+            ' A shifted character counts as two symbols, the shift and then the letter, each
+            ' taking its own weight from the right.
+            Dim symbolValues() As Integer = BarCode_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+            For x As Integer = symbolValues.Length - 1 To 0 Step -1
 
-                'Use x to get the values and weights.
-                If b(x) = Mid(bdaBCdata, i, 1) Then
-                    weightedValue = weightedValue + x * weight
-                    isFound = True
-                    Exit For
+                weightedValue = weightedValue + symbolValues(x) * weight
+                isFound = True
+
+                weight = weight + 1
+
+                ' Weights run 1..20 from the rightmost symbol and then restart at 1, reduced Mod
+                ' 47. For "AB": 31 Mod 47 = 31, which is "V".
+                If weight > 20 Then
+                    weight = 1
                 End If
 
             Next x
-
-            weight = weight + 1
-
-            ' This uses the same weighting as Code 39 but reduces Mod 47. For "AB": 31 Mod 47 =
-            ' 31, which is "V".
-            If weight > 20 Then
-                weight = 1
-            End If
 
         Next
 
@@ -584,23 +576,20 @@ Partial Module modBarcodes
         Dim weightedValue As Integer = checkIntC
         For i = bdaBCdata.Length To 1 Step -1
 
-            For x As Integer = 0 To b.Length - 1
+            Dim symbolValues() As Integer = BarCode_Code93_GetSymbolValues(Asc(Mid(bdaBCdata, i, 1)))
+            For x As Integer = symbolValues.Length - 1 To 0 Step -1
 
-                'Use x to get the values and weights.
-                If b(x) = Mid(bdaBCdata, i, 1) Then
-                    weightedValue = weightedValue + x * weight
-                    Exit For
+                weightedValue = weightedValue + symbolValues(x) * weight
+
+                weight = weight + 1
+
+                ' K weights run 2..15 on the first cycle, then 1..15. For "AB": 31 + 11*2 + 10*3 = 83,
+                ' and 83 Mod 47 = 36, which gives "-".
+                If weight > 15 Then
+                    weight = 1
                 End If
 
             Next x
-
-            weight = weight + 1
-
-            ' K weights run 2..15 on the first cycle, then 1..15. For "AB": 31 + 11*2 + 10*3 = 83,
-            ' and 83 Mod 47 = 36, which gives "-".
-            If weight > 15 Then
-                weight = 1
-            End If
 
         Next
 
@@ -630,6 +619,33 @@ Partial Module modBarcodes
 
     End Sub
 
+    ''' <summary>
+    ''' Symbol values for one data character in encoded order. A shifted character gives the
+    ''' shift value (43-46) followed by the letter value.
+    ''' </summary>
+    Private Function BarCode_Code93_GetSymbolValues(ByVal ch As Integer) As Integer()
+        Select Case ch
+            Case 0 : Return {44, 30}
+            Case 1 To 26 : Return {43, ch + 9}
+            Case 27 To 31 : Return {44, ch - 17}
+            Case 32 : Return {38}
+            Case 33 To 44 : Return {45, ch - 23}
+            Case 45 : Return {36}
+            Case 46 : Return {37}
+            Case 47 : Return {45, 24}
+            Case 48 To 57 : Return {ch - 48}
+            Case 58 : Return {45, 35}
+            Case 59 To 63 : Return {44, ch - 44}
+            Case 64 : Return {44, 31}
+            Case 65 To 90 : Return {ch - 55}
+            Case 91 To 95 : Return {44, ch - 71}
+            Case 96 : Return {44, 32}
+            Case 97 To 122 : Return {46, ch - 87}
+            Case 123 To 127 : Return {44, ch - 98}
+            Case Else : Return {0}
+        End Select
+    End Function
+
     Private Sub BarCode_Code93_GetExtendedCodes(ByRef charBars() As String, ByVal isCode39 As Boolean)
 
         Dim char45 As String = "111011010" '-
@@ -652,7 +668,7 @@ Partial Module modBarcodes
         Next
 
         For i = 0 To 4
-            charBars(27 + i) = char36 & charBars(65 + i) 'ESC-US
+            charBars(27 + i) = char45 & charBars(65 + i) 'ESC-US
         Next
 
         For i = 0 To 11
@@ -664,18 +680,18 @@ Partial Module modBarcodes
         charBars(58) = char43 & charBars(90) 'Code 58
 
         For i = 0 To 4
-            charBars(59 + i) = char43 & charBars(65 + i + 5) 'Codes 59-63
+            charBars(59 + i) = char45 & charBars(65 + i + 5) 'Codes 59-63
         Next
         charBars(64) = char45 & charBars(86) 'Code 64
         For i = 0 To 4
-            charBars(91 + i) = char43 & charBars(65 + i + 5 + 5) 'Codes 91-95
+            charBars(91 + i) = char45 & charBars(65 + i + 5 + 5) 'Codes 91-95
         Next
-        charBars(96) = char45 & charBars(86)  'Code 96
+        charBars(96) = char45 & charBars(87)  'Code 96
         For i = 0 To 25
-            charBars(97 + i) = char36 & charBars(65 + i) 'a-z
+            charBars(97 + i) = char37 & charBars(65 + i) 'a-z
         Next
         For i = 0 To 4
-            charBars(123 + i) = char43 & charBars(65 + i + 5 + 5 + 5) 'Codes 123-127
+            charBars(123 + i) = char45 & charBars(65 + i + 5 + 5 + 5) 'Codes 123-127
         Next
 
     End Sub
