@@ -139,8 +139,6 @@ Partial Module modBarcodes
         Select Case bddModifier
             Case 1 : 'no checksum
             Case 2 'checksum MOD 10
-                CheckSumCharacter = Val(Right(bdaBCdata, 1))
-                bdaBCdata = bdaBCdata & CheckSumCharacter
                 CheckSumCharacter = BarCode_MSI_CalculateChecDigit_IBM10(bdaBCdata)
                 bdaBCdata = bdaBCdata & CheckSumCharacter
             Case 3 'checksum MOD 10
