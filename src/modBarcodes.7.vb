@@ -68,7 +68,7 @@ Partial Module modBarcodes
         Const one$ = "100-00"
         Const two$ = "200-00"
         Const three$ = "00-000"
-        Const four$ = "0-000"
+        Const four$ = "0-0000"
         Const five$ = "-00005"
         Const six$ = "-00006"
         Const seven$ = "-00007"
