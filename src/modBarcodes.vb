@@ -382,9 +382,10 @@ Partial Module modBarcodes
         Select Case bddModifier
             Case 1
             Case 2
-                ' The check value is appended as decimal text, so values 10 to 15 add two
-                ' characters.
-                bdaBCdata = bdaBCdata & BarCode_Codabar_CalculateCheckDigit(bdaBCdata)
+                ' The check value is inserted as its Codabar character just before the stop
+                ' character.
+                Dim chkVal As Integer = BarCode_Codabar_CalculateCheckDigit(bdaBCdata)
+                bdaBCdata = Left(bdaBCdata, bdaBCdata.Length - 1) & Mid("0123456789-$:/.+", chkVal + 1, 1) & Right(bdaBCdata, 1)
         End Select
         Dim theCodeString As String = ""
         Dim theCodeN As Integer = 0
@@ -425,9 +426,9 @@ Partial Module modBarcodes
         Dim CheckWeight As Integer = 0
         Dim RollingWeight As Integer = 1
         For i = 1 To bdaBCdata.Length
-            ' Val reads each character alone, so only digits add to the sum; letters and
-            ' punctuation count 0. Example: "a123" sums to 6, giving 16 - 6 = 10.
-            CheckWeight += CInt(Val(Mid(bdaBCdata, i, 1)))
+            ' Each character adds its Codabar value: digits 0 to 9, "-$:/.+" 10 to 15, and the
+            ' start and stop letters 16 to 19 (alternate letters give the same value mod 16).
+            CheckWeight += (InStr("0123456789-$:/.+ABCDTN*E", UCase(Mid(bdaBCdata, i, 1))) - 1) Mod 20
         Next
 
         ' A sum that is already a multiple of 16 gives 0 rather than 16.
@@ -669,9 +670,9 @@ Partial Module modBarcodes
     Private Function BarCode_Code128_ConvertAsciiToCodes_GetCodeFromAsciiValue(inpAsc As Integer, currMode As String) As Integer
         Dim retCode As Integer = -1
         If currMode = "A" Then
-            ' In set A, control characters 0 to 31 map to values 64 to 95, and characters above 32
-            ' map to their ASCII value minus 32.
-            If inpAsc > 32 Then retCode = inpAsc - 32 Else retCode = inpAsc + 64
+            ' In set A, control characters 0 to 31 map to values 64 to 95, and characters from 32
+            ' up map to their ASCII value minus 32.
+            If inpAsc >= 32 Then retCode = inpAsc - 32 Else retCode = inpAsc + 64
         Else
             ' In set B the value is ASCII minus 32, e.g. "A" (65) gives 33.
             retCode = inpAsc - 32
