@@ -915,13 +915,13 @@ Partial Public Class clsConvert_XML2AFP
         Dim totalTboxHeight As Double : totalTboxHeight = 0
         Dim thisParaHeight As Double : thisParaHeight = 0
         Dim tObj As VELVODOR_Rect
-        Dim savedCurrX As Object = XMLtoAFP_CurrX_Inches
-        Dim savedCurrY As Object = XMLtoAFP_CurrY_Inches
-        Dim savedCurrFont As Object = XMLtoAFP_CurrFontInternalID
-        Dim savedCurrLineInc As Object = XMLtoAFP_CurrLineInc_Inches
-        Dim savedCurrIncA As Object = XMLtoAFP_CurrParaIncA_Inches
-        Dim savedCurrIncB As Object = XMLtoAFP_CurrParaIncB_Inches
-        Dim savedCurrColor As Object = XMLtoAFP_CurrDrawColor
+        Dim savedCurrX As Double = XMLtoAFP_CurrX_Inches
+        Dim savedCurrY As Double = XMLtoAFP_CurrY_Inches
+        Dim savedCurrFont As String = XMLtoAFP_CurrFontInternalID
+        Dim savedCurrLineInc As String = XMLtoAFP_CurrLineInc_Inches
+        Dim savedCurrIncA As Double = XMLtoAFP_CurrParaIncA_Inches
+        Dim savedCurrIncB As Double = XMLtoAFP_CurrParaIncB_Inches
+        Dim savedCurrColor As String = XMLtoAFP_CurrDrawColor
         'Paragraph
         For paraIdx = 0 To x2aText.tboxParagraphCount - 1
             thisParaHeight = JDXobj_ToAFPstream_AddPage_TextBox_Paragraph(x2aPage, x2aText.tboxParagraphs(paraIdx), x2aText, paraIdx, x2aText.tboxParagraphCount, True)

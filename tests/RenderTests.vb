@@ -86,15 +86,12 @@ Public Class RenderTests
     End Function
 
     ' a bar code object at (x, y) with its BDD at 100 DPI: 2-pixel modules, bars 30 pixels high times
-    ' the height multiplier, in black; data are digits
+    ' the height multiplier, in black; the data in EBCDIC
     Private Shared Function BarcodeObject(ByVal x As Integer, ByVal y As Integer, ByVal codeType As Integer, ByVal modifier As Integer,
                                           ByVal heightMultiplier As Integer, ByVal digits As String) As String
         Dim bdd As String = Chr(0) & Chr(0) & B2(1000) & B2(1000) & B2(190) & B2(80) & B2(0) & Chr(codeType) & Chr(modifier) &
                             Chr(&HFF) & B2(&HFF07) & Chr(20) & B2(30) & Chr(heightMultiplier) & B2(&HFFFF)
-        Dim data As String = ""
-        For Each d As Char In digits
-            data &= afp.AFP_ascii2ebcdic_String(d)
-        Next
+        Dim data As String = afp.AFP_ascii2ebcdic_String(digits)
         Return Fld(&HD3A8EB, Name8) & afp.AFP_BuildOBPstring(x, y, 0, 0, 0, 0, 1, False) & Fld(&HD3A6EB, bdd) &
                Fld(&HD3EEEB, Chr(0) & B2(0) & B2(0) & data) & Fld(&HD3A9EB, Name8)
     End Function
