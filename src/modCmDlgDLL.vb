@@ -134,8 +134,8 @@ Module modCmDlgDLL
 
         ' The filter is one description/pattern pair, e.g. "Text Files" and "*.txt" give "Text
         ' Files|*.txt".
-        sFilters = sFileType & "|" & sFilePattern
         If Microsoft.VisualBasic.Right(sFilePattern, 1) = "|" Then sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+        sFilters = sFileType & "|" & sFilePattern
 
         myOpenFileDialog.AddExtension = True
         ' With both checks on, a returned name referred to an existing file when the dialog
@@ -194,8 +194,8 @@ Module modCmDlgDLL
         ReDim retSelFileNames(0)
         retSelFileCount = 0
 
-        sFilters = sFileType & "|" & sFilePattern
         If Microsoft.VisualBasic.Right(sFilePattern, 1) = "|" Then sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+        sFilters = sFileType & "|" & sFilePattern
 
         myOpenFileDialog.AddExtension = True
         myOpenFileDialog.CheckFileExists = True
@@ -454,8 +454,8 @@ Module modCmDlgDLL
         Dim sFilters As String
         Dim success As String
 
-        sFilters = sFileType & "|" & sFilePattern
         If Microsoft.VisualBasic.Right(sFilePattern, 1) = "|" Then sFilePattern = Microsoft.VisualBasic.Left(sFilePattern, Len(sFilePattern) - 1)
+        sFilters = sFileType & "|" & sFilePattern
 
         mySaveFileDialog.AddExtension = True
         mySaveFileDialog.CheckPathExists = True
