@@ -188,6 +188,7 @@ Class clsConvert_DMF2DC
         Dim fNum As Long
         Dim fOpen_OK As Boolean
         fOpen_OK = FileNum_OpenBINARY_ReadOnly(dmfFileName, fNum)
+        If Not fOpen_OK Then Return False
         Dim fileSize As Long = FileNum_GetFileSize(fNum)
 
         Dim highestY As Double = 11
@@ -213,7 +214,7 @@ Class clsConvert_DMF2DC
         If startPageIdx = (numPages - 1) Then
             pageEndOffset = fileSize - 1
         Else
-            pageEndOffset = pageOffsetArr(startPageIdx + 1)
+            pageEndOffset = pageOffsetArr(startPageIdx + 1) - 1
         End If
 
         DMF2DC_ConvertPage(dmfFileName, fNum, pageOffsetArr(startPageIdx), pageEndOffset)
@@ -246,6 +247,7 @@ Class clsConvert_DMF2DC
 
     Private Function DMF2DC_LoadResources_DMF(ByVal dmfFileName As String, ByVal fontResourcesPath_AFP As String, ByVal imageResourcesPath_Local As String) As Boolean
         DMF2DC_FontCount = 0
+        DMF2DC_ImageCount = 0
 
         DMF2DC_FontsPath_AFP = fontResourcesPath_AFP
         '-=+=- Load Page Font numbers and char widths (from filenames in VELVODOR '.LIB' resource file

@@ -60,10 +60,12 @@ Module modConvert_DMF2PDF
         'create the new PDF file
         FileAPI_DeleteFile(pdfFileName)
         rtn = modPDF.PDFwrite_CreateFile(pdfFileName, "1.2", 0)
+        If Not rtn Then Return False
 
         'open the new PDF file
         Dim pdfFNum As Long
         rtn = FileNum_OpenBINARY(pdfFileName, pdfFNum)
+        If Not rtn Then Return False
 
         'write the fonts and image resources to the PDF file
         DMF2PDF_LoadResources(pdfFileName, pdfFNum, dmfFonts, dmfFontsCount, pdfFontResourcesPath, dmfImages, dmfImagesCount, imageResourcesPath)
@@ -71,6 +73,10 @@ Module modConvert_DMF2PDF
         'open the DMF file
         Dim dmfFNum As Long
         rtn = FileNum_OpenBINARY(dmfFileName, dmfFNum)
+        If Not rtn Then
+            FileNum_Close(pdfFNum)
+            Return False
+        End If
         Dim dmfFileSize As Long = FileNum_GetFileSize(dmfFNum)
 
         'read the DMF header info
@@ -91,12 +97,12 @@ Module modConvert_DMF2PDF
             ' 612 wide and 11 * 72 = 792 high.
             rtn = modPDF.PDFwrite_BeginPage(pdfFileName, CInt(pageWidth_Inches * 72), CInt(pageHeight_Inches * 72), pdfFNum, False)
 
-            ' The last page runs to the final byte of the file. Every other page stops at the
-            ' offset where the next page begins.
+            ' The last page runs to the final byte of the file. Every other page stops just
+            ' before the offset where the next page begins.
             If pg = (dmfPageCount - 1) Then
                 nextPageStartOffset = dmfFileSize - 1
             Else
-                nextPageStartOffset = dmfPageOffset(pg + 1)
+                nextPageStartOffset = dmfPageOffset(pg + 1) - 1
             End If
 
             DMF2PDF_ConvertPage(dmfFileName, dmfFNum, pdfFNum, dmfPageOffset(pg), nextPageStartOffset)
@@ -149,6 +155,7 @@ Module modConvert_DMF2PDF
         Array.Sort(sortedList)
 
         ReDim DMF2PDF_PDFfonts(0)
+        DMF2PDF_PDFfontCount = 0
         lastFontID = ""
 
         For arraySlot = 0 To (dmfFontsCount - 1)
@@ -203,6 +210,8 @@ Continue_arraySlot:
 
         ' Reset so the first image name is never compared with the last font name.
         lastFontID = ""
+        ReDim DMF2PDF_Images(0)
+        DMF2PDF_ImageCount = 0
 
         Dim imgWidth As Integer
         Dim imgHeight As Integer
@@ -318,14 +327,14 @@ Continue_graphicSlot:
                     Case &H3, &H4  '03, 04
                         DMF_ReadCmd_RepJustify(cmd, cmdValidLen, dmfResourceName)
                         DMF_ReadTextStartCodes(dmfResourceName, dmfTextColor, dmfCharSet, dmfSpaceJustification, dmfSpaceJustifyStart, curCmd_TextData, dmfSpaceIncrement)
-                        dmfWordSpacing = dmfWordSpacing
+                        dmfWordSpacing = dmfSpaceIncrement
 
                     Case &H6  '06
                         Dim dirCode As Integer = 0
                         Dim length As Double = 0
                         DMF_ReadCmd_WordWrap(cmd, cmdValidLen, dirCode, length, dmfResourceName)
                         DMF_ReadTextStartCodes(dmfResourceName, dmfTextColor, dmfCharSet, dmfSpaceJustification, dmfSpaceJustifyStart, curCmd_TextData, dmfSpaceIncrement)
-                        dmfWordSpacing = dmfWordSpacing
+                        dmfWordSpacing = dmfSpaceIncrement
                 End Select
             End If
 
@@ -395,14 +404,14 @@ Continue_graphicSlot:
                     Case &H3, &H4  '03, 04
                         DMF_ReadCmd_RepJustify(cmd, cmdValidLen, dmfResourceName)
                         DMF_ReadTextStartCodes(dmfResourceName, dmfTextColor, dmfCharSet, dmfSpaceJustification, dmfSpaceJustifyStart, curCmd_TextData, dmfSpaceIncrement)
-                        dmfWordSpacing = dmfWordSpacing
+                        dmfWordSpacing = dmfSpaceIncrement
 
                     Case &H6  '06
                         Dim dirCode As Integer = 0
                         Dim length As Double = 0
                         DMF_ReadCmd_WordWrap(cmd, cmdValidLen, dirCode, length, dmfResourceName)
                         DMF_ReadTextStartCodes(dmfResourceName, dmfTextColor, dmfCharSet, dmfSpaceJustification, dmfSpaceJustifyStart, curCmd_TextData, dmfSpaceIncrement)
-                        dmfWordSpacing = dmfWordSpacing
+                        dmfWordSpacing = dmfSpaceIncrement
 
                     Case &H13  '19
                         DMF_ReadCmd_Misc_GetMiscType(cmd, cmdValidLen, dmfMiscType)
