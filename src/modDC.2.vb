@@ -58,6 +58,10 @@ Partial Module modDC
             cColor = RGB(R, G, B)
             retColorTable(cI) = cColor
 
+            curR = curR + incR / (maxColors - 1)
+            curG = curG + incG / (maxColors - 1)
+            curB = curB + incB / (maxColors - 1)
+
         Next
 
         ColorTable_CreateComponentTable = True
@@ -346,6 +350,13 @@ Partial Module modDC
                 curG = curG + incG
                 curB = curB + incB
 
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
+
                 If doubleGradient = True Then
                     If cI > (imageH / maxGradents) Then
                         incR = incR * -1
@@ -373,6 +384,13 @@ Partial Module modDC
                 curR = curR + incR
                 curG = curG + incG
                 curB = curB + incB
+
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
 
                 If doubleGradient = True Then
                     If cI > (imageW / maxGradents) Then
@@ -471,6 +489,13 @@ Partial Module modDC
                 curR = curR + incR
                 curG = curG + incG
                 curB = curB + incB
+
+                If curR < 0 Then curR = 0
+                If curR > 255 Then curR = 255
+                If curG < 0 Then curG = 0
+                If curG > 255 Then curG = 255
+                If curB < 0 Then curB = 0
+                If curB > 255 Then curB = 255
 
 
                 If doubleGradient = True Then
@@ -815,7 +840,9 @@ Partial Module modDC
         bmp.RotateFlip(sRotation)
         ' New Bitmap copies the canvas, so the canvas can be disposed without affecting the
         ' displayed image.
+        Dim oldImage As System.Drawing.Image = pBox.Image
         pBox.Image = New Bitmap(bmp)
+        If oldImage IsNot Nothing Then oldImage.Dispose()
         bmp.Dispose()
         ' The box gets back its original size; the assigned image keeps the canvas size.
         pBox.Width = pBoxW
@@ -845,7 +872,7 @@ Partial Module modDC
         Dim pBoxH As Integer
         Dim gI As Integer
         Dim gJ As Integer
-        Dim gX As Integer
+        Dim gX As Double
         Dim gX1 As Integer
         Dim gY1 As Integer
         Dim gX2 As Integer
@@ -936,7 +963,7 @@ Partial Module modDC
         Call DIB_CreateBITMAPINFO(dibWidth, dibHeight, dibBitsPerPixel, tmpBitmapInfo, 0, 0)
         ' SRCCOPY overwrites the cleared canvas where the image lands. The source runs from gI,gJ
         ' to ri,rj inclusive, hence the +1 on each size.
-        t1 = StretchDIBits_NoUDT_ByVal(GDIdc, gX1, gY1, gX2 - gX1 + 1, gY2 - gY1 + 1, gI, gJ, ri - gI + 1, rj - gJ + 1, dibPointer, tmpBitmapInfo(0), 0, SRCCOPY)
+        t1 = StretchDIBits_NoUDT_ByVal(GDIdc, gX1, gY1, gX2 - gX1 + 1, gY2 - gY1 + 1, gI, If(dibHeight > 0, imageH - 1 - rj, gJ), ri - gI + 1, rj - gJ + 1, dibPointer, tmpBitmapInfo(0), 0, SRCCOPY)
         '
         '   DRAW LINES/GRID ON PBOX
         '
@@ -981,7 +1008,9 @@ Partial Module modDC
         '   DELETE THE GDI DC AND THE BMP
         ReleaseHdcOfImage(bmp, GDIdc)
         g.Dispose()
+        Dim oldImage As System.Drawing.Image = pBox.Image
         pBox.Image = New Bitmap(bmp)
+        If oldImage IsNot Nothing Then oldImage.Dispose()
         bmp.Dispose()
         pBox.Width = pBoxW
         pBox.Height = pBoxH

@@ -1222,6 +1222,8 @@ Friend Module WinAPI
         ' lpBits is the pixel pointer CreateDIBSection gave: the bitmap's handle.
         Dim bmp As GdiBitmap = TryCast(Gdi_Get(lpBits), GdiBitmap)
         If bmp Is Nothing Then Return 0
+        ' A bottom-up DIB (positive height) counts SrcY from its bottom row, as GDI does.
+        If Gdi_ReadInt32(lpBitsInfo, 8) > 0 Then SrcY = bmp.Height - SrcY - wSrcHeight
         Dim tmpDC As Integer = CreateCompatibleDC(0)
         Dim old As Integer = SelectObject(tmpDC, lpBits)
         Dim dc As GdiDC = Gdi_DC(hdc)
