@@ -514,7 +514,9 @@ jumpOut:
         horzRunLength_Len = 0
 
         'reads the endcap length
-        endCapLenBytes = (Asc(Mid$(imgData, pIndex, 1)) * PS_ENDCAP_SQUARE) + Asc(Mid$(imgData, pIndex + 1, 1))
+        If imgDataLen >= 2 Then
+            endCapLenBytes = (Asc(Mid$(imgData, pIndex, 1)) * PS_ENDCAP_SQUARE) + Asc(Mid$(imgData, pIndex + 1, 1))
+        End If
         ' The first two bytes, combined through PS_ENDCAP_SQUARE, give the first row's Y. All four
         ' header bytes are skipped.
         pIndex = pIndex + 4
@@ -553,7 +555,7 @@ jumpOut:
                 If Len(tmpStr) = 0 Then Exit Do
             End If
 
-            Call RL4_GetRunLength(tmpStr, tIndex, horzRunLength, horzRunLength_Len)
+            If Not RL4_GetRunLength(tmpStr, tIndex, horzRunLength, horzRunLength_Len) Then Exit Do
             tIndex = tIndex + horzRunLength_Len
 
             'end of line or end of scan: go to the next row
@@ -622,6 +624,7 @@ skipNextRow:
         If (Mid$(binString, currPos, 8) = "11111111") Then currRunLength = -1 : currRunLengthLength = 8 : handledRun = True
         'EOSCan
         If (Mid$(binString, currPos, 12) = "111111111111") Then currRunLength = -1 : currRunLengthLength = 12 : handledRun = True
+        RL4_GetRunLength = handledRun
     End Function
 
 #Region "G3 Routines"
@@ -828,6 +831,15 @@ skipNextRow:
                 newLineHit = hdcDraw_PrevLineHitH
                 rowRemoveCtr = hdcDraw_PrevLineHitHnum
                 DrawBlack = hdcDraw_PrevBlackRun
+                If hdcDraw_PrevCrX >= imgWidth And currRLCount > 0 Then
+                    ReDim TwoDLine(currRLCount - 1)
+                    Call ArrayL_CopyTo_ArrayL(currRL, TwoDLine, 0, currRLCount - 1, 0)
+                    prevRLCount = currRLCount
+                    currRLCount = 0
+                    DrawBlack = False
+                    newLineHit = False
+                    rowRemoveCtr = 0
+                End If
             Else
                 tmpStartX = 0
                 tmpStartY = 0
@@ -1091,6 +1103,15 @@ skipTheRowSwitchReset:
                 rowRemoveCtr = hdcDraw_PrevLineHitHnum
                 DrawBlack = hdcDraw_PrevBlackRun
                 What1Dor2D = hdcDraw_Prev1Dmode    'MMR support
+                If hdcDraw_PrevCrX >= imgWidth And currRLCount > 0 Then
+                    ReDim TwoDLine(currRLCount - 1)
+                    Call ArrayL_CopyTo_ArrayL(currRL, TwoDLine, 0, currRLCount - 1, 0)
+                    prevRLCount = currRLCount
+                    currRLCount = 0
+                    DrawBlack = False
+                    newLineHit = False
+                    rowRemoveCtr = 0
+                End If
             Else
                 tmpStartX = 0
                 tmpStartY = 0

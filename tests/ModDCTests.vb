@@ -168,6 +168,18 @@ Public Class ModDCTests
     End Sub
 
     <Fact>
+    Public Sub DrawImageDataRL4_EndsOnEmptyDataAndOnAnUnknownCode()
+        Dim dc As Integer = hDC_Create(8, 2, 24, White)
+        Assert.True(hDC_DrawImageDataS_RL4(dc, "", 8, 2))
+        ' After the 4-byte header, 11111100 is no RL4 code: the decode stops there.
+        Dim data As String = Chr(0) & Chr(0) & Chr(0) & Chr(0) & Chr(&HFC)
+        Dim decode = System.Threading.Tasks.Task.Run(Function() hDC_DrawImageDataS_RL4(dc, data, 8, 2))
+        Assert.True(decode.Wait(10000), "the decode does not end")
+        Assert.Equal(White, Px(dc, 0, 0))
+        hDC_Destroy(dc)
+    End Sub
+
+    <Fact>
     Public Sub AdjustImageBitsToByteBoundary_StartsEachRowOnAByte()
         ' Three rows of 10 bits, packed: 1111111111 0000000001 1000000000.
         Dim data() As Byte = {&HFF, &HC0, &H18, &H0}
