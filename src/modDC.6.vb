@@ -707,10 +707,10 @@ RESIZE:
             ' Bar height in pixels, scaled so the span vertValMIN..vertValMAX fills BarVTop. With
             ' min 0, max 100 and BarVTop 200, a value of 25 rises 50 pixels above GraphTop.
             BarValue_lev_top = (BarValue_lev / (vertValMAX - vertValMIN)) * BarVTop
-            ' A rectangle is drawn only when the offset from vertValMIN is greater than vertValMIN
-            ' and the value is non-zero. With vertValMIN = 0 that means positive values only. Any
-            ' other value leaves its slot empty but the slot still takes its width.
-            If BarValue_lev > vertValMIN And Not valValues(ValIndex) = 0 Then
+            ' A rectangle is drawn only when the value is above vertValMIN and non-zero. With
+            ' vertValMIN = 0 that means positive values only. Any other value leaves its slot
+            ' empty but the slot still takes its width.
+            If BarValue_lev > 0 And Not valValues(ValIndex) = 0 Then
                 modDC.hDC_DrawRect(hDC, BarX, _
                                   BarVLeft, _
                                   BarX + MaskWidth - 1, _

@@ -166,7 +166,7 @@ Partial Module modDC
             tmpHorzLine = CInt(valueHeight / (vertValMAX - vertValMIN) * vertLineSpacing)
             ' Values of exactly 0 are never drawn. With vertValMIN at 0, only values above 0 get a
             ' bar.
-            If (valueHeight > vertValMIN) And (valValues(valueNumber) <> 0) Then
+            If (valueHeight > 0) And (valValues(valueNumber) <> 0) Then
                 ' The lighter end of the gradient is the bar colour raised by 70% of 255 per
                 ' channel, clamped at 255.
                 tmpClr = Color_Long_MakeLighter(valueColor, 70)
@@ -328,7 +328,7 @@ Partial Module modDC
             'get the height for the value
             valueHeight = valValues(valueNumber) - vertValMIN
             tmpHorzLine = CInt(valueHeight / (vertValMAX - vertValMIN) * vertLineSpacing)
-            If (valueHeight > vertValMIN) And (valValues(valueNumber) <> 0) Then
+            If (valueHeight > 0) And (valValues(valueNumber) <> 0) Then
                 ' The depth colour is 25% lighter or darker than the face, chosen by
                 ' Color_Long_2_1bit with 20 as its second argument.
                 If Color_Long_2_1bit(valueColor, 20) = True Then
