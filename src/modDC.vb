@@ -307,7 +307,7 @@ Partial Module modDC
         Dim srcBit As Int32, srcByte As Int32
         Dim dstBit As Int32 = startBit_FromLeft Mod 8
         dstBit = 7 - dstBit
-        Dim dstByte As Int32 = (startBit_FromLeft - dstBit) \ 8
+        Dim dstByte As Int32 = startBit_FromLeft \ 8
         ' Reading starts at bit 7 of the first source byte and moves toward the lower bits.
         srcBit = 7
         srcByte = 0
@@ -317,12 +317,12 @@ Partial Module modDC
             bitVal = BYTE_GetBitAsBOOL(ByteArrayOfBits(srcByte), srcBit)
             BYTE_SetBitAsBOOL(byteArray(dstByte), dstBit, bitVal)
             dstBit = dstBit - 1
-            If dstBit = 0 Then
+            If dstBit < 0 Then
                 dstBit = 7
                 dstByte = dstByte + 1
             End If
             srcBit = srcBit - 1
-            If srcBit = 0 Then
+            If srcBit < 0 Then
                 srcBit = 7
                 srcByte = srcByte + 1
             End If
