@@ -1278,6 +1278,7 @@ TrapError:
 
         '"!U" followed immediately by a <field> for raw underline codes
         If UCase(Left(inpStr, 3)) = "!U=" Then
+            ptrB = InStr(2, inpStr, "!")
             inpStr = Mid(inpStr, ptrB + 1)
         End If
 
@@ -1422,6 +1423,7 @@ TrapError:
 
         '// Open the INPUT Files Read/only
         Dim inpDMFfnum, inpRTFfnum As Long, ok As Boolean
+        On Error GoTo TrapError
         ok = FileNum_OpenBINARY_ReadOnly(inpDMFfileName, inpDMFfnum, 100000)
         Dim inpDMFsize As Long = FileNum_GetFileSize(inpDMFfnum)
 
@@ -1623,6 +1625,14 @@ TrapError:
         FileNum_Close(inpDMFfnum)
         FileNum_Close(inpRTFfnum)
         FileNum_Close(outDMFfnum)
+
+        Return True
+
+TrapError:
+        If inpDMFfnum > 0 Then FileNum_Close(inpDMFfnum)
+        If inpRTFfnum > 0 Then FileNum_Close(inpRTFfnum)
+        If outDMFfnum > 0 Then FileNum_Close(outDMFfnum)
+        Return False
 
     End Function
 
@@ -2093,7 +2103,7 @@ TrapError:
 
         Dim tmpLong As Integer
         ' The value field starts after the 2-character misc subtype.
-        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)) / 1000)
+        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)))
         retHeight = tmpLong / 1000
 
     End Sub
@@ -2103,7 +2113,7 @@ TrapError:
                         ByRef tblStartY As Double)
 
         Dim tmpLong As Integer
-        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)) / 1000)
+        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)))
         tblStartY = tmpLong / 1000
 
     End Sub
@@ -2112,7 +2122,7 @@ TrapError:
                         ByRef tblStartCellY As Double)
 
         Dim tmpLong As Integer
-        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)) / 1000)
+        tmpLong = CInt(Val(ArrayB_GetString(cmdParmData, 2, 5)))
         tblStartCellY = tmpLong / 1000
 
     End Sub
@@ -2222,6 +2232,10 @@ TrapError:
         'Entries without a \red value are returned as Black.
 
         Dim startPtr As Integer = InStr(1, rtfFileString, "{\colortbl", CompareMethod.Text)
+        If startPtr = 0 Then
+            clrCount = 0
+            Return False
+        End If
         Dim endPtr As Integer = InStr(startPtr + 1, rtfFileString, "}")
 
         Dim clrList As String = Mid(rtfFileString, startPtr, endPtr - startPtr)
