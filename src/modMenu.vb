@@ -48,7 +48,7 @@ Module modMenu
 		retMnuID = GetMenuItemID(hMenu, itemPos)
 		' PostMessage queues the command and returns before the window handles it. The high word
 		' of wParam is 0, which marks the command as coming from a menu.
-		retPost = PostMessage(hWnd, WM_COMMAND, retMnuID, hMenu)
+		retPost = PostMessage(hWnd, WM_COMMAND, retMnuID, 0)
 		
 	End Sub
 	
@@ -56,7 +56,7 @@ Module modMenu
 		
 		Dim retPost As Integer
 		
-		retPost = PostMessage(hWnd, WM_COMMAND, itemID, hMenu)
+		retPost = PostMessage(hWnd, WM_COMMAND, itemID, 0)
 		
 	End Sub
 	
