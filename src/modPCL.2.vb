@@ -36,7 +36,7 @@ Partial Module modPCL
                                         ByRef charOffsets As Long(),
                                         ByRef fntNumChars As Integer, ByRef fntID As String,
                                         ByRef fntFontName As String, ByRef fntMaxW As Integer, ByRef fntMaxH As Integer,
-                                        ByVal fntBLpos As Integer, ByRef fntULpos As Integer, ByRef fntULwidth As Integer,
+                                        ByRef fntBLpos As Integer, ByRef fntULpos As Integer, ByRef fntULwidth As Integer,
                                         ByRef fntPitch As Double, ByRef fntHighestCharVal As Integer, ByRef fntFixedSpacing As Integer,
                                         Optional ByVal openFileNumber As Long = -1) As Boolean
 
@@ -144,10 +144,9 @@ Partial Module modPCL
                 Case PCL_UDSS_Descript
 
                     ' A descriptor met after one has already been parsed belongs to the next font
-                    ' and ends the scan. Both markers are cleared before leaving.
+                    ' and ends the scan. The pass counter is cleared before leaving.
                     If lngPasses <> 0 Or fntFontName <> "" Then
                         lngPasses = 0
-                        fntFontName = ""
                         Exit Do
                     End If
 
@@ -992,6 +991,7 @@ Partial Module modPCL
                 retPgDPIs(curPgNum) = curPgDPI
                 retPgTrayNums(curPgNum) = curPgTrayNum
                 retIsPgBack(curPgNum) = curPgIsBack
+                retDuplexType(curPgNum) = curPgDuplexType
                 retNumPages = curPgNum + 1
                 isPclCmds = True
 
