@@ -84,7 +84,7 @@ Partial Module modPCL
                 End If
 
             Case Else
-                If varBytePos > 0 AndAlso fileBytes(varBytePos - 1) >= 96 And fileBytes(varBytePos - 1) <= 126 Then
+                If varBytePos > 0 AndAlso fileBytes(varBytePos - 1) >= 96 AndAlso fileBytes(varBytePos - 1) <= 126 Then
                     pclFieldLength = 1  'argument size
                     For i As Integer = varBytePos + pclFieldLength To fileBytes.Length - 1
                         If fileBytes(i) >= 96 And fileBytes(i) <= 126 Then
@@ -112,7 +112,7 @@ Partial Module modPCL
                         If fileBytes(i) = 27 Then
                             currentPCL_1stParam = VB.Chr(fileBytes(i + 1))
                             If fileBytes(i + 2) >= 96 And fileBytes(i + 2) <= 126 Then currentPCL_2ndParam = VB.Chr(fileBytes(i + 2))
-                            If Asc(currentPCLchar) >= 96 Then currentPCLchar = VB.Chr(Asc(currentPCLchar) - 32)
+                            If currentPCLchar <> "" AndAlso Asc(currentPCLchar) >= 96 Then currentPCLchar = VB.Chr(Asc(currentPCLchar) - 32)
                             If pclFieldParam = "" Then pclFieldSuffixPrefix = ""
                             pclFieldType = "Esc" & currentPCL_1stParam & currentPCL_2ndParam & pclFieldSuffixPrefix & currentPCLchar
                             pclFieldLength = Len(pclFieldParam) + 1
@@ -247,6 +247,8 @@ SkipPCL:
             fileNum = openFileNumber
         End If
 
+        Try
+
         Dim variableLength As Integer = 33768
         Dim varFilePos As Long = pclFileOffset - 1000
         variableLength = 33768
@@ -316,7 +318,7 @@ SkipPCL:
                 End If
 
             Case Else
-                If varBytePos > 0 AndAlso bytesA(varBytePos - 1) >= 96 And bytesA(varBytePos - 1) <= 126 Then
+                If varBytePos > 0 AndAlso bytesA(varBytePos - 1) >= 96 AndAlso bytesA(varBytePos - 1) <= 126 Then
                     pclFieldLength = 1  'argument size
                     For i As Integer = varBytePos + pclFieldLength To bytesA.Length - 1
                         If bytesA(i) >= 96 And bytesA(i) <= 126 Then
@@ -344,7 +346,7 @@ SkipPCL:
                         If bytesA(i) = 27 Then
                             currentPCL_1stParam = VB.Chr(bytesA(i + 1))
                             If bytesA(i + 2) >= 96 And bytesA(i + 2) <= 126 Then currentPCL_2ndParam = VB.Chr(bytesA(i + 2))
-                            If Asc(currentPCLchar) >= 96 Then currentPCLchar = VB.Chr(Asc(currentPCLchar) - 32)
+                            If currentPCLchar <> "" AndAlso Asc(currentPCLchar) >= 96 Then currentPCLchar = VB.Chr(Asc(currentPCLchar) - 32)
                             If pclFieldParam = "" Then pclFieldSuffixPrefix = ""
                             pclFieldType = "Esc" & currentPCL_1stParam & currentPCL_2ndParam & pclFieldSuffixPrefix & currentPCLchar
                             pclFieldLength = Len(pclFieldParam) + 1
@@ -410,10 +412,12 @@ finishPCL:
         End If
 
 SkipPCL:
-        If openFileNumber < 1 Then
-            FileNum_Close(fileNum)
-        End If
-        Return True
+            Return True
+        Finally
+            If openFileNumber < 1 Then
+                FileNum_Close(fileNum)
+            End If
+        End Try
     End Function
 
 
