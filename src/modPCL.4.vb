@@ -110,7 +110,7 @@ Partial Module modPCL
         pcl_cLevelChange = 0
       Case PCL_JOB_DriverCfg        '"*o#D"
         pcl_MachineCode = "JOB_DriverCfg"
-        pcl_Explanation = "Mechanical Print Quality"
+        pcl_Explanation = "Driver Configuration"
         pcl_cLevelChange = 0
 
       '----------------------------------------------------------------------------------
@@ -464,11 +464,11 @@ Partial Module modPCL
         pcl_cLevelChange = 0
       Case PCL_RAS_DestWidth        '"*t#W"
         pcl_MachineCode = "RAS_DestWidth"
-        pcl_Explanation = "Source Width"
+        pcl_Explanation = "Destination Width"
         pcl_cLevelChange = 0
       Case PCL_RAS_DestHeight       '"*t#H"
         pcl_MachineCode = "RAS_DestHeight"
-        pcl_Explanation = "Source Height"
+        pcl_Explanation = "Destination Height"
         pcl_cLevelChange = 0
       Case PCL_RAS_ColorScale       '"*r#U"
         pcl_MachineCode = "RAS_ColorScale"
