@@ -120,6 +120,7 @@ Partial Module modPCL
                             For i = 0 To rasBytes.Length - 1 Step 2
                                 rasCompressedNumBytes = rasCompressedNumBytes + rasBytes(i) + 1
                             Next i
+                            rasCompressedNumBytes = rasCompressedNumBytes * 8
                             If rasCompressedNumBytes > retWidth Then retWidth = rasCompressedNumBytes
                         Case 2 'PackBITS RLE
                             'NOTE: data is in BYTE(s), not nibbles!!!
@@ -132,15 +133,16 @@ Partial Module modPCL
                             Do While currByteIdx < rasBytes.Length
                                 currRASbyte = rasBytes(currByteIdx)
                                 If currRASbyte = 128 Then Exit Do
-                                If currRASbyte > 127 Then currRASbyte = 256 - currRASbyte
+                                If currRASbyte > 127 Then currRASbyte = currRASbyte - 256
                                 If currRASbyte >= 0 Then
                                     rasCompressedNumBytes = rasCompressedNumBytes + currRASbyte + 1
-                                    currByteIdx = currByteIdx + currRASbyte + 1
-                                ElseIf currRASbyte < 0 Then 'this code block is supposed to be unreachable
-                                    rasCompressedNumBytes = rasCompressedNumBytes + Math.Abs(currRASbyte)
+                                    currByteIdx = currByteIdx + currRASbyte + 2
+                                ElseIf currRASbyte < 0 Then 'repeat run: next byte repeated (-n + 1) times
+                                    rasCompressedNumBytes = rasCompressedNumBytes + Math.Abs(currRASbyte) + 1
                                     currByteIdx = currByteIdx + 2
                                 End If
                             Loop
+                            rasCompressedNumBytes = rasCompressedNumBytes * 8
                             If rasCompressedNumBytes > retWidth Then retWidth = rasCompressedNumBytes
                         Case 3 'Delta Row
                             'NOTE: data is in BYTE(s), not nibbles!!!
@@ -298,10 +300,11 @@ Partial Module modPCL
         Dim inpLnByteArr() As Byte
         ReDim inpLnByteArr(0)
         FileNum_OpenBINARY_ReadOnly(inpPCLfileName, inpFNum, 100000)
+        Dim outFNum As Long
+        Try
         Dim inpFS As Long = FileNum_GetFileSize(inpFNum)
         '
         'create/open binary file for WRITING 
-        Dim outFNum As Long
         FileNum_OpenOUTPUT_LockAll(outPCLfileName, outFNum)
         Dim isBlankPCLpage As Boolean = False
         '
@@ -351,8 +354,10 @@ Partial Module modPCL
             End If
         Next
         '
-        FileNum_Close(outFNum)
-        FileNum_Close(inpFNum)
+        Finally
+            If outFNum > 0 Then FileNum_Close(outFNum)
+            FileNum_Close(inpFNum)
+        End Try
 
         Return ret
     End Function
@@ -446,7 +451,7 @@ Partial Module modPCL
     Public Sub PCL_GetMonochromePalette(ByRef retColors() As Integer, colorForSpotColor As Integer)
         ReDim retColors(2)
         retColors(0) = 0 'black
-        retColors(1) = 0
+        retColors(1) = RGB(255, 255, 255) 'white
         retColors(2) = colorForSpotColor 'spot color
     End Sub
     '
