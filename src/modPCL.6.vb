@@ -65,6 +65,10 @@ Partial Module modPCL
                         Exit For
                     End If
                 Next
+                If i > inpStrLen - 1 AndAlso iStartPos < i Then
+                    retCmds(iCmd) = Trim(Replace(Mid(inpStr, iStartPos), ",", " "))
+                    iStartPos = inpStrLen + 1
+                End If
 
             ElseIf strCmd = GL2_Char_Label Then
                 ' Variable length command that terminates at the given byte value
@@ -79,6 +83,10 @@ Partial Module modPCL
                         Exit For
                     End If
                 Next
+                If i > inpStrLen - 1 AndAlso iStartPos < i Then
+                    retCmds(iCmd) = Mid(inpStr, iStartPos)
+                    iStartPos = inpStrLen + 1
+                End If
 
             ElseIf strCmd = GL2_Config_Comment Then
                 ' Variable length command that terminates at the closing quotes.
@@ -97,6 +105,10 @@ Partial Module modPCL
                         End If
                     End If
                 Next
+                If i > inpStrLen - 1 AndAlso iStartPos < i Then
+                    retCmds(iCmd) = Mid(inpStr, iStartPos)
+                    iStartPos = inpStrLen + 1
+                End If
 
             Else
                 ' Fixed length command that has to end with two alphabetic characters.
@@ -118,12 +130,12 @@ Partial Module modPCL
                     End If
                 Next
 
-                If i > inpStrLen - 1 Then
-                    paramLen = i - iStartPos
+                If i > inpStrLen - 1 AndAlso iStartPos < i Then
+                    paramLen = inpStrLen - iStartPos + 1
                     retCmds(iCmd) = Mid(inpStr, iStartPos, paramLen)
 
                     retCmds(iCmd) = Trim(Replace(retCmds(iCmd), ",", " "))
-                    iStartPos = i
+                    iStartPos = inpStrLen + 1
                 End If
             End If
 
@@ -292,13 +304,11 @@ Partial Module modPCL
         Dim tmpStr As String = ""
         ' The defaults of run 1 and rise 0 give a horizontal direction.
         GL2_GetOptionalParam(params, 0, tmpStr, "1")
-        ' CInt rounds the run to a whole number, half to even, before it is stored in the Double,
-        ' so 0.5 becomes 0. Values beyond the Integer range throw OverflowException. The rise is
-        ' handled the same way.
-        retRun = CInt(Val(tmpStr))
+        ' The run and rise keep their fractional parts.
+        retRun = Val(tmpStr)
 
         GL2_GetOptionalParam(params, 1, tmpStr, "0")
-        retRise = CInt(Val(tmpStr))
+        retRise = Val(tmpStr)
 
     End Sub
     Public Sub GL2_GetCmdInfo_AdvFullPage(ByVal inpStr As String, ByRef retN As String)
