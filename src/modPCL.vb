@@ -202,10 +202,10 @@ Public Sub PCL_GetFieldInfo_UDSS_CharData(ByVal fieldData As String, _
         chrWidth = bts(10) * 256 + bts(11)
         chrHeight = bts(12) * 256 + bts(13)
         chrDeltaX = bts(14) * 256 + bts(15)
-        'Spec defines this value as quarter points
-        chrDeltaX = chrDeltaX / 4
         'Twos-complement
         If chrDeltaX > 32767 Then chrDeltaX = chrDeltaX - 65536
+        'Spec defines this value as quarter points
+        chrDeltaX = chrDeltaX / 4
     Else
         idx = retL - 2
         'No metrics are provided if the subfield is continued
@@ -299,7 +299,7 @@ Public Sub PCLcoordinate_GetIBfromXY(ByVal coordinateX As Double, _
                 coordinateIL = pgWidth - coordinateX
                 coordinateBL = coordinateY
             End If
-            coordinateIL = coordinateIL + 50
+            coordinateIL = coordinateIL - 50
         Case 270
             If val = 180 Then
                 coordinateBL = pgWidth - coordinateX
@@ -381,7 +381,7 @@ Public Sub PCL_GetFieldInfo_UDSS_Descript(ByVal fieldData As String, _
                         ByRef hdrFormat As Integer, _
                         ByRef fontType As Integer, _
                         ByRef baselinePos As Integer, _
-                        ByVal cellWidth As Integer, _
+                        ByRef cellWidth As Integer, _
                         ByRef cellHeight As Integer, _
                         ByRef fonOrientation As Integer, _
                         ByRef fonSpacing As Integer, _
@@ -480,9 +480,9 @@ Public Sub PCL_GetFieldInfo_PAGE_PerfSkip(ByVal fieldData As String, _
                                                      ByRef perfEnabled As Boolean)
     Select Case Val(fieldData)
         Case 0
-            perfEnabled = True
-        Case 1
             perfEnabled = False
+        Case 1
+            perfEnabled = True
         Case Else
             perfEnabled = False
     End Select
@@ -659,6 +659,9 @@ Public Function PCLfile_ReadCommandExtendedBytes_FromFileBuffer(ByVal openFileNu
     retNumBytes = Val(extLen)
     If retNumBytes = 0 Then
         'End, error
+        If openFileNumber < 1 Then
+            Call FileNum_Close(offsetBinary)
+        End If
         PCLfile_ReadCommandExtendedBytes_FromFileBuffer = extDataBytes
         
     Else
@@ -705,6 +708,9 @@ Public Function PCLfile_ReadCommandExtendedBytes(ByVal pclFileName As String, _
     retNumBytes = Val(extLen)
     If retNumBytes = 0 Then
         'End, error
+        If openFileNumber < 1 Then
+            Call FileNum_Close(offsetBinary)
+        End If
         PCLfile_ReadCommandExtendedBytes = extDataBytes
         
     Else
@@ -786,7 +792,7 @@ Public Function X_PCLfile_GetFontOffsetArray(ByVal pclFileName As String, _
         End If
 
         offset = offset + fileLen
-        If offset > stopAtOffset Then
+        If stopAtOffset >= 0 AndAlso offset > stopAtOffset Then
             Exit Do
         End If
     Loop
@@ -824,9 +830,9 @@ Public Function PCLfile_GetPageTextArray(ByVal pclFileName As String, _
 
     If pgOffsetIdx < pclPageOffsetArray.Length - 1 Then
         txtEndOffset = pclPageOffsetArray(pgOffsetIdx + 1)
-        For nextToken = pclPageOffsetArray.Length - 1 To pgOffsetIdx + 1 Step -1
+        For nextToken = pgOffsetIdx + 1 To pclPageOffsetArray.Length - 1
             If txtEndOffset > 0 Then Exit For
-            txtEndOffset = pclPageOffsetArray(pgOffsetIdx + 1)
+            txtEndOffset = pclPageOffsetArray(nextToken)
         Next
     Else
         txtEndOffset = -1
