@@ -142,7 +142,8 @@ Partial Public Module modPDFobj
                                                     Case "scn" : CMYKcs = "/DeviceN"
                                                     Case "SCN" : RGBcs = "/DeviceN"
                                                     Case "sc", "SC"
-                                                        If UCase(CMYKcs) = "/DEVICERGB" Then
+                                                        If (cc.cmdOperator = "sc" AndAlso UCase(CMYKcs) = "/DEVICERGB") _
+                                                        OrElse (cc.cmdOperator = "SC" AndAlso UCase(RGBcs) = "/DEVICERGB") Then
                                                             Dim r1 As Double
                                                             Dim g1 As Double
                                                             Dim b1 As Double
@@ -161,6 +162,8 @@ Partial Public Module modPDFobj
                                                             cc.cmdParams.Add(y1)
                                                             cc.cmdParams.Add(k1)
                                                             '
+                                                            ' Four operands need a CMYK space, so sc becomes k and SC becomes K, as for rg and RG.
+                                                            cc.cmdOperator = If(cc.cmdOperator = "sc", "k", "K")
                                                             cc.cmdRaw = CStr(c1) + " " + CStr(m1) + " " + CStr(y1) + " " + CStr(k1) + " " + cc.cmdOperator
                                                         End If
                                                     Case "rg", "RG"
@@ -443,7 +446,7 @@ Partial Public Module modPDFobj
                                 SaveObjectToTempFile(InternalObjects.Values(i), oStartOffsetInDestFile)
                                 '
                                 '--- if all objects saved, and user canceled paging, then exit for
-                                If numEditedObjectsInRAM < 1 Then
+                                If numEditedObjectsInRAM < 1 AndAlso tmpFileDeleteName = "" Then
                                     Exit For
                                 End If
                             End If
@@ -603,7 +606,11 @@ Partial Public Module modPDFobj
             saveAsCopy = True
             bWriteSuccess = True
             '
+            Dim oldStreamNum As Long
+            Dim p As Integer
+            Dim endLength As Long
             fs = New IO.FileStream(pdfFileName, IO.FileMode.Create, IO.FileAccess.ReadWrite, IO.FileShare.Read)
+            Try
 
             '--- get version
             outputVersionNumAsDouble = CInt(Me.SaveOptions.Version) / 10
@@ -620,13 +627,12 @@ Partial Public Module modPDFobj
             Dim headerSize As Integer
             headerSize = 0
             '
-            strHeader = PDFstr_BuildFileHeaderString(CStr(outputVersionNumAsDouble), saveAsCopy)
+            strHeader = PDFstr_BuildFileHeaderString(outputVersionNumAsDouble.ToString(System.Globalization.CultureInfo.InvariantCulture), saveAsCopy)
             PDFstr_ToBytes(strHeader, headerBytes, headerSize)
             fs.Write(headerBytes, 0, headerSize)
 
 
             '--- set up the input file as a stream
-            Dim oldStreamNum As Long
             oldStreamNum = 0
             ' The output is opened a second time, read-only, which FileShare.Read on fs allows;
             ' each written object is pointed at this handle so it can be unloaded and read back
@@ -635,7 +641,6 @@ Partial Public Module modPDFobj
 
 
             '--- write out all objects and page nodes
-            Dim p As Integer
             Dim tmpListObjstm As New Generic.List(Of PDFobj_Object)
             Dim tmpListObjstmCount As Integer
             tmpListObjstmCount = 0
@@ -648,7 +653,6 @@ Partial Public Module modPDFobj
             Dim bx As Integer 'dummy index to use when siaving objects
             '
             Dim startLength As Long
-            Dim endLength As Long
             '
             For p = 0 To InternalObjects.Count - 1
                 If IsNothing(InternalObjects.Values(p)) = False Then
@@ -761,6 +765,11 @@ Partial Public Module modPDFobj
             ' does not include them.
             endLength = fs.Length
             SaveAs_NoObjStreams_WriteXrefAndTrailer(fs, pdfFileName, timeOfSave)
+            Catch
+                fs.Dispose()
+                If oldStreamNum > 0 Then FileNum_Close(oldStreamNum)
+                Throw
+            End Try
 
 
             '======================================================
