@@ -19,11 +19,12 @@ Friend Class clsPDF
     Private PDF_ResObj As Integer
     Private PDF_PageObjs As New List(Of Integer)
 
-    'appending: the earlier cross-reference table and page tree
+    'appending: the earlier cross-reference table, page tree and document information
     Private PDF_PrevXref As Long = -1
     Private PDF_OldPagesDict As String = ""
     Private PDF_OldPagesKids As String = ""
     Private PDF_OldPageCount As Integer = 0
+    Private PDF_OldInfo As String = ""
 
     'named resources: resource name -> object number
     Private PDF_ResFonts As New Dictionary(Of String, Integer)
@@ -155,6 +156,7 @@ ErrCreate:
         PDF_OldPagesDict = pagesDict
         PDF_OldPagesKids = kids
         PDF_OldPageCount = CInt(Val(PDF_DictGet(pagesDict, "Count")))
+        PDF_OldInfo = Trim(PDF_DictGet(trailerDict, "Info"))
         PDF_ResObj = PDF_NewObj()
         PDF_SrcText = ""
         PDF_SrcIndex = Nothing
@@ -244,6 +246,7 @@ ErrAppend:
         End If
         sb.Append("trailer" & vbLf & "<< /Size " & PDF_ObjOffsets.Count & " /Root " & PDF_CatalogObj & " 0 R")
         If PDF_PrevXref >= 0 Then sb.Append(" /Prev " & PDF_PrevXref)
+        If PDF_OldInfo <> "" Then sb.Append(" /Info " & PDF_OldInfo)
         sb.Append(" >>" & vbLf & "startxref" & vbLf & xrefPos & vbLf & "%%EOF" & vbLf)
         PDF_PutString(pdfFileNum, sb.ToString)
 
@@ -954,6 +957,7 @@ ErrRead:
         PDF_OldPagesDict = ""
         PDF_OldPagesKids = ""
         PDF_OldPageCount = 0
+        PDF_OldInfo = ""
         PDF_IsOpen = False
     End Sub
 

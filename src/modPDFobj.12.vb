@@ -131,23 +131,24 @@ Partial Public Module modPDFobj
             success = True
             useBinary = True
 
+            Dim docFileNumber As Long
             Dim fs As FileStream = New FileStream(pdfFileName, FileMode.Create, FileAccess.ReadWrite, FileShare.Read)
+            Try
 
             ' Version is held in tenths. For example, 17 gives 1.7, and 13 gives 1.3, which is
-            ' raised to 1.4.
+            ' raised to 1.5.
             Dim headerVersion As Double = Me.SaveOptions.Version / 10
-            If headerVersion < 1.4 Then headerVersion = 1.4
+            If headerVersion < 1.5 Then headerVersion = 1.5
             fs.Position = 0
             fs.SetLength(0)
             Dim BuffHeader_str As String = ""
             ReDim BuffHeader(0)
             Dim BuffHeader_len As Integer = 0
-            BuffHeader_str = PDFobjFunctions.PDFstr_BuildFileHeaderString(CStr(headerVersion), useBinary)
+            BuffHeader_str = PDFobjFunctions.PDFstr_BuildFileHeaderString(headerVersion.ToString(System.Globalization.CultureInfo.InvariantCulture), useBinary)
             PDFobjFunctions.PDFstr_ToBytes(BuffHeader_str, BuffHeader, BuffHeader_len)
             fs.Write(BuffHeader, 0, BuffHeader_len)
 
 
-            Dim docFileNumber As Long
             ' fs was opened with FileShare.Read so this read-only handle on the same file can be
             ' opened while writing continues. Written objects are recorded against this handle.
             FileNum_OpenBINARY_ReadOnly(pdfFileName, docFileNumber, 0)
@@ -218,9 +219,9 @@ Partial Public Module modPDFobj
                             linearOffset = fs.Position + 1
                             val1 = DirectCast(InternalObjects.Values(i), PDFobj_Value)
                             If binaryVals Then
-                                ' Values longer than 12 characters are packed into object streams,
-                                ' and shorter ones are written as top-level objects.
-                                If Len(val1.GetValue) > 12 Then
+                                ' Values longer than 12 characters with generation 0 are packed into
+                                ' object streams, and the others are written as top-level objects.
+                                If Len(val1.GetValue) > 12 AndAlso val1.objGen = 0 Then
                                     binaryObjs.Add(InternalObjects.Values(i))
                                     binaryObjsCount += 1
                                     Continue For
@@ -304,7 +305,7 @@ Partial Public Module modPDFobj
                     'what about setting the deleted object directly to "null" instead of deleting from list? this avoids shifting in list, but will also have to be removed when writing final xref.. maybe about the same..
                     'avoid dictionary and replace sorted list with regular list? but this is only to keep track of deleted objects, so there is probably no way to avoid this..
 
-                    InternalObjects.Values(i) = InternalObjects.Values(i)
+                    InternalObjects(InternalObjects.Keys(i)) = InternalObjects.Values(i)
                 End If
             Next
 
@@ -346,7 +347,7 @@ Partial Public Module modPDFobj
                         ' The object that crosses the limit is already counted and stays in the
                         ' batch. A stream can therefore exceed 1,000,000 characters by up to one
                         ' object.
-                        If linearOffset2 + dictStr.Length > maxTotalObjBytesPerBinaryStm Then Exit For 'max NN sizetotal of all objects in objstm
+                        If linearOffset2 > maxTotalObjBytesPerBinaryStm Then Exit For 'max NN sizetotal of all objects in objstm
                     Next
                     Dim objArray(numObjsInCurrentVals - 1) As PDFobj_Object
                     For ii As Integer = currentIdx To currentIdx + numObjsInCurrentVals - 1
@@ -390,6 +391,11 @@ Partial Public Module modPDFobj
             DeleteObjects_List(obsoleteObjs, obsoleteObjsCount)
 
             SaveAs_WithObjStreams_WriteXrefAndTrailer(fs, pdfFileName, timeOfSave, numObjects)
+            Catch
+                fs.Dispose()
+                If docFileNumber > 0 Then FileNum_Close(docFileNumber)
+                Throw
+            End Try
 
             Dim finalFileLen As Long = fs.Length
             fs.Flush()
@@ -560,6 +566,7 @@ Partial Public Module modPDFobj
             Next
 
             'record for the xref stream object itself, at the current stream position
+            xrefOffsetsArr(arrIdx) = 1
             tmpBytesOffset = PDFobjFunctions.LONG_GetBytes(linearOffset, numBytesForOffset)
             Array.Reverse(tmpBytesOffset)
             Array.Copy(tmpBytesOffset, 0, xrefOffsetsArr, arrIdx + offsetAdd, numBytesForOffset)
@@ -697,9 +704,14 @@ Partial Public Module modPDFobj
                 encryptTrailerStr = "/Encrypt " & Me.outputEncryptionInfo.objEncryptDictObj.objRefStr & " R"
             End If
 
+            Dim infoTrailerStr As String = ""
+            If Not IsNothing(Me.objInfo) Then
+                infoTrailerStr = "/Info " & CStr(Me.objInfo.objID) & " " & CStr(CUInt(Me.objInfo.objGen)) & " R"
+            End If
+
             lenXrefStr = ""
             ' /Size equals the number of entries written, highestID+1.
-            lenXrefStr &= "trailer <</Size " & CStr(crosstabNumEntries) & "/Root " & CStr(rootObjID) & " " & CStr(rootGen) & " R /ID[<" & DocID_Str1 & "><" & DocID_Str2 & ">]" & encryptTrailerStr & " >>" & vbLf
+            lenXrefStr &= "trailer <</Size " & CStr(crosstabNumEntries) & infoTrailerStr & "/Root " & CStr(rootObjID) & " " & CStr(rootGen) & " R /ID[<" & DocID_Str1 & "><" & DocID_Str2 & ">]" & encryptTrailerStr & " >>" & vbLf
             lenXrefStr &= vbLf
             lenXrefStr &= "startxref" & vbLf
             lenXrefStr &= CStr(xrefLinearOffset) & vbLf
