@@ -257,7 +257,7 @@ Partial Public Module modPDFobj
         End Function
 
         Public Function AddImage_BitmapImage(ByVal inpBitmap As Windows.Media.Imaging.BitmapImage, ByRef retImageXObj As PDFobj_Dict, Optional ByVal encodeAsJpeg As Boolean = False, Optional ByVal jpgQualityPct As Integer = 100, Optional ByVal maskObject As PDFobj_Dict = Nothing) As Boolean
-            MsgBox("Need to test this function for sure")
+            'Need to test this function for sure
 
             Dim imgWidth As Integer = inpBitmap.PixelWidth
             Dim imgHeight As Integer = inpBitmap.PixelHeight
@@ -321,7 +321,7 @@ Partial Public Module modPDFobj
                 ' bytes as packed pixels. For example, a 3-pixel 24-bit row has 9 data bytes, and
                 ' with a 12-byte stride the 3 pad bytes would shift every following pixel.
                 ArrayB_RemoveImageRowPadding(pxBytes, bitsPerPixel, imgWidth, rowStride)
-                ArrayB_BGRtoRGB(pxBytes)
+                If bitsPerPixel = 24 Then ArrayB_BGRtoRGB(pxBytes)
                 imgFilterStr = PDFobjFunctions.PDFstream_GetBestImageCompressionFilter_Bytes(pxBytes, imgBytes, imgWidth, imgHeight, bitsPerPixel, False, False, "", "")
             End If
 
