@@ -97,10 +97,20 @@ Partial Public Module modPDFobj
                     PFAfile_GetPDFfont(myFileStream, pfaFontSegment, len1, len2, len3)
 
                     'Then the PFB font file, which REALLY should be in the same directory
-                    Dim pfbStream As FileStream = New FileStream(System.IO.Path.ChangeExtension(pfaFileName, ".pfb"), FileMode.Open, FileAccess.Read)
-                    PFBfile_GetPDFont(pfbStream, pfaFontSegment, len1, len2, len3)
-                    pfbStream.Close()
-                    pfbStream.Dispose()
+                    Dim pfbStream As FileStream = Nothing
+                    Try
+                        pfbStream = New FileStream(System.IO.Path.ChangeExtension(pfaFileName, ".pfb"), FileMode.Open, FileAccess.Read)
+                        PFBfile_GetPDFont(pfbStream, pfaFontSegment, len1, len2, len3)
+                    Catch
+                        myFileStream.Close()
+                        myFileStream.Dispose()
+                        Throw
+                    Finally
+                        If pfbStream IsNot Nothing Then
+                            pfbStream.Close()
+                            pfbStream.Dispose()
+                        End If
+                    End Try
 
 
                     'Get the final data size 
@@ -500,7 +510,7 @@ Partial Public Module modPDFobj
                 impObjsOldGens(i) = collectUnduplicatedImpChainObjs.Values(i).objGen
 
                 'Get the object in the current doc that COULD BE MATCHED ON THE MERGE
-                Dim currObjInCurrDocIDX As Integer = impObjsNewFoundItemsDedupsOrdered.IndexOf(impObjects(i))
+                Dim currObjInCurrDocIDX As Integer = impObjsNewFoundItemsDedupsOrdered.IndexOf(collectUnduplicatedImpChainObjs.Values(i))
 
                 If currObjInCurrDocIDX >= 0 Then
                     'Free up the unused preallocated object and use the existing one
@@ -761,11 +771,10 @@ Partial Public Module modPDFobj
                 '========================================
                 'Map duplicate objects onto the existing objects in the current doc
                 If checkForDuplicateObjects Then
-                    ' i counts chain objects, which can outnumber impObjects when recursion pulls
-                    ' in children. Indexing an IEnumerable past its end yields Nothing, and this
-                    ' check skips the lookup for those indexes.
-                    If Not IsNothing(impObjects(i)) Then
-                        Dim arrayIDX = impObjsNewFoundItemsDedupsOrdered.IndexOf(impObjects(i))
+                    ' i counts chain objects, so each chain object is looked up by itself among
+                    ' the duplicates found over the whole chain.
+                    If Not IsNothing(collectUnduplicatedImpChainObjs.Values(i)) Then
+                        Dim arrayIDX = impObjsNewFoundItemsDedupsOrdered.IndexOf(collectUnduplicatedImpChainObjs.Values(i))
                         If arrayIDX >= 0 Then
                             If Not IsNothing(impObjsNewFoundItemsDedupsOrdered(arrayIDX)) Then
                                 'Free up the reserved ID and reference the existing object
