@@ -33,7 +33,8 @@ Partial Public Module modPDFobj
             If impPageObjs.Count > 0 Then
                 numPages = impPageObjs(0).objDict.objDocContainer.GetPageCount()
             Else
-                numPages = 0
+                ' No pages: nothing to import.
+                Return True
             End If
 
             'Duplicate all objects, returning list of new objects
@@ -125,7 +126,7 @@ Partial Public Module modPDFobj
                                         ' Matching is by object reference, not by content, so only
                                         ' bookmarks whose target is one of this document's loaded
                                         ' page objects count.
-                                        If foundMatchDict Is docPageList(jj) Then
+                                        If foundMatchDict Is docPageList(jj).objDict Then
                                             If jj > targetPageIdx Then
                                                 targetPageIdx = jj
                                                 lastTargetPageIdx = ii
@@ -155,7 +156,7 @@ Partial Public Module modPDFobj
                                         ' The comparison is against the source page objects, not
                                         ' the copies, because the source bookmark tree still
                                         ' references the source pages.
-                                        If impNodeDict Is impPageObjs(jj) Then
+                                        If impNodeDict Is impPageObjs(jj).objDict Then
                                             Dim insertedDict As PDFobj_Page
                                             ' The inserted copies keep the order of impPageObjs,
                                             ' so source index jj maps to position insertAfterPgIdx
@@ -770,9 +771,10 @@ parseError:
             End If
 
             Do
-                nextStop = PDFreadFile_FindNextStopPos(pdfFileName, itemPos, fileBuffer, fNum, -1)
-                If nextStop = prevStop Then prevStop += 1
-            Loop Until nextStop <> prevStop
+                nextStop = PDFreadFile_FindNextStopPos(pdfFileName, prevStop, fileBuffer, fNum, -1)
+                If nextStop <> prevStop Then Exit Do
+                prevStop += 1
+            Loop
 
             'ERROR
             If nextStop < prevStop Then
