@@ -51,6 +51,7 @@ Partial Public Module modPDFobj
                 readF = openFileNumber
             End If
 
+            Try
             Dim fileByteCount As Long = modFileAPI.FileNum_GetFileSize(readF)
 
             Dim pdfBufr As New PDFobj_FileBuffer(pdfFileName, readF)
@@ -137,13 +138,13 @@ Partial Public Module modPDFobj
                     If resultTrailerIDarray <> "" Then trailerIDarray = resultTrailerIDarray
 
                     ReDim xrefStreamDataBytes(0)
-                    If rootRefStr <> "" Then
+                    If rootRefStr <> "" AndAlso rootID = 0 Then
                         rootRefInfo = Split(rootRefStr, " ")
                         rootID = Val(rootRefInfo(0))
                         rootGen = Val(rootRefInfo(1))
                     End If
                     ' Info and Encrypt come only from the newest section. /Root is taken from
-                    ' every section that has one, so the last one read along the chain is kept.
+                    ' the first section along the chain that has one, which is the newest.
                     If revisionCnt = 1 Then
                         If infoRefStr <> "" Then
                             Dim infoRefInfo() As String
@@ -337,14 +338,14 @@ STEP3:
                                 encryptDict = encID & " " & encGen & " R"
                             Else
                                 Dim eDictEndPosI As Long = PDFreadFile_FindEndOfItem(pdfFileName, endPosI, Nothing, readF, True)
-                                modFileAPI.FileNum_Binary_GetString(readF, endPosI, CInt(tempPosI - endPosI + 1), encryptDict)
+                                modFileAPI.FileNum_Binary_GetString(readF, endPosI, CInt(eDictEndPosI - endPosI + 1), encryptDict)
                             End If
                             encryptDict = encryptDict
                         End If
                     End If
 
 
-                    If StrComp(resultStr, "/Root", CompareMethod.Text) = 0 Then
+                    If StrComp(resultStr, "/Root", CompareMethod.Text) = 0 AndAlso rootID = 0 Then
                         endPosI = PDFreadFile_FindNextStopPos(pdfFileName, endPosI, pdfBufr, readF)
                         resultStr = PDFreadFile_ReadItem(pdfFileName, endPosI, pdfBufr, readF)
                         rootID = Val(resultStr)
@@ -404,6 +405,10 @@ STEP3:
 STEP4:
             If openFileNumber < 1 Then modFileAPI.FileNum_Close(readF)
             Return False
+            Catch
+                If openFileNumber < 1 Then modFileAPI.FileNum_Close(readF)
+                Throw
+            End Try
         End Function
 
 
