@@ -133,12 +133,13 @@ Partial Public Module modPDFobj
 
                 cmdRaw = cmdRawString
                 Me.containerDoc = containerDoc
+                Me.paramsAsDict = dictForInlineImage
             End Sub
 
             Public Function GetImagePropValue(ByVal propName As String, Optional defaultReturnValue As String = "", Optional resolveIndirectRef As Boolean = False) As String
                 Dim prvDefaultReturnValue As String
 
-                If (Me.pos_ID < 1 OrElse IsNothing(Me.paramsAsDict)) Then
+                If (IsNothing(Me.paramsAsDict)) Then
                     prvDefaultReturnValue = ""
                     Me.paramsAsDict = New PDFobj_Dict(Me.containerDoc, 0, 0, "", -1, -1, -1, -1, prvDefaultReturnValue)
                 End If
@@ -287,7 +288,7 @@ Partial Public Module modPDFobj
             Dim prvUnicodeRangeTo As Integer = 0
             Dim prvUnicodeRangeToB(0) As Byte
 
-            Dim lines() As String = Split(ToUnicodeCMAP, vbLf)
+            Dim lines(rcvToUniCodeCmd.Commands.Count - 1) As String
             Dim i As Integer
             Dim j As Integer
             Dim k As Integer
@@ -379,8 +380,10 @@ Partial Public Module modPDFobj
                     Case "/Identity-H", "/Identity-V"
                         For i = 0 To inpBytes.Length - 1 Step 2
                             retCharCodes(prvOutPos) = inpBytes(i) * 256 + inpBytes(i + 1)
+                            If Mappings.ContainsKey(retCharCodes(prvOutPos)) Then retCharCodes(prvOutPos) = Mappings(retCharCodes(prvOutPos))
                             prvOutPos += 1
                         Next
+                        ReDim Preserve retCharCodes(0 To prvOutPos - 1)
                         Return True
                 End Select
             End If
@@ -416,7 +419,8 @@ Partial Public Module modPDFobj
                 If charBytes(0) = 239 AndAlso charBytes(1) = 187 AndAlso charBytes(2) = 191 Then
                     Return System.Text.Encoding.UTF8.GetString(charBytes, 3, charBytes.Length - 3)
                 End If
-            ElseIf charBytes.Length > 1 Then
+            End If
+            If charBytes.Length > 1 Then
                 If charBytes(0) = 254 AndAlso charBytes(1) = 255 Then
                     Return System.Text.Encoding.BigEndianUnicode.GetString(charBytes, 2, charBytes.Length - 2)
                 End If
@@ -453,6 +457,7 @@ Partial Public Module modPDFobj
 
             For i = 0 To inpCharVals.Count - 1
                 prvCharMapIdx = Mappings.IndexOfValue(inpCharVals(i))
+                If prvCharMapIdx < 0 Then Continue For
                 prvCharCode = Mappings.Keys(prvCharMapIdx)
                 prvCharWidth = CharWidths(prvCharCode)
                 prvWidthSum += (prvCharWidth)
@@ -600,16 +605,16 @@ Partial Public Module modPDFobj
         End Function
 
         Public Function GetXY() As PointF
-            Return New PointF(prvGDImatrix.Elements(6), prvGDImatrix.Elements(7))
+            Return New PointF(prvGDImatrix.Elements(4), prvGDImatrix.Elements(5))
         End Function
 
         Public Sub GetValues(ByRef valA As Double, ByRef valB As Double, ByRef valC As Double, ByRef valD As Double, ByRef valE As Double, ByRef valF As Double)
             valA = prvGDImatrix.Elements(0)
             valB = prvGDImatrix.Elements(1)
-            valC = prvGDImatrix.Elements(3)
-            valD = prvGDImatrix.Elements(4)
-            valE = prvGDImatrix.Elements(6)
-            valF = prvGDImatrix.Elements(7)
+            valC = prvGDImatrix.Elements(2)
+            valD = prvGDImatrix.Elements(3)
+            valE = prvGDImatrix.Elements(4)
+            valF = prvGDImatrix.Elements(5)
         End Sub
 
         Public Overrides Function ToString() As String
