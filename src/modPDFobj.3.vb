@@ -365,6 +365,9 @@ Partial Public Module modPDFobj
 
             End Select
 
+            'write the transform ahead of the existing page content
+            AddContent_Command(rotateStr & vbLf, "", False)
+
         End Sub
 
 
