@@ -13,8 +13,8 @@ Partial Public Module modPDFobj
 			Dim objScaleX As Double
 			Dim objScaleY As Double
 
-			strWidth = objDict.GetPropValue("/Width", "0", True, False)
-			strHeight = objDict.GetPropValue("/Height", "0", True, False)
+			strWidth = xObjImage.GetPropValue("/Width", "0", True, False)
+			strHeight = xObjImage.GetPropValue("/Height", "0", True, False)
 			objWidth = Val(strWidth)
 			objHeight = Val(strHeight)
 
@@ -31,10 +31,11 @@ Partial Public Module modPDFobj
 			outHeight = outHeightInches * 72
 			objScaleX = 1
 			objScaleY = 1
-			objScaleX = outWidth / objWidth
-			objScaleY = outHeight / objHeight
+			' An image is drawn into a 1 x 1 unit square, so its scale is the output size in points.
+			objScaleX = outWidth
+			objScaleY = outHeight
 
-			AddContent_XObjectReferenceEx(xObjImage, posXinches, posYinches, refName, addToEndOfPage)
+			AddContent_XObjectReferenceEx(xObjImage, posXinches, posYinches, refName, addToEndOfPage, objScaleX, objScaleY)
 			'scale to 1x1
 		End Sub
 
@@ -238,13 +239,6 @@ Partial Public Module modPDFobj
 			For i = 0 To (ObjReqCount - 1)
 				retVal = PDFstr_ChangeReferences(retObjReqStrings(i), retObjReqIDs, retObjReqGens, retObjReqStrings, False)
 				retValSB.AppendLine(retVal)
-
-				If (objList(i).prvInternalTypeEnum = PDFobjInternalType.Dict) Then
-					DictFoo = objList(i)
-					If (DictFoo.hasStream = True) Then
-						retValSB.AppendLine(DictFoo.GetStreamBytes_Decoded_AsUnformattedStringBuilder.ToString)
-					End If
-				End If
 			Next
 
 			Return retValSB.ToString
@@ -256,6 +250,7 @@ Partial Public Module modPDFobj
 			' already be plaintext.
 			prvDiskFNum = -1
 			Call PopulateByString(theString, dictResolveReferences)
+			If (Me.prvInternalTypeEnum = PDFobjInternalType.Dict) Then Me.prvDataIsLoadedInObject = True
 
 			Call MarkObjectAsEdited()
 		End Sub
