@@ -321,6 +321,11 @@ Partial Public Module modPDFobj
             Dim tmpLen As Integer = sb1.Length
 
             Dim outStreamBytes() As Byte = Me.encodedStreamBytes
+            If hasStream AndAlso encodedStreamBytes.Length > 0 AndAlso Me.objDocContainer.IsInputEncrypted() = True Then
+                ReDim outStreamBytes(0)
+                Me.objDocContainer.CryptBytes("", encodedStreamBytes, outStreamBytes, Me.objID, Me.objGen, Me.objDocContainer.inputDecryptioninfo, True, True)
+                SetPropValue("/Length", CStr(outStreamBytes.Length))
+            End If
 
             ' Strings and stream bytes are both encrypted with the input file's settings, so the
             ' written object matches the source document's encryption.
@@ -349,12 +354,8 @@ Partial Public Module modPDFobj
 
                 If encodedStreamBytes.Length > 0 Then
                     If Me.objDocContainer.IsInputEncrypted() = True Then
-
-                        Dim outStreamBytesEncrypted() As Byte
-                        ReDim outStreamBytesEncrypted(0)
-                        Me.objDocContainer.CryptBytes("", encodedStreamBytes, outStreamBytesEncrypted, Me.objID, Me.objGen, Me.objDocContainer.inputDecryptioninfo, True, True)
-                        modFileAPI.FileNum_Binary_PutBytes(outFNum, -1L, outStreamBytesEncrypted)
-                        newTotalDefBytesWritten += outStreamBytesEncrypted.Length
+                        modFileAPI.FileNum_Binary_PutBytes(outFNum, -1L, outStreamBytes)
+                        newTotalDefBytesWritten += outStreamBytes.Length
                     Else
                         modFileAPI.FileNum_Binary_PutBytes(outFNum, -1L, Me.encodedStreamBytes)
                         newTotalDefBytesWritten += Me.encodedStreamBytes.Length
@@ -458,7 +459,7 @@ Partial Public Module modPDFobj
                     outStream.Write(finalStreamBytes, 0, finalStreamBytes.Length)
                     newTotalDefBytesWritten += finalStreamBytes.Length
                 Else
-                    MsgBox("Error - Stream Length is Zero.  This is technically not an error and this check should be remove")
+                    System.Diagnostics.Debug.WriteLine("Stream Length is Zero.")
                 End If
 
                 ' The compressed, unencrypted bytes are stored back so the object keeps no
