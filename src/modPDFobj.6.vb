@@ -49,7 +49,7 @@ Partial Public Module modPDFobj
 
             Dim bitsPerPixel As Integer = Val(thisObj.GetPropValue("/BitsPerComponent", "", True, False))
             If (bitsPerPixel = 0) Then bitsPerPixel = Val(thisObj.GetPropValue("/BPC", "", True, False))
-            Dim valDecode As String = thisObj.GetPropValue("/Decode", "[0 1 0 1 0 1 0 1]", True, False)
+            Dim valDecode As String = thisObj.GetPropValue("/Decode", "", True, False)
             Dim valDecode_Abbrev As String = thisObj.GetPropValue("/D", "[0 1 0 1 0 1 0 1]", True, False)
             If (valDecode = "") Then valDecode = valDecode_Abbrev
 
