@@ -30,7 +30,7 @@ Partial Public Module modPDFobj
             ' algorithms, so a different ID gives a different key.
             Dim docIDparseStr As String = PDFstr_PDFstringToString(docIDstrings(0))
 
-            Dim pValue As Integer = &HFFFFFBE4
+            Dim pValue As Integer = -1028
             Dim rValue As Integer = 0
             Dim lenCryptDict As Integer = 0
             Dim vValue As Integer = 0
@@ -197,8 +197,8 @@ Partial Public Module modPDFobj
             Dim newUserKeyE As String = objEncryptUserKeyE
             Dim newPagesPermsStr As String = objEncryptPermsStr
 
-            ' Perms is recomputed here with the same -1028 that is written as /P below. This keeps
-            ' the P and Perms of the written dictionary in step, whatever P the constructor used.
+            ' Perms is recomputed here with the same -1028 that the constructor uses and that is
+            ' written as /P below, so the P and Perms of the written dictionary stay in step.
             newPagesPermsStr = PDFstr_Crypt_Alg3pt10_ComputePerms(objEncryptDocKey, -1028, objEncryptMetadata)
 
             Dim s As String = PDFstr_BuildObject_DocEncrypt(objID, objGen,
@@ -525,20 +525,18 @@ Partial Public Module modPDFobj
             ' locking.
             If dstArray IsNot Me.InternalObjects Then
                 'If we are not writing to the internal array, no locks are needed
-                If dropItemIfAlreadyPresent Then
-                    Dim m As Integer
-                    For m = 0 To itemsToAdd.Count - 1
-                        Dim kStr As String = itemsToAdd(m).objKeyStr
-                        Dim idx As Integer = -1
-                        If dropItemIfAlreadyPresent = True Then
-                            idx = dstArray.IndexOfKey(kStr)
-                        End If
-                        If idx = -1 Then
-                            dstArray.Add(kStr, itemsToAdd(m))
-                        End If
+                Dim m As Integer
+                For m = 0 To itemsToAdd.Count - 1
+                    Dim kStr As String = itemsToAdd(m).objKeyStr
+                    Dim idx As Integer = -1
+                    If dropItemIfAlreadyPresent = True Then
+                        idx = dstArray.IndexOfKey(kStr)
+                    End If
+                    If idx = -1 Then
+                        dstArray.Add(kStr, itemsToAdd(m))
+                    End If
 
-                    Next m
-                End If
+                Next m
 
                 dstItemCount = dstArray.Count
 
