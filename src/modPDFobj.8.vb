@@ -112,7 +112,7 @@ Partial Public Module modPDFobj
             Next pnum
 
             Dim mapCopiedPageRefsToNew As New List(Of PDFobj_Page)
-            exportPDFdoc.AddPagesFromDoc_AsPages(-1, pageList, mapCopiedPageRefsToNew, False, False)
+            exportPDFdoc.AddPagesFromDoc_AsPages(-1, pageList, mapCopiedPageRefsToNew, includeBookmarks, False)
 
 
             'save file>>>
@@ -270,8 +270,9 @@ Partial Public Module modPDFobj
         End Sub
 
         ''' <summary>
-        ''' Walks one sibling list. Each node gets its /Parent, a /Next to the following sibling,
-        ''' and /First and /Last for its children, then the method recurses into those children.
+        ''' Walks one sibling list. Each node gets its /Parent, a /Prev to the previous sibling, a
+        ''' /Next to the following sibling, and /First and /Last for its children, then the method
+        ''' recurses into those children.
         ''' Recursion depth equals the bookmark nesting depth.
         ''' </summary>
         Private Sub SetBookmarkTree_UpdateFirstLastPrevNext(ByVal pdfBookMarks As List(Of PDFobj_BookmarkNode), ByVal parentObj As PDFobj_Dict)
@@ -279,6 +280,11 @@ Partial Public Module modPDFobj
             Dim pnum As Integer
             For pnum = 0 To (pdfBookMarks.Count - 1)
                 pdfBookMarks(pnum).objDict.SetPropValue("/Parent", parentObj.objID & " " & parentObj.objGen & " R")
+                If pnum > 0 Then 'link back to previous sibling
+                    pdfBookMarks(pnum).objDict.SetPropValue("/Prev", pdfBookMarks(pnum - 1).objDict.objID & " " & pdfBookMarks(pnum - 1).objDict.objGen & " R")
+                Else 'first node
+                    pdfBookMarks(pnum).objDict.SetPropValue("/Prev", "")
+                End If
                 If pnum < (pdfBookMarks.Count - 1) Then '1+ nodes remaining
                     pdfBookMarks(pnum).objDict.SetPropValue("/Next", pdfBookMarks(pnum + 1).objDict.objID & " " & pdfBookMarks(pnum + 1).objDict.objGen & " R")
                 Else 'last node
@@ -413,11 +419,11 @@ Partial Public Module modPDFobj
 
         Protected Friend Sub SaveObjectToTempFile(ByVal objToSave As PDFobj_Object, ByRef retNumBytesWritten As Integer)
             Dim currTempFileSize As Long
-            ' The file lock is taken before the object lock so only one thread at a time reads the
-            ' temp file's end and appends there. Two writers would otherwise pick the same offset
-            ' and overwrite each other.
-            SyncLock docFileSyncObj
-                SyncLock objToSave
+            ' The object lock is taken before the file lock, as in PDFobj_LoadIntoRAM, and the file
+            ' lock lets only one thread at a time read the temp file's end and append there. Two
+            ' writers would otherwise pick the same offset and overwrite each other.
+            SyncLock objToSave
+                SyncLock docFileSyncObj
                     retNumBytesWritten = 0
 
                     'if not yet saved, write object to temp file >>>
@@ -492,6 +498,10 @@ Partial Public Module modPDFobj
             If IsNothing(objInfo) Then
                 Dim objID As Integer = GetNextAvailableID()
                 objDocInfo = New PDFobj_Dict(Me, objID, 0, "", -1, -1, -1, -1, "")
+
+                'add to pdf array for future save op
+                Dim addIdx As Integer = 0
+                Me.ArrayPDFobjSORTED_AddItem(InternalObjects, addIdx, objDocInfo, True)
             Else
                 objDocInfo = objInfo
             End If
@@ -653,6 +663,7 @@ Partial Public Module modPDFobj
                 docPagesList = PDFobjFunctions.PDFstr_RefArray_FromObjectList(PageObjList)
             Else
                 docPagesList = "[ ]"
+                pgObjs = New List(Of PDFobj_Page)
             End If
 
             'update pages container info to be a list of pages and update the count of pages>>>
