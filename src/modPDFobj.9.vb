@@ -31,8 +31,9 @@ Partial Public Module modPDFobj
                 Dim newKids As String = "[ ]"
                 dictPages.SetPropValue("/Type", "/Pages")
                 dictPages.SetPropValue("/Kids", newKids)
-                dictPages.SetPropValue("/Count", If(IsNothing(pgObjs), 0, pgObjs.Count))
+                dictPages.SetPropValue("/Count", 0)
                 objPagesRoot.MarkObjectAsEdited()
+                pgObjs = New List(Of PDFobj_Page)
 
             ElseIf pgObjs.Count < 30 Then
                 'make a flat list of pages
@@ -59,6 +60,8 @@ Partial Public Module modPDFobj
                 Next pgIdx
 
                 SetPageList_BalancedTree_Prv(newPageList, rootNode)
+                dictPages.SetPropValue("/Count", pgObjs.Count)
+                objPagesRoot.MarkObjectAsEdited()
 
             End If
 
@@ -353,6 +356,7 @@ Partial Public Module modPDFobj
             For fntIdx = 0 To fontDescriptorLnks.Count - 1
                 retFontDescriptors.Add(fontDescriptorLnks(fntIdx))
             Next
+            retFontCount = retFontDescriptors.Count
 
             Return True
         End Function
@@ -364,7 +368,7 @@ Partial Public Module modPDFobj
                 SyncLock ReservedObjIDs
                     Dim lowestID As Integer = GetLowestID()
                     Dim highestID As Integer = GetHighestID()
-                    If InternalObjects.Count < 1 Then
+                    If InternalObjects.Count < 1 AndAlso ReservedObjIDs.Count < 1 Then
                         'master list is empty 
                         'reserve all available indices
                         For idIdx As Integer = 0 To numIDs - 1
@@ -405,7 +409,7 @@ Partial Public Module modPDFobj
                 SyncLock ReservedObjIDs
                     Dim lowestID As Integer = GetLowestID()
                     Dim highestID As Integer = GetHighestID()
-                    If InternalObjects.Count < 1 Then
+                    If InternalObjects.Count < 1 AndAlso ReservedObjIDs.Count < 1 Then
                         'master list is empty
                         newID = 1
                     ElseIf lowestID > 1 Then
@@ -632,9 +636,8 @@ Partial Public Module modPDFobj
 
         Public Function GetPageTreeStruct(ByRef retPTentry As PDFobj_PageTreeEntry) As Boolean
             retPTentry = PDFobj_PageTreeEntry.FromRoot(Me)
-            ' Nothing converts to False here, so this always returns False; only retPTentry
-            ' carries the result.
-            Return Nothing
+            ' This returns True when a tree entry was built; retPTentry carries the result.
+            Return Not IsNothing(retPTentry)
         End Function
 
         Public Function GetObject_Catalog() As PDFobj_Dict
