@@ -224,13 +224,13 @@ Partial Public Module modPDFobj
 				'Make subnode, then add its own subnodes recursively
 				OutObj.subNodes.Add(PDFobj_BookmarkNode.FromDict(currentNode, False))
 				currentNodeFirstIDgen = currentNode.GetPropValue("/First", "", False, False)
-				' A sibling that has its own /First gets an extra entry in this list, built
-				' recursively from that /First object.
+				' A node that has its own /First is rebuilt recursively, so its children are
+				' placed under it.
 				If currentNodeFirstIDgen <> "" Then
 					PDFobjFunctions.PDFstr_ParseObjectRef(currentNodeFirstIDgen, decID, decGen)
 					parsedObj = OutObj.objDict.objDocContainer.FindObject_ByIDandGen(decID, decGen)
 					parsedDict = parsedObj
-					OutObj.subNodes.Add(PDFobj_BookmarkNode.FromDict(parsedDict, True))
+					OutObj.subNodes(OutObj.subNodes.Count - 1) = PDFobj_BookmarkNode.FromDict(currentNode, True)
 				End If
 				'Now move to "next" node
 				currentNodeNextIDgen = currentNode.GetPropValue("/Next", "", False, False)
@@ -266,7 +266,7 @@ Partial Public Module modPDFobj
 			Dim rawClr As String = objDict.GetPropValue("/C", "[0 0 0]", False, False)
 			Dim clrVals(0) As String : Dim clrValct As Integer = 0 : PDFobjFunctions.PDFstr_SeparateArray(rawClr, clrVals, clrValct)
 			If clrValct >= 3 Then
-				Dim clrR As Integer = CInt(Val(clrVals(0))), clrG As Integer = CInt(Val(clrVals(1))), clrB As Integer = CInt(Val(clrVals(2)))
+				Dim clrR As Integer = CInt(Val(clrVals(0)) * 255), clrG As Integer = CInt(Val(clrVals(1)) * 255), clrB As Integer = CInt(Val(clrVals(2)) * 255)
 				retColor = Color.FromArgb(clrR, clrG, clrB)
 			End If
 			'Destination of this bookmark
