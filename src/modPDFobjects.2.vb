@@ -23,7 +23,7 @@ Partial Public Module modPDFobj
             Dim startBytes(inpEncodedBytes.Length - 1) As Byte
             Array.Copy(inpEncodedBytes, 0, startBytes, 0, startBytes.Length)
             Dim resultLen As Int32
-            Dim resultBytes(0) As Byte
+            Dim resultBytes() As Byte = CType(startBytes.Clone(), Byte())
 
             'process the list of filters
             Dim ctr As Int32
@@ -318,7 +318,11 @@ Partial Public Module modPDFobj
                     If streamStartPos < 0 OrElse CLng(streamLength) > fileLength - streamStartPos + 1 Then Return False
                 End If
                 ReDim streamBytes(0 To streamLength - 1)
-                Return FileNum_Binary_GetBytes(openFileNumber, streamStartPos, streamLength, streamBytes)
+                Dim fileNum As Long = openFileNumber
+                If openFileNumber < 1 Then FileNum_OpenBINARY_ReadOnly(pdfFileName, fileNum, 100000)
+                Dim readOk As Boolean = FileNum_Binary_GetBytes(fileNum, streamStartPos, streamLength, streamBytes)
+                If openFileNumber < 1 Then FileNum_Close(fileNum)
+                Return readOk
             Else
                 Return False
             End If
