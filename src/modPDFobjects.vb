@@ -137,6 +137,7 @@ Partial Public Module modPDFobj
 		Public Function GetPDFvalueType() As PDFvalType
 			Dim charOne, charTwo As String
 
+			PDFobj_LoadIntoRAM()
 			' "<<" must be tested before "<", since a dict also starts with "<".
 			charOne = Left(theValue, 1)
 			charTwo = Left(theValue, 2)
