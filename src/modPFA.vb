@@ -456,8 +456,8 @@ Module modPFA
 
                 ' Only the low 16 bits of the width are stored.
                 PFA_4BytesFromLONG(bw, ByteHigh, ByteMidH, pfmExtentTableBytes(curIdx * 2 + 1), pfmExtentTableBytes(curIdx * 2))
-                curIdx = curIdx + 1
             End If
+            curIdx = curIdx + 1
         Next i
 
         'Next it is possible to write the bytes to the *.pfm file.
@@ -757,9 +757,9 @@ Module modPFA
 
         ' The return value is the number of fonts added, and 0 means failure.
         rv = AddFontResourceEx(fileNames, FR_PRIVATE, 0)
-        ' SendMessage to HWND_BROADCAST waits until every top-level window has handled the
-        ' message, so a window that does not respond stalls this call. The result is not checked.
-        dr = SendMessage_Long(HWND_BROADCAST, WM_FONTCHANGE, 0, 0)
+        ' PostMessage to HWND_BROADCAST queues the message for every top-level window and returns
+        ' without waiting for them. The result is not checked.
+        dr = PostMessage(HWND_BROADCAST, WM_FONTCHANGE, 0, 0)
 
         PFM_InstallFontFilePrivate = (rv <> 0)
     End Function
@@ -938,7 +938,7 @@ Module modPFA
                 ' Code 255 takes the next four bytes, high byte first.
                 If b2 = 255 Then
                     If b0 + 4 >= numBytes Then Exit For
-                    outStr = outStr & CStr(PFA_4BytesToLONG(inpBytes(b0 + 1), inpBytes(b0 + 2), inpBytes(b0 + 3), inpBytes(b0 + 4), 31, False))
+                    outStr = outStr & CStr(PFA_4BytesToLONG(inpBytes(b0 + 1), inpBytes(b0 + 2), inpBytes(b0 + 3), inpBytes(b0 + 4), 32, False))
                     b0 = b0 + 4
                 End If
 
@@ -1222,12 +1222,12 @@ Module modPFA
             pfbInputStream.Position = fileLength
             If bytePfb.Length > (pfbInputStream.Length - fileLength) Then
                 ' ReDim n gives n + 1 slots, one more than the bytes remaining. ReDim clears the
-                ' array, so the spare byte is zero and ArrayB_GetString stops there.
+                ' array, so the spare byte stays zero; only the bytes read are used.
                 ReDim bytePfb(CType(pfbInputStream.Length - fileLength, Integer))
             End If
-            pfbInputStream.Read(bytePfb, 0, bytePfb.Length)
+            curLineLen = pfbInputStream.Read(bytePfb, 0, bytePfb.Length)
 
-            strRd = ArrayB_GetString(bytePfb, 0, bytePfb.Length)
+            strRd = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(bytePfb, 0, curLineLen)
             fLenLN = InStr(1, strRd, Chr(&HA)) '  Find Line Feed byte in PFA text..
             fLenHD = InStr(1, strRd, Chr(&HD)) '  Find Carrige Return byte in PFA text.
             ' Takes whichever of CR and LF comes first. fLenLN is its 1-based position, so the
@@ -1239,6 +1239,7 @@ Module modPFA
             If fLenLN = 0 Then
                 'No end-of-line symbol is found, it is expected to be the end of file.
                 fLenLN = strRd.Length
+                lineEnd = Mid(strRd, fLenLN, 1)
             Else
                 lineEnd = Mid(strRd, fLenLN, 1)
             End If
@@ -1347,9 +1348,9 @@ Module modPFA
             pfaStream.Position = fileLength
             ' Each pass reads a whole buffer from the start of the current line, and only the part
             ' up to the first CR or LF is used.
-            pfaStream.Read(bytePfa, 0, bytePfa.Length)
+            curLineLen = pfaStream.Read(bytePfa, 0, bytePfa.Length)
 
-            strRd = ArrayB_GetString(bytePfa, 0, bytePfa.Length)
+            strRd = System.Text.Encoding.GetEncoding(System.Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage).GetString(bytePfa, 0, curLineLen)
             fLenLN = InStr(1, strRd, Chr(&HA)) '  Find Line Feed byte in PFA text..
             fLenHD = InStr(1, strRd, Chr(&HD)) '  Find Carrige Return byte in PFA text.
             If (fLenHD > 0 And fLenHD < fLenLN) Or (fLenHD > 0 And fLenLN = 0) Then
@@ -1509,10 +1510,12 @@ Module modPFA
         Dim fontName As String
 
         Dim pfaStream As IO.Stream = Nothing
+        Dim pfaPath As String = IO.Path.GetTempFileName()
 
-        ' FileMode.Create replaces any existing file of that name, and the file stays on disk
-        ' after the call.
-        pfaStream = New IO.FileStream("C:\CHZ200.PFA", IO.FileMode.Create)
+        ' GetTempFileName creates an empty file with a unique name in the temporary folder, and
+        ' the file is deleted once the PFA text has been parsed.
+        pfaStream = New IO.FileStream(pfaPath, IO.FileMode.Create)
+        Try
 
         ReDim inputBytes(pfbStream.Length - 1)
 
@@ -1545,8 +1548,11 @@ Module modPFA
             End If
         Next i
 
-        pfaStream.Close()
-        pfaStream.Dispose()
+        Finally
+            pfaStream.Close()
+            pfaStream.Dispose()
+            IO.File.Delete(pfaPath)
+        End Try
 
         If pfaFirstCharIdx <> -1 Then
             ' The top of the bounding box serves as the ascent and the bottom as the descent.
@@ -1566,7 +1572,7 @@ Module modPFA
         ByVal outStream As IO.Stream, ByVal decryptData As Boolean) As Boolean
         ' Reads a PFB stream: a 6-byte header, the ASCII segment, a second 6-byte header and the
         ' binary segment. Writes the ASCII part unchanged, then the binary part either as hex or
-        ' decrypted. rv is never assigned, so the result is always False.
+        ' decrypted, and returns True.
         Dim i, j, curPos, inpLength, binLen As Integer
         Dim strTmp As String
         Dim blockB(5) As Byte
@@ -1753,6 +1759,7 @@ Module modPFA
 
         End If
 
+        rv = True
         Return rv
     End Function
 
