@@ -563,7 +563,7 @@ Module modPFB
         '//Extent Table - 2 bytes for each char size offset in the font
         For idx1 = firstCharIdx To lastCharIdx
             If (charNames(idx1) <> "") Then
-                If (idx1 < lastCharIdx) Then
+                If (idx1 < charCount) Then
                     pfmAvgWidth = charWidths(idx1)
                 Else : pfmAvgWidth = 0
                 End If
@@ -1177,7 +1177,7 @@ Module modPFB
                 If (newByte = &HFF) Then
                     '// 32-bit standard integer range
                     cmdOut = cmdOut & (PFA_4BytesToLONG(inpBytes(byteIdx + 1), inpBytes(byteIdx + 2), inpBytes(byteIdx + 3), _
-                                                        inpBytes(byteIdx + 4), 31, False))
+                                                        inpBytes(byteIdx + 4), 32, False))
                     byteIdx = byteIdx + 4
 
                 End If
@@ -1518,19 +1518,19 @@ Module modPFB
         '// Get the three sector sizes from PFB file
         Dim psSect1Byt(0) As Byte
         pfbStream.Position = pfbPos
-        PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect1Byt)
+        If Not PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect1Byt) Then Exit Function
         retLen1 = psSect1Byt.Length
         pfbPos = pfbPos + n_sectionLen
 
         Dim psSect2Byt(0) As Byte
         pfbStream.Position = pfbPos
-        PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect2Byt)
+        If Not PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect2Byt) Then Exit Function
         retLen2 = psSect2Byt.Length
         pfbPos = pfbPos + n_sectionLen
 
         Dim psSect3Byt(0) As Byte
         pfbStream.Position = pfbPos
-        PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect3Byt)
+        If Not PFB_GetSectionInfo(pfbStream, pfbPos, n_sectionLen, n_sectionType, psSect3Byt) Then Exit Function
         retLen3 = psSect3Byt.Length
 
         '// Create a PFA font Byte array from the PFB section data
@@ -1683,7 +1683,10 @@ Module modPFB
 
             iNameInStr = InStr(1, currentLine, "/FontName", CompareMethod.Text)
             If (iNameInStr <> 0) Then
-                PFB_GetValueFromLine(currentLine, "/FontName", retFontName)
+                If Not PFB_GetValueFromLine(currentLine, "/FontName", retFontName) Then
+                    Dim nameParts() As String = Split(Trim$(Mid(currentLine, iNameInStr + 9)), " ")
+                    If (Left$(nameParts(0), 1) = "/") Then retFontName = Mid$(nameParts(0), 2)
+                End If
             End If
 
             '// Make sure we have done all three
@@ -1884,7 +1887,7 @@ Module modPFB
         retLen2 = (endWriteSection2Pos - pfaChars2Pos) + 1
         retLen3 = 0     ' Leave off the Type 1 End of file marker
 
-        Return False
+        Return True
 
     End Function
 
@@ -1913,9 +1916,13 @@ Module modPFB
 
         Dim byteStream As New System.IO.MemoryStream
         PFBfile_GetDecryptedInfo = PFBfile_ConvertToPFAfile(pfbStream, byteStream, True)
-        PFBfile_GetDecryptedInfo = PFAfile_GetDecryptedInfo(byteStream, pfaFontName, pfaBBox, pfaCharNames, pfaCharWidths, _
+        If (PFBfile_GetDecryptedInfo) Then
+            PFBfile_GetDecryptedInfo = PFAfile_GetDecryptedInfo(byteStream, pfaFontName, pfaBBox, pfaCharNames, pfaCharWidths, _
                             pfaCharCount, pfaULpos, pfaULthickness, pfaWeight, pfaItalicAngle, pfaIsFixedPitch, pfaIsSymbolic, _
                             pfaFontMatrix, pfaCharLSBs, pfaLowestCharVal, pfaHighestCharVal, pfaSpaceCharVal, pfaFlags)
+        Else
+            pfaLowestCharVal = -1
+        End If
         byteStream.Close()
         byteStream.Dispose()
 
@@ -2197,7 +2204,7 @@ Module modPFB
             End If
         Next numChars
 
-        pfaLowestCharVal = 0
+        If ((pfaCharNames.Length = 0) OrElse (pfaCharNames(pfaLowestCharVal) = "")) Then pfaLowestCharVal = -1
 
         '// Font descriptor Flag Values based on Typeface Attributes.
         pfaFlags = 0
@@ -2443,6 +2450,8 @@ Module modPFB
                 End If
             Next byteIdx
         End If
+
+        PFBfile_ConvertToPFAfile = True
 
     End Function
 
