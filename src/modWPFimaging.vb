@@ -56,7 +56,7 @@ Module modWPFimaging
     Public Sub BitmapImage2PixelBytes(bmpI As System.Windows.Media.Imaging.BitmapSource, ByRef retBytes() As Byte, ByRef retStride As Integer)
         Dim bmpWidth As Integer = bmpI.PixelWidth
         Dim bmpHeight As Integer = bmpI.PixelHeight
-        Dim PxByteStride As Integer = CInt(bmpWidth * (bmpI.Format.BitsPerPixel + 7) / 8)
+        Dim PxByteStride As Integer = (bmpWidth * bmpI.Format.BitsPerPixel + 7) \ 8
         Select Case bmpI.Format.BitsPerPixel
             Case 40
                 PxByteStride = bmpWidth * 5
@@ -138,7 +138,7 @@ Module modWPFimaging
         Dim ms As System.IO.MemoryStream = Nothing
         ms = New System.IO.MemoryStream(inpBytes)
         ms.Position = 0
-        Dim outBMI As System.Windows.Media.Imaging.BitmapImage = BitmapImage_FromStream(ms, useColorProfile)
+        Dim outBMI As System.Windows.Media.Imaging.BitmapImage = If(pgIdx < 1, BitmapImage_FromStream(ms, useColorProfile), BitmapImage_FromWriteableBitmap(New System.Windows.Media.Imaging.WriteableBitmap(BitmapImage_FromStream(ms, pgIdx, useColorProfile))))
         ms.Close()
         ms.Dispose()
 
@@ -193,6 +193,7 @@ Module modWPFimaging
             outMS.SetLength(0)
             outMS.Position = 0
 
+            jpegBitmapEncoder = New System.Windows.Media.Imaging.JpegBitmapEncoder
             jpegBitmapEncoder.Frames.Clear()
             ' JpegBitmapEncoder accepts QualityLevel only from 1 to 100, and other values throw.
             jpegBitmapEncoder.QualityLevel = jpgQualityPct
@@ -373,6 +374,7 @@ Module modWPFimaging
 
             outBE.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(bitmapImage))
             outBE.Save(outMS)
+            outMS.Position = 0
 
             ' A GDI+ Bitmap built from a stream needs that stream for its whole lifetime. It is
             ' copied into inpBMP2 before Using disposes outMS.
@@ -551,11 +553,14 @@ Module modWPFimaging
 
         Dim bytes8bitA(0) As Byte
         ArrayB_BGRA_GetA(bytes8bit, bytes8bitA)
+        ArrayB_8bitTo1bit(bytes8bitA, inpBMPI.PixelWidth, inpBMPI.PixelHeight, 127, True)
         Dim bwBMI As System.Windows.Media.Imaging.BitmapSource = BitmapImage_FromPixelBytes(bytes8bitA, inpBMPI.PixelWidth, inpBMPI.PixelHeight, System.Windows.Media.PixelFormats.BlackWhite, inpBMPI.DpiX, inpBMPI.DpiY)
+        retBWbmi = bwBMI
 
         ArrayB_BGRAtoBGR(bytes8bit)
         ArrayB_BGRtoRGB(bytes8bit)
         Dim bgrBMI As System.Windows.Media.Imaging.BitmapSource = BitmapImage_FromPixelBytes(bytes8bit, inpBMPI.PixelWidth, inpBMPI.PixelHeight, System.Windows.Media.PixelFormats.Rgb24, inpBMPI.DpiX, inpBMPI.DpiY)
+        retBGRbmi = bgrBMI
 
     End Sub
 
@@ -613,7 +618,7 @@ Module modWPFimaging
         Dim ff As New System.Windows.Media.FontFamily(inpFont.Name)
 
         If IsNothing(mTF) Then
-            mTF = New System.Windows.Media.Typeface(ff, If(inpFont.Style = System.Drawing.FontStyle.Italic, System.Windows.FontStyles.Italic, System.Windows.FontStyles.Normal), If(inpFont.Style = System.Drawing.FontStyle.Bold, System.Windows.FontWeights.Bold, System.Windows.FontWeights.Normal), System.Windows.FontStretches.Normal)
+            mTF = New System.Windows.Media.Typeface(ff, If(CBool(inpFont.Style And System.Drawing.FontStyle.Italic), System.Windows.FontStyles.Italic, System.Windows.FontStyles.Normal), If(CBool(inpFont.Style And System.Drawing.FontStyle.Bold), System.Windows.FontWeights.Bold, System.Windows.FontWeights.Normal), System.Windows.FontStretches.Normal)
         End If
         If IsNothing(mTF) Then
             mTF = New System.Windows.Media.Typeface(New System.Windows.Media.FontFamily("Arial"), System.Windows.FontStyles.Italic, System.Windows.FontWeights.Normal, System.Windows.FontStretches.Normal)
@@ -765,6 +770,7 @@ Module modWPFimaging
         tBE.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(wbm))
 
         tBE.Save(ms)
+        ms.Position = 0
         outBMI.BeginInit()
         If preservePixelFormat Then outBMI.CreateOptions = System.Windows.Media.Imaging.BitmapCreateOptions.PreservePixelFormat
         outBMI.CacheOption = System.Windows.Media.Imaging.BitmapCacheOption.OnLoad
