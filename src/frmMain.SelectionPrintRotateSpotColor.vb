@@ -278,22 +278,22 @@ Partial Friend Class frmMain
 
     End Sub
 
-    Private Sub ClockwiseToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_CW.Click
+    Private Sub mnuView_Rotate_CW_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_CW.Click
         ' Rotate first, then redraw, so the display shows the new orientation.
         AFPvwr_RotatePage(90)
         AFPvwr_UpdatePageDisplay()
     End Sub
 
-    Private Sub CounterClockwise90ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_CCW.Click
+    Private Sub mnuView_Rotate_CCW_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_CCW.Click
         AFPvwr_RotatePage(-90)
         AFPvwr_UpdatePageDisplay()
     End Sub
-    Private Sub DegreesToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_180degs.Click
+    Private Sub mnuView_Rotate_180degs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_Rotate_180degs.Click
         AFPvwr_RotatePage(180)
         AFPvwr_UpdatePageDisplay()
     End Sub
 
-    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_ManageOvrs.Click
+    Private Sub mnuView_ManageOvrs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_ManageOvrs.Click
         ' Drops TopMost while the modal overlay dialog is open so the main form cannot cover it,
         ' then restores the menu setting.
         TopMost = False
@@ -301,11 +301,11 @@ Partial Friend Class frmMain
         TopMost = mnuView_OnTop.Checked
     End Sub
 
-    Private Sub ToolStripMenuItem1_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ThumbnailsMenuItem.Click
+    Private Sub ThumbnailsMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ThumbnailsMenuItem.Click
         frmThumbs.Show()
     End Sub
 
-    Private Sub BrownToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_SpotColor_Brown.Click
+    Private Sub mnuView_SpotColor_Brown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_SpotColor_Brown.Click
         Dim BgColor As Integer
         Dim BgColorR, BgColorG, BgColorB As Integer
         Dim Ok As Boolean
@@ -330,7 +330,7 @@ Partial Friend Class frmMain
         End If
     End Sub
 
-    Private Sub ResetToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_SpotColor_Reset.Click
+    Private Sub mnuView_SpotColor_Reset_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuView_SpotColor_Reset.Click
         mnuView_SpotColor_Brown.Text = "MODCA:Brown = Brown"
         AFPvwr_SpotColorOverride = Color.Brown.ToArgb
         mnuView_SpotColor_Brown.BackColor = Color.Brown
