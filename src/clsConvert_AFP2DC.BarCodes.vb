@@ -225,7 +225,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 BDAxOffset, BDAyOffset, BDAcursorPosX, BDAcursorPosY, drawDebugMarks
                             )
 
-                        Case 10  ' 2 of 5  (Interleaved 2 of 5)
+                        Case 10  ' 2 of 5  (Industrial 2 of 5)
                             AFP2DC_DrawBBC_2of5ind(retImgDC, BDAbarcodeDataStr, BDDmaxWidth, BDDmaxHeight,
                                 BDDdpiX, BDDdpiY, ColorPalette(1),
                                 BDDc1, BDDminBarWidth, BDDminBarHeight, BDDusageFlags, BDDmodifier,
@@ -239,7 +239,7 @@ Partial Friend Class clsConvert_AFP2DC
                                 BDAxOffset, BDAyOffset, BDAcursorPosX, BDAcursorPosY, drawDebugMarks
                             )
 
-                        Case 12  ' 2 of 5 (Industrial 2 of 5 )
+                        Case 12  ' 2 of 5 (Interleaved 2 of 5 )
                             AFP2DC_DrawBBC_2of5int(retImgDC, BDAbarcodeDataStr, BDDmaxWidth, BDDmaxHeight,
                                 BDDdpiX, BDDdpiY, ColorPalette(1),
                                 BDDc1, BDDminBarWidth, BDDminBarHeight, BDDusageFlags, BDDmodifier,
