@@ -23,7 +23,7 @@ Public Class frmTLEs
 
     End Sub
 
-    Private Sub TreeView1_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwByValue.AfterSelect
+    Private Sub tvwByValue_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwByValue.AfterSelect
         AFPvwr_FillListWithTLEs(Me.tvwByValue.SelectedNode, ListView1, True)
     End Sub
 
@@ -31,7 +31,7 @@ Public Class frmTLEs
         AFPvwr_FillListWithTLEs(Me.tvwByValue.SelectedNode, ListView1, True)
     End Sub
 
-    Private Sub TreeView1_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tvwByValue.DoubleClick
+    Private Sub tvwByValue_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles tvwByValue.DoubleClick
         Dim nodSelected As TreeNode = Me.tvwByValue.SelectedNode
         If IsNothing(nodSelected) Then Exit Sub
         ' The node Name holds a file offset as text, and Val gives 0 when it is not numeric.
