@@ -43,9 +43,8 @@ Partial Friend Class clsAFPcondenser
         ReDim Preserve currResourceMPSdefIDarray(retNumImagesOnPage + retNumObjectsOnPage)
         ' Builds the resource names for this page's MPS. Names already on the page fill slots 0 to
         ' retNumImagesOnPage - 1. x counts objects that add no name (left in place, repeated or not
-        ' found), so the next slot for object
-        ' j is retNumImagesOnPage + j - x. A name already in the filled slots is not added again,
-        ' so an image placed twice on one page is declared once.
+        ' found), so the next slot for object j is retNumImagesOnPage + j - x. A name already in the
+        ' filled slots is not added again, so an image placed twice on one page is declared once.
         For j As Integer = 0 To retNumObjectsOnPage - 1
             If imgIDarray(currImgIndex + j) = -1 Then
                 x += 1

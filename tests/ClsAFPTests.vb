@@ -1,5 +1,6 @@
 ' Tests of clsAFP: a small document built with the class's own builders, written to a file and
-' read back with its readers; the EBCDIC converters; the mended slips.
+' read back with its readers; the EBCDIC converters; padded text fields, OBP, IPS and IPO values,
+' CIELAB and text colours, and metric page resolutions.
 Public Class ClsAFPTests
 
     Private Shared Function ToBytes(ByVal s As String) As Byte()
