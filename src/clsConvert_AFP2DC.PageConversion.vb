@@ -11,7 +11,7 @@ Partial Friend Class clsConvert_AFP2DC
 
     ''' <summary>
     ''' Draws one page of an AFP file onto imageDC. The structured fields are walked from
-    ''' afpPageOffset up to the end field of stopFieldID (&amp;HD3A8AF, a BPG, ends at its EPG), or up
+    ''' afpPageOffset up to the end field of stopFieldID (clsAFP.AFP_BPG ends at its EPG), or up
     ''' to a second stopFieldID. Positions are in the units of the page's PGD and are scaled to
     ''' imageDPIx/imageDPIy; pgWidth/pgHeight hold until a PGD gives the page size. Fonts, overlays
     ''' and page segments are found inline or in the ";"-separated resource paths; what is not found
@@ -103,12 +103,12 @@ Partial Friend Class clsConvert_AFP2DC
 
             objDC = 0
             Select Case fieldID
-                Case &HD3ABCC 'IMM
+                Case clsAFP.AFP_IMM
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     modAFP.AFP_GetIMMinfo_Bytes(fieldData, mmName)
 
-                Case &HD3A8AF 'BPG
+                Case clsAFP.AFP_BPG
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     resName = ""
@@ -124,14 +124,14 @@ Partial Friend Class clsConvert_AFP2DC
                         End If
                     End If
 
-                Case &HD3A6AF 'PGD
+                Case clsAFP.AFP_PGD
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     modAFP.AFP_GetPGDinfo_Bytes(fieldData, pageState.pageWidth, pageState.pageHeight, pageState.PageDPIx, pageState.PageDPIy)
                     If pageState.PageDPIx < 1 Then pageState.PageDPIx = imageDPIx
                     If pageState.PageDPIy < 1 Then pageState.PageDPIy = imageDPIy
 
-                Case &HD3AB8A, &HD3B18A 'MCF, MCF-1
+                Case clsAFP.AFP_MCF, clsAFP.AFP_MCF1
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     AFP2DC_DoMCF(fieldData, fieldLen, pageFonts, afpFileName, afpFileNumber, ExternalResourcePaths)
@@ -141,13 +141,13 @@ Partial Friend Class clsConvert_AFP2DC
                         End If
                     Next i
 
-                Case &HD3A89B 'BPT
+                Case clsAFP.AFP_BPT
                     AFP2DC_DoBPT(imageDC, CInt(pageState.pageWidth * imageDPIx / pageState.PageDPIx), CInt(pageState.pageHeight * imageDPIy / pageState.PageDPIy), _
                                  afpFileNumber, afpFileOffset, afpFileSize, pageFonts, pageState.PageDPIx, pageState.PageDPIy, imageDPIx, imageDPIy, _
                                  mmSupressionID, AFP2DC_CurrFileState.lndOffsetX, AFP2DC_CurrFileState.lndOffsetY, 0, 90)
                     Continue Do
 
-                Case &HD3A8FB 'BIM (IOCA image)
+                Case clsAFP.AFP_BIM 'IOCA image
                     objBytes = 0
                     objTransparent = -1
                     AFP2DC_DrawBIM(afpFileNumber, afpFileOffset, afpFileSize, objDC, objW, objH, objDPIx, objDPIy, objX, objY, objRot, objBytes, objTransparent)
@@ -157,39 +157,39 @@ Partial Friend Class clsConvert_AFP2DC
                         Continue Do
                     End If
 
-                Case &HD3A87B 'BII (IM image)
+                Case clsAFP.AFP_BII 'IM image
                     modAFP.AFPread_GetObjectExtents_BII("", afpFileOffset, objW, objH, objDPIx, objDPIy, objX, objY, objBytes, resName, 0, afpFileNumber)
                     AFP2DC_DrawBII(afpFileNumber, afpFileOffset, afpFileSize, objDC)
                     AFP2DC_PutObject(imageDC, objDC, objW, objH, objDPIx, objDPIy, objX, objY, pageState, imageDPIx, imageDPIy, -1)
                     Continue Do
 
-                Case &HD3A8BB 'BGR (GOCA graphics)
+                Case clsAFP.AFP_BGR 'GOCA graphics
                     modAFP.AFPread_GetObjectExtents_BGR("", afpFileOffset, objW, objH, objDPIx, objDPIy, objX, objY, objBytes, resName, 0, 0, 0, 0, 0, 0, 0, afpFileNumber)
                     AFP2DC_DrawBGR(afpFileNumber, afpFileOffset, afpFileSize, objDC)
                     AFP2DC_PutObject(imageDC, objDC, objW, objH, objDPIx, objDPIy, objX, objY, pageState, imageDPIx, imageDPIy, -1)
                     Continue Do
 
-                Case &HD3A8EB 'BBC (bar code)
+                Case clsAFP.AFP_BBC 'bar code
                     AFP2DC_DrawBBC(afpFileNumber, afpFileOffset, afpFileSize, objDC, objW, objH, objDPIx, objDPIy, objX, objY, objRot, objBytes)
                     AFP2DC_PutObject(imageDC, objDC, objW, objH, objDPIx, objDPIy, objX, objY, pageState, imageDPIx, imageDPIy, -1)
                     Continue Do
 
-                Case &HD3A892 'BOC (object container)
+                Case clsAFP.AFP_BOC 'object container
                     AFP2DC_DrawBOC(afpFileNumber, afpFileOffset, afpFileSize, objDC, objW, objH, objDPIx, objDPIy, objX, objY, objRot)
                     AFP2DC_PutObject(imageDC, objDC, objW, objH, objDPIx, objDPIy, objX, objY, pageState, imageDPIx, imageDPIy, -1)
                     Continue Do
 
-                Case &HD3AFD8 'IPO
+                Case clsAFP.AFP_IPO
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     modAFP.AFP_GetIPOinfo_Bytes(fieldData, fieldLen, resName, objX, objY, objRot)
-                    AFP2DC_DrawResource(resName, &HD3A8DF, imageDC, objX, objY, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
+                    AFP2DC_DrawResource(resName, clsAFP.AFP_BMO, imageDC, objX, objY, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
 
-                Case &HD3AF5F 'IPS
+                Case clsAFP.AFP_IPS
                     ReDim fieldData(fieldLen - 1)
                     FileNum_Binary_GetBytes(afpFileNumber, afpFileOffset, -1, fieldData)
                     modAFP.AFP_GetIPSinfo_Bytes(fieldData, resName, objX, objY)
-                    AFP2DC_DrawResource(resName, &HD3A85F, imageDC, objX, objY, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
+                    AFP2DC_DrawResource(resName, clsAFP.AFP_BPS, imageDC, objX, objY, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
 
             End Select
 
@@ -204,7 +204,7 @@ Partial Friend Class clsConvert_AFP2DC
 
         ' the medium map's overlays go on top of the page, at its origin
         For i = 0 To mmOverlayCount - 1
-            AFP2DC_DrawResource(mmOverlays(i), &HD3A8DF, imageDC, 0, 0, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
+            AFP2DC_DrawResource(mmOverlays(i), clsAFP.AFP_BMO, imageDC, 0, 0, pageState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel)
         Next i
 
         Return True
@@ -229,7 +229,7 @@ Partial Friend Class clsConvert_AFP2DC
         If nestLevel > 8 Then Return False
 
         If Not modAFP.AFPread_GetResourceInfo_EBCDIC(AFP2DC_CurrFileState.afpFileName, resName, resFileName, resOffset, 0, ExternalResourcePaths) Then
-            If resBeginFieldID = &HD3A8DF Then
+            If resBeginFieldID = clsAFP.AFP_BMO Then
                 AFP2DC_MissingResources = AFP2DC_MissingResources & "Overlay not found: " & AFP2DC_ResourceName(resName) & vbCrLf
             Else
                 AFP2DC_MissingResources = AFP2DC_MissingResources & "Page segment not found: " & AFP2DC_ResourceName(resName) & vbCrLf
@@ -253,7 +253,7 @@ Partial Friend Class clsConvert_AFP2DC
         resState.pageHeight = CInt((dcH - posY) * pageState.PageDPIy / imageDPIy)
 
         resDC = modDC.hDC_Create(dcW - posX, dcH - posY, 24, RGB(255, 255, 255))
-        If resBeginFieldID = &HD3A8DF Then
+        If resBeginFieldID = clsAFP.AFP_BMO Then
             AFP2DC_DoFields(resFileName, resFileNumber, FileNum_GetFileSize(resFileNumber), resOffset, resBeginFieldID, resDC, resState, resFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel + 1)
         Else
             AFP2DC_DoFields(resFileName, resFileNumber, FileNum_GetFileSize(resFileNumber), resOffset, resBeginFieldID, resDC, resState, pageFonts, imageDPIx, imageDPIy, ExternalResourcePaths, nestLevel + 1)

@@ -498,7 +498,7 @@ Partial Module modAFPviewer
             outW = Math.Max(1, pgW * outDPIx / pgDPIx)
             outH = Math.Max(1, pgH * outDPIy / pgDPIy)
             outDC = modDC.hDC_Create(outW, outH, 24, RGB(255, 255, 255))
-            modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, outDC, pgOffset, pgW, pgH, outDPIx, outDPIy, 0, 0, resPaths, &HD3A8AF, AFPvwr_SpotColorOverride)
+            modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, outDC, pgOffset, pgW, pgH, outDPIx, outDPIy, 0, 0, resPaths, clsAFP.AFP_BPG, AFPvwr_SpotColorOverride)
 
             imgStream = New System.IO.MemoryStream
             modDC.hDC_SaveToStream(outDC, imgStream, System.Drawing.Imaging.ImageFormat.Png)
