@@ -44,8 +44,8 @@ Public Class PdfTests
     ' its origin at (0, y) image units and the cell repeated over fill x fill pixels.
     Private Shared Function ImImage(ByVal afp As clsAFP, ByVal y As Integer, ByVal dpiY10 As Integer, ByVal fill As Integer) As String
         Dim iid As String = New String(Chr(0), 14) & Chr(3) & Chr(&HE8) & Chr(dpiY10 \ 256) & Chr(dpiY10 Mod 256) & Chr(0) & Chr(32) & Chr(0) & Chr(32) & New String(Chr(0), 14)
-        Return Fld(afp, &HD3A87B, "IMG1") & afp.AFP_BuildIOCstring(0, y, 0) & Fld(afp, &HD3A67B, iid) &
-            afp.AFP_BuildICPstring(0, 0, 32, 32, fill, fill) & Fld(afp, &HD3EE7B, New String(Chr(255), 128)) & Fld(afp, &HD3A97B, "IMG1")
+        Return Fld(afp, clsAFP.AFP_BII, "IMG1") & afp.AFP_BuildIOCstring(0, y, 0) & Fld(afp, clsAFP.AFP_IID, iid) &
+            afp.AFP_BuildICPstring(0, 0, 32, 32, fill, fill) & Fld(afp, clsAFP.AFP_IRD, New String(Chr(255), 128)) & Fld(afp, clsAFP.AFP_EII, "IMG1")
     End Function
 
     ' Writes the resources and a one-page file (2550 x 3300 at 300 dpi) holding the objects, and
@@ -246,9 +246,9 @@ Public Class PdfTests
     Public Sub OverlayPageSegmentIsPlacedAtTheOverlayOffset()
         Dim afp As New clsAFP, pageOffset As Long
         Dim name8 As String = New String(Chr(&H40), 8)
-        Dim resources As String = afp.AFP_BuildBRGstring("RESGRP") & afp.AFP_BuildBRstring("OVL1", &HFC) & Fld(afp, &HD3A8DF, name8) &
-            Fld(afp, &HD3A8C9, "") & afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & Fld(afp, &HD3A9C9, "") & afp.AFP_BuildIPSstring("S1", 150, 60) &
-            Fld(afp, &HD3A9DF, name8) & afp.AFP_BuildERstring("OVL1") & afp.AFP_BuildBRstring("S1", &H5F) & afp.AFP_BuildBPSstring("S1") &
+        Dim resources As String = afp.AFP_BuildBRGstring("RESGRP") & afp.AFP_BuildBRstring("OVL1", clsAFP.MODCA_OT_OL) & Fld(afp, clsAFP.AFP_BMO, name8) &
+            Fld(afp, clsAFP.AFP_BAG, "") & afp.AFP_BuildPGDstring(2550, 3300, 300, 300) & Fld(afp, clsAFP.AFP_EAG, "") & afp.AFP_BuildIPSstring("S1", 150, 60) &
+            Fld(afp, clsAFP.AFP_EMO, name8) & afp.AFP_BuildERstring("OVL1") & afp.AFP_BuildBRstring("S1", &H5F) & afp.AFP_BuildBPSstring("S1") &
             ImImage(afp, 0, 1000, 32) & afp.AFP_BuildEPSstring("S1") & afp.AFP_BuildERstring("S1") & afp.AFP_BuildERGstring("RESGRP")
         Dim fn As String = BuildOnePageFile(afp, resources, afp.AFP_BuildIPOstring("OVL1", 600, 300, 0), pageOffset)
         Dim pdf As String = Path.ChangeExtension(fn, ".pdf")

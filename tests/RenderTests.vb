@@ -23,8 +23,8 @@ Public Class RenderTests
 
     ' a page with its PGD, the given objects between BAG/EAG and EPG
     Private Shared Function Page(ByVal objects As String) As String
-        Return Fld(&HD3A8AF, Name8) & Fld(&HD3A8C9, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(&HD3A9C9, "") &
-               objects & Fld(&HD3A9AF, Name8)
+        Return Fld(clsAFP.AFP_BPG, Name8) & Fld(clsAFP.AFP_BAG, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(clsAFP.AFP_EAG, "") &
+               objects & Fld(clsAFP.AFP_EPG, Name8)
     End Function
 
     ' text "HELLO" (EBCDIC) in font 1, which no MCF maps, with its baseline at (288, 576)
@@ -32,12 +32,12 @@ Public Class RenderTests
         Dim ptx As String = "+" & Chr(&HD3) & afp.PTOCA_BuildCmdString_SetBLpos(576) & afp.PTOCA_BuildCmdString_SetILpos(288) &
                             afp.PTOCA_BuildCmdString_SetFontNum(1) &
                             afp.PTOCA_BuildCmdString_Text(Chr(&HC8) & Chr(&HC5) & Chr(&HD3) & Chr(&HD3) & Chr(&HD6))
-        Return Fld(&HD3A89B, "") & Fld(&HD3EE9B, ptx) & Fld(&HD3A99B, "")
+        Return Fld(clsAFP.AFP_BPT, "") & Fld(clsAFP.AFP_PTX, ptx) & Fld(clsAFP.AFP_EPT, "")
     End Function
 
     ' a square rule (432 x 432) whose corner is at (x, y)
     Private Shared Function RuleObject(ByVal x As Integer, ByVal y As Integer, ByVal size As Integer) As String
-        Return Fld(&HD3A89B, "") & afp.AFP_BuildPTXstring_HLine(x, y, size, size) & Fld(&HD3A99B, "")
+        Return Fld(clsAFP.AFP_BPT, "") & afp.AFP_BuildPTXstring_HLine(x, y, size, size) & Fld(clsAFP.AFP_EPT, "")
     End Function
 
     ' a GOCA object, 720 x 720 at (288, 1728), filled solid by a BOX order over its whole window
@@ -46,15 +46,15 @@ Public Class RenderTests
                             B2(0) & B2(720) & B2(720) & B2(0)
         Dim orders As String = Chr(&H28) & Chr(16) &
                                Chr(&HC0) & Chr(14) & Chr(0) & Chr(0) & B2(0) & B2(0) & B2(720) & B2(720) & B2(0) & B2(0) & moreOrders
-        Return Fld(&HD3A8BB, Name8) & afp.AFP_BuildOBDstring(720, 720, 1440, 1440) & afp.AFP_BuildOBPstring(288, 1728, 0, 0, 0, 0, 1, False) &
-               Fld(&HD3A6BB, gdd) & Fld(&HD3EEBB, orders) & Fld(&HD3A9BB, Name8)
+        Return Fld(clsAFP.AFP_BGR, Name8) & afp.AFP_BuildOBDstring(720, 720, 1440, 1440) & afp.AFP_BuildOBPstring(288, 1728, 0, 0, 0, 0, 1, False) &
+               Fld(clsAFP.AFP_GDD, gdd) & Fld(clsAFP.AFP_GAD, orders) & Fld(clsAFP.AFP_EGR, Name8)
     End Function
 
     ' an IM image, 32 x 32 pixels all black at 100 DPI, at (1728, 1728)
     Private Shared Function ImImageObject() As String
         Dim iid As String = New String(Chr(0), 14) & B2(1000) & B2(1000) & B2(32) & B2(32) & New String(Chr(0), 14)
-        Return Fld(&HD3A87B, Name8) & afp.AFP_BuildIOCstring(1728, 1728, 0) & Fld(&HD3A67B, iid) &
-               afp.AFP_BuildICPstring(0, 0, 32, 32, 32, 32) & Fld(&HD3EE7B, New String(Chr(255), 128)) & Fld(&HD3A97B, Name8)
+        Return Fld(clsAFP.AFP_BII, Name8) & afp.AFP_BuildIOCstring(1728, 1728, 0) & Fld(clsAFP.AFP_IID, iid) &
+               afp.AFP_BuildICPstring(0, 0, 32, 32, 32, 32) & Fld(clsAFP.AFP_IRD, New String(Chr(255), 128)) & Fld(clsAFP.AFP_EII, Name8)
     End Function
 
     ' an IOCA image, 32 x 32 black pixels at 100 DPI, built with clsAFP's IOCA builders, at (x, y)
@@ -92,14 +92,14 @@ Public Class RenderTests
         Dim bdd As String = Chr(0) & Chr(0) & B2(1000) & B2(1000) & B2(190) & B2(80) & B2(0) & Chr(codeType) & Chr(modifier) &
                             Chr(&HFF) & B2(&HFF07) & Chr(20) & B2(30) & Chr(heightMultiplier) & B2(&HFFFF)
         Dim data As String = afp.AFP_ascii2ebcdic_String(digits)
-        Return Fld(&HD3A8EB, Name8) & afp.AFP_BuildOBPstring(x, y, 0, 0, 0, 0, 1, False) & Fld(&HD3A6EB, bdd) &
-               Fld(&HD3EEEB, Chr(0) & B2(0) & B2(0) & data) & Fld(&HD3A9EB, Name8)
+        Return Fld(clsAFP.AFP_BBC, Name8) & afp.AFP_BuildOBPstring(x, y, 0, 0, 0, 0, 1, False) & Fld(clsAFP.AFP_BDD, bdd) &
+               Fld(clsAFP.AFP_BDA, Chr(0) & B2(0) & B2(0) & data) & Fld(clsAFP.AFP_EBC, Name8)
     End Function
 
     ' writes the AFP file, returns its name and the (1-based) offset of its first BPG
     Private Shared Function WriteFile(ByVal resources As String, ByVal pages As String, ByRef pageOffset As Long) As String
-        Dim head As String = resources & Fld(&HD3A8A8, Name8)
-        Dim all As String = head & pages & Fld(&HD3A9A8, Name8)
+        Dim head As String = resources & Fld(clsAFP.AFP_BDT, Name8)
+        Dim all As String = head & pages & Fld(clsAFP.AFP_EDT, Name8)
         Dim data(all.Length - 1) As Byte
         For i As Integer = 0 To all.Length - 1
             data(i) = CByte(Asc(all(i)))
@@ -113,7 +113,7 @@ Public Class RenderTests
     Private Shared Function Render(ByVal afpFileName As String, ByVal pageOffset As Long, ByVal resourcePaths As String, ByRef renderer As clsConvert_AFP2DC) As Bitmap
         Dim dc As Integer = modDC.hDC_Create(200, 200, 24, RGB(255, 255, 255))
         renderer = New clsConvert_AFP2DC
-        Assert.True(renderer.Convert_AFPtoDC(afpFileName, dc, pageOffset, 2880, 2880, 100, 100, 0, 0, resourcePaths, &HD3A8AF, -1))
+        Assert.True(renderer.Convert_AFPtoDC(afpFileName, dc, pageOffset, 2880, 2880, 100, 100, 0, 0, resourcePaths, clsAFP.AFP_BPG, -1))
         Dim ms As Stream = New MemoryStream
         modDC.hDC_SaveToStream(dc, ms, ImageFormat.Png)
         modDC.hDC_Destroy(dc)
@@ -192,9 +192,9 @@ Public Class RenderTests
     <Fact>
     Public Sub OverlayIsDrawnAtItsOffset()
         Dim pageOffset As Long
-        Dim overlay As String = afp.AFP_BuildBRstring("OVL1", &HFC) & Fld(&HD3A8DF, Name8) &
-                                Fld(&HD3A8C9, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(&HD3A9C9, "") &
-                                RuleObject(288, 2304, 288) & Fld(&HD3A9DF, Name8) & afp.AFP_BuildERstring("OVL1")
+        Dim overlay As String = afp.AFP_BuildBRstring("OVL1", clsAFP.MODCA_OT_OL) & Fld(clsAFP.AFP_BMO, Name8) &
+                                Fld(clsAFP.AFP_BAG, "") & afp.AFP_BuildPGDstring(2880, 2880, 1440, 1440) & Fld(clsAFP.AFP_EAG, "") &
+                                RuleObject(288, 2304, 288) & Fld(clsAFP.AFP_EMO, Name8) & afp.AFP_BuildERstring("OVL1")
         Dim fn As String = WriteFile(overlay, Page(afp.AFP_BuildIPOstring("OVL1", 1440, 0, 0)), pageOffset)
         Dim renderer As clsConvert_AFP2DC = Nothing
         Try

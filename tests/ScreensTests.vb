@@ -16,7 +16,7 @@ Public Class ScreensTests
 
     ' A Tag Logical Element: the attribute's name (FQN type X'0B') and its value (ATV).
     Private Shared Function BuildTLE(afp As clsAFP, tleName As String, tleValue As String) As String
-        Return Field(&HD3A090, Chr(4 + tleName.Length) & Chr(2) & Chr(&HB) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleName) &
+        Return Field(clsAFP.AFP_TLE, Chr(4 + tleName.Length) & Chr(2) & Chr(&HB) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleName) &
                                Chr(4 + tleValue.Length) & Chr(&H36) & Chr(0) & Chr(0) & afp.AFP_ascii2ebcdic_String(tleValue))
     End Function
 
