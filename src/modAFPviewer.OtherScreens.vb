@@ -291,7 +291,7 @@ Partial Module modAFPviewer
         Dim cpcsCPs() As String = {""}, cpcsCSs() As String = {""}, cpcsCount As Integer
         Dim resPaths As String, resFileName As String, resOffset As Long, resType As Integer
         Dim i As Integer, k As Integer, itemX As ListViewItem
-        Dim isReferenced As Boolean, isUsed As Boolean, refType As String
+        Dim isReferenced As Boolean, isUsed As Boolean
 
         frmResourceManager.ListView1.Items.Clear()
         If AFPvwr_FileName = "" Or AFPvwr_FilePageCount < 1 Then Exit Sub
@@ -328,9 +328,8 @@ Partial Module modAFPviewer
         For k = 0 To 5
             For i = 0 To reqCounts(k) - 1
                 If Not AFPvwr_ResAnalyzer_InList(AFPvwr_FileResArray, AFPvwr_FileResCount, reqNames(k)(i)) Then
-                    refType = reqTypes(k)
                     itemX = frmResourceManager.ListView1.Items.Add(reqNames(k)(i))
-                    itemX.SubItems.Add(refType)
+                    itemX.SubItems.Add(reqTypes(k))
                     itemX.SubItems.Add("No")
                     itemX.SubItems.Add("Yes")
                     itemX.SubItems.Add(IIf(AFPvwr_ResAnalyzer_InList(usedNames(k), usedCounts(k), reqNames(k)(i)), "Yes", "No"))
