@@ -563,7 +563,7 @@ ErrClose:
 
         If PDF_T3FontID = "" Then Return False
         s.Append("<< /Type /Font /Subtype /Type3 /FontBBox [" & PDF_T3BBox(0) & " " & PDF_T3BBox(1) & " " & PDF_T3BBox(2) & " " & PDF_T3BBox(3) & "]")
-        s.Append(" /FontMatrix [" & PDF_Num6(PDF_T3ScaleX) & " 0 0 " & PDF_Num6(PDF_T3ScaleY) & " 0 0] /CharProcs <<")
+        s.Append(" /FontMatrix [" & PDF_Num8(PDF_T3ScaleX) & " 0 0 " & PDF_Num8(PDF_T3ScaleY) & " 0 0] /CharProcs <<")
         For i = PDF_T3First To PDF_T3Last
             If PDF_T3Procs(i) <> 0 Then s.Append(" /g" & i & " " & PDF_T3Procs(i) & " 0 R")
         Next i
@@ -1119,7 +1119,7 @@ ErrRead:
         Return Math.Round(value, 4).ToString("0.####", Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Private Function PDF_Num6(ByVal value As Double) As String
+    Private Function PDF_Num8(ByVal value As Double) As String
         Return Math.Round(value, 8).ToString("0.########", Globalization.CultureInfo.InvariantCulture)
     End Function
 
