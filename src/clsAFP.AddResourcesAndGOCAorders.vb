@@ -46,11 +46,11 @@ Partial Friend Class clsAFP
 
         Dim brByteString As String '< if resource stream exists
         Dim fullInclude As Boolean '< flag - if the whole file is included and not only the inner content
-        Dim insideTLE As String '< single string to build brInclude or erInclude
+        Dim resName As String '< single string to build brInclude or erInclude
         ' -1 means no EndResourceGroup was found. Later branches test this to decide whether a
         ' begin and end group pair must be generated.
         outBDTposition = -1
-        Dim fieldPosForTLEafterFND As Integer
+        Dim resType As Integer
 
         'search for the EndResourceGroup
         While fp <= afpBDToffset 'out while loop -----------------------------
@@ -108,16 +108,16 @@ Partial Friend Class clsAFP
         End If
 
         'Analysis of resource files
-        insideTLE = ""
+        resName = ""
         fullInclude = False
         brByteString = ""
 
         For h As Integer = 0 To resFileCount - 1
-            AFPfile_GetResourceFileInfo(resFileArray(h), fieldPosForTLEafterFND, insideTLE, fullInclude)
+            AFPfile_GetResourceFileInfo(resFileArray(h), resType, resName, fullInclude)
             ' When no name comes back, the file name without folder or extension is used, e.g.
             ' "res\OVL1.ovl" gives "OVL1".
-            If (insideTLE = "") Then
-                insideTLE = System.IO.Path.GetFileNameWithoutExtension(resFileArray(h)) 'Before getResourceFileInfo
+            If (resName = "") Then
+                resName = System.IO.Path.GetFileNameWithoutExtension(resFileArray(h)) 'Before getResourceFileInfo
             End If
 
             FileNum_OpenBINARY_ReadOnly(resFileArray(h), fobjResFile)
@@ -129,7 +129,7 @@ Partial Friend Class clsAFP
             ' generated here around the copied bytes. With fullInclude the file is copied as it
             ' stands.
             If Not fullInclude Then
-                brByteString = AFP_BuildBRstring(insideTLE, fieldPosForTLEafterFND)
+                brByteString = AFP_BuildBRstring(resName, resType)
                 FileNum_Binary_PutString(fno_Copy, -1, brByteString)
             End If
 
@@ -145,7 +145,7 @@ Partial Friend Class clsAFP
             End While
 
             If Not fullInclude Then
-                brByteString = AFP_BuildERstring(insideTLE)
+                brByteString = AFP_BuildERstring(resName)
                 FileNum_Binary_PutString(fno_Copy, -1, brByteString)
             End If
             ' Closed per file, so the same handle variable can be reused for the next entry.

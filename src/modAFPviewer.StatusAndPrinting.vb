@@ -85,18 +85,18 @@ Partial Module modAFPviewer
 		'  to keep view symetrical
 		Dim offsetChangedY As Boolean
 		Dim offsetChangedX As Boolean
-		Dim dcW As Integer
-		Dim dcH As Integer
-		Dim fblci As Integer
-		Dim fplci As Integer
-		Dim fbc As Integer
+		Dim dpiX As Integer
+		Dim dpiY As Integer
+		Dim dispW As Integer
+		Dim dispH As Integer
+		Dim dispBits As Integer
 		
 		offsetChangedY = False
 		offsetChangedX = False
 		
-		Call Display_GetInfo(fblci, fplci, dcW, dcH, fbc)
+		Call Display_GetInfo(dispW, dispH, dpiX, dpiY, dispBits)
 		
-		If frmMain.Frame1.Height > AFPvwr_PageH * (AFPvwr_CurrZoom / 100) * (dcH / AFPvwr_PageDPIy) Then
+		If frmMain.Frame1.Height > AFPvwr_PageH * (AFPvwr_CurrZoom / 100) * (dpiY / AFPvwr_PageDPIy) Then
 			offsetChangedY = True
 		End If
 		
@@ -146,7 +146,7 @@ Partial Module modAFPviewer
 		
 		Dim resCount As Integer
 		Dim resNames() As String
-		Dim fplci As Integer
+		Dim resFAPcount As Integer
 		Dim resFAPs() As String
 		Dim resSourceCount As Integer
 		Dim resSources() As String
@@ -186,7 +186,7 @@ VerifyAgain:
 		' The base resource path comes first, followed by the configured sub-paths.
 		searchPaths = AFPvwr_AFPresPath & "; " & AFPvwr_AFPresSubPaths
 		
-		Call modAFP.AFPread_GetPageRequirements(AFPvwr_FileName, afpPageOffset, numPages, resNames, resCount, resFAPs, fplci, resSources, resSourceCount, resOverlayFAPs, resOverlayCount, resPageSegmentFAPs, resPageSegmentCount, resMediumMapNames, resMediumMapCount, resBarcodeFontNames, resBarcodeSymSetNames, resBarcodeFontCount, True, True, searchPaths)
+		Call modAFP.AFPread_GetPageRequirements(AFPvwr_FileName, afpPageOffset, numPages, resNames, resCount, resFAPs, resFAPcount, resSources, resSourceCount, resOverlayFAPs, resOverlayCount, resPageSegmentFAPs, resPageSegmentCount, resMediumMapNames, resMediumMapCount, resBarcodeFontNames, resBarcodeSymSetNames, resBarcodeFontCount, True, True, searchPaths)
 		
 		Dim resPath_subDirs() As String
 		Dim resPath_subDirCount As Integer
@@ -211,7 +211,7 @@ VerifyAgain:
 				End If
 			End If
 		Next 
-		For i = 0 To fplci - 1
+		For i = 0 To resFAPcount - 1
 			System.Windows.Forms.Application.DoEvents()
 			resIsInline = AFPvwr_FindInLineResource((resFAPs(i)), True)
 			If Not resIsInline Then
