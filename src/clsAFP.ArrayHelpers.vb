@@ -44,7 +44,7 @@ Partial Friend Class clsAFP
         PTXstring = PTXstring & "+" & Chr(&HD3)
 
         AFP_4BytesFromLONG(rectX1, 0, 0, byte0, byte1)
-        PTXstring = PTXstring & Chr(&H4) & Chr(GOCA_ORD_FARC)
+        PTXstring = PTXstring & Chr(&H4) & Chr(&HC7)
         PTXstring = PTXstring & Chr(byte0) & Chr(byte1)
 
         AFP_4BytesFromLONG(rectY1, 0, 0, byte0, byte1)
@@ -124,11 +124,11 @@ Partial Friend Class clsAFP
                         If thisResourceType = 1 Then fieldName = mmName
                         If fieldName <> "" Then mmName = fieldName
 
-                        If thisResourceType = MODCA_TRIP_FRM _
+                        If thisResourceType = &H84 _
                                 Or thisResourceType = &H85 _
                                 Or thisResourceType = &H8B _
                                 Or thisResourceType = &HBE _
-                                Or thisResourceType = IOCA_FIELD_ISS _
+                                Or thisResourceType = &HCE _
                                 Or thisResourceType = &HDE Then
                             If Len(mmName) > 1 Then
                                 setName = mmName

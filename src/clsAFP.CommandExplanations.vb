@@ -145,11 +145,11 @@ Partial Friend Class clsAFP
 
                 If (iCommandTypeX00 = 202) Then '==xCA
                     ielName = tempString
-                ElseIf (iCommandTypeX00 = GOCA_ORD_CFARC) Then '==x87
+                ElseIf (iCommandTypeX00 = 135) Then '==x87
                     beginPageName = tempString
                 ElseIf (iCommandTypeX00 = 13) Then '==x0D
                     beginPageGroupName = tempString
-                ElseIf (iCommandTypeX00 = IOCA_FIELD_ETL) Then '==x8D
+                ElseIf (iCommandTypeX00 = 141) Then '==x8D
                     mmName = tempString
                 End If
 
@@ -844,7 +844,7 @@ Partial Friend Class clsAFP
         Call AFP_4BytesFromLONG(posIL, 0, 0, tempA, tempB)
 
         '--Add them
-        strAmi &= (VB.Chr(4) & VB.Chr(GOCA_ORD_FARC))
+        strAmi &= (VB.Chr(4) & VB.Chr(199))
         strAmi &= CStr(VB.Chr(tempA)) & CStr(VB.Chr(tempB))
 
         PTOCA_BuildCmdString_SetILpos = strAmi
@@ -878,7 +878,7 @@ Partial Friend Class clsAFP
 
     '******************************************************
     'Purpose: Build NOP commands holding the given text, split into
-    '         segments of at most MODCA_OT_PD characters
+    '         segments of at most 253 characters
     '========================================================
     'Inputs: 1) Text that will be split up into multiple NOP
     '           command strings
@@ -891,10 +891,10 @@ Partial Friend Class clsAFP
 
         Dim builtString As String = ""
         Dim lenNopSegment As Integer
-        For ib As Integer = 1 To VB.Len(nopString) Step MODCA_OT_PD
+        For ib As Integer = 1 To VB.Len(nopString) Step 253
             '--Do we need to split the data up?
             lenNopSegment = VB.Len(nopString) - ib + 1
-            If lenNopSegment > MODCA_OT_PD Then lenNopSegment = MODCA_OT_PD
+            If lenNopSegment > 253 Then lenNopSegment = 253
             builtString &= VB.Chr(lenNopSegment + 2) & VB.Chr(PTOCA_CS_NOP)
             builtString &= Mid(nopString, ib, lenNopSegment)
         Next

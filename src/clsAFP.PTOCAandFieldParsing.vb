@@ -47,7 +47,7 @@ Partial Friend Class clsAFP
         Dim afpData(3) As Byte
 
         'First add the IL...
-        cmdStr &= Chr(6) & Chr(IOCA_FIELD_SFS)
+        cmdStr &= Chr(6) & Chr(247)
         Me.AFP_4BytesFromLONG(ilOffset, 0, 0, afpData(0), afpData(1))
         cmdStr &= Chr(afpData(0)) & Chr(afpData(1))
 
@@ -68,10 +68,10 @@ Partial Friend Class clsAFP
 
         'To avoid problems with large text, we need to divide text longer than
         'X'FD' into multiple TRN's...
-        For pos = 1 To Len(textString) Step MODCA_OT_PD
+        For pos = 1 To Len(textString) Step 253
             k = Len(textString)
             k -= pos - 1
-            If k > MODCA_OT_PD Then k = MODCA_OT_PD
+            If k > 253 Then k = 253
             cmdStr &= Chr(k + 2) & Chr(219)
             cmdStr &= Mid(textString, pos, k)
         Next
@@ -112,7 +112,7 @@ Partial Friend Class clsAFP
         Dim afpData(3) As Byte
 
         Me.AFP_4BytesFromLONG(varSpaceInc, 0, 0, afpData(0), afpData(1))
-        cmdStr &= Chr(4) & Chr(GOCA_ORD_FLT) & Chr(afpData(0)) & Chr(afpData(1))
+        cmdStr &= Chr(4) & Chr(197) & Chr(afpData(0)) & Chr(afpData(1))
 
         Return cmdStr
 
@@ -459,7 +459,7 @@ Partial Friend Class clsAFP
 
         Else
 
-            If b = MODCA_OT_FD Then
+            If b = &HFE Then
                 b = afpFieldData(p + 0)
                 b2 = afpFieldData(p + 1)
                 l = Me.AFP_4BytesToLONG(0, 0, b, b2, 0, False)

@@ -126,12 +126,12 @@ Partial Friend Class clsAFP
 
             AFP_4BytesFromLONG(varSpaceCharInc, 0, 0, byte3, byte4)
 
-            BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(GOCA_ORD_FLT) & Chr(byte3) & Chr(byte4)
+            BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(&HC5) & Chr(byte3) & Chr(byte4)
         End If
 
         AFP_4BytesFromLONG(textX, 0, 0, byte3, byte4)
 
-        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(GOCA_ORD_FARC) & Chr(byte3) & Chr(byte4)
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(&HC7) & Chr(byte3) & Chr(byte4)
 
         ' set Start Y
         AFP_4BytesFromLONG(textY, 0, 0, byte3, byte4)
@@ -141,7 +141,7 @@ Partial Friend Class clsAFP
         ' *** ADD STRING DIRECTION OR ROTATION ***
         ' ula is the rotation of the character.
         ' ulb is how a string "block" is built. If the ula is 0, it's 90. If ula is 90, it's 180 etc.
-        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H6) & Chr(IOCA_FIELD_SFS)
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H6) & Chr(&HF7)
         AFP_4BytesFromLONG(rotation, 0, 0, byte3, byte4)
         BuildPTXstring_Text = BuildPTXstring_Text & Chr(byte3) & Chr(byte4)
 
@@ -299,12 +299,12 @@ Partial Friend Class clsAFP
 
             AFP_4BytesFromLONG(varSpaceCharInc, 0, 0, byte3, byte4)
 
-            BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(GOCA_ORD_FLT) & Chr(byte3) & Chr(byte4)
+            BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(&HC5) & Chr(byte3) & Chr(byte4)
         End If
 
         AFP_4BytesFromLONG(textX, 0, 0, byte3, byte4)
 
-        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(GOCA_ORD_FARC) & Chr(byte3) & Chr(byte4)
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H4) & Chr(&HC7) & Chr(byte3) & Chr(byte4)
 
         ' set Start Y
         AFP_4BytesFromLONG(textY, 0, 0, byte3, byte4)
@@ -314,7 +314,7 @@ Partial Friend Class clsAFP
         ' *** ADD STRING DIRECTION OR ROTATION ***
         ' ula is the rotation of the character.
         ' ulb is how a string "block" is built. If the ula is 0, it's 90. If ula is 90, it's 180 etc.
-        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H6) & Chr(IOCA_FIELD_SFS)
+        BuildPTXstring_Text = BuildPTXstring_Text & Chr(&H6) & Chr(&HF7)
         AFP_4BytesFromLONG(rotation, 0, 0, byte3, byte4)
         BuildPTXstring_Text = BuildPTXstring_Text & Chr(byte3) & Chr(byte4)
 

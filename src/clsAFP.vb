@@ -195,16 +195,16 @@ Partial Friend Class clsAFP
             beg2 = 1
         End If
 
-        ' GOCA_ORD_BIMG is used here only for its byte value &HD1, which comes before the jog flag
-        ' byte. The same goes for GOCA_ORD_RLINE, PTOCA_CS_ESU and MODCA_OT_OL below.
-        dataStr = dataStr & Chr(GOCA_ORD_BIMG) & Chr(beg2)
+        ' &HD1 comes before the jog flag byte; &HE1, &HF4 and &HFC below likewise come before the
+        ' tray, duplex and N-up bytes.
+        dataStr = dataStr & Chr(&HD1) & Chr(beg2)
         ' Tray numbers wrap to one byte and 0 is raised to 1, so 256 becomes 1 and 257 becomes 1.
         mmcTrayNumber = mmcTrayNumber Mod 256
         If mmcTrayNumber = 0 Then
             mmcTrayNumber = 1
         End If
-        dataStr = dataStr & Chr(GOCA_ORD_RLINE) & Chr(mmcTrayNumber)
-        dataStr = dataStr & Chr(PTOCA_CS_ESU)
+        dataStr = dataStr & Chr(&HE1) & Chr(mmcTrayNumber)
+        dataStr = dataStr & Chr(&HF4)
         ' Tumble duplex wins over plain duplex: 3 is tumble, 2 is duplex and 1 is simplex.
         If mmcTumbleDuplex Then
             dataStr = dataStr + (Chr(3))
@@ -218,7 +218,7 @@ Partial Friend Class clsAFP
         If mmcNup = 0 Then
             mmcNup = 1
         End If
-        dataStr = dataStr & Chr(MODCA_OT_OL) & Chr(mmcNup)
+        dataStr = dataStr & Chr(&HFC) & Chr(mmcNup)
         AFP_BuildMMCstring = AFP_CreateFieldPrefix(AFP_MMC, dataStr) & dataStr
 
     End Function
@@ -270,16 +270,16 @@ Partial Friend Class clsAFP
             presEss = &H10
         End If
         If ScaleToFit Then
-            presEss = MODCA_TRIP_FCI
+            presEss = &H20
         End If
         If CenterAndTrim Then
             presEss = &H30
         End If
         If RepAndTrim Then
-            presEss = MODCA_TRIP_ESI
+            presEss = &H50
         End If
         If ScaleToFill Then
-            presEss = GOCA_ORD_EAR
+            presEss = &H60
         End If
         Dim dataStr As String = ""
 
@@ -342,7 +342,7 @@ Partial Friend Class clsAFP
         ' have zero length.
         If dashOFFlength = 0 Then '(dashed lines not used)
             AFP_4BytesFromLONG(xPos, 0, 0, beg1, beg2)
-            dataStr = dataStr & Chr(&H4) & Chr(GOCA_ORD_FARC)
+            dataStr = dataStr & Chr(&H4) & Chr(&HC7)
             dataStr = dataStr & Chr(beg1) & Chr(beg2)
 
             dataStr = dataStr & Chr(7) & Chr(&HE7)
@@ -357,7 +357,7 @@ Partial Friend Class clsAFP
             linePos = xPos
             Do
                 AFP_4BytesFromLONG(linePos, 0, 0, beg1, beg2)
-                dataStr = dataStr & Chr(&H4) & Chr(GOCA_ORD_FARC)
+                dataStr = dataStr & Chr(&H4) & Chr(&HC7)
                 dataStr = dataStr & Chr(beg1) & Chr(beg2)
 
                 dataStr = dataStr & Chr(7) & Chr(&HE7)
@@ -393,7 +393,7 @@ Partial Friend Class clsAFP
         dataStr &= Chr(&H5) & Chr(&H75) & Chr(beg1) & Chr(beg2) & Chr(&H1)
 
         AFP_4BytesFromLONG(xPos, 0, 0, beg1, beg2)
-        dataStr = dataStr & Chr(&H4) & Chr(GOCA_ORD_FARC)
+        dataStr = dataStr & Chr(&H4) & Chr(&HC7)
         dataStr = dataStr & Chr(beg1) & Chr(beg2)
 
 

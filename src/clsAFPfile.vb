@@ -892,7 +892,7 @@ AFPfileReadText_FileHandlingError:
         Dim theDataFieldDefaultOffset As Integer
         Dim szCounter As Integer
         txtCount = 0
-        szCounter = MODCA_TRIP_OOI
+        szCounter = 100
         ReDim txtArray(szCounter)
 
         'get the page length
@@ -926,7 +926,7 @@ AFPfileReadText_FileHandlingError:
                 Call AFP_GetPTXinfo_Text_String(iData, iDataLen, txtLine, False)
 
                 If txtCount > szCounter Then
-                    szCounter = szCounter + MODCA_TRIP_OOI
+                    szCounter = szCounter + 100
                     ReDim Preserve txtArray(szCounter)
                 End If
                 txtArray(txtCount) = txtLine
