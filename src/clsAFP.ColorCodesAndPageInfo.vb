@@ -28,10 +28,10 @@ Partial Friend Class clsAFP
         ' The face name is forced to exactly 32 characters (MODCA_TRIP_FCI) before EBCDIC
         ' conversion. It is padded with spaces or cut, so the fields after it always start at the
         ' same position.
-        If Len(fontFaceName) < MODCA_TRIP_FCI Then
-            fontFaceName = fontFaceName & Space(MODCA_TRIP_FCI - Len(fontFaceName))
-        ElseIf Len(fontFaceName) > MODCA_TRIP_FCI Then
-            fontFaceName = Left(fontFaceName, MODCA_TRIP_FCI)
+        If Len(fontFaceName) < 32 Then
+            fontFaceName = fontFaceName & Space(32 - Len(fontFaceName))
+        ElseIf Len(fontFaceName) > 32 Then
+            fontFaceName = Left(fontFaceName, 32)
         End If
         fontFaceName = AFP_ascii2ebcdic_String(fontFaceName)
 
@@ -67,7 +67,7 @@ Partial Friend Class clsAFP
         fontSettings = fontSettings & Chr(ff4Bytes(0)) & Chr(ff4Bytes(1))
 
         ' GOCA_ORD_SPT equals 40 and serves here only as a count of zero characters.
-        fontSettings = fontSettings & New String(Chr(&H0), GOCA_ORD_SPT)
+        fontSettings = fontSettings & New String(Chr(&H0), 40)
 
 
         ' The prefix is computed from the finished data string, so nothing may be appended to
@@ -88,13 +88,13 @@ Partial Friend Class clsAFP
         ' already held in it, so callers must load both before the call. For example, inline 90
         ' and baseline 180 with pgWidth 2550 and blValue 300 give newX = 2250 and leave newY as it
         ' was.
-        If (ILRotation = 0 And BLrotation = MODCA_TRIP_OOF) Then
+        If (ILRotation = 0 And BLrotation = 90) Then
             newY = blValue
-        ElseIf (ILRotation = MODCA_TRIP_OOF And BLrotation = 180) Then
+        ElseIf (ILRotation = 90 And BLrotation = 180) Then
             newX = pgWidth - blValue
-        ElseIf (ILRotation = MODCA_TRIP_OOF And BLrotation = 0) Then
+        ElseIf (ILRotation = 90 And BLrotation = 0) Then
             newX = blValue
-        ElseIf (ILRotation = 180 And BLrotation = MODCA_TRIP_OOF) Then
+        ElseIf (ILRotation = 180 And BLrotation = 90) Then
             newY = blValue
         ElseIf (ILRotation = 270 And BLrotation = 0) Then
             newX = blValue
@@ -116,13 +116,13 @@ Partial Friend Class clsAFP
                                 ByRef newX As Integer, ByRef newY As Integer)
 
         'Calculate a "basic" set of coordinate manipulations
-        If (ILRotation = 0 And BLrotation = MODCA_TRIP_OOF) Then
+        If (ILRotation = 0 And BLrotation = 90) Then
             newX = ilValue
-        ElseIf (ILRotation = MODCA_TRIP_OOF And BLrotation = 180) Then
+        ElseIf (ILRotation = 90 And BLrotation = 180) Then
             newY = ilValue
-        ElseIf (ILRotation = MODCA_TRIP_OOF And BLrotation = 0) Then
+        ElseIf (ILRotation = 90 And BLrotation = 0) Then
             newY = ilValue
-        ElseIf (ILRotation = 180 And BLrotation = MODCA_TRIP_OOF) Then
+        ElseIf (ILRotation = 180 And BLrotation = 90) Then
             newX = pgWidth - ilValue
         ElseIf (ILRotation = 270 And BLrotation = 0) Then
             newY = pgHeight - ilValue
@@ -148,7 +148,7 @@ Partial Friend Class clsAFP
         Select Case RotationIL
             Case 0
                 Select Case RotationBL
-                    Case MODCA_TRIP_OOF         'left-to-right
+                    Case 90                     'left-to-right
                         newX = posX + ILmove
                         newY = posY + BLmove
                     ' For example, position (100, 500) with ILmove 20 and BLmove 30 gives (120,
@@ -157,7 +157,7 @@ Partial Friend Class clsAFP
                         newX = posX + ILmove
                         newY = posY - BLmove
                 End Select
-            Case MODCA_TRIP_OOF
+            Case 90
                 Select Case RotationBL
                     ' With an inline rotation of 90 the axes swap, so the baseline move runs along
                     ' X and the inline move runs along Y.
@@ -173,7 +173,7 @@ Partial Friend Class clsAFP
                     Case 270                    'left-to-right
                         newX = posX - ILmove
                         newY = posY - BLmove
-                    Case MODCA_TRIP_OOF         'top-to-bottom
+                    Case 90                     'top-to-bottom
                         newX = posX - ILmove
                         newY = posY + BLmove
                 End Select
@@ -321,16 +321,16 @@ Partial Friend Class clsAFP
             AFP_ColorCode2ColorRGB = RGB(&HC4, &HA0, &H20)
             ' PTOCA_CS_SVI equals 196 (&HC4), which matches the red byte passed to RGB above. Only
             ' its value matters here.
-            cRed = PTOCA_CS_SVI
+            cRed = 196
             cGreen = 160
             cBlue = 32
         ElseIf (afpColorCode = &HF) Then
             AFP_ColorCode2ColorRGB = RGB(&H83, &H83, &H83)
             ' GOCA_ORD_CCHST equals 131 (&H83), which matches the three components passed to RGB
             ' above.
-            cRed = GOCA_ORD_CCHST
-            cGreen = GOCA_ORD_CCHST
-            cBlue = GOCA_ORD_CCHST
+            cRed = 131
+            cGreen = 131
+            cBlue = 131
         ElseIf (afpColorCode = &H10) Then
             AFP_ColorCode2ColorRGB = RGB(&H90, &H30, &H0)
             cRed = 144
@@ -500,14 +500,14 @@ Partial Friend Class clsAFP
             cBlue = 170
         ElseIf (afpColorCode = &HE) Then                        'Mustard
             GOCA_ExtendedColorCode2ColorRGB = RGB(&HC4, &HA0, &H20)
-            cRed = PTOCA_CS_SVI
+            cRed = 196
             cGreen = 160
             cBlue = 32
         ElseIf (afpColorCode = &HF) Then                        'Gray
             GOCA_ExtendedColorCode2ColorRGB = RGB(&H83, &H83, &H83)
-            cRed = GOCA_ORD_CCHST
-            cGreen = GOCA_ORD_CCHST
-            cBlue = GOCA_ORD_CCHST
+            cRed = 131
+            cGreen = 131
+            cBlue = 131
         ElseIf (afpColorCode = &H10) Then                       'Brown
             GOCA_ExtendedColorCode2ColorRGB = RGB(&H90, &H30, &H0)
             cRed = 144
@@ -703,7 +703,7 @@ Partial Friend Class clsAFP
                 ' MODCA_TRIP_OOI equals 100, so the message queue is pumped after every 100
                 ' non-matching fields. This keeps the window responsive during long scans.
                 ' DoEvents can run other event handlers in the middle of this loop.
-                If (qrefCount >= MODCA_TRIP_OOI) Then
+                If (qrefCount >= 100) Then
                     qrefCount = 0
                     Application.DoEvents()
                 End If

@@ -507,7 +507,7 @@ Partial Friend Class clsAFP
 			BytesRead = BytesRead + 1
 			' Yields to the Windows Forms message loop once every 201 fields so long headers do
 			' not freeze the window. PTOCA_CS_RMI serves here only as that count.
-			If BytesRead > PTOCA_CS_RMI Then
+			If BytesRead > 200 Then
 				BytesRead = 0
 				System.Windows.Forms.Application.DoEvents()
 			End If
@@ -808,7 +808,7 @@ L0:
 		' byte. Rotation 0 writes 0 then 45, 90 writes 45 then 90, and 270 sums to 360, wraps to 0
 		' and writes 135 then 0. Only a sum of exactly 360 wraps, so inputs above 270 are written
 		' unwrapped.
-		rotTotal = rotIncr + MODCA_TRIP_OOF
+		rotTotal = rotIncr + 90
 		If rotTotal = 360 Then
 			rotTotal = 0
 		End If
@@ -862,7 +862,7 @@ L0:
 		tmpVar = tmpVar & Chr(AB0) & Chr(AB2) & Chr(AB1)
 
 		rotIncr = obpAreaRotation
-		rotTotal = rotIncr + MODCA_TRIP_OOF
+		rotTotal = rotIncr + 90
 		If rotTotal = 360 Then
 			rotTotal = 0
 		End If
@@ -878,7 +878,7 @@ L0:
 		tmpVar = tmpVar & Chr(AB0) & Chr(AB2) & Chr(AB1)
 
 		rotIncr2 = obpContentRotation
-		rotTotal2 = rotIncr2 + MODCA_TRIP_OOF
+		rotTotal2 = rotIncr2 + 90
 		If rotTotal2 = 360 Then
 			rotTotal2 = 0
 		End If

@@ -35,7 +35,7 @@ Partial Friend Class clsAFP
         Dim releasePlistLengthInfo As Byte = afpFieldData(cmdPos)
         Dim parmsPos As Integer = 0
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             ipdImageDataLen = AFP_4BytesToLONG(0, 0, afpFieldData(cmdPos + 2), afpFieldData(cmdPos + 3), 0, False)
             parmsPos = cmdPos + 4
         Else
@@ -68,7 +68,7 @@ Partial Friend Class clsAFP
         Dim parmsPos As Integer
         Dim tempRes As Integer
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
         Else
             parmsPos = cmdPos + 2
@@ -104,7 +104,7 @@ Partial Friend Class clsAFP
         Dim releasePlistLengthInfo As Byte = afpFieldData(cmdPos)
         Dim parmsPos As Integer
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
         Else
             parmsPos = cmdPos + 2
@@ -160,7 +160,7 @@ Partial Friend Class clsAFP
         Dim releasePlistLengthInfo As Byte = afpFieldData(cmdPos)
         Dim parmsPos As Integer
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
         Else
             parmsPos = cmdPos + 2
@@ -182,7 +182,7 @@ Partial Friend Class clsAFP
         Dim releasePlistLengthInfo As Byte = afpFieldData(cmdPos)
         Dim parmsPos As Integer = 0
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
         Else
             parmsPos = cmdPos + 2
@@ -209,7 +209,7 @@ Partial Friend Class clsAFP
         Dim parmsLength As Integer
         Dim tmpBinStr As String
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
             parmsLength = AFP_4BytesToLONG(0, 0, afpFieldData(cmdPos + 2), afpFieldData(cmdPos + 2 + 1), 0, False)
         Else
@@ -469,7 +469,7 @@ Partial Friend Class clsAFP
                     bytePtr += 1
                 Next
             Next
-        ElseIf convertToBPP = 24 Or convertToBPP = MODCA_TRIP_FCI Then       'load a single color frame
+        ElseIf convertToBPP = 24 Or convertToBPP = 32 Then       'load a single color frame
 
             Dim iocaCompression As Integer = 0        '0=none, 32=JPEG baseline
             If imageFromData.RawFormat.Equals(System.Drawing.Imaging.ImageFormat.Jpeg) Then
@@ -503,7 +503,7 @@ Partial Friend Class clsAFP
         ElseIf convertToBPP = 8 Then
             retIOCAfunctionSet = 11    '8-bit = gray-scale image
         Else
-            retIOCAfunctionSet = MODCA_TRIP_OBO
+            retIOCAfunctionSet = 45
         End If
 
         Dim gocaTempStr As String
@@ -602,7 +602,7 @@ Partial Friend Class clsAFP
         Dim parmsPos As Integer
         Dim parmsLength As Integer
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
             parmsLength = AFP_4BytesToLONG(0, 0, afpFieldData(cmdPos + 2), afpFieldData(cmdPos + 2 + 1), 0, False)
         Else
@@ -640,7 +640,7 @@ Partial Friend Class clsAFP
         Dim parmsPos As Integer
         Dim parmsLength As Integer
 
-        If releasePlistLengthInfo = MODCA_OT_FD Then
+        If releasePlistLengthInfo = &HFE Then
             parmsPos = cmdPos + 4
             parmsLength = cmdLength - 4
         Else

@@ -164,11 +164,11 @@ L0:
             If fieldLen <= 0 OrElse fieldLen > fileSize - readPos + 1 Then Exit Do
             ReDim fieldBuf(fieldLen - 1)
             modFileAPI.FileNum_Binary_GetBytes(inFileNum, readPos, -1, fieldBuf)
-            If includeX5A AndAlso fieldBuf(0) <> MODCA_TRIP_OOF Then
-                modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, MODCA_TRIP_OOF)
+            If includeX5A AndAlso fieldBuf(0) <> &H5A Then
+                modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, &H5A)
                 writePos = writePos + 1
             End If
-            If Not includeX5A AndAlso fieldBuf(0) = MODCA_TRIP_OOF Then
+            If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                 ReDim tmpBuf(fieldLen - 1)
                 Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
                 ReDim fieldBuf(fieldLen - 1)
@@ -212,11 +212,11 @@ L0:
                     writePos = writePos + fieldLen
                 End If
             Else
-                If includeX5A AndAlso fieldBuf(0) <> MODCA_TRIP_OOF Then
-                    modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, MODCA_TRIP_OOF)
+                If includeX5A AndAlso fieldBuf(0) <> &H5A Then
+                    modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, &H5A)
                     writePos = writePos + 1
                 End If
-                If Not includeX5A AndAlso fieldBuf(0) = MODCA_TRIP_OOF Then
+                If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                     ReDim tmpBuf(fieldLen - 1)
                     Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
                     ReDim fieldBuf(fieldLen - 1)
@@ -295,11 +295,11 @@ L0:
             If fieldLen <= 0 OrElse fieldLen > fileSize - readPos + 1 Then Exit Do
             ReDim fieldBuf(fieldLen - 1)
             modFileAPI.FileNum_Binary_GetBytes(inFileNum, readPos, -1, fieldBuf)
-            If includeX5A AndAlso fieldBuf(0) <> MODCA_TRIP_OOF Then
-                modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, MODCA_TRIP_OOF)
+            If includeX5A AndAlso fieldBuf(0) <> &H5A Then
+                modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, &H5A)
                 writePos = writePos + 1
             End If
-            If Not includeX5A AndAlso fieldBuf(0) = MODCA_TRIP_OOF Then
+            If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                 ReDim tmpBuf(fieldLen - 1)
                 Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
                 ReDim fieldBuf(fieldLen - 1)
@@ -344,11 +344,11 @@ L0:
                         writePos = writePos + fieldLen
                     End If
                 Else
-                    If includeX5A AndAlso fieldBuf(0) <> MODCA_TRIP_OOF Then
-                        modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, MODCA_TRIP_OOF)
+                    If includeX5A AndAlso fieldBuf(0) <> &H5A Then
+                        modFileAPI.FileNum_Binary_PutByte(outFileNum, writePos, &H5A)
                         writePos = writePos + 1
                     End If
-                    If Not includeX5A AndAlso fieldBuf(0) = MODCA_TRIP_OOF Then
+                    If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                         ReDim tmpBuf(fieldLen - 1)
                         Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
                         ReDim fieldBuf(fieldLen - 1)
@@ -564,7 +564,7 @@ L0:
         ptx = ptx & "+" & Chr(211)
 
         AFP_4BytesFromLONG(rectX1, 0, 0, hiByte, loByte)
-        ptx = ptx & Chr(4) & Chr(GOCA_ORD_FARC)
+        ptx = ptx & Chr(4) & Chr(199)
         ptx = ptx & Chr(hiByte) & Chr(loByte)
 
         AFP_4BytesFromLONG(rectY1, 0, 0, hiByte, loByte)
@@ -603,7 +603,7 @@ L0:
         ptx = ptx & "+" & Chr(211)
 
         AFP_4BytesFromLONG(rectX1, 0, 0, hiByte, loByte)
-        ptx = ptx & Chr(4) & Chr(GOCA_ORD_FARC)
+        ptx = ptx & Chr(4) & Chr(199)
         ptx = ptx & Chr(hiByte) & Chr(loByte)
 
         AFP_4BytesFromLONG(rectY1, 0, 0, hiByte, loByte)

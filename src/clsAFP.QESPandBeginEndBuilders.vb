@@ -988,12 +988,12 @@ Partial Friend Class clsAFP
         tmpData = ""
 
         ' The descriptor name is all blanks, converted to EBCDIC below.
-        tmpData = Space(MODCA_TRIP_FCI)
+        tmpData = Space(32)
         'Insure the exact field length by padding or truncating:
-        If Len(tmpData) < MODCA_TRIP_FCI Then
-            tmpData = tmpData + Space(MODCA_TRIP_FCI - Len(tmpData))
-        ElseIf Len(tmpData) > MODCA_TRIP_FCI Then
-            tmpData = Left(tmpData, MODCA_TRIP_FCI)
+        If Len(tmpData) < 32 Then
+            tmpData = tmpData + Space(32 - Len(tmpData))
+        ElseIf Len(tmpData) > 32 Then
+            tmpData = Left(tmpData, 32)
         End If
         'Convert name to EBCDIC:
         tmpData = Me.AFP_ascii2ebcdic_String(tmpData)

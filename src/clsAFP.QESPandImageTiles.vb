@@ -373,7 +373,7 @@ Partial Friend Class clsAFP
 
                 Select Case ipdDataLen
                     Case 3
-                        If ipdbpd_mmo = MODCA_TRIP_ESI Then
+                        If ipdbpd_mmo = &H50 Then
                             'use it
                             If returnDataBytes Then
                                 ArrayB_AppendArrayB(retTotalImageData, imagedataLen, tempDataBytes, ipdDataOffset)
@@ -430,7 +430,7 @@ Partial Friend Class clsAFP
                                 End If
                             End If
                         End If
-                    Case GOCA_ORD_CCHST
+                    Case &H83
                         If ipdTileNumber = 0 Then 'it's full image, not tiled
                             If ipdDataOffset > 0 Then
                                 If returnDataBytes Then
