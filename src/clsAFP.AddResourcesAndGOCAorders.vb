@@ -234,7 +234,7 @@ ErrorHandler:
         ' newFieldLen must be at least 6 with include5A and at least 5 without. Otherwise the
         ' header writes below run past the array.
         If include5A Then
-            newFieldData(0) = MODCA_TRIP_OOF
+            newFieldData(0) = &H5A
             newFieldDataPos += 1
             ' The 0x5A byte is left out of the length. For example, newFieldLen = 9 writes a
             ' length of 8 into a 9-byte array: 5A, two length bytes, three type bytes and three

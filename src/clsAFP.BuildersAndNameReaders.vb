@@ -116,7 +116,7 @@ Partial Friend Class clsAFP
         Dim funcPos As Integer
         ' A first byte of &HFE (MODCA_OT_FD) marks a 4-byte parameter header; any other value
         ' marks a 2-byte one. Parameters are read from after that header.
-        If afpFieldData(cmdPos) = MODCA_OT_FD Then funcPos = cmdPos + 4 Else funcPos = cmdPos + 2
+        If afpFieldData(cmdPos) = &HFE Then funcPos = cmdPos + 4 Else funcPos = cmdPos + 2
         ' The colour is the two bytes at funcPos+2 and funcPos+3, big-endian and unsigned; e.g. 00
         ' 08 gives 8. The first two parameter bytes are skipped.
         sbcColorCode = AFP_4BytesToLONG(0, 0, afpFieldData(funcPos + 2), afpFieldData(funcPos + 3), 0, False)
@@ -126,7 +126,7 @@ Partial Friend Class clsAFP
     Public Sub IOCA_GetIMAGELUTIDPARAMETERinfo_Bytes(ByRef afpFieldData() As Byte, ByVal cmdPos As Integer, ByRef pidPaletteID As Integer)
         Dim funcPos As Integer, colorPrec As Integer = 0
         ' This uses the same &HFE test for a 4-byte versus a 2-byte header.
-        If afpFieldData(cmdPos) = MODCA_OT_FD Then
+        If afpFieldData(cmdPos) = &HFE Then
             funcPos = cmdPos + 4
             colorPrec = AFP_4BytesToLONG(0, 0, afpFieldData(cmdPos + 2), afpFieldData(cmdPos + 2 + 1), 0, False)
         Else
@@ -456,7 +456,7 @@ Partial Friend Class clsAFP
                 tmpStr2 = AFP_ascii2ebcdic_String(tmpStr2)
                 fieldCountCodedFont = ""
                 tmpStr = ""
-                tmpStr = tmpStr & Chr(2) & Chr(IOCA_FIELD_BTM)
+                tmpStr = tmpStr & Chr(2) & Chr(&H8E)
                 tmpStr = tmpStr & Chr(0)
                 tmpStr = tmpStr & tmpStr2
                 ' Each triplet length counts its own length byte: 1 + type 2 + &H8E + format 0 + 8
@@ -690,7 +690,7 @@ Partial Friend Class clsAFP
             ' earlier one.
             If tripType = 2 Then
                 AFPtrip_GetFQNinfo_Bytes(fieldData, tripPos, tmpStr, tripId, 0)
-                If tripId = GOCA_ORD_CCHST Then
+                If tripId = &H83 Then
                     ipgDocName = tmpStr
                 ElseIf tripId = 1 Then
                     ipgPageName = tmpStr

@@ -838,7 +838,7 @@ Partial Friend Class clsAFP
                 ' the earlier.
                 If tripletID = 2 Then
                     AFPtrip_GetFQNinfo_Bytes(fieldData, loopStart + tripletCur, triplet_Extended, triplet_Id, 0)
-                    If triplet_Id = IOCA_FIELD_BTM Then
+                    If triplet_Id = &H8E Then
                         cf_Name = triplet_Extended
                     ElseIf triplet_Id = &H85 Then
                         cp_Name = triplet_Extended

@@ -503,7 +503,7 @@ Partial Friend Class clsAFP
             parmID = fieldData(parmIndex)
             parmLen = fieldData(parmIndex + 1)
 
-            If parmID = IOCA_FIELD_SFS Then    ' F7 (Set Field Specifications)
+            If parmID = &HF7 Then    ' F7 (Set Field Specifications)
 
             End If
 

@@ -109,11 +109,11 @@ Partial Friend Class clsAFP
         wholePart = wholePart / 256 'decimal value e.g. 0.5
         parcMultiplier = parcMultiplier + wholePart
 
-        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), MODCA_TRIP_FCI, False)
+        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), 32, False)
         wholePart = decPart / 65536 Mod 360
         parcStartAngle = wholePart
 
-        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 16), afpFieldData(cmdPos + 17), afpFieldData(cmdPos + 18), afpFieldData(cmdPos + 19), MODCA_TRIP_FCI, False)
+        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 16), afpFieldData(cmdPos + 17), afpFieldData(cmdPos + 18), afpFieldData(cmdPos + 19), 32, False)
         wholePart = decPart / 65536
         parcSweepAngle = wholePart
     End Sub
@@ -132,11 +132,11 @@ Partial Friend Class clsAFP
         wholePart = wholePart / 256 'decimal value e.g. 0.5
         cparcMultiplier = cparcMultiplier + wholePart
 
-        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 8), afpFieldData(cmdPos + 9), afpFieldData(cmdPos + 10), afpFieldData(cmdPos + 11), MODCA_TRIP_FCI, False)
+        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 8), afpFieldData(cmdPos + 9), afpFieldData(cmdPos + 10), afpFieldData(cmdPos + 11), 32, False)
         wholePart = decPart / 65536 Mod 360
         cparcStartAngle = wholePart
 
-        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), MODCA_TRIP_FCI, False)
+        decPart = AFP_4BytesToLONG(afpFieldData(cmdPos + 12), afpFieldData(cmdPos + 13), afpFieldData(cmdPos + 14), afpFieldData(cmdPos + 15), 32, False)
         wholePart = decPart / 65536
         cparcSweepAngle = wholePart
     End Sub

@@ -585,31 +585,31 @@ out:
         End If
         TMPd = afpFieldData(odtTripletPos + 4)  '"YY"
         TMPs = afpFieldData(odtTripletPos + 5)
-        TMPd = TMPd - PTOCA_CS_SCFL
-        TMPs = TMPs - PTOCA_CS_SCFL
+        TMPd = TMPd - &HF0
+        TMPs = TMPs - &HF0
         YY = TMPd * 10 + TMPs
         TMPd = afpFieldData(odtTripletPos + 6) '"DDD"
         TMPm = afpFieldData(odtTripletPos + 7)
         TMPs = afpFieldData(odtTripletPos + 8)
-        TMPd = TMPd - PTOCA_CS_SCFL
-        TMPm = TMPm - PTOCA_CS_SCFL
-        TMPs = TMPs - PTOCA_CS_SCFL
-        DDD = TMPd * MODCA_TRIP_OOI + TMPm * 10 + TMPs
+        TMPd = TMPd - &HF0
+        TMPm = TMPm - &HF0
+        TMPs = TMPs - &HF0
+        DDD = TMPd * 100 + TMPm * 10 + TMPs
 
         TMPd = afpFieldData(odtTripletPos + 9) '"HH"
         TMPs = afpFieldData(odtTripletPos + 10)
-        TMPd = TMPd - PTOCA_CS_SCFL
-        TMPs = TMPs - PTOCA_CS_SCFL
+        TMPd = TMPd - &HF0
+        TMPs = TMPs - &HF0
         hh = TMPd * 10 + TMPs
         TMPd = afpFieldData(odtTripletPos + 11) '"MM"
         TMPs = afpFieldData(odtTripletPos + 12)
-        TMPd = TMPd - PTOCA_CS_SCFL
-        TMPs = TMPs - PTOCA_CS_SCFL
+        TMPd = TMPd - &HF0
+        TMPs = TMPs - &HF0
         mm = TMPd * 10 + TMPs
         TMPd = afpFieldData(odtTripletPos + 13) '"SS"
         TMPs = afpFieldData(odtTripletPos + 14)
-        TMPd = TMPd - PTOCA_CS_SCFL
-        TMPs = TMPs - PTOCA_CS_SCFL
+        TMPd = TMPd - &HF0
+        TMPs = TMPs - &HF0
         ss = TMPd * 10 + TMPs
         'POPULATE the combined info AFP field data as String
         objDate = MODCAdate_CCYYDDD_2_DateString(CC, YY, DDD)

@@ -693,7 +693,7 @@ NF:
                 eachRecordString = ""
                 recHDR = ""
                 'resource name triplet
-                recHDR = recHDR & Chr(2) & Chr(MODCA_TRIP_FRM)
+                recHDR = recHDR & Chr(2) & Chr(&H84)
                 'Filler NUL byte
                 recHDR = recHDR & vbNullChar
                 'FRM name
