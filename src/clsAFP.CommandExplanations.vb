@@ -10,62 +10,21 @@ Partial Friend Class clsAFP
     Public Const MODCA_TRIP_MMP As Integer = 86  'x56; Medium Map
     Public Const MODCA_TRIP_OBE As Integer = 87  'x57; Object End
     Public Const MODCA_TRIP_OBO As Integer = 45  'x2D; Object Offset
-    Public Const MODCA_TRIP_MEC As Integer = 69  'x45; Media Eject Control
-    Public Const MODCA_TRIP_POC As Integer = 70  'x46; Page Overlay Conditional Processing
-    Public Const MODCA_TRIP_RUA As Integer = 71  'x47; Resource Usage Attribute
-    Public Const MODCA_TRIP_ADF As Integer = 77  'x4D; Area Definition
-    Public Const MODCA_TRIP_OSO As Integer = 88  'x58; Object Structured Field Offset
-    Public Const MODCA_TRIP_OSE As Integer = 89  'x59; Object Structured Field Extent
-    Public Const MODCA_TRIP_FHS As Integer = 93  'x5D; Font Horizontal Scale Factor
-    Public Const MODCA_TRIP_OCN As Integer = 94  'x5E; Object Count
-    Public Const MODCA_TRIP_OCK As Integer = 99  'x63; Object Checksum
-    Public Const MODCA_TRIP_IMM As Integer = 115 'x73; IMM Insertion
-
-    '========================================================
-    '== AFP IOB Object Type Constants
-    '========================================================
-    Public Const IOB_OT_PSEG As Integer = 95     'x5F; Page Segment
-    Public Const IOB_OT_BCOCA As Integer = 235   'xEB; Bar Code Object
 
     '========================================================
     '== AFP GOCA Command Constants
     '========================================================
     Public Const GOCA_ORD_CFARC As Integer = 135 'x87; Full Arc at Current Position
     Public Const GOCA_ORD_FARC As Integer = 199  'xC7; Full Arc
-    Public Const GOCA_ORD_SMT As Integer = 41    'x29; Set Marker Symbol
-    Public Const GOCA_ORD_SCC As Integer = 51    'x33; Set Character Cell
-    Public Const GOCA_ORD_SCA As Integer = 52    'x34; Set Character Angle
-    Public Const GOCA_ORD_SCH As Integer = 53    'x35; Set Character Shear
-    Public Const GOCA_ORD_SMC As Integer = 55    'x37; Set Marker Cell
-    Public Const GOCA_ORD_SCS As Integer = 56    'x38; Set Character Set
-    Public Const GOCA_ORD_SCR As Integer = 57    'x39; Set Character Precision
-    Public Const GOCA_ORD_SCD As Integer = 58    'x3A; Set Character Direction
-    Public Const GOCA_ORD_SMP As Integer = 59    'x3B; Set Marker Precision
-    Public Const GOCA_ORD_SMS As Integer = 60    'x3C; Set Marker Set
-    Public Const GOCA_ORD_EPROL As Integer = 62  'x3E; End Prolog
-    Public Const GOCA_ORD_CPARC As Integer = 163 'xA3; Partial Arc at Current Position
-    Public Const GOCA_ORD_SPCOL As Integer = 178 'xB2; Set Process Color
-    Public Const GOCA_ORD_LINE As Integer = 193  'xC1; Line
-    Public Const GOCA_ORD_CHST As Integer = 195  'xC3; Character String
-    Public Const GOCA_ORD_PARC As Integer = 227  'xE3; Partial Arc
 
     '========================================================
     '== AFP IOCA Command Constants
     '========================================================
     Public Const IOCA_FIELD_ETL As Integer = 141 'x8D; End Tile
-    Public Const IOCA_FIELD_ETM As Integer = 143 'x8F; End Transparency Mask
     Public Const IOCA_FIELD_ISP As Integer = 148 'x94; Image Size Parameter
     Public Const IOCA_FIELD_IEP As Integer = 149 'x95; Image Encoding Parameter
     Public Const IOCA_FIELD_IBD As Integer = 150 'x96; IDE Size (bits per pixel)
-    Public Const IOCA_FIELD_BIP As Integer = 152 'x98; Band Image Parameter
     Public Const IOCA_FIELD_PXD As Integer = 155 'x9B; IDE Structure Parameter
-    Public Const IOCA_FIELD_BPD As Integer = 156 'x9C; Band Image Data
-    Public Const IOCA_FIELD_TIM As Integer = 157 'x9D; Tiling Method
-    Public Const IOCA_FIELD_TTL As Integer = 158 'x9E; Tiling Table
-    Public Const IOCA_FIELD_EAS As Integer = 159 'x9F; External Algorithm Specification
-    Public Const IOCA_FIELD_TIS As Integer = 182 'xB6; Tile Size
-    Public Const IOCA_FIELD_TSC As Integer = 183 'xB7; Tile Set Color
-    Public Const IOCA_FIELD_ITL As Integer = 184 'xB8; Include Tile
 
     '========================================================
     '== AFP PTOCA Command Constants
