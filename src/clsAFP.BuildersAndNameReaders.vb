@@ -114,7 +114,7 @@ Partial Friend Class clsAFP
 
     Public Sub IOCA_GetSETBILEVELIMAGECOLORinfo_Bytes(ByRef afpFieldData() As Byte, ByVal cmdPos As Integer, ByRef sbcColorCode As Integer, ByRef sbcColorName As String)
         Dim funcPos As Integer
-        ' A first byte of &HFE (MODCA_OT_FD) marks a 4-byte parameter header; any other value
+        ' A first byte of &HFE marks a 4-byte parameter header; any other value
         ' marks a 2-byte one. Parameters are read from after that header.
         If afpFieldData(cmdPos) = &HFE Then funcPos = cmdPos + 4 Else funcPos = cmdPos + 2
         ' The colour is the two bytes at funcPos+2 and funcPos+3, big-endian and unsigned; e.g. 00
@@ -685,7 +685,7 @@ Partial Friend Class clsAFP
             AFPfield_ReadTriplet_Bytes(fieldData, tripPos, tripType, tripLng)
             If tripLng = 0 Then Exit Do 'last triplet has 0 len
 
-            ' For FQN triplets (type 2), id GOCA_ORD_CCHST (&H83) fills the document name, and id
+            ' For FQN triplets (type 2), id &H83 fills the document name, and id
             ' 1 replaces the 8-byte page name read above. A later matching triplet overwrites an
             ' earlier one.
             If tripType = 2 Then

@@ -25,7 +25,7 @@ Partial Friend Class clsAFP
         Dim ffBytePrefix As String
         Dim ff4Bytes(0 To 3) As Byte
 
-        ' The face name is forced to exactly 32 characters (MODCA_TRIP_FCI) before EBCDIC
+        ' The face name is forced to exactly 32 characters before EBCDIC
         ' conversion. It is padded with spaces or cut, so the fields after it always start at the
         ' same position.
         If Len(fontFaceName) < 32 Then
@@ -66,7 +66,6 @@ Partial Friend Class clsAFP
         'font orientation
         fontSettings = fontSettings & Chr(ff4Bytes(0)) & Chr(ff4Bytes(1))
 
-        ' GOCA_ORD_SPT equals 40 and serves here only as a count of zero characters.
         fontSettings = fontSettings & New String(Chr(&H0), 40)
 
 
@@ -83,7 +82,7 @@ Partial Friend Class clsAFP
                                 ByVal ILRotation As Integer, ByVal BLrotation As Integer, ByVal blValue As Integer, _
                                 ByRef newX As Integer, ByRef newY As Integer)
 
-        ' MODCA_TRIP_OOF equals 90, so each branch tests a pair of rotations in 90-degree steps. A
+        ' Each branch tests a pair of rotations in 90-degree steps. A
         ' supported pair sets only one of newX or newY. The other keeps whatever value the caller
         ' already held in it, so callers must load both before the call. For example, inline 90
         ' and baseline 180 with pgWidth 2550 and blValue 300 give newX = 2250 and leave newY as it
@@ -319,15 +318,11 @@ Partial Friend Class clsAFP
             cBlue = 170
         ElseIf (afpColorCode = &HE) Then
             AFP_ColorCode2ColorRGB = RGB(&HC4, &HA0, &H20)
-            ' PTOCA_CS_SVI equals 196 (&HC4), which matches the red byte passed to RGB above. Only
-            ' its value matters here.
             cRed = 196
             cGreen = 160
             cBlue = 32
         ElseIf (afpColorCode = &HF) Then
             AFP_ColorCode2ColorRGB = RGB(&H83, &H83, &H83)
-            ' GOCA_ORD_CCHST equals 131 (&H83), which matches the three components passed to RGB
-            ' above.
             cRed = 131
             cGreen = 131
             cBlue = 131
@@ -700,7 +695,7 @@ Partial Friend Class clsAFP
                 Exit Do
             Else
                 qrefCount = qrefCount + 1
-                ' MODCA_TRIP_OOI equals 100, so the message queue is pumped after every 100
+                ' The message queue is pumped after every 100
                 ' non-matching fields. This keeps the window responsive during long scans.
                 ' DoEvents can run other event handlers in the middle of this loop.
                 If (qrefCount >= 100) Then

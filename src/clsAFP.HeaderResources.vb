@@ -506,7 +506,7 @@ Partial Friend Class clsAFP
 
 			BytesRead = BytesRead + 1
 			' Yields to the Windows Forms message loop once every 201 fields so long headers do
-			' not freeze the window. PTOCA_CS_RMI serves here only as that count.
+			' not freeze the window.
 			If BytesRead > 200 Then
 				BytesRead = 0
 				System.Windows.Forms.Application.DoEvents()

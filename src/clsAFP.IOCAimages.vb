@@ -497,7 +497,7 @@ Partial Friend Class clsAFP
         End If
 
         ' Per the comments, 1-bit requests give function set 10 and 8-bit give 11. Every other
-        ' depth reports MODCA_TRIP_OBO and is built as JPEG.
+        ' depth reports 45 and is built as JPEG.
         If convertToBPP = 1 Then
             retIOCAfunctionSet = 10    '1-bit = bi-level image
         ElseIf convertToBPP = 8 Then

@@ -545,10 +545,7 @@ Partial Friend Class clsAFP
         afpTable_EBC2ASC(255) = CByte(255)
 
         '------ Fill the 2-powers table ------
-        ReDim afpTable_2Powers(MODCA_TRIP_FCI - 1)
-        ' The array's upper bound is MODCA_TRIP_FCI - 1. It must be at least 30 for this loop and
-        ' at least MODCA_TRIP_FDS for the assignment after it, or an IndexOutOfRangeException is
-        ' raised.
+        ReDim afpTable_2Powers(31)
         For i As Integer = 0 To 30
             ' The ^ operator works in Double. Every power up to 2^30 = 1073741824 is exact and
             ' fits in an Integer. For example, entry 5 holds 32, so (value And
@@ -557,8 +554,8 @@ Partial Friend Class clsAFP
         Next
         ' CInt(2 ^ 31) would throw OverflowException, because 2147483648 is one more than
         ' Integer.MaxValue. Integer.MinValue (-2147483648) has only the top bit set, so it serves
-        ' as the mask for the sign bit. The index comes from MODCA_TRIP_FDS rather than the loop.
-        afpTable_2Powers(MODCA_TRIP_FDS) = Integer.MinValue
+        ' as the mask for the sign bit.
+        afpTable_2Powers(31) = Integer.MinValue
 
         ' The flag is set only after all three tables are complete, so a True flag always means
         ' every table is filled.
