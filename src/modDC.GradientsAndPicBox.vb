@@ -310,18 +310,18 @@ Partial Module modDC
         '
         '   GET ORIGINAL ENDCAP COLORS AND RGB VALUES
         '
-        R1 = startColor Mod PS_ENDCAP_SQUARE
+        R1 = startColor Mod 256
         ' Each Mod and integer-division pair peels off the next component, low part first: red,
         ' then green, then blue.
-        startColor = (startColor - R1) \ PS_ENDCAP_SQUARE
-        G1 = startColor Mod PS_ENDCAP_SQUARE
-        startColor = (startColor - G1) \ PS_ENDCAP_SQUARE
-        B1 = startColor Mod PS_ENDCAP_SQUARE
-        cER = endColor Mod PS_ENDCAP_SQUARE
-        endColor = (endColor - cER) \ PS_ENDCAP_SQUARE
-        cEG = endColor Mod PS_ENDCAP_SQUARE
-        endColor = (endColor - cEG) \ PS_ENDCAP_SQUARE
-        cEB = endColor Mod PS_ENDCAP_SQUARE
+        startColor = (startColor - R1) \ 256
+        G1 = startColor Mod 256
+        startColor = (startColor - G1) \ 256
+        B1 = startColor Mod 256
+        cER = endColor Mod 256
+        endColor = (endColor - cER) \ 256
+        cEG = endColor Mod 256
+        endColor = (endColor - cEG) \ 256
+        cEB = endColor Mod 256
 
     
         If doubleGradient = True Then
@@ -455,16 +455,16 @@ Partial Module modDC
         '
         '   GET ORIGINAL ENDCAP COLORS AND RGB VALUES
         '
-        R1 = startColor Mod PS_ENDCAP_SQUARE
-        startColor = (startColor - R1) \ PS_ENDCAP_SQUARE
-        G1 = startColor Mod PS_ENDCAP_SQUARE
-        startColor = (startColor - G1) \ PS_ENDCAP_SQUARE
-        B1 = startColor Mod PS_ENDCAP_SQUARE
-        cER = endColor Mod PS_ENDCAP_SQUARE
-        endColor = (endColor - cER) \ PS_ENDCAP_SQUARE
-        cEG = endColor Mod PS_ENDCAP_SQUARE
-        endColor = (endColor - cEG) \ PS_ENDCAP_SQUARE
-        cEB = endColor Mod PS_ENDCAP_SQUARE
+        R1 = startColor Mod 256
+        startColor = (startColor - R1) \ 256
+        G1 = startColor Mod 256
+        startColor = (startColor - G1) \ 256
+        B1 = startColor Mod 256
+        cER = endColor Mod 256
+        endColor = (endColor - cER) \ 256
+        cEG = endColor Mod 256
+        endColor = (endColor - cEG) \ 256
+        cEB = endColor Mod 256
 
         If doubleGradient = True Then
             maxGradents = 2
@@ -681,11 +681,11 @@ Partial Module modDC
         sRotation = System.Drawing.RotateFlipType.RotateNoneFlipNone
         ' Each case maps the scroll window onto source coordinates for the rotation that
         ' RotateFlip applies at the end. For 180 the start and end coordinates are mirrored, so
-        ' the start is larger than the end. For the LOGPIXELSY case (paired with Rotate90FlipNone)
+        ' the start is larger than the end. For the 90 case (paired with Rotate90FlipNone)
         ' and for 270 the axes swap: X comes from the vertical scroll and Y from the horizontal
         ' one.
         Select Case imgRotate
-            Case LOGPIXELSY
+            Case 90
                 tmpBoxY1 = imageW - ri
                 tmpBoxY2 = imageW - gI
                 tmpBoxX1 = gJ
@@ -813,7 +813,7 @@ Partial Module modDC
             cI = 0
             Do
                 If cI > 0 And gX > 0 Then
-                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, gX, 0, gX, gY2 - 1, RGB(FW_THIN, FW_THIN, 255), False)
+                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, gX, 0, gX, gY2 - 1, RGB(100, 100, 255), False)
                 End If
                 cI = cI + 1
                 gX = gX + ((scrnDisplayDPIx * (zoomPct / 100)) / gridLinesPerInch)
@@ -824,7 +824,7 @@ Partial Module modDC
             cI = 0
             Do
                 If cI > 0 And gX > 0 Then
-                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, 0, gX, gX2 - 1, gX, RGB(FW_THIN, FW_THIN, 255), False)
+                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, 0, gX, gX2 - 1, gX, RGB(100, 100, 255), False)
                 End If
                 cI = cI + 1
                 gX = gX + ((scrnDisplayDPIy * (zoomPct / 100)) / gridLinesPerInch)
@@ -990,7 +990,7 @@ Partial Module modDC
             cI = 0
             Do
                 If cI > 0 And gX > 0 Then
-                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, gX, 0, gX, gY2 - 1, RGB(FW_THIN, FW_THIN, 255), False)
+                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, gX, 0, gX, gY2 - 1, RGB(100, 100, 255), False)
                 End If
                 cI = cI + 1
                 gX = gX + ((scrnDisplayDPIx * (zoomPct / 100)) / gridLinesPerInch)
@@ -999,7 +999,7 @@ Partial Module modDC
             cI = 0
             Do
                 If cI > 0 And gX > 0 Then
-                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, 0, gX, gX2 - 1, gX, RGB(FW_THIN, FW_THIN, 255), False)
+                    If cI Mod gridLinesPerInch = 0 Then Call hDC_DrawRect(GDIdc, 0, gX, gX2 - 1, gX, RGB(100, 100, 255), False)
                 End If
                 cI = cI + 1
                 gX = gX + ((scrnDisplayDPIy * (zoomPct / 100)) / gridLinesPerInch)

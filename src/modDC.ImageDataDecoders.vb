@@ -515,9 +515,9 @@ jumpOut:
 
         'reads the endcap length
         If imgDataLen >= 2 Then
-            endCapLenBytes = (Asc(Mid$(imgData, pIndex, 1)) * PS_ENDCAP_SQUARE) + Asc(Mid$(imgData, pIndex + 1, 1))
+            endCapLenBytes = (Asc(Mid$(imgData, pIndex, 1)) * 256) + Asc(Mid$(imgData, pIndex + 1, 1))
         End If
-        ' The first two bytes, combined through PS_ENDCAP_SQUARE, give the first row's Y. All four
+        ' The first two bytes, read as high * 256 + low, give the first row's Y. All four
         ' header bytes are skipped.
         pIndex = pIndex + 4
 
@@ -525,10 +525,10 @@ jumpOut:
 
         'reads and decodes all of the imgData
         Do
-            ' A refill runs when fewer than FW_THIN unread bits remain. It drops consumed bits and
+            ' A refill runs when fewer than 100 unread bits remain. It drops consumed bits and
             ' turns up to 1001 more bytes into 8-character bit strings. Decoding stops once all
             ' bytes are converted and the cursor is past the last bit.
-            If (distToNext - tIndex) < FW_THIN Then
+            If (distToNext - tIndex) < 100 Then
                 If pIndex > imgDataLen And tIndex > distToNext Then Exit Do
 
                 tmpStr = Mid$(tmpStr, tIndex)
@@ -669,9 +669,9 @@ skipNextRow:
 
         'reads and decodes all of the imgData
         Do
-            ' Same refill as the RL4 decoder: below FW_THIN unread bits, consumed bits are dropped
+            ' Same refill as the RL4 decoder: below 100 unread bits, consumed bits are dropped
             ' and up to 1001 bytes appended.
-            If (distToNext - charIndex) < FW_THIN Then
+            If (distToNext - charIndex) < 100 Then
                 If pIndex > charIndexLen And charIndex > distToNext Then Exit Do
 
                 tmpStr = Mid$(tmpStr, charIndex)
@@ -719,9 +719,9 @@ skipNextRow:
                 dcX = dcX + horzRunLength
                 DrawBlack = Not (DrawBlack)
 
-                ' At imgWidth, an all-zero HS_DENSE3-bit prefix means an EOL code follows. The row
+                ' At imgWidth, an all-zero 11-bit prefix means an EOL code follows. The row
                 ' stays open so that EOL's -1 ends it once.
-                If dcX < imgWidth OrElse Mid$(tmpStr, charIndex, HS_DENSE3) = "00000000000" Then
+                If dcX < imgWidth OrElse Mid$(tmpStr, charIndex, 11) = "00000000000" Then
                     GoTo skipNextRow
                 End If
             End If
@@ -949,7 +949,7 @@ jumpPoint1:
                 ' leaves the row counters as they are; without that prefix the row ends below.
                 ' Below imgWidth, or while newLineHit is set, the row stays open.
                 If tmpStartX >= imgWidth And newLineHit = False Then
-                    If Mid$(tmpStr, charIndex, HS_DENSE3) = "00000000000" Then
+                    If Mid$(tmpStr, charIndex, 11) = "00000000000" Then
                         GoTo skipEndOfLine
                     End If
                 Else
@@ -1218,10 +1218,10 @@ jumpPoint1:
             End If
 
             ' A row that reaches imgWidth stays open while newLineHit is set, or when an all-zero
-            ' HS_DENSE3-bit prefix shows an EOL code coming next. In that case the EOL's -1 closes
+            ' 11-bit prefix shows an EOL code coming next. In that case the EOL's -1 closes
             ' the row through doNextRow. Otherwise the row ends here.
             If tmpStartX >= imgWidth And newLineHit = False Then
-                If Mid$(tmpStr, charIndex, HS_DENSE3) = "00000000000" Then
+                If Mid$(tmpStr, charIndex, 11) = "00000000000" Then
                     GoTo skipTheRowSwitchReset
                 End If
             Else

@@ -460,8 +460,8 @@ Partial Module modDC
             Call FillRect_NoUDT(imageDC, rectBytes(0), rectBrush)
             Call DeleteObject(rectBrush)
         Else
-            rectWidth = (X2 - X1 + 1) * FW_THIN
-            rectHeight = (Y2 - Y1 + 1) * FW_THIN
+            rectWidth = (X2 - X1 + 1) * 100
+            rectHeight = (Y2 - Y1 + 1) * 100
             ' The transparent branch stretches the top-left pixel of a temporary 2x2, 24-bit DC
             ' made with rectColor over the same area using SRCCOPY. The temporary DC is destroyed
             ' in the same call.
@@ -575,7 +575,7 @@ Partial Module modDC
         Call CopyMemory_FromINT32toBYTE(udtBytes(16), biCompression, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(20), biSizeImage, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(24), biPelsPerMeterX, 4)
-        Call CopyMemory_FromINT32toBYTE(udtBytes(CURVECAPS), biPelsPerMeterY, 4)
+        Call CopyMemory_FromINT32toBYTE(udtBytes(28), biPelsPerMeterY, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(32), 0, 4)
 
     End Sub
@@ -601,7 +601,7 @@ Partial Module modDC
         Call CopyMemory_FromINT32toBYTE(udtBytes(16), biCompression, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(20), biSizeImage, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(24), biPelsPerMeterX, 4)
-        Call CopyMemory_FromINT32toBYTE(udtBytes(CURVECAPS), biPelsPerMeterY, 4)
+        Call CopyMemory_FromINT32toBYTE(udtBytes(28), biPelsPerMeterY, 4)
         Call CopyMemory_FromINT32toBYTE(udtBytes(32), numColors, 4)
 
         For i = 0 To numColors - 1
@@ -665,7 +665,7 @@ Partial Module modDC
     ''' </summary>
     Private Sub UDT_SetDEVMODE(ByRef udtBytes() As Byte, ByVal udtBitsPerPixel As Integer)
 
-        Call CopyMemory_FromINT32toBYTE(udtBytes(NUMRESERVED), udtBitsPerPixel, 4)
+        Call CopyMemory_FromINT32toBYTE(udtBytes(106), udtBitsPerPixel, 4)
 
     End Sub
 
@@ -887,10 +887,10 @@ Partial Module modDC
         Dim i As Integer
         lfName = ""
         For i = 0 To 31
-            If udtBytes(CURVECAPS + i) = 0 Then
+            If udtBytes(28 + i) = 0 Then
                 Exit For
             Else
-                lfName = lfName & Chr(udtBytes(CURVECAPS + i))
+                lfName = lfName & Chr(udtBytes(28 + i))
             End If
         Next
     End Sub
@@ -952,15 +952,15 @@ Partial Module modDC
     End Function
 
     ''' <summary>
-    ''' Values at or above DIB_TwoPowers(LINECAPS) are masked below that power before doubling, and
+    ''' Values at or above DIB_TwoPowers(30) are masked below that power before doubling, and
     ''' bit 31 is then set from DIB_TwoPowers(31). This keeps the doubling from overflowing Integer.
     ''' </summary>
     Private Sub INT32_ShiftBitsLeft(ByRef theNumber As Integer)
 
-        If theNumber < DIB_TwoPowers(LINECAPS) Then
+        If theNumber < DIB_TwoPowers(30) Then
             theNumber = theNumber * &H2
         Else
-            theNumber = theNumber And CInt(DIB_TwoPowers(LINECAPS) - 1)
+            theNumber = theNumber And CInt(DIB_TwoPowers(30) - 1)
             theNumber = theNumber * &H2 Or CInt(DIB_TwoPowers(31))
         End If
     End Sub
