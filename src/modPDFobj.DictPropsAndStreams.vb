@@ -537,8 +537,8 @@ Partial Public Module modPDFobj
             ' Both line-end bytes are normalised to CR LF, and NUL bytes become spaces. Example:
             ' "a" 13 "b" 10 "c" becomes "a" CR LF "b" CR LF "c". A 10 at the start or a 13 at the
             ' end gets no partner.
-            Const c_LF As Integer = 13
-            Const c_CR As Integer = 10
+            Const c_CR As Integer = 13
+            Const c_LF As Integer = 10
 
             Dim sb As New Text.StringBuilder
             Dim i As Integer
@@ -546,16 +546,16 @@ Partial Public Module modPDFobj
                 If decodedStream(i) = 0 Then
                     sb.Append(" ")
                 Else
-                    If decodedStream(i) = c_CR Then
+                    If decodedStream(i) = c_LF Then
                         If i > 0 Then
-                            If decodedStream(i - 1) <> c_LF Then sb.Append(vbCr)
+                            If decodedStream(i - 1) <> c_CR Then sb.Append(vbCr)
                         End If
                     End If
 
                     sb.Append(Chr(decodedStream(i)))
-                    If decodedStream(i) = c_LF Then
+                    If decodedStream(i) = c_CR Then
                         If i < decodedStream.Length - 1 Then
-                            If decodedStream(i + 1) <> c_CR Then sb.Append(vbLf)
+                            If decodedStream(i + 1) <> c_LF Then sb.Append(vbLf)
                         End If
                     End If
                 End If
