@@ -404,16 +404,16 @@ TrapError:
         ' The page table holds 8 bytes per page from byte 12 of a 32001-byte buffer. Counts
         ' outside 0 to 3998 cannot fit and go to TrapError, which sets the count and header length
         ' to -1. A count of 0 passes and yields empty arrays.
-        If retPageCount < 0 OrElse retPageCount > (daty.Length - DMF_CMD_SetFont) \ 8 Then
+        If retPageCount < 0 OrElse retPageCount > (daty.Length - 12) \ 8 Then
             GoTo TrapError
         End If
 
         ' Bytes 12-15 are also the first page's offset. The header length therefore equals the
         ' zero-based start of the first page, which is where command data begins.
-        retVal = DMF_4BytesToINT32(daty(DMF_CMD_SetFont), _
-                                   daty(DMF_CMD_DrawBox), _
-                                   daty(DMF_CMD_LineV), _
-                                   daty(DMF_CMD_SetColor), _
+        retVal = DMF_4BytesToINT32(daty(12), _
+                                   daty(13), _
+                                   daty(14), _
+                                   daty(15), _
                                    0, _
                                    True)
         retHdrLength = retVal
@@ -421,7 +421,7 @@ TrapError:
         ReDim retPageOffsetArray(0 To retPageCount - 1)
         pS = 0
         For pg = 0 To retPageCount - 1
-            pS = DMF_CMD_SetFont + (pg * 8)
+            pS = 12 + (pg * 8)
             ' Stored offsets are zero-based. Adding 1 gives the 1-based positions this module
             ' passes to FileNum_Binary_GetBytes, which reads the header itself from position 1.
             retPageOffsetArray(pg) = DMF_4BytesToINT32(daty(pS + 0), _
@@ -433,7 +433,7 @@ TrapError:
 
         ReDim retPageLengthArray(0 To retPageCount - 1)
         For pg = 0 To retPageCount - 1
-            pS = DMF_CMD_OffsetsAndRotation + (pg * 8)
+            pS = 16 + (pg * 8)
             retPageLengthArray(pg) = DMF_4BytesToINT32(daty(pS + 0), _
                                                        daty(pS + 1), _
                                                        daty(pS + 2), _
@@ -1746,7 +1746,7 @@ TrapError:
 
         ' The header is 12 fixed bytes plus 8 per page, so 3 pages gives 36 bytes. pgOffsets and
         ' pgLengths must hold at least pgCount entries.
-        totalBytes = (pgCount * (4 + 4)) + (DMF_CMD_SetFont)
+        totalBytes = (pgCount * (4 + 4)) + (12)
         ReDim retBytes(0 To totalBytes - 1)
 
         ' The low byte goes to retBytes(0), so every field is little-endian, matching the
@@ -1755,9 +1755,9 @@ TrapError:
         Call DMF_4BytesFromINT(i, retBytes(7), retBytes(6), retBytes(5), retBytes(4))
         Call DMF_4BytesFromINT(longestFieldLen, retBytes(11), retBytes(10), retBytes(9), retBytes(8))
 
-        startOfOffsets = DMF_CMD_SetFont
+        startOfOffsets = 12
         For ptr = 0 To pgCount - 1
-            startOfOffsets = DMF_CMD_SetFont + (ptr * 8)
+            startOfOffsets = 12 + (ptr * 8)
             ' Offsets arrive 1-based and are stored zero-based, the reverse of the +1 applied when
             ' reading. The first entry's offset is also what readers take as the header length.
             Dim tmpLong As Integer = pgOffsets(ptr) - 1
@@ -1791,7 +1791,7 @@ TrapError:
 
         ' Unlike DMFfile_ReadHeaderInfo, a bad page count raises InvalidDataException rather than
         ' returning -1.
-        If retNumPages < 0 OrElse retNumPages > (cmdParmData.Length - DMF_CMD_SetFont) \ 8 Then
+        If retNumPages < 0 OrElse retNumPages > (cmdParmData.Length - 12) \ 8 Then
             Throw New IO.InvalidDataException("DMF header page count does not match the header data.")
         End If
 
@@ -1799,7 +1799,7 @@ TrapError:
         Dim pg As Integer
         Dim pS As Integer = 0
         For pg = 0 To retNumPages - 1
-            pS = DMF_CMD_SetFont + (pg * 8)
+            pS = 12 + (pg * 8)
             retPageOffsets(pg) = DMF_4BytesToINT32(cmdParmData(pS + 0), _
                                                    cmdParmData(pS + 1), _
                                                    cmdParmData(pS + 2), _
@@ -1809,7 +1809,7 @@ TrapError:
 
         ReDim retPageLengths(0 To retNumPages - 1)
         For pg = 0 To retNumPages - 1
-            pS = DMF_CMD_OffsetsAndRotation + (pg * 8)
+            pS = 16 + (pg * 8)
             retPageLengths(pg) = DMF_4BytesToINT32(cmdParmData(pS + 0), _
                                                    cmdParmData(pS + 1), _
                                                    cmdParmData(pS + 2), _
