@@ -23,12 +23,6 @@ Module modDMF
     Public Const DMF_CMD_LineHrep = 9         'Parm=LineLen(iiiii)
     Public Const DMF_CMD_LineVrep = 10        'Parm=LineLen(iiiii)
     Public Const DMF_CMD_DrawBoxTbl = 11
-    ''' <summary>
-    ''' SetFont, DrawBox, LineV, SetColor and OffsetsAndRotation (12 to 16) are also used as byte
-    ''' positions by DMFfile_ReadHeaderInfo, DMF_ReadCmd_HEADER and DMF_BuildHeaderBytes. 12 is
-    ''' where the page table starts, and 16 is the length field of its first entry. Renumbering any
-    ''' of these moves the header fields those routines read and write.
-    ''' </summary>
     Public Const DMF_CMD_SetFont = 12
     Public Const DMF_CMD_DrawBox = 13
     Public Const DMF_CMD_LineV = 14           'Parm=LineLen(iiiii)
@@ -1706,10 +1700,10 @@ TrapError:
         ' The length counts the mode character plus the color. Example: on with "255 0 0" gives
         ' "000815" & "2255 0 0", 14 bytes; off gives "0001150".
         If clrOnOff = False Then clrInfo = ""
-        Dim cmdOnOff As Integer = DMF_CMD_SetColor
+        Dim cmdType As Integer = DMF_CMD_SetColor
         Dim cmdLen As Integer = 1 + Len(clrInfo)
         ' The length field has four digits, so the color text must stay under 9999 characters.
-        Dim dmfCmd As String = Format(cmdLen, "0000") & Format(cmdOnOff, "00")
+        Dim dmfCmd As String = Format(cmdLen, "0000") & Format(cmdType, "00")
         If clrOnOff = False Then
             dmfCmd = dmfCmd & "0"
         Else 'ClrOn
