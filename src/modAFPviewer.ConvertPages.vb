@@ -305,7 +305,7 @@ again_fontmap:
 			' pageHeight
 			pgPRESdc = modDC.hDC_Create(MinPage * (PREdc_WidthReducerC / pageWidth), MaxPage * (PREdc_HeightReducerC / pageHeight), 24, RGB(255, 255, 255))
 
-			AFPstatus = modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, pgPRESdc, pageOffset, MinPage, MaxPage, PREdc_WidthReducerC, PREdc_HeightReducerC, 0, 0, afpResPaths, 13871279, AFPvwr_SpotColorOverride)
+			AFPstatus = modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, pgPRESdc, pageOffset, MinPage, MaxPage, PREdc_WidthReducerC, PREdc_HeightReducerC, 0, 0, afpResPaths, clsAFP.AFP_BPG, AFPvwr_SpotColorOverride)
 
 			' reset per page so an overlay chosen for one page is not carried onto the next
 			ovrlayDC = 0
@@ -487,7 +487,7 @@ again_fontmap:
 			End If
 			' create a blank DC the size of the page
 			pgPRESdc = modDC.hDC_Create(dcWidth, dcHeight, 24, RGB(255, 255, 255))
-			modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, pgPRESdc, pageOffset, MinPage, MaxPage, PREdc_WidthReducerC, PREdc_HeightReducerC, 0, 0, afpResPaths, 13871279, AFPvwr_SpotColorOverride)
+			modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, pgPRESdc, pageOffset, MinPage, MaxPage, PREdc_WidthReducerC, PREdc_HeightReducerC, 0, 0, afpResPaths, clsAFP.AFP_BPG, AFPvwr_SpotColorOverride)
 
 			ovrlayDC = 0
 			If frmExtractPages.CheckBox1.Checked = True Then

@@ -293,7 +293,7 @@ Partial Module modAFPviewer
                                       AFPvwr_PageDC, ResOffset, _
                                       AFPvwr_PageW, AFPvwr_PageH, _
                                       AFPvwr_ScaledPageDPIx, AFPvwr_ScaledPageDPIy, _
-                                      0, 0, tempString, 13871279, AFPvwr_SpotColorOverride)
+                                      0, 0, tempString, clsAFP.AFP_BPG, AFPvwr_SpotColorOverride)
 
         ' Success is judged by the page DC being non-zero, not by the conversion result.
         ' AFPvwr_PageNum only moves on success.

@@ -520,7 +520,7 @@ TryAgain:
 			Loop 
 			
 			dcHandle = hDC_Create(afpPageW * (imgScaleW / afpPageDPIx), afpPageH * (imgScaleH / afpPageDPIy), 24, RGB(255, 255, 255))
-			prnOK = modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, dcHandle, afpPageOffset, afpPageW, afpPageH, imgScaleW, imgScaleH, 0, 0, AFPvwr_AFPresPath, 13871279, AFPvwr_SpotColorOverride)
+			prnOK = modConvert_AFP2DC.Convert_AFPtoDC(AFPvwr_FileName, dcHandle, afpPageOffset, afpPageW, afpPageH, imgScaleW, imgScaleH, 0, 0, AFPvwr_AFPresPath, clsAFP.AFP_BPG, AFPvwr_SpotColorOverride)
 			
 			' start printing page
 			Call hPrnDC_StartPage(prnDC)
