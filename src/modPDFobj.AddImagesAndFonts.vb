@@ -348,12 +348,12 @@ Partial Public Module modPDFobj
 
 
         Public Function AddBookmarkNode(ByVal bkmkText As String, ByVal bkmkTextColor As System.Drawing.Color, ByVal bkmkLinkToPage As PDFobj_Page, ByRef retBkmkItem As PDFobj_BookmarkNode) As Boolean
-            ' The ID is reserved before the dictionary text is built because the text embeds it.
+            ' The ID is reserved before the dictionary is built because the dictionary carries it.
             ' This only creates and registers the node's object; it sets no /Parent, /Prev or
             ' /Next and attaches the node to no outline.
             Dim bkmkID As Integer = GetNextAvailableID()
             Dim bkmkTxtStr As String = ""
-            bkmkTxtStr = "<</A<</S/GoTo/D[" & bkmkID & " 0 R/Fit]>>/Title(" & PDFobjFunctions.PDFstr_FormatTextForOutput(bkmkText, bkmkText.Length, False) & ")/C[" & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.R) & " " & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.G) & " " & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.B) & "]" & ">>"
+            bkmkTxtStr = "<</A<</S/GoTo/D[" & bkmkLinkToPage.objDict.objRefStr & " R/Fit]>>/Title(" & PDFobjFunctions.PDFstr_FormatTextForOutput(bkmkText, bkmkText.Length, False) & ")/C[" & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.R / 255) & " " & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.G / 255) & " " & PDFobjFunctions.PDFstr_FormatNumber(bkmkTextColor.B / 255) & "]" & ">>"
             Dim newPageTextobj As New PDFobj_Dict(Me, bkmkID, 0, "", -1, -1, -1, 1, bkmkTxtStr)
             retBkmkItem = PDFobj_BookmarkNode.FromDict(newPageTextobj, False)
             ' What gets registered is the node's objDict, so the stored dictionary is the one the
