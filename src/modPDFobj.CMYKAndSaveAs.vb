@@ -509,13 +509,25 @@ Partial Public Module modPDFobj
                 If r = False Then
                     Return False
                 Else
-                    ' Any exception returns False and leaves the .tmp file on disk.
+                    ' Any exception returns False and leaves the .tmp file on disk. The document
+                    ' reads from the .tmp file now, so that handle is closed before the move and
+                    ' the file that holds the document is reopened and named afterwards.
                     Try
+                        FileNum_Close(Me.docDiskFileNumber)
                         System.IO.File.Delete(pdfFileName)
                         System.IO.File.Move(newFileName, pdfFileName)
+                        newFileName = pdfFileName
                         Return True
                     Catch ex As Exception
                         Return False
+                    Finally
+                        FileNum_OpenBINARY_ReadOnly(newFileName, Me.docDiskFileNumber, 100000)
+                        Me.docDiskFileName = newFileName
+                        Dim objOffset As Long, objStmID As Integer, objStmIdx As Short
+                        For ii As Integer = 0 To Me.InternalObjects.Count - 1
+                            InternalObjects.Values(ii).GetFileInfo("", objOffset, 0, objStmID, objStmIdx)
+                            InternalObjects.Values(ii).PDFobj_SetStorageInfo(Me.docDiskFileNumber, newFileName, objOffset, objStmID, objStmIdx)
+                        Next
                     End Try
                 End If
             End If
