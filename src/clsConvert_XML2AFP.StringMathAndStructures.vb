@@ -26,7 +26,8 @@ Partial Public Class clsConvert_XML2AFP
 				' An operand runs from the operator outward to the next character found in
 				' tempMathsChars. Spaces and letters therefore become part of it. Val then reads
 				' only its leading number, which is why the left slice may include the operator
-				' itself.
+				' itself. In the + - and comparison passes a - in the first place is taken into the
+				' left operand as its sign.
 				For charPtr = delimPtr - 1 To 1 Step -1
 					tempChar = Mid(inpStr, charPtr, 1)
 					If InStr(1, tempMathsChars, tempChar) = 0 Then
@@ -59,7 +60,7 @@ Partial Public Class clsConvert_XML2AFP
 			Dim delimPtr2 As Integer = InStr(1, inpStr, "/")
 			Dim delimPtr3 As Integer = InStr(1, inpStr, "%")
 			Dim delimPtr4 As Integer = InStr(1, inpStr, "\")
-			If delimPtr1 = 0 And delimPtr2 = 0 Then
+			If delimPtr1 = 0 And delimPtr2 = 0 And delimPtr3 = 0 And delimPtr4 = 0 Then
 				Exit Do
 			Else
 				delimPtr = VELVODOR_StringMath_GetLowestValue(CStr(delimPtr1) & "," & CStr(delimPtr2) & "," & CStr(delimPtr3) & "," & CStr(delimPtr4), 1)
@@ -103,7 +104,8 @@ Partial Public Class clsConvert_XML2AFP
 
 		Do
 			Dim delimPtr5 As Integer = InStr(1, inpStr, "+")
-			Dim delimPtr6 As Integer = InStr(1, inpStr, "-")
+			' A - in the first place is the sign of a negative first number, not an operator.
+			Dim delimPtr6 As Integer = InStr(2, inpStr, "-")
 			If delimPtr5 = 0 And delimPtr6 = 0 Then
 				Exit Do
 			End If
@@ -118,7 +120,7 @@ Partial Public Class clsConvert_XML2AFP
 			If delimPtr <> 0 Then
 				For charPtr = delimPtr - 1 To 1 Step -1
 					tempChar = Mid(inpStr, charPtr, 1)
-					If InStr(1, tempMathsChars, tempChar) = 0 Then
+					If InStr(1, tempMathsChars, tempChar) = 0 Or (charPtr = 1 And tempChar = "-") Then
 						tempAtPtr = charPtr
 					Else
 						Exit For
@@ -160,7 +162,7 @@ Partial Public Class clsConvert_XML2AFP
 			If delimPtr <> 0 Then
 				For charPtr = delimPtr - 1 To 1 Step -1
 					tempChar = Mid(inpStr, charPtr, 1)
-					If InStr(1, tempMathsChars, tempChar) = 0 Then
+					If InStr(1, tempMathsChars, tempChar) = 0 Or (charPtr = 1 And tempChar = "-") Then
 						tempAtPtr = charPtr
 					Else
 						Exit For

@@ -1,0 +1,24 @@
+Imports System.Reflection
+Imports System.Threading.Tasks
+
+' clsConvert_XML2AFP's expression reducer and presentation code variables, reached by reflection.
+Public Class XML2AFPTests
+
+    Private Shared Function CallPrivate(conv As clsConvert_XML2AFP, name As String, ParamArray args As Object()) As Object
+        Return GetType(clsConvert_XML2AFP).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(conv, args)
+    End Function
+
+    <Theory>
+    <InlineData("1 - 3", "-2")>
+    <InlineData("2 - 5 + 1", "-2")>
+    <InlineData("1 - 3 < 0", "TRUE")>
+    <InlineData("7 MOD 2", "1")>
+    <InlineData("9 \ 3", "3")>
+    Public Sub ReduceExpression_NegativeResultsAndModulo(expr As String, expected As String)
+        Dim conv As New clsConvert_XML2AFP()
+        Dim job = Task.Run(Function() CStr(CallPrivate(conv, "VELVODOR_StringMath_ReduceExpression", expr)))
+        Assert.True(job.Wait(5000), "reduction did not end")
+        Assert.Equal(expected, job.Result)
+    End Sub
+
+End Class
