@@ -35,6 +35,7 @@ Partial Public Class clsConvert_XML2AFP
                     tmpVarMaxLen = Val(Mid(tmpParams(n), 2))
                 Else
                     tmpVarMaxLen = Val(tmpParams(n + 2))
+                    n = n + 2
                 End If
             End If
             If tmpParams(n) = "=" Then
@@ -64,7 +65,7 @@ Partial Public Class clsConvert_XML2AFP
         tmpIdx = -1
 
         For n = 0 To XMLtoAFP_FilePresVarCount - 1
-            If UCase(XMLtoAFP_FilePresVars(n).varName) = varName Then
+            If UCase(XMLtoAFP_FilePresVars(n).varName) = UCase(varName) Then
                 tmpIdx = n
                 Exit For
             End If
@@ -100,6 +101,7 @@ Partial Public Class clsConvert_XML2AFP
         tmpVarName = tmpParams(0)
         tmpVarMaxLen = 64
         For n = 1 To tmpParamCount - 1
+            If UCase(tmpParams(n)) = "L" Then n = n + 2
             If tmpParams(n) = "=" Then
                 tmpVarValue = tmpParams(n + 1)
                 Exit For

@@ -8,6 +8,10 @@ Public Class XML2AFPTests
         Return GetType(clsConvert_XML2AFP).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(conv, args)
     End Function
 
+    Private Shared Function FieldOf(conv As clsConvert_XML2AFP, name As String) As Object
+        Return GetType(clsConvert_XML2AFP).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(conv)
+    End Function
+
     <Theory>
     <InlineData("1 - 3", "-2")>
     <InlineData("2 - 5 + 1", "-2")>
@@ -19,6 +23,20 @@ Public Class XML2AFPTests
         Dim job = Task.Run(Function() CStr(CallPrivate(conv, "VELVODOR_StringMath_ReduceExpression", expr)))
         Assert.True(job.Wait(5000), "reduction did not end")
         Assert.Equal(expected, job.Result)
+    End Sub
+
+    <Fact>
+    Public Sub PresCode_LengthAndRedeclaredLowercaseName()
+        Dim conv As New clsConvert_XML2AFP()
+        Dim page As New clsConvert_XML2AFP.VELVODOR_Page()
+        Dim code As New clsConvert_XML2AFP.VELVODOR_PresCodeBlock With {
+            .codeString = "ALPHA a1 L = 10 = ""x""" & vbCrLf & "NUMERIC n1 L=5 = 3" & vbCrLf & "ALPHA a1 L=20 = ""y"""}
+        CallPrivate(conv, "JDXobj_ToAFPstream_AddPage_PresCode", page, code, True)
+        Dim vars = CType(FieldOf(conv, "XMLtoAFP_FilePresVars"), clsConvert_XML2AFP.VELVODOR_PresVariable())
+        Assert.Equal(2, CInt(FieldOf(conv, "XMLtoAFP_FilePresVarCount")))
+        Assert.Equal("""y""", vars(0).varValue)
+        Assert.Equal(20, vars(0).varMaxLen)
+        Assert.Equal("3", vars(1).varValue)
     End Sub
 
 End Class
