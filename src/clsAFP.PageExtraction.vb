@@ -170,8 +170,8 @@ L0:
             End If
             If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                 ReDim tmpBuf(fieldLen - 1)
-                Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
-                ReDim fieldBuf(fieldLen - 1)
+                Array.Copy(fieldBuf, 1, tmpBuf, 0, fieldLen - 1)
+                ReDim fieldBuf(fieldLen - 2)
                 Array.Copy(tmpBuf, 0, fieldBuf, 0, fieldLen - 1)
             End If
             modFileAPI.FileNum_Binary_PutBytes(outFileNum, writePos, fieldBuf)
@@ -218,12 +218,12 @@ L0:
                 End If
                 If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                     ReDim tmpBuf(fieldLen - 1)
-                    Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
-                    ReDim fieldBuf(fieldLen - 1)
+                    Array.Copy(fieldBuf, 1, tmpBuf, 0, fieldLen - 1)
+                    ReDim fieldBuf(fieldLen - 2)
                     Array.Copy(tmpBuf, 0, fieldBuf, 0, fieldLen - 1)
                 End If
                 modFileAPI.FileNum_Binary_PutBytes(outFileNum, writePos, fieldBuf)
-                writePos = writePos + fieldLen
+                writePos = writePos + fieldBuf.Length
             End If
 
             If fieldType = AFP_EPG Then
@@ -301,8 +301,8 @@ L0:
             End If
             If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                 ReDim tmpBuf(fieldLen - 1)
-                Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
-                ReDim fieldBuf(fieldLen - 1)
+                Array.Copy(fieldBuf, 1, tmpBuf, 0, fieldLen - 1)
+                ReDim fieldBuf(fieldLen - 2)
                 Array.Copy(tmpBuf, 0, fieldBuf, 0, fieldLen - 1)
             End If
             modFileAPI.FileNum_Binary_PutBytes(outFileNum, writePos, fieldBuf)
@@ -350,12 +350,12 @@ L0:
                     End If
                     If Not includeX5A AndAlso fieldBuf(0) = &H5A Then
                         ReDim tmpBuf(fieldLen - 1)
-                        Array.Copy(fieldBuf, 0, tmpBuf, 0, fieldLen - 1)
-                        ReDim fieldBuf(fieldLen - 1)
+                        Array.Copy(fieldBuf, 1, tmpBuf, 0, fieldLen - 1)
+                        ReDim fieldBuf(fieldLen - 2)
                         Array.Copy(tmpBuf, 0, fieldBuf, 0, fieldLen - 1)
                     End If
                     modFileAPI.FileNum_Binary_PutBytes(outFileNum, writePos, fieldBuf)
-                    writePos = writePos + fieldLen
+                    writePos = writePos + fieldBuf.Length
                 End If
 
                 If fieldType = AFP_EPG Then

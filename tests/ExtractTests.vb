@@ -205,4 +205,23 @@ Public Class ExtractTests
                End Sub)
     End Sub
 
+    ' AFP extraction with the &H5A marker left out, in the run and the offset-list variants: each
+    ' header and page field is copied whole, less its marker.
+    <Fact>
+    Public Sub PagesToAFPwithoutMarker()
+        Dim afp As New clsAFP, enc As Text.Encoding = Text.Encoding.GetEncoding(1252)
+        Dim header() As String = {afp.AFP_BuildBRGstring("RESGRP"), afp.AFP_BuildERGstring("RESGRP")}
+        Dim page() As String = {afp.AFP_BuildBPGstring("PAGE0001", "", -1, -1), afp.AFP_BuildBPTstring(""), afp.AFP_BuildEPTstring(""), afp.AFP_BuildEPGstring("PAGE0001")}
+        Dim fn As String = Path.GetTempFileName(), outFn As String = Path.GetTempFileName()
+        File.WriteAllBytes(fn, enc.GetBytes(String.Concat(header) & afp.AFP_BuildBDTstring("") & String.Concat(page) & afp.AFP_BuildEDTstring("")))
+        Dim pgOffset As Long = Len(String.Concat(header) & afp.AFP_BuildBDTstring("")) + 1
+        Dim expected As String = String.Concat(header.Select(Function(f) f.Substring(1))) & afp.AFP_BuildBDTstring("") &
+                                 String.Concat(page.Select(Function(f) f.Substring(1))) & afp.AFP_BuildEDTstring("")
+        Assert.True(afp.AFPfile_ExtractPages2(fn, pgOffset, 1, outFn, False, "", 0, 0, False))
+        Assert.Equal(enc.GetBytes(expected), File.ReadAllBytes(outFn))
+        Assert.True(afp.AFPfile_ExtractPages3(fn, {pgOffset}, 1, outFn, False, "", 0, 0, False))
+        Assert.Equal(enc.GetBytes(expected), File.ReadAllBytes(outFn))
+        File.Delete(fn) : File.Delete(outFn)
+    End Sub
+
 End Class
