@@ -136,7 +136,7 @@ Partial Friend Class clsAFP
                             End If
                         End If
                     Case 1
-                        AFPtrip_GetCSIinfo_Bytes(fieldData, mdrStartPos, CSIcodedFont, CSIcodePage, AFPcodePage)
+                        AFPtrip_GetCSIinfo_Bytes(fieldData, mdrStartPos + charsRead, CSIcodedFont, CSIcodePage, AFPcodePage)
                         AFPcodePage = AFPcodePage
                     Case 34
                         AFPtrip_GetRLIinfo_Bytes(fieldData, mdrStartPos + charsRead, thisSetIndex, thisLcid)
@@ -152,6 +152,7 @@ Partial Friend Class clsAFP
             If thisSetIndex >= 0 And thisSetIndex <= maxSetIndex Then
                 resourceNameArray(thisSetIndex) = setName
                 mdrMapCount = mdrMapCount + 1
+                If thisSetIndex > mdrEndPos Then mdrEndPos = thisSetIndex
             End If
 
             'move index up to next field

@@ -224,4 +224,18 @@ Public Class ExtractTests
         File.Delete(fn) : File.Delete(outFn)
     End Sub
 
+    ' A Map Data Resource with two repeating groups, neither with a local ID: the first has a CCSID
+    ' 500 triplet before its name (names kept as written), the second a name only. Both are returned.
+    <Fact>
+    Public Sub MapDataResourceNames()
+        Dim names() As String = Nothing, count As Integer
+        Dim fieldData() As Byte = Text.Encoding.GetEncoding(28591).GetBytes(
+            ChrW(&H5A) & ChrW(0) & ChrW(42) & ChrW(&HD3) & ChrW(&HAB) & ChrW(&HC3) & New String(ChrW(0), 3) &
+            ChrW(0) & ChrW(20) & ChrW(6) & ChrW(1) & ChrW(0) & ChrW(0) & ChrW(1) & ChrW(&HF4) & ChrW(12) & ChrW(2) & ChrW(&H84) & ChrW(0) & "NAME0001" &
+            ChrW(0) & ChrW(14) & ChrW(12) & ChrW(2) & ChrW(&H84) & ChrW(0) & "NAME0002")
+        Call New clsAFP().AFP_GetMDRinfo_Bytes(fieldData, fieldData.Length, names, count)
+        Assert.Equal(2, count)
+        Assert.Equal({"NAME0001", "NAME0002"}, names)
+    End Sub
+
 End Class
