@@ -217,7 +217,6 @@ Partial Friend Class frmMain
         ' The HDC must be released before the bitmap is used again, because the Graphics object
         ' stays locked while it is held.
         ReleaseHdcOfImage(Img, bmphDC)
-        Clipboard.SetImage(Img)
 
         ' Set True when clearing fails, which suppresses a second error box if setting the image
         ' fails as well.
