@@ -268,6 +268,7 @@ Partial Friend Class frmMain
 		Else
 			
 			Dim ThisPath As String
+			If AFPvwr_FileName = "" Then Exit Sub
 			ThisPath = System.IO.Path.GetDirectoryName(AFPvwr_FileName)
             ' The slideshow runs over every *.afp file in the folder of the current document.
             AFPvwr_SS_FileArray = System.IO.Directory.GetFiles(ThisPath, "*.afp")

@@ -76,6 +76,10 @@ Public Class ViewerTests
                    File.Copy(fn, Path.Combine(dir, "b.afp"))
                    File.Copy(fn, Path.Combine(dir, "c.afp"))
                    Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   ' with no document open the slideshow does not start
+                   AFPvwr_CloseFile()
+                   f.mnuView_SSstart_Click(f, EventArgs.Empty)
+                   Assert.False(f.mnuView_SSstart.Checked)
                    AFPvwr_OpenAFPfile(fn, 1, False)
 
                    ' one second a page, pages in sequence, this file only
