@@ -217,6 +217,11 @@ Partial Friend Class frmMain
         ' The HDC must be released before the bitmap is used again, because the Graphics object
         ' stays locked while it is held.
         ReleaseHdcOfImage(Img, bmphDC)
+        Try
+            Clipboard.SetImage(Img)
+        Catch ex As Exception
+            ' A busy clipboard is reported by the guarded clear and set below.
+        End Try
 
         ' Set True when clearing fails, which suppresses a second error box if setting the image
         ' fails as well.
