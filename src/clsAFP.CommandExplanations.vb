@@ -117,7 +117,7 @@ Partial Friend Class clsAFP
             ElseIf (nextTripletId = MODCA_TRIP_OBO) Then '== X2D, Object Offset
                 Call AFPtrip_GetOBOinfo_Bytes(fieldData, iOffset, objByteOffset)
             ElseIf (nextTripletId = MODCA_TRIP_OBE) Then '== X57, Object End
-                Call AFPtrip_GetOBOinfo_Bytes(fieldData, iOffset, objByteOffset)
+                Call AFPtrip_GetOBEinfo_Bytes(fieldData, iOffset, objByteCount)
 
             End If
 

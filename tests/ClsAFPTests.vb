@@ -202,4 +202,15 @@ Public Class ClsAFPTests
         Assert.Equal({10, 20, 30}, {r, g, bl})
     End Sub
 
+    <Fact>
+    Public Sub IelBeginReadsOffsetAndByteExtent()
+        Dim afp As New clsAFP
+        ' field prefix, then an object offset triplet (x'2D', 300) and an object byte extent triplet (x'57', 5000)
+        Dim f() As Byte = {&H5A, 0, 20, &HD3, &HA8, &H7B, 0, 0, 0, 6, &H2D, 0, 0, 1, &H2C, 6, &H57, 0, 0, &H13, &H88}
+        Dim n1 As String = "", n2 As String = "", n3 As String = "", mm As String = "", off As Long, count, mmPage As Integer
+        afp.AFP_GetIELinfo_Bytes(f, f.Length, n1, n2, n3, off, count, mm, mmPage)
+        Assert.Equal(300L, off)
+        Assert.Equal(5000, count)
+    End Sub
+
 End Class
