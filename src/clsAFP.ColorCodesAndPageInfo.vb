@@ -386,11 +386,11 @@ Partial Friend Class clsAFP
             cBlue = 0
         ElseIf (afpColorCode = &H7) Then
             GOCA_ColorCode2ColorRGB = ColorTranslator.ToOle(Color.Black)
-            cRed = 255
-            cGreen = 255
-            cBlue = 255
+            cRed = 0
+            cGreen = 0
+            cBlue = 0
         ElseIf (afpColorCode = &H8) Then
-            GOCA_ColorCode2ColorRGB = ColorTranslator.ToOle(Color.White)
+            GOCA_ColorCode2ColorRGB = ColorTranslator.ToOle(Color.Black)
             cRed = 0
             cGreen = 0
             cBlue = 0

@@ -213,4 +213,15 @@ Public Class ClsAFPTests
         Assert.Equal(5000, count)
     End Sub
 
+    <Fact>
+    Public Sub GocaColourCodesSevenAndEightAgreeWithTheirComponents()
+        Dim afp As New clsAFP
+        Dim r, g, b, er, eg, eb As Integer
+        For Each code As Integer In {7, 8}
+            Dim ole As Integer = afp.GOCA_ColorCode2ColorRGB(code, r, g, b)
+            Assert.Equal(RGB(r, g, b), ole)
+            Assert.Equal(afp.GOCA_ExtendedColorCode2ColorRGB(code, er, eg, eb), ole)
+        Next
+    End Sub
+
 End Class
