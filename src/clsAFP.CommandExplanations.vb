@@ -116,7 +116,7 @@ Partial Friend Class clsAFP
                 Call AFPtrip_GetMMPinfo_Bytes(fieldData, iOffset, mmPageNumber)
             ElseIf (nextTripletId = MODCA_TRIP_OBO) Then '== X2D, Object Offset
                 Call AFPtrip_GetOBOinfo_Bytes(fieldData, iOffset, objByteOffset)
-            ElseIf (nextTripletId = MODCA_TRIP_OBE) Then '== X57, Object End
+            ElseIf (nextTripletId = MODCA_TRIP_OBE) Then '== X57, Object Byte Extent
                 Call AFPtrip_GetOBEinfo_Bytes(fieldData, iOffset, objByteCount)
 
             End If
