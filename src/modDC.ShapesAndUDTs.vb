@@ -260,12 +260,11 @@ Partial Module modDC
                 ' keep a row's bytes together, so pointBytes(0, 0) is the start of a packed POINT
                 ' array.
                 ReDim pointBytes(pointCount - 1, 7)
-                ReDim polyCounts(pointCount - 1)
+                polyCounts = polyPtCounts
 
                 For i = 0 To arrayItemCount - 1
                     Call UDT_SetPOINTAPI(tmpPOINTAPI, polyPtArray(i).X, polyPtArray(i).Y)
                     Call CopyMemory_FromBYTEtoBYTE(pointBytes(i, 0), tmpPOINTAPI(0), 8)
-                    polyCounts(i) = polyPtCounts(i)
                 Next
 
                 tmpFlag = 1
@@ -280,10 +279,10 @@ Partial Module modDC
                 End If
 
                 If fillInside Then
-                    ' PolyPolygon gets arrayItemCount as the number of polygons and reads as many
-                    ' points as the first arrayItemCount counts add up to. pointBytes holds only
-                    ' arrayItemCount points, so those counts must add up to no more than that.
-                    lngRet = PolyPolygon_NoUDT(imageDC, pointBytes(0, 0), polyCounts(0), pointCount)
+                    ' PolyPolygon gets one polygon per entry of polyPtCounts and reads as many
+                    ' points as those counts add up to. pointBytes holds only arrayItemCount
+                    ' points, so the counts must add up to no more than that.
+                    lngRet = PolyPolygon_NoUDT(imageDC, pointBytes(0, 0), polyCounts(0), UBound(polyCounts) + 1)
                 Else
                     lngRet = Polyline_NoUDT(imageDC, pointBytes(0, 0), pointCount)
                 End If

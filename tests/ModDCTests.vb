@@ -67,6 +67,20 @@ Public Class ModDCTests
     End Sub
 
     <Fact>
+    Public Sub DrawMultiPolygon_FillsEachPolygonOfItsCounts()
+        Dim dc As Integer = hDC_Create(60, 30, 24, White)
+        Dim pts() As Point = {New Point(0, 0), New Point(20, 0), New Point(0, 20), New Point(40, 0), New Point(59, 0), New Point(59, 20)}
+        Dim counts() As Integer = {3, 3}
+        Dim brush As Integer = hBrush_CreateSolidBrush(RGB(0, 255, 0))
+        hDC_DrawMultiPolygon(dc, pts, counts, 6, 0, brush, False, True)
+        Assert.Equal(RGB(0, 255, 0), Px(dc, 4, 4))
+        Assert.Equal(RGB(0, 255, 0), Px(dc, 55, 4))
+        Assert.Equal(White, Px(dc, 30, 25))
+        hBrush_Destroy(brush)
+        hDC_Destroy(dc)
+    End Sub
+
+    <Fact>
     Public Sub DrawText_DrawsGlyphsInsideTheTextBox()
         Dim dc As Integer = hDC_Create(300, 80, 24, White)
         Dim tw As Integer, th As Integer
