@@ -462,7 +462,6 @@ Partial Module modDC
 
         On Error GoTo notAnImage
         inImage = System.Drawing.Image.FromStream(imgStream)
-        imgStream.Close()
 
         outImage = New System.Drawing.Bitmap(inImage, inImage.Width, inImage.Height)
         outGraphics = System.Drawing.Graphics.FromImage(outImage)
