@@ -480,6 +480,7 @@ Partial Module modDC
 
         outImage.Dispose()
         inImage.Dispose()
+        imgStream.Close()
         outGraphics.Dispose()
         imgStream.Dispose()
         imgFile.Dispose()
