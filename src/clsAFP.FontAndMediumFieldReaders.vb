@@ -137,8 +137,8 @@ Partial Friend Class clsAFP
 
         fncFNORepLen = fieldData(fieldDataOffset + 14) '1 byte
         fncFNIRepLen = fieldData(fieldDataOffset + 15) '1 byte
-        fncFNPRepLen = fieldData(fieldDataOffset + 16) '1 byte
-        fncFNMRepLen = fieldData(fieldDataOffset + 17) '1 byte
+        fncFNPRepLen = fieldData(fieldDataOffset + 20) '1 byte
+        fncFNMRepLen = fieldData(fieldDataOffset + 21) '1 byte
         If fieldLength > (35 + fieldDataOffset) Then
             fncFNNRepLen = fieldData(fieldDataOffset + 35)  '1 byte
         Else

@@ -224,4 +224,16 @@ Public Class ClsAFPTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub FncRepeatLengthsReadFromTheirOwnBytes()
+        Dim afp As New clsAFP
+        ' FNC: alignment code 3 and pattern count at data bytes 16 to 19, FNP and FNM group lengths at 20 and 21
+        Dim f(44) As Byte
+        f(0) = &H5A : f(3) = &HD3 : f(4) = &HA7 : f(5) = &H89
+        f(9 + 14) = 28 : f(9 + 15) = 28 : f(9 + 16) = 3 : f(9 + 19) = 64 : f(9 + 20) = 22 : f(9 + 21) = 8
+        Dim w, h, dx, dy, align, fno, fni, fnp, fnm, fnn, patSize As Integer, tech As Byte
+        afp.AFP_GetFNCinfo_Bytes(f, f.Length, w, h, dx, dy, align, fno, fni, fnp, fnm, fnn, patSize, tech)
+        Assert.Equal({28, 28, 22, 8}, {fno, fni, fnp, fnm})
+    End Sub
+
 End Class
