@@ -642,6 +642,12 @@ FRerror:
             Select Case afpID
                 Case AFP_EBC
                     Exit Do
+                Case AFP_BBC
+                    ReDim abin(afpLenINT - 1)
+                    FileNum_Binary_GetBytes(fnumAFP, L, -1, abin)
+                    Call AFP_GetBBCinfo_Bytes(abin, afpLenINT, bbcName, "", "", "")
+                    ' The BBC name is read as EBCDIC and converted for display.
+                    bbcName = AFP_ebcdic2ascii_String(bbcName)
                 Case AFP_BDD
                     ReDim abin(afpLenINT - 1)
                     FileNum_Binary_GetBytes(fnumAFP, L, -1, abin)
@@ -649,7 +655,6 @@ FRerror:
                     ' is converted to RGB for display.
                     Call AFP_GetBDDinfo_Bytes(abin, afpLenINT, bddDPIx, bddDPIy, bddWidth, bddHeight, 0, 0, 0, bddColorCode, 0.0, 0.0, 0, 0.0)
                     bddColorRGB = AFP_ColorCode2ColorRGB(bddColorCode, 0, 0, 0)
-                    bbcName = AFP_ebcdic2ascii_String(bbcName)
                 Case AFP_OBD
                     ReDim abin(afpLenINT - 1)
                     FileNum_Binary_GetBytes(fnumAFP, L, -1, abin)

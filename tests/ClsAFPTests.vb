@@ -236,4 +236,18 @@ Public Class ClsAFPTests
         Assert.Equal({28, 28, 22, 8}, {fno, fni, fnp, fnm})
     End Sub
 
+    <Fact>
+    Public Sub BarcodeExtentsReadTheObjectName()
+        Dim afp As New clsAFP
+        Dim fileName As String = Path.GetTempFileName()
+        File.WriteAllBytes(fileName, ToBytes(afp.AFP_CreateBasicField(clsAFP.AFP_BBC, "BARCODE1") & afp.AFP_CreateBasicField(clsAFP.AFP_EBC, "BARCODE1")))
+        Try
+            Dim n As String = "", zero As Integer
+            Assert.True(afp.AFPread_GetObjectExtents_BBC(fileName, 1, zero, zero, zero, zero, zero, zero, zero, n, zero, zero, zero, zero, zero))
+            Assert.Equal("BARCODE1", n)
+        Finally
+            File.Delete(fileName)
+        End Try
+    End Sub
+
 End Class
