@@ -755,8 +755,8 @@ Partial Module modDC
 
     ''' <summary>
     ''' Blue is the low 5 bits of loByte. Green joins the top 3 bits of loByte with the low 2 bits
-    ''' of hiByte. Red comes from hiByte shifted right by 2. Example: lo &amp;HFF, hi &amp;H03 gives
-    ''' B 31 and G 31, each scaled to 248, and R 0.
+    ''' of hiByte. Red comes from bits 2-6 of hiByte; its unused top bit is dropped. Example: lo
+    ''' &amp;HFF, hi &amp;H03 gives B 31 and G 31, each scaled to 248, and R 0.
     ''' </summary>
     Public Sub Color_RGB15_2_RGB(ByVal loByte As Byte, ByVal hiByte As Byte, ByRef Rvalue As Integer, ByRef Gvalue As Integer, ByRef Bvalue As Integer)
         'Given:     High order and low order bytes from
@@ -767,7 +767,7 @@ Partial Module modDC
         '============= get bits for blue =============
         Bvalue = loByte And &H1F
         '============= get bits for red =============
-        Rvalue = (hiByte And &HFC) \ 4
+        Rvalue = (hiByte And &H7C) \ 4
         '============= get bits for green =============
         tmpInt = (loByte - Bvalue) \ 32
         greenHigh = hiByte And &H3
@@ -794,7 +794,7 @@ Partial Module modDC
         '============= get bits for blue =============
         Bvalue = loByte And &H1F
         '============= get bits for red =============
-        Rvalue = (hiByte And &HFC) \ 4
+        Rvalue = (hiByte And &H7C) \ 4
         '============= get bits for green =============
         tmpInt = (loByte - Bvalue) \ 32
         greenHigh = hiByte And &H3

@@ -229,4 +229,15 @@ Public Class ModDCTests
         hDC_Destroy(dc)
     End Sub
 
+    <Fact>
+    Public Sub ColorRGB15_IgnoresTheUnusedTopBit()
+        ' 555 pixel with the unused top bit set: red 31, green 0, blue 0.
+        Dim r As Byte, g As Byte, b As Byte
+        Color_RGB15_2_RGB_Byte(&H0, &HFC, r, g, b)
+        Assert.Equal(New Byte() {255, 0, 0}, New Byte() {r, g, b})
+        Dim ri As Integer, gi As Integer, bi As Integer
+        Color_RGB15_2_RGB(&H0, &HFC, ri, gi, bi)
+        Assert.Equal(248, ri)
+    End Sub
+
 End Class
