@@ -1248,7 +1248,7 @@ notAnImage:
         outValue = 0
         If outMin > outMax Then
             outPercent = inpPercent * (outMax - outMin)
-            outValue = outPercent + outMin
+            outValue = outPercent
             outValue = (outMin + outValue)
         Else
             outPercent = inpPercent * (outMax - outMin)

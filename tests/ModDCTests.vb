@@ -240,4 +240,9 @@ Public Class ModDCTests
         Assert.Equal(248, ri)
     End Sub
 
+    <Fact>
+    Public Sub CoordinateTranslate_MapsOntoADescendingOutputRange()
+        Assert.Equal(50, Coordinate_Translate(50, 0, 101, 100, 0))
+    End Sub
+
 End Class
