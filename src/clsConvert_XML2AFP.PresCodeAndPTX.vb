@@ -306,6 +306,7 @@ Partial Public Class clsConvert_XML2AFP
         tmpNewState = False
 
         If InStr(1, inpBangStr, "ON", CompareMethod.Text) Then tmpNewState = True
+        retNewULstate = tmpNewState
 
         Dim tmpCmdStr As String
         tmpCmdStr = modAFP.PTOCA_BuildCmdString_SetUnderline(tmpNewState)

@@ -39,4 +39,12 @@ Public Class XML2AFPTests
         Assert.Equal("3", vars(1).varValue)
     End Sub
 
+    <Fact>
+    Public Sub BangCode_UnderlineOnSetsNewState()
+        Dim conv As New clsConvert_XML2AFP()
+        Dim args As Object() = {"!U=ON!", New clsConvert_XML2AFP.VELVODOR_Page(), "", 0, "", False}
+        Assert.NotEqual("", CStr(CallPrivate(conv, "VELVODOR_String_IsBangCode", args)))
+        Assert.True(CBool(args(5)))
+    End Sub
+
 End Class
