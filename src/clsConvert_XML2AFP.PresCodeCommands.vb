@@ -780,8 +780,13 @@ VELVODOR_Line_RemoveSpacesNext:
             Call JDXobj_ToAFPstream_AddPage_Rect(x2aPage, x2aRect, False, disableWrite)
 
             '--- do calculations here and alter position
-            x2aYpos = x2aYpos + (x2aBoxLength * x2aRepeatCount)
-            XMLtoAFP_CurrY_Inches = x2aYpos
+            If (x2aParamCount = 6) And (x2aRepeatCount > 0) Then
+                x2aXpos = x2aXpos + (x2aBoxLength * x2aRepeatCount)
+                XMLtoAFP_CurrX_Inches = x2aXpos
+            Else
+                x2aYpos = x2aYpos + (x2aBoxLength * x2aRepeatCount)
+                XMLtoAFP_CurrY_Inches = x2aYpos
+            End If
 
         End With
 

@@ -47,4 +47,13 @@ Public Class XML2AFPTests
         Assert.True(CBool(args(5)))
     End Sub
 
+    <Fact>
+    Public Sub DrawBox_RepeatAlongXAdvancesX()
+        Dim conv As New clsConvert_XML2AFP()
+        CallPrivate(conv, "JDXobj_ToAFPstream_AddPage_PresCode_DRAWBOX", "DRAWBOX 1 2 0 0 3 0.5",
+                    New clsConvert_XML2AFP.VELVODOR_PresCodeBlock(), New clsConvert_XML2AFP.VELVODOR_Page(), True)
+        Assert.Equal(7.5, CDbl(FieldOf(conv, "XMLtoAFP_CurrX_Inches")))
+        Assert.Equal(0.0, CDbl(FieldOf(conv, "XMLtoAFP_CurrY_Inches")))
+    End Sub
+
 End Class
