@@ -181,6 +181,7 @@ Public Class XMLprnObjectTreeNode
         Dim Rtmp As Single = 0.0F
         Dim Btmp As Single = 0.0F
         retSubObjectsBoundsAbs = New RectangleF(Ltmp, Ttmp, Rtmp - Ltmp + 1, Btmp - Ttmp + 1)
+        If subObjects.Count > 0 Then retSubObjectsBoundsAbs = subObjects(0).GetAbsoluteRect()
 
         GetSubObjectsBounds_Prv(retSubObjectsBoundsAbs, recurseSubObjects)
         Ltmp = retSubObjectsBoundsAbs.Left

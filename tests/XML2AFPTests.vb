@@ -1,7 +1,8 @@
 Imports System.Reflection
 Imports System.Threading.Tasks
 
-' clsConvert_XML2AFP's expression reducer and presentation code variables, reached by reflection.
+' clsConvert_XML2AFP's expression reducer, presentation code and bang codes, reached by reflection,
+' and the bounds of an XMLprnObjectTreeNode's sub-objects.
 Public Class XML2AFPTests
 
     Private Shared Function CallPrivate(conv As clsConvert_XML2AFP, name As String, ParamArray args As Object()) As Object
@@ -54,6 +55,16 @@ Public Class XML2AFPTests
                     New clsConvert_XML2AFP.VELVODOR_PresCodeBlock(), New clsConvert_XML2AFP.VELVODOR_Page(), True)
         Assert.Equal(7.5, CDbl(FieldOf(conv, "XMLtoAFP_CurrX_Inches")))
         Assert.Equal(0.0, CDbl(FieldOf(conv, "XMLtoAFP_CurrY_Inches")))
+    End Sub
+
+    <Fact>
+    Public Sub SubObjectsBounds_AwayFromOriginDoNotReachZero()
+        Dim parent As New XMLprnObjectTreeNode With {.objRect_Pixels = New RectangleF(0, 0, 1000, 1000), .dpiX = 300, .dpiY = 300}
+        parent.subObjects.Add(New XMLprnObjectTreeNode With {.objParent = parent, .objRect_Pixels = New RectangleF(100, 200, 50, 60), .dpiX = 300, .dpiY = 300})
+        Dim boundsAbs, boundsRel As RectangleF
+        parent.GetSubObjectsBounds(boundsAbs, boundsRel)
+        Assert.Equal(100.0F, boundsAbs.Left)
+        Assert.Equal(200.0F, boundsAbs.Top)
     End Sub
 
 End Class
