@@ -371,7 +371,9 @@ Partial Friend Class clsConvert_AFP2DC
                                 parXoffset = modDC.Coordinate_Translate(parXoffset, gocaState.winLeft, gocaState.winRight, 0, ObdWidth)
                                 parYoffset = modDC.Coordinate_Translate(parYoffset, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
 
-                                modDC.hDC_DrawEllipseEX(retImgDC, (parXoffset - gocaState.arcEndMajorX), (parYoffset - gocaState.arcEndMajorX), (parXoffset + gocaState.arcEndMajorX), (parYoffset + gocaState.arcEndMajorX), currPen, currBrushEx)
+                                tmpX2 = modDC.Coordinate_Translate(tmpX3 + gocaState.arcEndMajorX * (parWidth + parHeight / 256), gocaState.winLeft, gocaState.winRight, 0, ObdWidth) - parXoffset
+                                tmpY2 = modDC.Coordinate_Translate(tmpY3 + gocaState.arcEndMinorY * (parWidth + parHeight / 256), gocaState.winTop, gocaState.winBottom, 0, ObdHeight) - parYoffset
+                                modDC.hDC_DrawEllipseEX(retImgDC, (parXoffset - tmpX2), (parYoffset - tmpY2), (parXoffset + tmpX2), (parYoffset + tmpY2), currPen, currBrushEx)
 
                                 gocaState.winCurrPosX = tmpX3 : gocaState.winCurrPosY = tmpY3
 
@@ -387,7 +389,9 @@ Partial Friend Class clsConvert_AFP2DC
                                 parYoffset = modDC.Coordinate_Translate(parYoffset, gocaState.winTop, gocaState.winBottom, 0, ObdHeight)
 
 
-                                modDC.hDC_DrawEllipseEX(retImgDC, (parXoffset - gocaState.arcEndMajorX), (parYoffset - gocaState.arcEndMajorX), (parXoffset + gocaState.arcEndMajorX), (parYoffset + gocaState.arcEndMajorX), currPen, currBrushEx)
+                                tmpX2 = modDC.Coordinate_Translate(gocaState.winCurrPosX + gocaState.arcEndMajorX * (parWidth + parHeight / 256), gocaState.winLeft, gocaState.winRight, 0, ObdWidth) - parXoffset
+                                tmpY2 = modDC.Coordinate_Translate(gocaState.winCurrPosY + gocaState.arcEndMinorY * (parWidth + parHeight / 256), gocaState.winTop, gocaState.winBottom, 0, ObdHeight) - parYoffset
+                                modDC.hDC_DrawEllipseEX(retImgDC, (parXoffset - tmpX2), (parYoffset - tmpY2), (parXoffset + tmpX2), (parYoffset + tmpY2), currPen, currBrushEx)
 
                             Case &H92
 

@@ -357,7 +357,9 @@ Partial Friend Class clsConvert_AFP2DC
                                 imgX = Coordinate_Translate(imgX, gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX)
                                 imgY = Coordinate_Translate(imgY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
 
-                                Call hDC_DrawEllipseEX(retImgDC, imgX - gocaOBJECT.arcEndMajorX, imgY - gocaOBJECT.arcEndMajorX, imgX + gocaOBJECT.arcEndMajorX, imgY + gocaOBJECT.arcEndMajorX, hPen, hBrush)
+                                DX = Coordinate_Translate(auxA + gocaOBJECT.arcEndMajorX * (objWidth + objHeight / 256), gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX) - imgX
+                                DY = Coordinate_Translate(auxB + gocaOBJECT.arcEndMinorY * (objWidth + objHeight / 256), gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY) - imgY
+                                Call hDC_DrawEllipseEX(retImgDC, imgX - DX, imgY - DY, imgX + DX, imgY + DY, hPen, hBrush)
                                 gocaOBJECT.winCurrPosX = auxA
                                 gocaOBJECT.winCurrPosY = auxB
 
@@ -368,7 +370,9 @@ Partial Friend Class clsConvert_AFP2DC
                                 imgY = gocaOBJECT.winCurrPosY
                                 imgX = Coordinate_Translate(imgX, gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX)
                                 imgY = Coordinate_Translate(imgY, gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY)
-                                Call hDC_DrawEllipseEX(retImgDC, imgX - gocaOBJECT.arcEndMajorX, imgY - gocaOBJECT.arcEndMajorX, imgX + gocaOBJECT.arcEndMajorX, imgY + gocaOBJECT.arcEndMajorX, hPen, hBrush)
+                                DX = Coordinate_Translate(gocaOBJECT.winCurrPosX + gocaOBJECT.arcEndMajorX * (objWidth + objHeight / 256), gocaOBJECT.winLeft, gocaOBJECT.winRight, 0, areaSizeX) - imgX
+                                DY = Coordinate_Translate(gocaOBJECT.winCurrPosY + gocaOBJECT.arcEndMinorY * (objWidth + objHeight / 256), gocaOBJECT.winTop, gocaOBJECT.winBottom, 0, areaSizeY) - imgY
+                                Call hDC_DrawEllipseEX(retImgDC, imgX - DX, imgY - DY, imgX + DX, imgY + DY, hPen, hBrush)
 
                             Case &H92 'IMD - Image Data
                                 modAFP.GOCA_GetIMDinfo_Bytes(fieldBYTES, nextFieldOffset, currGOCAfieldLength, rowBUFFER, imgX)

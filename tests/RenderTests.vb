@@ -175,6 +175,33 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub GocaFullArcTakesItsArcParametersAndMultiplier()
+        Dim pageOffset As Long
+        ' window 0..360 over the 720-unit object; arc parameters P = 90, Q = 45, a full arc at (180, 180)
+        ' with multiplier 2: an ellipse 360 x 180 window units, the whole object wide and half as high
+        Dim gdd As String = Chr(&HF6) & Chr(18) & New String(Chr(0), 4) & B2(14400) & B2(14400) & B2(14400) & B2(0) & B2(360) & B2(360) & B2(0)
+        Dim orders As String = Chr(&H22) & Chr(8) & B2(90) & B2(45) & B2(0) & B2(0) & Chr(&HC7) & Chr(6) & B2(180) & B2(180) & Chr(2) & Chr(0)
+        Dim fn As String = WriteFile("", Page(Fld(clsAFP.AFP_BGR, Name8) & afp.AFP_BuildOBDstring(720, 720, 1440, 1440) &
+                                              afp.AFP_BuildOBPstring(288, 1728, 0, 0, 0, 0, 1, False) & Fld(clsAFP.AFP_GDD, gdd) &
+                                              Fld(clsAFP.AFP_GAD, orders) & Fld(clsAFP.AFP_EGR, Name8)), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Dim fileNum As Integer, dc As Integer
+        Try
+            ' the object stands at (20, 120) to (70, 170)
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            Assert.True(IsInked(bmp.GetPixel(24, 145)), "near the left end of the ellipse")
+            Assert.False(IsInked(bmp.GetPixel(45, 128)), "above the ellipse")
+            ' the second version of the GOCA reader, on the same object (720 x 720 pixels)
+            modFileAPI.FileNum_OpenBINARY_ReadOnly(fn, fileNum)
+            renderer.AFP2DC_DrawBGR_2(fileNum, pageOffset, New FileInfo(fn).Length, dc)
+            Assert.Equal(0, modDC.hDC_GetPixel(dc, 660, 360))
+            Assert.NotEqual(0, modDC.hDC_GetPixel(dc, 360, 150))
+        Finally
+            modDC.hDC_Destroy(dc) : modFileAPI.FileNum_Close(fileNum) : File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub IocaImageIsDrawn()
         Dim pageOffset As Long
         Dim fn As String = WriteFile("", Page(IocaImageObject(1440, 1440)), pageOffset)
