@@ -702,6 +702,8 @@ Partial Friend Class clsConvert_AFP2DC
 
         '----------------------------------------
         Dim strLen As Integer
+        ' Code sets A and B hold ASCII 0-127 only: a character above has no code and is left out.
+        bdaBCdata = New String(bdaBCdata.Where(Function(c) Asc(c) < 128).ToArray())
         strLen = bdaBCdata.Length
 
         '----------------------------------------

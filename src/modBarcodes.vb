@@ -654,6 +654,8 @@ Partial Module modBarcodes
 
         'return array bcCodes containing the codes that we can use for the barcode
         bcCodesLength = 0
+        ' Code sets A and B hold ASCII 0-127 only: a character above has no code and is left out.
+        bdaBCdata = New String(bdaBCdata.Where(Function(c) Asc(c) < 128).ToArray())
         Dim data_length = bdaBCdata.Length()
         Dim data_currpos As Integer = 1
         ' Each step adds at most two codes (a start, switch or shift, plus one value) and consumes

@@ -277,6 +277,22 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub Code128LeavesOutACharacterOutsideItsCodeSets()
+        Dim pageOffset As Long
+        ' Code 128 "A¢B" at (10, 10)
+        Dim fn As String = WriteFile("", Page(BarcodeObject(144, 144, 17, 2, 1, "A" & Chr(162) & "B")), pageOffset)
+        Dim renderer As clsConvert_AFP2DC = Nothing
+        Try
+            Dim bmp As Bitmap = Render(fn, pageOffset, "", renderer)
+            Assert.DoesNotContain("Page not drawn completely", renderer.AFP2DC_MissingResources)
+            ' the start bar
+            Assert.True(IsInked(bmp.GetPixel(10, 25)), "Code 128 start bar")
+        Finally
+            File.Delete(fn)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ImageExportDrawsThePage()
         Dim pageOffset As Long
         Dim fn As String = WriteFile("", Page(RuleObject(1728, 288, 432) & ImImageObject()), pageOffset)
