@@ -193,8 +193,8 @@ Partial Friend Class frmMain
 
         HAdjust = 0
         VAdjust = 0
-        VAdjust = (AFPvwr_PageH - (Picture4.Height / H * AFPvwr_ScaledPageDPIy * 100 / Zoom)) * vP
-        HAdjust = (AFPvwr_PageW - (Picture4.Width / W * AFPvwr_ScaledPageDPIx * 100 / Zoom)) * hP
+        VAdjust = (AFPvwr_PageH * AFPvwr_ScaledPageDPIy / AFPvwr_PageDPIy - (Picture4.Height / H * AFPvwr_ScaledPageDPIy * 100 / Zoom)) * vP
+        HAdjust = (AFPvwr_PageW * AFPvwr_ScaledPageDPIx / AFPvwr_PageDPIx - (Picture4.Width / W * AFPvwr_ScaledPageDPIx * 100 / Zoom)) * hP
         If HAdjust < 0 Then HAdjust = 0
         If VAdjust < 0 Then VAdjust = 0
 

@@ -116,6 +116,35 @@ Public Class ViewerTests
                End Sub)
     End Sub
 
+    ' Mono's X11 clipboard gives no image back to Clipboard.GetImage, so the image set is read
+    ' from where Mono keeps it.
+    Private Shared Function ClipboardImage() As Bitmap
+        Dim cb As Object = GetType(Form).Assembly.GetType("System.Windows.Forms.XplatUIX11").GetField("Clipboard", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Return CType(cb.GetType().GetField("image_source", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(cb), Bitmap)
+    End Function
+
+    ' A 1440 dpi page is held at a quarter of its dpi. Scrolled to the bottom, a selection at the
+    ' top of the box copies from the held page, here painted black all over.
+    <Fact>
+    Public Sub CopyImageOfScrolledScaledPage()
+        RunSTA(Sub()
+                   Dim afp As New clsAFP
+                   Dim fn As String = Path.Combine(Path.GetTempPath(), "viewertest_" & Guid.NewGuid().ToString("N") & ".afp")
+                   File.WriteAllBytes(fn, Text.Encoding.GetEncoding(1252).GetBytes(TextPage(afp, "PAGE0001", "Big", "", 1440)))
+                   Dim f As frmMain = Global.AFPviewer.My.MyProject.Forms.frmMain
+                   AFPvwr_OpenAFPfile(fn, 1, False)
+                   f.mnuView_ActualSize_Click(f, EventArgs.Empty)
+                   Assert.Equal(360, AFPvwr_ScaledPageDPIy)
+                   hDC_Clear(AFPvwr_PageDC, RGB(0, 0, 0))
+                   f.VScroll1.Value = f.VScroll1.Maximum - f.VScroll1.LargeChange + 1
+                   AFPvwr_SelX1 = 10 : AFPvwr_SelY1 = 10 : AFPvwr_SelX2 = 20 : AFPvwr_SelY2 = 20
+                   f.mnuEdit_CopyImage.PerformClick()
+                   Assert.Equal(Color.Black.ToArgb(), ClipboardImage().GetPixel(5, 5).ToArgb())
+                   AFPvwr_CloseFile()
+                   File.Delete(fn)
+               End Sub)
+    End Sub
+
     <Fact>
     Public Sub NextZoomSteps()
         Assert.Equal(150.0!, AFPvwr_GetNextZoom(125, True))
