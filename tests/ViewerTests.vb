@@ -59,6 +59,10 @@ Public Class ViewerTests
                    Assert.Equal(1, ff.List1.Items.Count)
                    Assert.StartsWith("2" & vbTab, CStr(ff.List1.Items(0)))
 
+                   ' turned a quarter clockwise, the text at the top left lies at the top right
+                   f.mnuView_Rotate_CW.PerformClick()
+                   Assert.Contains("Zebra", AFPvwr_GetRectText(fn, AFPvwr_FilePageOffsets(1), AFPvwr_PageW - 400, 200, AFPvwr_PageW - 200, 1500))
+
                    ff.Close()
                    AFPvwr_CloseFile()
                    File.Delete(fn)
