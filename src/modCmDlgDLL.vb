@@ -86,6 +86,7 @@ Module modCmDlgDLL
         ' With effects hidden the user cannot set underline or strikeout, so those outputs then
         ' reflect only the dialog's default font.
         myFontDialog.ShowEffects = Not disableStyleSelection
+        myFontDialog.ShowColor = True
 
         success = False
 

@@ -343,4 +343,27 @@ Public Class ScreensTests
                End Sub)
     End Sub
 
+    ' The font dialog: the user picks Red in its colour list (where one shows) and presses OK.
+    <Fact>
+    Public Sub FontDialogGivesChosenColour()
+        RunSTA(Sub()
+                   Dim tmr As New Timer With {.Interval = 300}
+                   Dim userPicks As Action(Of Control) = Nothing
+                   userPicks = Sub(c)
+                                   If c.Visible AndAlso c.GetType().Name = "ColorComboBox" Then CType(c, ComboBox).SelectedIndex = 9 ' Red
+                                   For Each child As Control In c.Controls : userPicks(child) : Next
+                               End Sub
+                   AddHandler tmr.Tick, Sub()
+                                            tmr.Stop()
+                                            Dim dlg As Form = Application.OpenForms.Cast(Of Form).Last()
+                                            userPicks(dlg)
+                                            dlg.Controls.OfType(Of Button).First(Function(b) b.Text = "OK").PerformClick()
+                                        End Sub
+                   tmr.Start()
+                   Dim colour As Integer
+                   Assert.True(CmDlgDLL_ShowFont(Nothing, "", 0, False, False, False, False, colour))
+                   Assert.Equal(Color.Red.ToArgb(), colour)
+               End Sub)
+    End Sub
+
 End Class
