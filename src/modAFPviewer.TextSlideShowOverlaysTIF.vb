@@ -107,7 +107,7 @@ Partial Module modAFPviewer
             Case 0 : rectX1 = afpPageRectX1 : rectX2 = afpPageRectX2 : rectY1 = afpPageRectY1 : rectY2 = afpPageRectY2
             Case 90 : rectX1 = afpPageRectY1 : rectX2 = afpPageRectY2 : rectY1 = AFPvwr_PageW - afpPageRectX2 : rectY2 = AFPvwr_PageW - afpPageRectX1
             Case 180 : rectX1 = AFPvwr_PageW - afpPageRectX2 : rectX2 = AFPvwr_PageW - afpPageRectX1 : rectY1 = AFPvwr_PageH - afpPageRectY2 : rectY2 = AFPvwr_PageH - afpPageRectY1
-            Case 270 : rectX1 = AFPvwr_PageW - afpPageRectY2 : rectX2 = AFPvwr_PageW - afpPageRectY1 : rectY1 = afpPageRectX1 : rectY2 = afpPageRectX2
+            Case 270 : rectX1 = AFPvwr_PageH - afpPageRectY2 : rectX2 = AFPvwr_PageH - afpPageRectY1 : rectY1 = afpPageRectX1 : rectY2 = afpPageRectX2
         End Select
         afpPageRectX1 = rectX1 : afpPageRectX2 = rectX2 : afpPageRectY1 = rectY1 : afpPageRectY2 = rectY2
 

@@ -62,6 +62,9 @@ Public Class ViewerTests
                    ' turned a quarter clockwise, the text at the top left lies at the top right
                    f.mnuView_Rotate_CW.PerformClick()
                    Assert.Contains("Zebra", AFPvwr_GetRectText(fn, AFPvwr_FilePageOffsets(1), AFPvwr_PageW - 400, 200, AFPvwr_PageW - 200, 1500))
+                   ' turned three quarters, it lies at the bottom left
+                   f.mnuView_Rotate_180degs.PerformClick()
+                   Assert.Contains("Zebra", AFPvwr_GetRectText(fn, AFPvwr_FilePageOffsets(1), 200, AFPvwr_PageH - 1500, 400, AFPvwr_PageH - 200))
 
                    ff.Close()
                    AFPvwr_CloseFile()
