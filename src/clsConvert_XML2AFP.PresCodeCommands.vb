@@ -784,7 +784,7 @@ VELVODOR_Line_RemoveSpacesNext:
                 x2aXpos = x2aXpos + (x2aBoxLength * x2aRepeatCount)
                 XMLtoAFP_CurrX_Inches = x2aXpos
             Else
-                x2aYpos = x2aYpos + (x2aBoxLength * x2aRepeatCount)
+                x2aYpos = x2aYpos + (x2aBoxLength * Math.Abs(x2aRepeatCount))
                 XMLtoAFP_CurrY_Inches = x2aYpos
             End If
 

@@ -55,6 +55,10 @@ Public Class XML2AFPTests
                     New clsConvert_XML2AFP.VELVODOR_PresCodeBlock(), New clsConvert_XML2AFP.VELVODOR_Page(), True)
         Assert.Equal(7.5, CDbl(FieldOf(conv, "XMLtoAFP_CurrX_Inches")))
         Assert.Equal(0.0, CDbl(FieldOf(conv, "XMLtoAFP_CurrY_Inches")))
+        ' a negative count stacks the boxes down, so Y moves down past them
+        CallPrivate(conv, "JDXobj_ToAFPstream_AddPage_PresCode_DRAWBOX", "DRAWBOX 1 2 0 0 -3 0.5",
+                    New clsConvert_XML2AFP.VELVODOR_PresCodeBlock(), New clsConvert_XML2AFP.VELVODOR_Page(), True)
+        Assert.Equal(4.5, CDbl(FieldOf(conv, "XMLtoAFP_CurrY_Inches")))
     End Sub
 
     <Fact>
